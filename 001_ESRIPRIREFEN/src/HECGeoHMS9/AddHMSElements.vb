@@ -20,7 +20,7 @@ Namespace HECGeoHMS9
 ''' list. It then stores the point's name, description, TYPE, HYELEMTYPE and flags in the
 ''' ProjectPoint layer.
 ''' </summary>
-<ComClass(AddHMSElements.ClassId, AddHMSElements.InterfaceId, AddHMSElements.EventsId), ClassInterface(ClassInterfaceType.None)> _
+<ComClass(AddHMSElements.ClassId, AddHMSElements.InterfaceId, AddHMSElements.EventsId)> _
 Public Class AddHMSElements
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool
 

@@ -13,15 +13,13 @@ Imports ESRI.ArcGIS.SystemUI
 
 Namespace HECGeoHMS9
 <ComClass(AdjointCatchmentProcessing.ClassId, AdjointCatchmentProcessing.InterfaceId, AdjointCatchmentProcessing.EventsId)> _
-<Guid("3b51322d-0e2f-47c7-81da-0faa11b9156a")> _
 <ProgId("ESRI.PRIREFEN.HECGeoHMS9.AdjointCatchmentProcessing")> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public NotInheritable Class AdjointCatchmentProcessing
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
 #Region "COM GUIDs"
     ''' <summary>
-    ''' Must stay identical to the Guid attribute above, because registration builds the registry
+    ''' Must stay identical to the ComClass class ID above, because registration builds the registry
     ''' key from the type's GUID.
     ''' </summary>
     Public Const ClassId As String = "3b51322d-0e2f-47c7-81da-0faa11b9156a"

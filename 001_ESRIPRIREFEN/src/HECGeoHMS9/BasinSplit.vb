@@ -16,7 +16,7 @@ Imports System.Runtime.InteropServices
 Imports System.Data.OleDb
 
 Namespace HECGeoHMS9
-    <ClassInterface(ClassInterfaceType.None), Guid("6FD9F930-E50D-43D4-8666-4B7A20530DD1"), ComClass(BasinSplit.ClassId, BasinSplit.InterfaceId, BasinSplit.EventsId)> _
+    <ComClass(BasinSplit.ClassId, BasinSplit.InterfaceId, BasinSplit.EventsId)> _
     Partial Public Class BasinSplit
         Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

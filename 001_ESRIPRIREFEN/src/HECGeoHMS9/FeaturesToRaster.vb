@@ -16,12 +16,10 @@ Imports ApFramework9
 
 Namespace HECGeoHMS9
 ''' <summary>
-''' The three GUIDs are the class, interface and event IDs; the first must match the Guid attribute
+''' The three GUIDs are the class, interface and event IDs; the first must match the ComClass class ID
 ''' below so COM registration and the category entry use the same CLSID.
 ''' </summary>
 <ComClass("a14c5aa4-c01d-46ad-b3a0-2668c32f0aa5", "fe1ec3c4-6cda-4cce-b514-03a6e9861584", "968a4add-9da5-4953-9cbf-9a91966b1f8c")> _
-<Guid("a14c5aa4-c01d-46ad-b3a0-2668c32f0aa5")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ProgId("ESRI.PRIREFEN.HECGeoHMS9.FeaturesToRaster")> _
 Public Class FeaturesToRaster
     Implements ESRI.ArcGIS.SystemUI.ICommand

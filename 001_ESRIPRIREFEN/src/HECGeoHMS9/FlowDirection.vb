@@ -27,9 +27,7 @@ Namespace HECGeoHMS9
 ''' This GUID must stay equal to ClassId. Changing either gives the command a new COM identity, so
 ''' it must be registered again.
 ''' </summary>
-<Guid("f1be1519-b1be-40f4-ad0a-49946423a6f0"), _
- ClassInterface(ClassInterfaceType.None), _
- ComClass(FlowDirection.ClassId, FlowDirection.InterfaceId, FlowDirection.EventsId), _
+<ComClass(FlowDirection.ClassId, FlowDirection.InterfaceId, FlowDirection.EventsId), _
  ProgId("ESRI.PRIREFEN.HECGeoHMS9.FlowDirection")> _
 Public NotInheritable Class FlowDirection
     Inherits BaseCommand

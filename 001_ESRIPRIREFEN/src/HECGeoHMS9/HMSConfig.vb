@@ -3,10 +3,10 @@ Imports System.Runtime.InteropServices
 Namespace HECGeoHMS9
 
 ''' <summary>
-''' Menu of terrain preprocessing commands. The Guid attribute and ClassId carry the same CLSID and
+''' Menu of terrain preprocessing commands. The ComClass class ID and ClassId carry the same CLSID and
 ''' should be kept identical.
 ''' </summary>
-<ComClass(MenuTerrainPreprocessing.ClassId, MenuTerrainPreprocessing.InterfaceId, MenuTerrainPreprocessing.EventsId), Guid("80812a98-4084-4d36-82d2-1344c166074b"), ClassInterface(ClassInterfaceType.None), ProgId("ESRI.PRIREFEN.HECGeoHMS9.MenuTerrainPreprocessing")> _
+<ComClass(MenuTerrainPreprocessing.ClassId, MenuTerrainPreprocessing.InterfaceId, MenuTerrainPreprocessing.EventsId), ProgId("ESRI.PRIREFEN.HECGeoHMS9.MenuTerrainPreprocessing")> _
 Public NotInheritable Class MenuTerrainPreprocessing
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseMenu
     Public Const ClassId As String = "80812a98-4084-4d36-82d2-1344c166074b"

@@ -17,11 +17,9 @@ Namespace HECGeoHMS9
 ''' <summary>
 ''' This command switches the HMSNode and HMSLink layers back to the regular legend. It mirrors
 ''' HMSLegend, except that it passes False as the toggle's second argument. ClassId must stay equal
-''' to the Guid attribute.
+''' to the ComClass class ID.
 ''' </summary>
-<Guid("37865F54-9E9C-4C78-A7CF-7CEDB0633027")> _
-<ComClass(HMSLegendRegular.ClassId, HMSLegendRegular.InterfaceId, HMSLegendRegular.EventsId), _
- ClassInterface(ClassInterfaceType.None)> _
+<ComClass(HMSLegendRegular.ClassId, HMSLegendRegular.InterfaceId, HMSLegendRegular.EventsId)> _
 Public Class HMSLegendRegular : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
     Public Const ClassId As String = "37865F54-9E9C-4C78-A7CF-7CEDB0633027"

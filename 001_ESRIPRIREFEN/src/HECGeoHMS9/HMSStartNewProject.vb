@@ -16,9 +16,7 @@ Namespace HECGeoHMS9
 '''HMSStartNewProject implementation class
 '''</summary>
 <ComClass(HMSStartNewProject.ClassId, HMSStartNewProject.InterfaceId, HMSStartNewProject.EventsId), _
- ProgId("ESRI.PRIREFEN.HECGeoHMS9.HMSStartNewProject"), _
- ClassInterface(ClassInterfaceType.None), _
- Guid("79e67971-226a-4e89-ac26-31f0aa134be8")> _
+ ProgId("ESRI.PRIREFEN.HECGeoHMS9.HMSStartNewProject")> _
 Public NotInheritable Class HMSStartNewProject
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
@@ -53,7 +51,7 @@ Public NotInheritable Class HMSStartNewProject
 
 #Region "Embedded GeoWMS COM Registration"
     ''' <summary>
-    ''' Keep these equal to the Guid attribute and the ComClass arguments, because COM registration
+    ''' Keep these equal to the ComClass class ID and the ComClass arguments, because COM registration
     ''' is keyed on ClassId.
     ''' </summary>
     Public Const ClassId As String = "79e67971-226a-4e89-ac26-31f0aa134be8"

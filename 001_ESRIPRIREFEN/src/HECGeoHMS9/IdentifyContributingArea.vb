@@ -21,9 +21,7 @@ Namespace HECGeoHMS9
 '''<summary>
 '''IdentifyContributingArea implementation class
 '''</summary>
-<ComClass(IdentifyContributingArea.ClassId, IdentifyContributingArea.InterfaceId, IdentifyContributingArea.EventsId), _
- Guid("B044C6D3-0CE0-434F-A025-D1B4ECFEA7F4"), _
- ClassInterface(ClassInterfaceType.None)> _
+<ComClass(IdentifyContributingArea.ClassId, IdentifyContributingArea.InterfaceId, IdentifyContributingArea.EventsId)> _
 Public NotInheritable Class IdentifyContributingArea
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseTool
 

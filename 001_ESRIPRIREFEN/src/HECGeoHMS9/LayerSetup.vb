@@ -11,7 +11,7 @@ Namespace HECGeoHMS9
 ''' Toolbar command that opens the dialog where the user assigns the project's input layers, as
 ''' listed in the configuration.
 ''' </summary>
-<Guid("AFEC9149-4B17-4B93-99C4-9FD4A4D75E98"), ClassInterface(ClassInterfaceType.None), ComClass(LayerSetup.ClassId, LayerSetup.InterfaceId, LayerSetup.EventsId)> _
+<ComClass(LayerSetup.ClassId, LayerSetup.InterfaceId, LayerSetup.EventsId)> _
 Public Class LayerSetup : Inherits BaseCommand
 #Region "COM GUIDs"
   ' These  GUIDs provide the COM identity for this class 

@@ -16,9 +16,7 @@ Namespace HECGeoHMS9
 ''' Toolbar command that opens the longest flow path toolbox tool, or asks the user to add the
 ''' toolbox when the tool cannot be found.
 ''' </summary>
-<Guid("6FF0A871-7F14-4A52-8954-1A26B1C740BF")> _
 <ProgId("ESRI.PRIREFEN.HECGeoHMS9.LongestFlowPath")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(LongestFlowPath.ClassId, LongestFlowPath.InterfaceId, _
 LongestFlowPath.EventsId)> _
 Public NotInheritable Class LongestFlowPath : Inherits BaseCommand

@@ -22,8 +22,6 @@ Namespace HECGeoHMS9
 ''' Command that works in ArcMap/Map/PageLayout
 ''' </summary>
 <ComClass(MuskingumCunge.ClassId, MuskingumCunge.InterfaceId, MuskingumCunge.EventsId)> _
-<Guid("D2C81AA5-23BD-4C72-BB0C-2BBFB1C94E3E")> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public Class MuskingumCunge
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

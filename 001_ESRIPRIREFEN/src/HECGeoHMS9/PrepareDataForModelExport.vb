@@ -10,9 +10,7 @@ Imports System.Runtime.InteropServices
 Imports ApFramework9
 
 Namespace HECGeoHMS9
-<Guid("E834C0C0-F3C2-4058-9B99-4A2C273485F0"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(PrepareDataForModelExport.ClassId, PrepareDataForModelExport.InterfaceId, PrepareDataForModelExport.EventsId)> _
+<ComClass(PrepareDataForModelExport.ClassId, PrepareDataForModelExport.InterfaceId, PrepareDataForModelExport.EventsId)> _
 Public Class PrepareDataForModelExport
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -11,12 +11,10 @@ Imports ESRI.ArcGIS.esriSystem
 
 Namespace HECGeoHMS9
 ''' <summary>
-''' COM-visible command; the GUID attribute must match ClassId so the registration key built from
+''' COM-visible command; the ComClass class ID must match ClassId so the registration key built from
 ''' registerType.GUID points at this class.
 ''' </summary>
 <ComClass("21212218-B1A4-4584-B56F-5F3FC7B9C783", "4206A770-A596-4F52-BB53-13B70719D5EB", "CE96DF62-46D8-436A-9D43-B83EC4FC4839"), _
-Guid("21212218-B1A4-4584-B56F-5F3FC7B9C783"), _
-ClassInterface(ClassInterfaceType.None), _
 ProgId("ESRI.PRIREFEN.HECGeoHMS9.RiverLength")> _
 Public NotInheritable Class RiverLength
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

@@ -19,9 +19,7 @@ Namespace HECGeoHMS9
 ''' Placeholder command: it only checks that the framework extension is loaded and reports that the
 ''' function is not implemented.
 ''' </summary>
-<Guid("B5589698-662E-4286-965B-594459A5DAEC"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass("B5589698-662E-4286-965B-594459A5DAEC", "4A7704E9-3028-4ED1-8905-792B7F207AB5", "311A9050-E3A9-4553-9693-6151A5BA4325")> _
+<ComClass("B5589698-662E-4286-965B-594459A5DAEC", "4A7704E9-3028-4ED1-8905-792B7F207AB5", "311A9050-E3A9-4553-9693-6151A5BA4325")> _
 Public Class RiverProfile
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

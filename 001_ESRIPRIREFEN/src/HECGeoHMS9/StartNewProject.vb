@@ -24,15 +24,13 @@ Namespace HECGeoHMS9
 ''' resolves the ProjectArea and ProjectPoint layers, shows the setup dialog and stores the chosen
 ''' settings.
 ''' </summary>
-<Guid("7241306A-CAF4-4A05-B52E-97C70F129A10"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(StartNewProject.ClassId, StartNewProject.InterfaceId, StartNewProject.EventsId)> _
+<ComClass(StartNewProject.ClassId, StartNewProject.InterfaceId, StartNewProject.EventsId)> _
 Public NotInheritable Class StartNewProject
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
 #Region "Class GUIDs"
     ''' <summary>
-    ''' These IDs must match the Guid attribute above, or COM registration and the ComClass
+    ''' These IDs must match the ComClass class ID above, or COM registration and the ComClass
     ''' interfaces will disagree.
     ''' </summary>
     Public Const ClassId As String = "7241306A-CAF4-4A05-B52E-97C70F129A10"

@@ -13,7 +13,6 @@ Namespace HECGeoHMS9
 ''' <summary>
 ''' A command that opens a geoprocessing tool dialog.
 ''' </summary>
-<Guid("c25c9f31-6be3-41ef-9ada-4617f466547b"), ClassInterface(ClassInterfaceType.None)> _
 <ProgId("ESRI.PRIREFEN.HECGeoHMS9.StreamDefinition")> _
 <ComClass(StreamDefinition.ClassId, StreamDefinition.InterfaceId, StreamDefinition.EventsId)> _
 Public NotInheritable Class StreamDefinition
@@ -21,7 +20,7 @@ Public NotInheritable Class StreamDefinition
 
 #Region "Class GUIDs"
     ''' <summary>
-    ''' These IDs must match the Guid attribute on the class.
+    ''' These IDs must match the ComClass class ID on the class.
     ''' </summary>
     Public Const ClassId As String = "c25c9f31-6be3-41ef-9ada-4617f466547b"
     Public Const InterfaceId As String = "b3f780e9-18f6-4fec-a8a4-d09318cd146a"

@@ -26,15 +26,13 @@ Imports stdole
 Imports ApFramework9
 
 Namespace HECGeoHMS9
-<Guid("7124a7c6-ce94-4df8-813b-626b6f364f3b"), _
- ClassInterface(ClassInterfaceType.None), _
- ComClass(SpecifiedHyetograph.ClassId, SpecifiedHyetograph.InterfaceId, SpecifiedHyetograph.EventsId)> _
+<ComClass(SpecifiedHyetograph.ClassId, SpecifiedHyetograph.InterfaceId, SpecifiedHyetograph.EventsId)> _
 Public Class SpecifiedHyetograph
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
 #Region "Class ApProjectSetup implementation"
     ''' <summary>
-    ''' ClassId must stay equal to the Guid attribute above, since COM registration of the command
+    ''' ClassId must stay equal to the ComClass class ID above, since COM registration of the command
     ''' uses these IDs.
     ''' </summary>
     Public Const ClassId As String = "7124a7c6-ce94-4df8-813b-626b6f364f3b"

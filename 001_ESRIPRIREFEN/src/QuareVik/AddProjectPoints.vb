@@ -11,7 +11,7 @@ Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Catalog
 Imports ESRI.ArcGIS.CatalogUI
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' Map tool for project points: a plain click adds an outlet, Ctrl+click adds an inlet and
 ''' Shift+click removes points. The three GUIDs below identify the COM class, so changing them

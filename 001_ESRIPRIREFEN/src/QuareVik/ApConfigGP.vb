@@ -11,15 +11,11 @@ Imports System.IO
 Imports ESRI.ArcGIS.DataSourcesFile
 
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 Partial Public Class ApConfigGP
     Inherits ApConfig
 #Region " Variables "
 
-    Public Const K_CONFIGFILENAME As String = "UniqueIDMgrConfig.xml"
-    Public Const K_AHCONFIGFILENAME As String = "ArcHydroTools.xml"
-    Public Const K_REG_GEOHMSLOCATION_KEY As String = "SOFTWARE\HEC\Applications\HEC-GeoHMS\Install"
-    Public Const K_NAME As String = "Name"
 
 #End Region
 

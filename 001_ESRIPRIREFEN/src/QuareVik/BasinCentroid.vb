@@ -26,14 +26,12 @@ Imports ESRI.ArcGIS.ADF.BaseClasses
 Imports ESRI.ArcGIS.ADF.CATIDs
 Imports System.Runtime.InteropServices
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
-''' COM-visible toolbar command. The Guid here must equal ClassId, because registration writes the
+''' COM-visible toolbar command. The ComClass class ID must equal ClassId, because registration writes the
 ''' category key under this GUID.
 ''' </summary>
-<Guid("2CCDC2BF-2044-47E0-B62D-F116A837C21F"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(BasinCentroid.ClassId, BasinCentroid.InterfaceId, BasinCentroid.EventsId), _
+<ComClass(BasinCentroid.ClassId, BasinCentroid.InterfaceId, BasinCentroid.EventsId), _
 ProgId("ESRI.PRIREFEN.QuareVik.BasinCentroid")> _
 Public NotInheritable Class BasinCentroid
     Inherits BaseCommand
@@ -69,7 +67,7 @@ Public NotInheritable Class BasinCentroid
 #End Region
 
     ''' <summary>
-    ''' Must stay equal to the Guid attribute. A different value registers a different COM class.
+    ''' Must stay equal to the ComClass class ID. A different value registers a different COM class.
     ''' </summary>
     Public Const ClassId As String = "2CCDC2BF-2044-47E0-B62D-F116A837C21F"
     Public Const InterfaceId As String = "286C0ADC-7DA0-406B-B993-D13DF5DDC82F"

@@ -24,9 +24,7 @@ Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.ADF.BaseClasses
 Imports System.Runtime.InteropServices
 
-Namespace QuareVik
-<Guid("2459F0EF-3522-4AFF-BD04-695A9ABD4A77")> _
-<ClassInterface(ClassInterfaceType.None)> _
+Namespace HECGeoHMS9
 <ComClass(BasinMerge.ClassId, BasinMerge.InterfaceId, BasinMerge.EventsId)> _
 Partial Public Class BasinMerge
     Inherits BaseCommand

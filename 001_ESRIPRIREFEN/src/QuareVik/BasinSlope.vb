@@ -27,14 +27,12 @@ Imports System.Runtime.InteropServices
 
 Imports ESRI.ArcGIS.ADF.CATIDs
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
-''' COM-visible toolbar command. The Guid here must equal ClassId, which registration uses for the
+''' COM-visible toolbar command. The ComClass class ID must equal ClassId, which registration uses for the
 ''' category key.
 ''' </summary>
-<Guid("FEFBA47F-CB8B-4B70-856D-CC71F23328B8"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(BasinSlope.ClassId, BasinSlope.InterfaceId, BasinSlope.EventsId), _
+<ComClass(BasinSlope.ClassId, BasinSlope.InterfaceId, BasinSlope.EventsId), _
 ProgId("ESRI.PRIREFEN.QuareVik.BasinSlope")> _
 Public NotInheritable Class BasinSlope
     Inherits BaseCommand
@@ -70,7 +68,7 @@ Public NotInheritable Class BasinSlope
 #End Region
 
     ''' <summary>
-    ''' Must stay equal to the Guid attribute, or a different COM class is registered.
+    ''' Must stay equal to the ComClass class ID, or a different COM class is registered.
     ''' </summary>
     Public Const ClassId As String = "FEFBA47F-CB8B-4B70-856D-CC71F23328B8"
     Public Const InterfaceId As String = "2A1A7583-F570-4925-B13B-721CEA3C8C34"

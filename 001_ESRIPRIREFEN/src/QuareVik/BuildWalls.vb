@@ -10,7 +10,7 @@ Imports ESRI.ArcGIS.GeoprocessingUI
 Imports System.Windows.Forms
 Imports ESRI.ArcGIS.esriSystem
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' Menu command that only opens the Arc Hydro BuildWalls tool dialog. The three GUIDs below fix its
 ''' COM identity.

@@ -11,7 +11,7 @@ Imports System.Windows.Forms
 Imports ESRI.ArcGIS.esriSystem
 
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' Menu command that only opens the Arc Hydro catchment polygon processing tool dialog.
 ''' </summary>

@@ -11,7 +11,7 @@ Imports System.Windows.Forms
 Imports ESRI.ArcGIS.esriSystem
 
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' Menu command that only opens the GeoHMS CentroidElevation tool dialog. Its caption is "Centroid
 ''' Elevation", not the class name.

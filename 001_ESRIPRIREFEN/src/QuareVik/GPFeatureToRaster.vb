@@ -1,4 +1,4 @@
-Imports ESRI.PRIREFEN.QuareVik
+Imports ESRI.PRIREFEN.HECGeoHMS9
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -18,7 +18,7 @@ Imports VB = Microsoft.VisualBasic
 Imports ESRI.ArcGIS.Catalog
 Imports System.IO
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' Geoprocessing tool that rasterizes one numeric field of the subbasin parameter feature class,
 ''' using the raw DEM's extent and, when no cell size is given, its mean cell size.

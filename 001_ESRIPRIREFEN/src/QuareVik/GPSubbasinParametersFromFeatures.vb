@@ -18,7 +18,7 @@ Imports MSXML2
 
 Imports ApFramework9
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' A geoprocessing tool with five parameters: subbasin layer, parameter layer, parameter tag,
 ''' parameter field and derived output. Execute writes the area-weighted parameter value into the

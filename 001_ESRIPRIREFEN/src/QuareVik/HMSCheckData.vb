@@ -4,10 +4,10 @@ Imports ESRI.ArcGIS.esriSystem
 Imports System.Runtime.InteropServices
 Imports System.IO
 Imports ESRI.ArcGIS.CatalogUI
-Imports ESRI.PRIREFEN.QuareVik.apIHMS
+Imports ESRI.PRIREFEN.HECGeoHMS9.apIHMS
 
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' The three GUIDs in the attribute must stay identical to ClassId, InterfaceId and EventsId below.
 ''' </summary>

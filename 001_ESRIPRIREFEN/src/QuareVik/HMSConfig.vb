@@ -19,7 +19,7 @@ Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Utility
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 
     ''' <summary>
     ''' Shared layer and field names and helper routines. The constructor loads GARNEMEXGeoHMS.xml

@@ -18,7 +18,7 @@ Imports ESRI.ArcGIS.SpatialAnalyst
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.SystemUI
-Imports ESRI.PRIREFEN.QuareVik
+Imports ESRI.PRIREFEN.HECGeoHMS9
 
 Imports ESRI.PRIREFEN.ApHydro
 Imports ApFramework9
@@ -28,7 +28,7 @@ Imports System.Runtime.Serialization.Formatters.Soap
 
 #End Region
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 Partial Public Class HMSFunctions
 	Inherits ApFunctions
 

@@ -31,7 +31,7 @@ Imports System.Text.StringBuilder
 Imports System.Runtime.InteropServices
 Imports System.Runtime.InteropServices.Marshal
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 Partial Public Class HMSFunctions
     Inherits ESRI.PRIREFEN.ApHydro.ApFunctions
 
@@ -40,7 +40,6 @@ Partial Public Class HMSFunctions
     Private Const K_RIVERUP As String = "RIVERUP"
     Private Const K_POINT2RIVER As String = "POINT2RIVER"
     Private Const K_RIVEREXT As String = "RIVEREXT"
-    Private Const K_MAXLoops As Integer = 50 'max loops make sure the do/while loops not running forever
 
     Public Function DeleteElementsByName(ByVal pGraphContainer As IGraphicsContainer, ByVal sName As String)
         'this function will delete elements from the Graphic container with a given name

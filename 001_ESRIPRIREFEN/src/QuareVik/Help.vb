@@ -6,7 +6,7 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.esriSystem
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 <ComClass(Help.ClassId, Help.InterfaceId, Help.EventsId)> _
 Public Class Help
     Inherits BaseCommand

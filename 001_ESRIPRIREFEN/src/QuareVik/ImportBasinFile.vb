@@ -20,7 +20,7 @@ Imports System.IO
 Imports ApFramework9
 Imports ApUniqueIDMgrExt
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' A command that imports subbasin and reach parameters from a basin file into the project's
 ''' feature classes and method tables.

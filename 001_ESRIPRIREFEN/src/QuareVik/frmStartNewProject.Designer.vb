@@ -1,4 +1,4 @@
-Namespace QuareVik
+Namespace HECGeoHMS9
 Partial Class frmStartNewProject
     Inherits System.Windows.Forms.Form
 

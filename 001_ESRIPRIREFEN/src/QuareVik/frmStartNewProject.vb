@@ -8,9 +8,9 @@ Imports ESRI.ArcGIS.Editor
 Imports ApHydro.HydroInterop
 Imports ApFramework9
 Imports ESRI.ArcGIS.Framework
-Imports ESRI.PRIREFEN.QuareVik
+Imports ESRI.PRIREFEN.HECGeoHMS9
 
-Namespace QuareVik
+Namespace HECGeoHMS9
 ''' <summary>
 ''' Dialog that names a new sub-project, checks the name against finished projects, and adds a
 ''' project-area record when the name is unused.
