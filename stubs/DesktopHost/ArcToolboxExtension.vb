@@ -1,0 +1,67 @@
+' Stand-in for the host's toolbox extension. The tools that the plug-in's commands look up in the
+' outside hydro toolbox (alias "archydro") are plain stand-ins whose dialog only shows their name.
+Imports System.Runtime.InteropServices
+Imports ESRI.ArcGIS.Geoprocessing
+Imports ESRI.ArcGIS.GeoprocessingUI
+
+<ProgId("esriGeoprocessingUI.ArcToolboxExtension")>
+Public Class ArcToolboxExtension
+    Implements IExtension, IArcToolboxExtension, IArcToolbox
+
+    Private Shared ReadOnly ArcHydroTools As String() = {"AdjointCatchment", "AssignHydroID", "BuildWalls",
+        "CatchmentGridDelineation", "CatchmentPolyProcessing", "DEMReconditioning", "DrainageLineProcessing",
+        "FillSinks", "FlowAccumulation", "FlowDirection", "StreamDefinition", "StreamSegmentation"}
+
+    Public ReadOnly Property Name() As String Implements IExtension.Name
+        Get
+            Return "ArcToolbox"
+        End Get
+    End Property
+
+    Public Sub Startup(ByRef initializationData As Object) Implements IExtension.Startup
+    End Sub
+
+    Public Sub Shutdown() Implements IExtension.Shutdown
+    End Sub
+
+    Public ReadOnly Property ArcToolbox() As IArcToolbox Implements IArcToolboxExtension.ArcToolbox
+        Get
+            Return Me
+        End Get
+    End Property
+
+    ''' <summary>Finds "Tool_alias"; a name that no loaded toolbox holds answers Nothing.</summary>
+    Public Function GetToolByNameString(ByVal toolName As String) As IGPTool Implements IArcToolbox.GetToolByNameString
+        Dim separator As Integer = toolName.LastIndexOf("_"c)
+        If separator < 0 Then Return Nothing
+        Dim tool As String = toolName.Substring(0, separator)
+        If toolName.Substring(separator + 1).Equals("archydro", StringComparison.OrdinalIgnoreCase) AndAlso
+           Array.Exists(ArcHydroTools, Function(t) t.Equals(tool, StringComparison.OrdinalIgnoreCase)) Then
+            Return New ArcHydroTool(toolName)
+        End If
+        Return Nothing
+    End Function
+
+    Private Class ArcHydroTool
+        Implements IGPTool
+
+        Private ReadOnly m_name As String
+
+        Public Sub New(ByVal name As String)
+            m_name = name
+        End Sub
+
+        Public ReadOnly Property Name() As String Implements IGPTool.Name
+            Get
+                Return m_name
+            End Get
+        End Property
+
+        Public ReadOnly Property DisplayName() As String Implements IGPTool.DisplayName
+            Get
+                Return m_name & " (a tool of the outside hydro toolbox, not run here)"
+            End Get
+        End Property
+    End Class
+
+End Class

@@ -1,0 +1,104 @@
+' Part of the host stand-in: the main window. Its menu bar and tool strip are built from the
+' plug-in's toolbar; the map panel hands mouse events to the active tool.
+Public Class MainForm
+    Inherits Form
+
+    Public Const ToolbarID As String = "ESRI.PRIREFEN.HECGeoHMS9.ToolbarGeoHMS"
+
+    Public ReadOnly MenuBar As New MenuStrip()
+    Public ReadOnly ToolBar As New ToolStrip()
+    Public ReadOnly MapPanel As New Panel() With {.Dock = DockStyle.Fill, .BackColor = Drawing.Color.White}
+
+    Private ReadOnly m_app As HostApplication
+    Private m_activeTool As ITool
+
+    Public Sub New(ByVal app As HostApplication)
+        m_app = app
+        Size = New Drawing.Size(900, 600)
+        Controls.Add(MapPanel)
+        Controls.Add(ToolBar)
+        Controls.Add(MenuBar)
+        MainMenuStrip = MenuBar
+
+        Dim toolbarDef As IToolBarDef = ItemResolver.Create(ToolbarID)
+        Text = toolbarDef.Caption
+        For pos As Integer = 0 To toolbarDef.ItemCount - 1
+            Dim itemDef As New ItemDef()
+            toolbarDef.GetItemInfo(pos, itemDef)
+            If String.IsNullOrEmpty(itemDef.ID) Then Continue For
+            Dim item As Object = ItemResolver.Create(itemDef.ID)
+            If TypeOf item Is IMenuDef Then
+                MenuBar.Items.Add(BuildMenu(item))
+            Else
+                ToolBar.Items.Add(BuildItem(itemDef.ID, item, New ToolStripButton()))
+            End If
+        Next
+
+        AddHandler MapPanel.MouseDown, Sub(s, e) If m_activeTool IsNot Nothing Then m_activeTool.OnMouseDown(ButtonCode(e), ShiftCode(), e.X, e.Y)
+        AddHandler MapPanel.MouseMove, Sub(s, e) If m_activeTool IsNot Nothing Then m_activeTool.OnMouseMove(ButtonCode(e), ShiftCode(), e.X, e.Y)
+        AddHandler MapPanel.MouseUp, Sub(s, e) If m_activeTool IsNot Nothing Then m_activeTool.OnMouseUp(ButtonCode(e), ShiftCode(), e.X, e.Y)
+    End Sub
+
+    Private Function BuildMenu(ByVal menuDef As IMenuDef) As ToolStripMenuItem
+        Dim menu As New ToolStripMenuItem(menuDef.Caption)
+        For pos As Integer = 0 To menuDef.ItemCount - 1
+            Dim itemDef As New ItemDef()
+            menuDef.GetItemInfo(pos, itemDef)
+            If String.IsNullOrEmpty(itemDef.ID) Then Continue For
+            If itemDef.Group AndAlso menu.DropDownItems.Count > 0 Then menu.DropDownItems.Add(New ToolStripSeparator())
+            Dim item As Object = ItemResolver.Create(itemDef.ID)
+            If TypeOf item Is IMenuDef Then
+                menu.DropDownItems.Add(BuildMenu(item))
+            Else
+                menu.DropDownItems.Add(BuildItem(itemDef.ID, item, New ToolStripMenuItem()))
+            End If
+        Next
+        Return menu
+    End Function
+
+    ''' <summary>A command gets OnCreate, then shows its caption and enabled state; a click runs it.</summary>
+    Private Function BuildItem(ByVal id As String, ByVal item As Object, ByVal control As ToolStripItem) As ToolStripItem
+        Dim command As ICommand = TryCast(item, ICommand)
+        control.Text = id.Substring(id.LastIndexOf("."c) + 1) & " (unresolved)"
+        control.Enabled = False
+        If command Is Nothing Then Return control
+        Try
+            command.OnCreate(m_app)
+            control.Text = command.Caption
+            control.ToolTipText = command.Tooltip
+            control.Enabled = command.Enabled
+            control.Tag = command
+            AddHandler control.Click, Sub() Run(command, control)
+        Catch ex As Exception
+            control.Text = id & " (failed to start: " & ex.Message & ")"
+        End Try
+        Return control
+    End Function
+
+    Private Sub Run(ByVal command As ICommand, ByVal control As ToolStripItem)
+        command.OnClick()
+        If TypeOf command Is ITool Then
+            If m_activeTool IsNot Nothing AndAlso m_activeTool IsNot command AndAlso Not m_activeTool.Deactivate() Then Return
+            m_activeTool = command
+            For Each other As ToolStripItem In ToolBar.Items
+                If TypeOf other Is ToolStripButton Then CType(other, ToolStripButton).Checked = other Is control
+            Next
+        End If
+    End Sub
+
+    Private Shared Function ButtonCode(ByVal e As MouseEventArgs) As Integer
+        Return If(e.Button = MouseButtons.Left, 1, If(e.Button = MouseButtons.Right, 2, If(e.Button = MouseButtons.Middle, 4, 0)))
+    End Function
+
+    Private Shared Function ShiftCode() As Integer
+        Return If((ModifierKeys And Keys.Shift) <> 0, 1, 0) Or If((ModifierKeys And Keys.Control) <> 0, 2, 0) Or If((ModifierKeys And Keys.Alt) <> 0, 4, 0)
+    End Function
+
+    Private Class ItemDef
+        Implements IItemDef
+
+        Public Property ID As String Implements IItemDef.ID
+        Public Property Group As Boolean Implements IItemDef.Group
+    End Class
+
+End Class

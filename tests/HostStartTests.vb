@@ -1,0 +1,30 @@
+Imports DesktopHost
+
+Public Class HostStartTests
+
+    Friend Shared Function MenuItems(ByVal host As MainForm) As IEnumerable(Of ToolStripMenuItem)
+        Return host.MenuBar.Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) Flatten(m))
+    End Function
+
+    Private Shared Function Flatten(ByVal menu As ToolStripMenuItem) As IEnumerable(Of ToolStripMenuItem)
+        Return {menu}.Concat(menu.DropDownItems.OfType(Of ToolStripMenuItem)().SelectMany(Function(m) Flatten(m)))
+    End Function
+
+    <Fact>
+    Public Sub HostBuildsTheToolbarMenusWithTheirCommands()
+        Using host As New MainForm(New HostApplication())
+            Assert.Equal({"Terrain Preprocessing", "HMS Project Setup", "Hydrologic Parameters", "HMS", "Utility"},
+                         host.MenuBar.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
+            Dim enabled = MenuItems(host).Where(Function(i) i.Enabled AndAlso i.Tag IsNot Nothing).Select(Function(i) i.Text).ToList()
+            For Each caption In {"DEM Reconditioning", "Build Walls", "Fill Sinks", "Flow Direction", "Flow Accumulation",
+                                 "Stream Definition", "Stream Segmentation", "Catchment Grid Delineation",
+                                 "Catchment Polygon Processing", "Drainage Line Processing", "Adjoint Catchment Processing",
+                                 "Assign HydroID", "Generate CN Grid", "Generate ASCII Grid", "Add Latitude Longitude"}
+                Assert.Contains(caption, enabled)
+            Next
+            Assert.Contains("Toggle Legend", MenuItems(host).Select(Function(i) i.Text))
+            Assert.Contains("Met Model File", MenuItems(host).Select(Function(i) i.Text))
+        End Using
+    End Sub
+
+End Class

@@ -1,0 +1,22 @@
+Imports DesktopHost
+
+Public Class LauncherTests
+
+    Private Shared Function Click(ByVal caption As String) As List(Of String)
+        Using host As New MainForm(New HostApplication()), watcher As New DialogWatcher()
+            HostStartTests.MenuItems(host).First(Function(i) i.Text = caption).PerformClick()
+            Return watcher.Seen
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub FlowDirectionOpensTheToolItNames()
+        Assert.Equal({"Flowdirection_archydro"}, Click("Flow Direction"))
+    End Sub
+
+    <Fact>
+    Public Sub ToolNotInTheToolboxGivesTheCommandsMessage()
+        Assert.Equal({"GenerateCNGrid tool not found. Please add GeoHMS Tools to the toolbox and try again!"}, Click("Generate CN Grid"))
+    End Sub
+
+End Class
