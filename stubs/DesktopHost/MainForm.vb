@@ -22,10 +22,7 @@ Public Class MainForm
 
         Dim toolbarDef As IToolBarDef = ItemResolver.Create(ToolbarID)
         Text = toolbarDef.Caption
-        For pos As Integer = 0 To toolbarDef.ItemCount - 1
-            Dim itemDef As New ItemDef()
-            toolbarDef.GetItemInfo(pos, itemDef)
-            If String.IsNullOrEmpty(itemDef.ID) Then Continue For
+        For Each itemDef As ItemDef In ItemDefs(toolbarDef.ItemCount, AddressOf toolbarDef.GetItemInfo)
             Dim item As Object = ItemResolver.Create(itemDef.ID)
             If TypeOf item Is IMenuDef Then
                 MenuBar.Items.Add(BuildMenu(item))
@@ -41,10 +38,7 @@ Public Class MainForm
 
     Private Function BuildMenu(ByVal menuDef As IMenuDef) As ToolStripMenuItem
         Dim menu As New ToolStripMenuItem(menuDef.Caption)
-        For pos As Integer = 0 To menuDef.ItemCount - 1
-            Dim itemDef As New ItemDef()
-            menuDef.GetItemInfo(pos, itemDef)
-            If String.IsNullOrEmpty(itemDef.ID) Then Continue For
+        For Each itemDef As ItemDef In ItemDefs(menuDef.ItemCount, AddressOf menuDef.GetItemInfo)
             If itemDef.Group AndAlso menu.DropDownItems.Count > 0 Then menu.DropDownItems.Add(New ToolStripSeparator())
             Dim item As Object = ItemResolver.Create(itemDef.ID)
             If TypeOf item Is IMenuDef Then
@@ -54,6 +48,17 @@ Public Class MainForm
             End If
         Next
         Return menu
+    End Function
+
+    ''' <summary>The items of a toolbar or menu, by position; a position with no ID is passed over.</summary>
+    Private Shared Function ItemDefs(ByVal count As Integer, ByVal getItemInfo As Action(Of Integer, IItemDef)) As List(Of ItemDef)
+        Dim defs As New List(Of ItemDef)
+        For pos As Integer = 0 To count - 1
+            Dim itemDef As New ItemDef()
+            getItemInfo(pos, itemDef)
+            If Not String.IsNullOrEmpty(itemDef.ID) Then defs.Add(itemDef)
+        Next
+        Return defs
     End Function
 
     ''' <summary>A command gets OnCreate, then shows its caption and enabled state; a click runs it.</summary>
