@@ -186,7 +186,7 @@ Partial Public Class UniqueIDMgr
                     Exit Sub
                 End If
                 pFWksp = pWorkspace
-                pTable = ApGisUtility.ApConfigIDMgr.Try2OpenTable(pFWksp, pUIDGen.TB_LayerKey)
+                pTable = ApConfigIDMgr.Try2OpenTable(pFWksp, pUIDGen.TB_LayerKey)
                 If pTable Is Nothing Then
                     bHasKeyTable = False
                 Else

@@ -3,6 +3,8 @@
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.GeoprocessingUI
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
 
 <ProgId("esriGeoprocessingUI.ArcToolboxExtension")>
 Public Class ArcToolboxExtension
@@ -36,7 +38,7 @@ Public Class ArcToolboxExtension
         If separator < 0 Then Return Nothing
         Dim tool As String = toolName.Substring(0, separator)
         If toolName.Substring(separator + 1).Equals("archydro", StringComparison.OrdinalIgnoreCase) AndAlso
-           Array.Exists(ArcHydroTools, Function(t) t.Equals(tool, StringComparison.OrdinalIgnoreCase)) Then
+           System.Array.Exists(ArcHydroTools, Function(t) t.Equals(tool, StringComparison.OrdinalIgnoreCase)) Then
             Return New ArcHydroTool(toolName)
         End If
         Return Nothing
@@ -62,6 +64,22 @@ Public Class ArcToolboxExtension
                 Return m_name & " (a tool of the outside hydro toolbox, not run here)"
             End Get
         End Property
+
+        Public ReadOnly Property ParameterInfo() As IArray Implements IGPTool.ParameterInfo
+            Get
+                Return New ArrayClass()
+            End Get
+        End Property
+
+        Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPTool.Validate
+            Dim messages As New GPMessages()
+            messages.AddError(1, DisplayName)
+            Return messages
+        End Function
+
+        Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPTool.Execute
+            message.AddError(1, DisplayName)
+        End Sub
     End Class
 
 End Class

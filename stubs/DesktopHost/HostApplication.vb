@@ -1,14 +1,30 @@
-' Stand-in for the host's application object, handed to every command's OnCreate.
+' Stand-in for the host's application object, handed to every command's OnCreate. It holds the
+' document, the status bar and the started extensions: the toolbox, the framework's work manager
+' and the editor with its extensions.
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.esriSystem
 
 Public Class HostApplication
-    Implements IApplication, IMxApplication
+    Implements IApplication, IMxApplication, IApplicationWindows, ITemplates
 
     Private ReadOnly m_extensions As New List(Of IExtension)
+    Public ReadOnly HostDocument As New HostDocument()
+    Public ReadOnly Editor As New ESRI.ArcGIS.Editor.Editor()
+    Private ReadOnly m_statusBar As New HostStatusBar()
 
+    Public Property CurrentTool() As ICommandItem Implements IApplication.CurrentTool
+    Public Property hWnd() As Integer Implements IApplication.hWnd
+
+    ''' <summary>Starts the extensions the plug-in registers; the editor's own extensions are started by the editor.</summary>
     Public Sub New()
+        HostDocument.CommandBars = New HostCommandBars(Me)
+        AppRef.Current = Me
         m_extensions.Add(New ArcToolboxExtension())
+        m_extensions.Add(Editor)
+        Dim workManager As New ApFramework9.ApProgWorkMgr()
+        workManager.Startup(CObj(Me))
+        m_extensions.Add(workManager)
+        Editor.AddExtension(New ApUniqueIDMgrExt.UniqueIDMgr())
     End Sub
 
     ''' <summary>Finds a started extension by the ProgId or type name that the UID holds.</summary>
@@ -18,5 +34,86 @@ Public Class HostApplication
         Next
         Return Nothing
     End Function
+
+    Public ReadOnly Property Document() As IDocument Implements IApplication.Document
+        Get
+            Return HostDocument
+        End Get
+    End Property
+
+    Public ReadOnly Property StatusBar() As IStatusBar Implements IApplication.StatusBar
+        Get
+            Return m_statusBar
+        End Get
+    End Property
+
+    ''' <summary>The templates of the document: the normal template, then the document itself once it is saved.</summary>
+    Public ReadOnly Property Templates() As ITemplates Implements IApplication.Templates
+        Get
+            Return Me
+        End Get
+    End Property
+
+    Private ReadOnly Property TemplateCount() As Integer Implements ITemplates.Count
+        Get
+            Return If(HostDocument.FilePath = "", 1, 2)
+        End Get
+    End Property
+
+    Private ReadOnly Property TemplateItem(ByVal index As Integer) As String Implements ITemplates.Item
+        Get
+            Return If(index = 0, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Normal.mxt"), HostDocument.FilePath)
+        End Get
+    End Property
+
+    ''' <summary>The host shows no table windows.</summary>
+    Public ReadOnly Property DataWindows() As ISet Implements IApplicationWindows.DataWindows
+        Get
+            Return New SetClass()
+        End Get
+    End Property
+
+    ''' <summary>The status bar: the message of each pane is kept; the progress bar counts its steps.</summary>
+    Private Class HostStatusBar
+        Implements IStatusBar, IStepProgressor
+
+        Private ReadOnly m_messages As New Dictionary(Of Integer, String)
+
+        Public Property Message(ByVal pane As Integer) As String Implements IStatusBar.Message
+            Get
+                Return If(m_messages.ContainsKey(pane), m_messages(pane), "")
+            End Get
+            Set(ByVal value As String)
+                m_messages(pane) = value
+            End Set
+        End Property
+
+        Public ReadOnly Property ProgressBar() As IStepProgressor Implements IStatusBar.ProgressBar
+            Get
+                Return Me
+            End Get
+        End Property
+
+        Public Property MinRange() As Integer Implements IStepProgressor.MinRange
+        Public Property MaxRange() As Integer Implements IStepProgressor.MaxRange
+        Public Property StepValue() As Integer = 1 Implements IStepProgressor.StepValue
+        Public Property Position() As Integer Implements IStepProgressor.Position
+        Public Property ProgressMessage() As String Implements IStepProgressor.Message
+
+        Public Sub [Step]() Implements IStepProgressor.Step
+            Position += StepValue
+        End Sub
+
+        Public Function OffsetPosition(ByVal offset As Integer) As Integer Implements IStepProgressor.OffsetPosition
+            Position += offset
+            Return Position
+        End Function
+
+        Public Sub Show() Implements IStepProgressor.Show
+        End Sub
+
+        Public Sub Hide() Implements IStepProgressor.Hide
+        End Sub
+    End Class
 
 End Class

@@ -116,6 +116,7 @@ Partial Public Class HMSFunctions
         Dim pIdentify As IIdentify, pArray As IArray, pIdentifyObj As IRasterIdentifyObj
         Dim pTempPolyline As IPolyline
         Dim sReturn As String, iFeatureIndex As Integer, nPoints As Integer, iPointIndex As Integer, nFeatures As Integer
+        Dim s As String
         Dim nLinePoints As Integer
         Dim pArrayPoints As IPointCollection
         Dim pPoint, pElevPoint As IPoint
@@ -210,6 +211,7 @@ Partial Public Class HMSFunctions
         Dim pIdentify As IIdentify, pArray As IArray, pIdentifyObj As IRasterIdentifyObj
         Dim pZAware As IZAware, pTempPolyline As IPolyline
         Dim sReturn As String, nPoints As Integer, iPointIndex As Integer, nLinePoints As Integer
+        Dim s As String
         Dim pArrayPoints As IPointCollection
         Dim pElevPoint, pPoint As IPoint
         Dim pObjKeyList As Object

@@ -1,0 +1,389 @@
+' Stand-in for the enumerations of the outside framework ApFramework9 (plus the small outside holders MyGlobals and VBRUN) that the code uses.
+'
+' The code spells one member of an enumeration in many ways from file to file. Every spelling
+' below is an alias (= canonical member) of the value that its use calls for; the evidence is
+' noted where the name alone does not tell it (file:line; HG/ and QV/ are the two code folders under
+' 001_ESRIPRIREFEN/src, in that order of the solution's listing). VB is
+' case-insensitive, so spellings that differ only in case are one member.
+
+Namespace ApFramework9
+
+    ''' <summary>
+    ''' Keys of ApProgWorkMgr.GetResString(key), which returns a fixed string that the code uses
+    ''' as a dCollection key and as a function-parameter name; also a few codes the code compares
+    ''' with results and errors.
+    ''' </summary>
+    Public Enum ApKeyConstants
+
+        ' --- Canonical resource keys -------------------------------------------------------
+        apkCaption = 101            ' dialog title / function name (slot 1 of the layer request)
+        apkHelpTopic = 102          ' help-topic parameter name, and slot 3 of the layer request
+        apkMapName = 103            ' map name (slot 5)
+        apkProgDebug = 105          ' debug / silent / verbose flag (slot 4)
+        apkcConfigRootNode = 109    ' parent node of the config nodes: QV/ApConfigGP.vb:171, used as the root of
+                                    ' the path GetResString(109) & "/" & config & "/" & GetResString(112) in HG/HMSFunctionsML.vb:62
+        apkConfigNodeName = 132     ' config node name (slot 6)
+        apkHelpFile = 136           ' help file / help link (slot 2)
+        apkApLayers = 143           ' hashtable key of the ApLayers handed to the split workers
+
+        ' --- Slot 1 (101): the first Add of every six-slot request (HG/TerrainPreprocessing.vb:218 GetResString(101))
+        apConsts_Text = apkCaption                  ' HG/ExportShapeFiles.vb:179
+        caption = apkCaption                        ' HG/PrepareDataForModelExport.vb:102
+        apkHelpLinkFile = apkCaption                ' HG/RiverMerge.vb:174 (holds m_caption)
+        PROGRESSTITLE = apkCaption                  ' HG/BatchPointsDelineate.vb:161
+        ApResFunction = apkCaption                  ' HG/HMSLegend.vb:160, HG/HMSLegendRegular.vb:176
+        csPm_FnName = apkCaption                    ' HG/BasinSplit.vb:390
+        msgBox = apkCaption                         ' HG/RiverProfileTool.vb:333
+        resWorkingWSDelin = apkCaption              ' HG/SubbasinDivideByMaxArea.vb:174
+        uchName = apkCaption                        ' HG/MapToHMSUnits.vb:164
+        ApConst_ApplicationTitle = apkCaption       ' HG/HMSSchematicTopo.vb:359
+        reservedKeyCaption = apkCaption             ' HG/SubbasinDivideTool.vb:386
+        ApInputNumLayers = apkCaption               ' QV/ImportBasinFile.vb:124
+        ApLayer_FormCaption = apkCaption            ' QV/BasinMerge.vb:186
+
+        ' --- Slot 2 (136): help file & "::/…htm#topic" (HG/TerrainPreprocessing.vb:219 GetResString(136))
+        apConsts_HelpTopic = apkHelpFile            ' HG/ExportShapeFiles.vb:182
+        Help = apkHelpFile                          ' HG/PrepareDataForModelExport.vb:105
+        apkHelpLinkCHM = apkHelpFile                ' HG/RiverMerge.vb:177
+        HELPPARAM = apkHelpFile                     ' HG/BatchPointsDelineate.vb:163
+        ApResHelpFile = apkHelpFile                 ' HG/HMSLegend.vb:163, HG/HMSLegendRegular.vb:179
+        csPm_FnHelpKey = apkHelpFile                ' HG/BasinSplit.vb:396
+        helpFile = apkHelpFile                      ' HG/RiverProfileTool.vb:337
+        resChartsCharts = apkHelpFile               ' HG/SubbasinDivideByMaxArea.vb:177
+        uchHelp = apkHelpFile                       ' HG/MapToHMSUnits.vb:167
+        ApConst_RefHTML = apkHelpFile               ' HG/HMSSchematicTopo.vb:362
+        reservedKeyHelpTopic = apkHelpFile          ' HG/SubbasinDivideTool.vb:389 (slot 2 despite its name)
+        helpTopic_Key = apkHelpFile                 ' QV/ImportBasinFile.vb:128
+        ApLayer_HelpFile = apkHelpFile              ' QV/BasinMerge.vb:189
+
+        ' --- Slot 3 (102): "" or the help topic (HG/TerrainPreprocessing.vb:220, HG/AddHMSElements.vb:263,
+        '     HG/InverseDistance.vb:215 GetResString(102)); the same key names the help-topic parameter
+        '     read in OnCreate (GetResString(102) at HG/AssignIDs.vb:57, HG/BackgroundMap.vb:56,
+        '     HG/InverseDistance.vb:70, HG/GridCellProcessing2.vb:65), so both uses are one slot.
+        apConsts_DefaultAnswer = apkHelpTopic       ' HG/ExportShapeFiles.vb:142,183
+        ErrMsg = apkHelpTopic                       ' HG/PrepareDataForModelExport.vb:44,106
+        apkConfigHelp = apkHelpTopic                ' HG/RiverMerge.vb:104,178, HG/RiverProfile.vb:61
+        PREVAPLAYERS = apkHelpTopic                 ' HG/BatchPointsDelineate.vb:69,164
+        ApResHelpContext = apkHelpTopic             ' HG/HMSLegend.vb:61,164, HG/HMSLegendRegular.vb:74,180
+        csPm_FnTopic = apkHelpTopic                 ' HG/BasinSplit.vb:84,397
+        HelpTopic = apkHelpTopic                    ' also spelled helpTopic: HG/RiverProfileTool.vb:147,338,
+                                                    ' HG/ImportBatchPoints.vb:80, HG/DistributedBasinModel.vb:126
+        UserDefFuncForm = apkHelpTopic              ' HG/SubbasinDivideByMaxArea.vb:100,178
+        uchErrorMsg = apkHelpTopic                  ' HG/MapToHMSUnits.vb:168
+        ApConst_CheckboxMsg = apkHelpTopic          ' HG/HMSSchematicTopo.vb:363
+        reservedKeyAdvanced = apkHelpTopic          ' HG/SubbasinDivideTool.vb:118,390
+        optionNoOutputTitle = apkHelpTopic          ' QV/ImportBasinFile.vb:63,129
+        ApLayer_HelpContextId = apkHelpTopic        ' QV/BasinMerge.vb:190
+        ' help-topic parameter name passed to GetFunctionParam(node, function, GetResString(key), "")
+        apresHelpTopic = apkHelpTopic               ' HG/CNLagMethod.vb:46
+        ApKeyHmsHelpTopic = apkHelpTopic            ' HG/IdentifyOutlets.vb:76
+        apKeyFunctionName = apkHelpTopic            ' HG/LumpedBasinModel.vb:56
+        kHelpInfoKey = apkHelpTopic                 ' HG/DataMgtHydroParams.vb:41, DataMgtHMS.vb:41, DataMgtBasinProcessing.vb:41, DataMgtTerrainPreprocessing.vb:41
+        apHelpTopic = apkHelpTopic                  ' HG/LongestFpInteractive.vb:69
+        apfrmwrk_HelpTopicTag = apkHelpTopic        ' HG/TR55SegmentsParam.vb:61
+        keyFunctionHelpTopic = apkHelpTopic         ' HG/TR55Segments.vb:54
+        ResourceKeyName = apkHelpTopic              ' HG/RemoveProject.vb:45
+        rsKey_HelpFile = apkHelpTopic               ' HG/TR55ExportTt.vb:63 (a topic despite its name)
+        asmTI = apkHelpTopic                        ' HG/GageWeights.vb:86
+        afKeyHelpID = apkHelpTopic                  ' HG/StartNewProject.vb:91
+        apcParamNotDefined = apkHelpTopic           ' HG/FeaturesToRaster.vb:165
+        StartingPoint = apkHelpTopic                ' HG/specifiedhyetograph.vb:65
+        ApKeyParam = apkHelpTopic                   ' HG/HMS_DataManagement.vb:194
+        newParam = apkHelpTopic                     ' HG/MuskingumCunge.vb:66
+        ApplicationParameter = apkHelpTopic         ' HG/CreateHMSProject.vb:66, HG/DataMgtBasinCharact.vb:52
+        uchClass = apkHelpTopic                     ' HG/MapToHMSUnits.vb:63
+        apWindowsHelpTopic = apkHelpTopic           ' HG/AddCoordinates.vb:54
+        ApConst_ModuleID = apkHelpTopic             ' HG/HMSSchematicTopo.vb:49
+        apHelpTopicResNum = apkHelpTopic            ' HG/LayerSetup.vb:45
+        keyHelpTopic = apkHelpTopic                 ' QV/HMSCheckData.vb:70
+        ApHlp_Name = apkHelpTopic                   ' QV/BasinMerge.vb:115
+        AP_TOPIC_NAME = apkHelpTopic                ' QV/AddProjectPoints.vb:95
+
+        ' --- Slot 4 (105): flag 0/1/iDebug (HG/TerrainPreprocessing.vb:221 GetResString(105))
+        apConsts_Limit = apkProgDebug               ' HG/ExportShapeFiles.vb:184
+        forInput = apkProgDebug                     ' HG/PrepareDataForModelExport.vb:109
+        apkAddPoint = apkProgDebug                  ' HG/RiverMerge.vb:179
+        PROGDEBUG = apkProgDebug                    ' HG/BatchPointsDelineate.vb:165
+        ApResLegendSymbology = apkProgDebug         ' HG/HMSLegend.vb:165, HG/HMSLegendRegular.vb:181
+        csPm_FnDebug = apkProgDebug                 ' HG/BasinSplit.vb:398
+        errorVerbose = apkProgDebug                 ' HG/RiverProfileTool.vb:339
+        resMandatory = apkProgDebug                 ' HG/SubbasinDivideByMaxArea.vb:179
+        uchInTOC = apkProgDebug                     ' HG/MapToHMSUnits.vb:169
+        ApConst_CheckboxValue = apkProgDebug        ' HG/HMSSchematicTopo.vb:364
+        reservedKeyLevels = apkProgDebug            ' HG/SubbasinDivideTool.vb:391
+        ApInputAllOrProcessedLayers = apkProgDebug  ' QV/ImportBasinFile.vb:130
+        ApLayer_ShowMsgOption = apkProgDebug        ' QV/BasinMerge.vb:191
+
+        ' --- Slot 5 (103): m_map.Name (HG/TerrainPreprocessing.vb:222 GetResString(103))
+        apConsts_OutputFileName = apkMapName        ' HG/ExportShapeFiles.vb:186
+        defaultValue = apkMapName                   ' HG/PrepareDataForModelExport.vb:110
+        apkFunctionMap = apkMapName                 ' HG/RiverMerge.vb:180
+        PROGMAP = apkMapName                        ' HG/BatchPointsDelineate.vb:166
+        ApResMapName = apkMapName                   ' HG/HMSLegend.vb:166, HG/HMSLegendRegular.vb:182
+        csPm_wkMapName = apkMapName                 ' HG/BasinSplit.vb:399
+        msgNetMapName = apkMapName                  ' HG/RiverProfileTool.vb:341
+        resDataframeName = apkMapName               ' HG/SubbasinDivideByMaxArea.vb:180
+        uchOutputPath = apkMapName                  ' HG/MapToHMSUnits.vb:170
+        ApConst_GrpMapLocatorFactory = apkMapName   ' HG/HMSSchematicTopo.vb:365
+        reservedKeyMapName = apkMapName             ' HG/SubbasinDivideTool.vb:393
+        ApInputTheme = apkMapName                   ' QV/ImportBasinFile.vb:131
+        ApLayer_MapName = apkMapName                ' QV/BasinMerge.vb:192
+
+        ' --- Slot 6 (132): configNodeName (HG/TerrainPreprocessing.vb:223 GetResString(132))
+        apConsts_ConfigReferenceFile = apkConfigNodeName    ' HG/ExportShapeFiles.vb:187
+        configNode = apkConfigNodeName                      ' HG/PrepareDataForModelExport.vb:111
+        apkConfigFile = apkConfigNodeName                   ' HG/RiverMerge.vb:181
+        CONFIGNODENAME = apkConfigNodeName                  ' HG/BatchPointsDelineate.vb:167
+        ApResConfigNodeName = apkConfigNodeName             ' HG/HMSLegend.vb:167, HG/HMSLegendRegular.vb:183
+        csPm_ConfigMapNode = apkConfigNodeName              ' HG/BasinSplit.vb:400
+        msgConfigNodeName = apkConfigNodeName               ' HG/RiverProfileTool.vb:342
+        resConfigFile = apkConfigNodeName                   ' HG/SubbasinDivideByMaxArea.vb:181
+        uchFunctioNodeindex = apkConfigNodeName             ' HG/MapToHMSUnits.vb:171
+        ApConst_GrpSetupConfiguration = apkConfigNodeName   ' HG/HMSSchematicTopo.vb:366
+        reservedKeyNodeName = apkConfigNodeName             ' HG/SubbasinDivideTool.vb:394
+        ApInputWorkspace = apkConfigNodeName                ' QV/ImportBasinFile.vb:132
+        ApLayer_ConfigFile = apkConfigNodeName              ' QV/BasinMerge.vb:193
+
+        ' --- 143: key of the ApLayers in the hashtable of the split workers. Written as GetResString(143)
+        '     (HG/HMSFunctions.10.vb:228) and under the names below; read back as C_AP_LAYERS
+        '     (HG/HMSFunctions.7.vb:280) and ApLayersName (HG/HMSFunctions.6.vb:162,174).
+        APLAYERS = apkApLayers                      ' HG/BatchPointsDelineate.vb:370
+        C_AP_LAYERS = apkApLayers                   ' HG/HMSFunctions.7.vb:280
+        ApLayersName = apkApLayers                  ' HG/HMSFunctions.6.vb:162,174
+        C_AP_CRUISE_LAYERS = apkApLayers            ' HG/frmProfileWin.vb:571
+        reservedKeyApLayers = apkApLayers           ' HG/SubbasinDivideTool.vb:293
+
+        ' --- Keys of the dCollection that GetApLayersByCollection / GetApLayersByWrapper return:
+        '     item 0 = ApLayers, item 1 = ApError (the code also reads them as GetValue(CStr(0)) / CStr(1)).
+        ApKeyLayers = 0                             ' HG/IdentifyOutlets.vb:157 (its comment says "= 0")
+        ApResLayerGroup = ApKeyLayers               ' HG/HMSLegend.vb:171, HG/HMSLegendRegular.vb:187
+        ApKeyApError = 1                            ' HG/IdentifyOutlets.vb:160
+        ApResError = ApKeyApError                   ' HG/HMSLegend.vb:175, HG/HMSLegendRegular.vb:191
+
+        ' --- Result and error codes. The cancel code is the ApError.Number 20000 that the code tests
+        '     elsewhere (HG/HMSLegendRegular.vb:195, HG/MapToHMSUnits.vb:207); it is also thrown and
+        '     compared as message text, where VB turns the member into its number "20000".
+        AP_TOOL_CANCELLED = 20000                   ' QV/AddProjectPoints.vb:115,120,264
+        ApErrorFunctionCancelled = AP_TOOL_CANCELLED ' HG/IdentifyOutlets.vb:165,185,234,351
+        ApSuccess = 0                               ' HG/IdentifyOutlets.vb:187,347
+        ApErrorUnknown = -1                         ' HG/IdentifyOutlets.vb:354: any value other than ApSuccess and the cancel code
+    End Enum
+
+    ''' <summary>
+    ''' Constants the code compares with a user cancel (ApError.Number or exception text).
+    ''' </summary>
+    Public Enum ApConstants
+        ApConst_UserCancel = 20000                  ' HG/HMSSchematicTopo.vb:375 (apError.Number)
+        userCancel = ApConst_UserCancel             ' HG/ImportBatchPoints.vb:108 (message text), :238
+        opCancel = ApConst_UserCancel               ' HG/ImportBatchPoints.vb:430 (return value tested against userCancel at :238)
+    End Enum
+
+    ''' <summary>
+    ''' Kind of data an ApLayer asks for.
+    ''' </summary>
+    Public Enum ApLayerType
+        apFeatureLayer = 0          ' also spelled APFeatureLayer (HG/BatchPointsDelineate.vb:138-144)
+        apRasterLayer = 1           ' also spelled ApRasterLayer (HG/IdentifyContributingArea.vb:184)
+        apTableLayer = 2
+        apRasterCatalogLayer = 3
+
+        ' Feature layers. Raw 0 is passed for Subbasin/ProjectPoint/River and raw 1 for the grids
+        ' (HG/SubbasinDivideByMaxArea.vb:138-169).
+        FeatureClassLayer = apFeatureLayer          ' HG/ApConfigGP.2.vb:382: the GPFeatureLayerType branch
+        VectorLayer = apFeatureLayer                ' HG/ApConfigGP.3.vb:146: takes the vector location
+        apVectorLayer = apFeatureLayer              ' HG/ApConfigGPHMS.vb:118: the same code
+        apVector = apFeatureLayer                   ' HG/BasinSplit.vb:363-367: ProjectPoint, River, Subbasin
+        Shapefile = apFeatureLayer                  ' HG/RiverProfileTool.vb:288,311,315: Line2Profile, ProjectPoint, Subbasin
+        FeatureLayer = apFeatureLayer               ' HG/GPBasinAutoName.vb:190,276: Subbasin
+        ApLayerTypeFeature = apFeatureLayer         ' QV/GPSubbasinParametersFromFeatures.vb:297,372,392
+        eApLayerTypeFeature = apFeatureLayer        ' HG/HMSLegend.vb:148,153: HMSLink, HMSNode
+        apPoint = apFeatureLayer                    ' HG/GPAddLatLong.vb:188,261: Point features
+        APLAYER_LAYER = apFeatureLayer              ' HG/GPSelectHMSProcesses.vb:270,293: Subbasin, River
+        apLayerDynamic = apFeatureLayer             ' HG/ExportShapeFiles.vb:172,175: Subbasin, River exported as shapefiles
+        ' The GP templates below pass the same placeholder for every layer whatever its kind (the
+        ' GP value decides the data); HG/GPGridCellProcessing.vb:308-347 passes raw 0 in that slot.
+        Standard = apFeatureLayer                   ' HG/GPGenerateCNGrid.vb:193-333 (SoilLUPoly, HydroDEM, CNLookUp, CNGrid)
+        apLayerTypeBase = apFeatureLayer            ' HG/GPCentroidElevation.vb:201,287,299 (Centroid, RawDEM)
+
+        ' Raster layers
+        RasterLayer = apRasterLayer                 ' HG/ApConfigGP.2.vb:380: the GPRasterLayerType branch; HG/ApConfigGP.3.vb:150 raster location
+        APGridLayer = apRasterLayer                 ' also apGridLayer: HG/BatchPointsDelineate.vb:132-136, HG/SubbasinDivideTool.vb:362-366 (FlowDir/FlowAcc/StreamLink)
+        apGrid = apRasterLayer                      ' HG/TerrainPreprocessing.vb:211 DEM, HG/BasinSplit.vb:360 FlowDirGrid
+        Grid = apRasterLayer                        ' HG/RiverProfileTool.vb:296-307
+        ftRaster = apRasterLayer                    ' HG/MapToHMSUnits.vb:154 RawDEM
+
+        ' Tables
+        GdbTableLayer = apTableLayer                ' HG/ApConfigGP.2.vb:384,486: the GPTableViewType branch
+        Table_File_GDB = apTableLayer               ' HG/ApConfigGP.3.vb:154,220: vector location minus its last part
+        apTinLayer = apTableLayer                   ' HG/ApConfigGPHMS.vb:130: the very code that ApConfigGP.3.vb:154 guards with Table_File_GDB
+
+        ' Raster catalogs
+        RasterCatalog = apRasterCatalogLayer        ' HG/ApConfigGP.2.vb:386: the GPRasterCatalogLayerType branch
+    End Enum
+
+    ''' <summary>
+    ''' Whether an ApLayer must already be in the map or may be made as a new output.
+    ''' </summary>
+    Public Enum ApLayerCreation
+        apLayerMustExist = 0        ' HG/SubbasinDivideTool.vb:362-372: input grids and features
+        apLayerCreate = 1
+
+        ' Inputs (the GP templates pass one placeholder for every layer; raw 0 at HG/BasinSplit.vb:360-367
+        ' and HG/GPGridCellProcessing.vb:308-472).
+        None = apLayerMustExist                     ' HG/RiverProfileTool.vb:288,315: input line and Subbasin
+        APLCRE_NONE = apLayerMustExist              ' HG/GPSelectHMSProcesses.vb:270-394: input Subbasin, River
+        ApLayerCreationNone = apLayerMustExist      ' QV/GPSubbasinParametersFromFeatures.vb:297-392: inputs
+        apCreateNothing = apLayerMustExist          ' HG/GPAddLatLong.vb:188,261: input Point layer
+        apCreate = apLayerMustExist                 ' HG/TerrainPreprocessing.vb:211: the input DEM, same 16-argument
+                                                    ' request as HG/SubbasinDivideTool.vb:362 (apLayerMustExist)
+        CreateFromBlank = apLayerMustExist          ' HG/GPBasinAutoName.vb:190,276: Subbasin (ForInput True) whose NAME is filled in
+        apLayerCreationDefault = apLayerMustExist   ' HG/GPCentroidElevation.vb:202,288,300: input Centroid, RawDEM
+        eApLayerCreationNew = apLayerMustExist      ' HG/HMSLegend.vb:148,153: existing HMSLink/HMSNode to restyle
+        LoadIfExist = apLayerMustExist              ' HG/GPGenerateCNGrid.vb:193-333: three inputs and the CNGrid output;
+                                                    ' the output is opened or made by ApConfigGP.4.vb:294-305 (CanCreate <> 1)
+
+        ' New outputs
+        ApConst_ApLayerCreation_Off = apLayerCreate ' HG/HMSSchematicTopo.vb:352,355: HMSLink<ProjectID>/HMSNode<ProjectID>,
+                                                    ' ForInput False, with the new dataset name; the inputs beside them
+                                                    ' (:322-343) leave this argument at its default
+    End Enum
+
+    ''' <summary>
+    ''' What the framework does with a requested field (ApField.MustExist); HG/ApConfigGP.4.vb:124-131
+    ''' reports a missing field for 1 and 2 and adds it for 3.
+    ''' </summary>
+    Public Enum ApFieldMustExist
+        apFieldNoCheck = 0          ' optional, not checked
+        apFieldMustExist = 1        ' must exist; also spelled APFieldMustExist (HG/BatchPointsDelineate.vb:148-154)
+        apFieldMustExistUseName = 2 ' must exist under the name given
+        apFieldCreateIfMissing = 3  ' created when missing (HG/SubbasinDivideTool.vb:376-382)
+
+        ' Optional
+        apFldOptional = apFieldNoCheck              ' HG/InverseDistance.vb:175: GAGETYPE, FieldExist checked before use
+        AP_Optional = apFieldNoCheck                ' QV/frmStartNewProject.vb:133: ApField used as a list entry only
+
+        ' Inputs the code reads
+        ApFieldMustExistMust = apFieldMustExist     ' HG/HMSFunctions.9.vb:165-176: River DRAINID, FROM_NODE, TO_NODE, NEXTDOWNID, HYDROID
+        FIELD_MUST_EXIST = apFieldMustExist         ' HG/AddHMSElements.vb:243-252: TYPE, HYELEMTYPE (its domain is read at :372)
+        MustExist = apFieldMustExist                ' HG/GPBasinCentroid.vb:346-381, HG/GPGenerateCNGrid.vb:285-324: inputs read
+        apMustExist = apFieldMustExist              ' HG/GPRiverAutoName.vb:287: HYDROID read
+        CanCreateByUser = apFieldMustExist          ' HG/GPBasinAutoName.vb:282: HYDROID read (comment at :280)
+        AONO_MUST_EXIST = apFieldMustExist          ' HG/GPSubbasinParametersFromRaster.vb:386: HYDROID, the zone field
+        ApFieldExist = apFieldMustExist             ' also apFieldExist: QV/GPSubbasinParametersFromFeatures.vb:377 HYDROID,
+                                                    ' HG/GPGridCellProcessing.vb:314 Subbasin NAME
+        apFieldMustExistMustUseMatchingName = apFieldMustExist  ' HG/GPLongestFlowPath.vb:343: input Subbasin HYDROID
+        ApConst_ApFldMustExist_Yes = apFieldMustExist           ' HG/HMSSchematicTopo.vb:328,346: DRAINID, HYDROID read
+        fldExists = apFieldMustExist                ' HG/MapToHMSUnits.vb:188: existing fields converted in place
+        emMustExist = apFieldMustExist              ' HG/GPGageThiessenPolygon.vb:300,302: input GagePoint fields
+        ApFieldInput = apFieldMustExist             ' HG/GPCentroidalLongestFlowPath.vb:300-320: input HYDROID, DRAINID
+
+        ' Fields the tool writes: created when missing
+        apRequireIfMissing = apFieldCreateIfMissing ' HG/RiverMerge.vb:161-167: HIDORG, HIDNEW, STATUS, DATETIME, as in
+                                                    ' HG/SubbasinDivideTool.vb:376-382 (apFieldCreateIfMissing)
+        apFldMustCreate = apFieldCreateIfMissing    ' HG/BasinSplit.vb:375-384: the same four ("fields need to create", :370)
+        Show = apFieldCreateIfMissing               ' HG/RiverProfileTool.vb:320-329: the same four
+        ApFldMustBeThere = apFieldCreateIfMissing   ' QV/BasinMerge.vb:173-179: the same four
+        Yes = apFieldCreateIfMissing                ' HG/GPRiverSlope.vb:189-193,278-282: SLP, ELEVUP, ELEVDS written at :424-426
+        ApFieldNeedToCreate = apFieldCreateIfMissing    ' HG/GPRiverLength.vb:207,283: RIVLEN written
+        Must = apFieldCreateIfMissing               ' HG/GPBasinSlope.vb:229,319: BASINSLOPE written (:449)
+        CreateIfNotExist = apFieldCreateIfMissing   ' HG/GPGenerateCNGrid.vb:201,298: CN written
+        apFieldMustNew = apFieldCreateIfMissing     ' HG/GPAddLatLong.vb:196-272: LATDMS, LONGDMS written
+        apMustNotExist = apFieldCreateIfMissing     ' HG/GPRiverAutoName.vb:209,289: NAME written
+        UseExisting = apFieldCreateIfMissing        ' HG/GPBasinAutoName.vb:195,285: NAME written (comment at :280)
+        MustNotExist = apFieldCreateIfMissing       ' HG/GPBasinCentroid.vb:228,392: DRAINID of the output Centroid
+        apFieldMustExistMustUseExistingName = apFieldCreateIfMissing    ' HG/GPLongestFlowPath.vb:225-252,353-371: fields of
+                                                                        ' the output LongestFlowPath, written at :673-685
+        AONO_UNKNOWN = apFieldCreateIfMissing       ' HG/GPSubbasinParametersFromRaster.vb:324,390: parameter fields written at
+                                                    ' :534; same place as ApFieldExistOrCreate in QV/GPSubbasinParametersFromFeatures.vb:380
+        ApFieldExistOrCreate = apFieldCreateIfMissing   ' QV/GPSubbasinParametersFromFeatures.vb:218,231,302,380
+        ApConst_ApFldMustExist_ForceToCreate = apFieldCreateIfMissing   ' HG/HMSSchematicTopo.vb:336,338: ISHEAD, ISDONE
+        ApFieldAlways = apFieldCreateIfMissing      ' HG/GPCentroidalLongestFlowPath.vb:234-236,332-334: output fields
+        emExist = apFieldCreateIfMissing            ' HG/GPGageThiessenPolygon.vb:222-225,317-319: fields of the output GagePoly
+        APFM_DONTCHECK = apFieldCreateIfMissing     ' HG/GPSelectHMSProcesses.vb:272-396: LOSSMET, TRANSMET, BASEMET,
+                                                    ' ROUTEMET written at :641,735; no other code makes them
+    End Enum
+
+    ''' <summary>
+    ''' hasZ / hasM of an ApLayer; only apHasTrue enables Z or M (HG/ApConfigGP.5.vb:593-603).
+    ''' </summary>
+    Public Enum ApHas
+        apHasFalse = 0              ' HG/GPCentroidElevation.vb:203,289,301
+        apHasTrue = 1               ' HG/ApConfigGP.5.vb:593,599
+        apHasNA = 2
+
+        Yes = apHasTrue             ' HG/GPRiverSlope.vb:186,272
+        ' The spellings below all fill the hasZ/hasM slots of the same request templates; where the
+        ' code writes a number there it is 0 (HG/GPGridCellProcessing.vb:308-472), and
+        ' HG/TerrainPreprocessing.vb:211 (aphNA) is the same request as HG/SubbasinDivideTool.vb:362
+        ' (apHasNone). So the "NA" spellings are 0 too.
+        apHasNo = apHasFalse        ' also ApHasNo: HG/GPAddLatLong.vb:190,263, QV/GPSubbasinParametersFromFeatures.vb:297-392
+        apHasNone = apHasFalse      ' HG/SubbasinDivideTool.vb:362-372
+        eApHasNada = apHasFalse     ' HG/HMSLegend.vb:148,153, HG/HMSLegendRegular.vb:164,169
+        Value_NA = apHasFalse       ' HG/GPGenerateCNGrid.vb:195-335
+        aphNA = apHasFalse          ' HG/TerrainPreprocessing.vb:211
+    End Enum
+
+    ''' <summary>
+    ''' Constants of the program manager: a location type returned by GetLocationType and the keys
+    ''' of GetAppConst. The values are this stand-in's own; ApProgWorkMgr must use the same ones.
+    ''' </summary>
+    Public Enum ApProgConstants
+        lmatFileGeodatabase = 1     ' HG/ApConfigGP.5.vb:278,285 (compared with the Short location type)
+        lmacidTableName = 101       ' HG/ApConfigGP.5.vb:310 GetAppConst: name of the unique-ID table
+        lmacidGDBInfoTable = 102    ' HG/ApConfigGP.5.vb:310 GetAppConst: name of the geodatabase info table
+    End Enum
+
+    ''' <summary>
+    ''' Cursor codes for IMouseCursor.SetCursor.
+    ''' </summary>
+    Public Enum MouseCursorConstants
+        apcWait = 2                 ' HG/FeaturesToRaster.vb:141,362,365; the code elsewhere passes 2 ("1 = Arrow; 2 = Wait", HG/GageWeights.vb:111)
+    End Enum
+
+    ''' <summary>
+    ''' Message codes. StrComp(ex.Message, apcUserEndedAction, …) (HG/FeaturesToRaster.vb:149)
+    ''' turns the member into its number, "20000", the cancel text the code throws.
+    ''' </summary>
+    Public Enum ApMessageConstants
+        apcUserEndedAction = 20000
+    End Enum
+
+    ''' <summary>
+    ''' Holder of the request-wrapper types.
+    ''' </summary>
+    Public Class ApModuleBasic
+        Private Sub New()
+        End Sub
+
+        Public Enum WrapperTypes
+            wpInput = 1             ' HG/StartNewProject.vb:261: CStr(…) fills slot 4 of the wrapper header, where
+                                    ' most callers pass "1" (e.g. HG/MuskingumCunge.vb:140, HG/AssignIDs.vb:144)
+        End Enum
+    End Class
+
+End Namespace
+
+' HG/GridCellFile.vb:55 names MyGlobals without importing ApFramework9, so it lives in the
+' global namespace.
+Namespace Global
+
+    Public Class MyGlobals
+        Private Sub New()
+        End Sub
+
+        Public Enum apKeyConstants
+            HelpTopicKey = ApFramework9.ApKeyConstants.apkHelpTopic  ' the help-topic parameter name slot (102)
+        End Enum
+    End Class
+
+End Namespace
+
+' A runtime type library of an older Visual Basic.
+Namespace Global.VBRUN
+
+    Public Enum FormShowConstants
+        vbModeless = 0
+        vbModal = 1
+    End Enum
+
+End Namespace

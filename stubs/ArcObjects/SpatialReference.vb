@@ -1,0 +1,188 @@
+' Stand-in for the host's ESRI.ArcGIS.Geometry spatial references: projected and geographic
+' coordinate systems read from well-known text, their units and false origins. Moving coordinates
+' between systems hands on to ProjNet.
+Imports ProjNet.CoordinateSystems
+Imports ProjNet.CoordinateSystems.Transformations
+
+Namespace ESRI.ArcGIS.Geometry
+
+    Public Enum esriSRGeoCSType
+        esriSRGeoCS_NAD1983 = 4269
+        esriSRGeoCS_WGS1984 = 4326
+    End Enum
+
+    Public Interface ILinearUnit
+        ReadOnly Property Name() As String
+        ReadOnly Property MetersPerUnit() As Double
+    End Interface
+
+    Public Interface ISpatialReference
+        ReadOnly Property Name() As String
+        ReadOnly Property FactoryCode() As Integer
+        Sub GetFalseOriginAndUnits(ByRef falseX As Double, ByRef falseY As Double, ByRef xyUnits As Double)
+        Sub SetFalseOriginAndUnits(ByVal falseX As Double, ByVal falseY As Double, ByVal xyUnits As Double)
+    End Interface
+
+    Public Interface IProjectedCoordinateSystem
+        Inherits ISpatialReference
+        ReadOnly Property CoordinateUnit() As ILinearUnit
+        ReadOnly Property ZCoordinateUnit() As ILinearUnit
+    End Interface
+
+    Public Interface IGeographicCoordinateSystem
+        Inherits ISpatialReference
+    End Interface
+
+    Public Interface ISpatialReferenceFactory
+        Function CreateGeographicCoordinateSystem(ByVal gcsType As Integer) As IGeographicCoordinateSystem
+    End Interface
+
+    Public Interface ISpatialReferenceFactory2
+        Inherits ISpatialReferenceFactory
+    End Interface
+
+    Public Class LinearUnit
+        Implements ILinearUnit
+
+        Private ReadOnly m_name As String
+        Private ReadOnly m_meters As Double
+
+        Public Sub New(ByVal name As String, ByVal metersPerUnit As Double)
+            m_name = name
+            m_meters = metersPerUnit
+        End Sub
+
+        Public ReadOnly Property Name() As String Implements ILinearUnit.Name
+            Get
+                Return m_name
+            End Get
+        End Property
+
+        Public ReadOnly Property MetersPerUnit() As Double Implements ILinearUnit.MetersPerUnit
+            Get
+                Return m_meters
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A coordinate system given by its well-known text.</summary>
+    Public MustInherit Class CoordinateSystemReference
+        Implements ISpatialReference
+
+        Private ReadOnly m_system As CoordinateSystem
+        Private m_falseX As Double, m_falseY As Double, m_units As Double = 1
+
+        Protected Sub New(ByVal system As CoordinateSystem)
+            m_system = system
+        End Sub
+
+        ''' <summary>Reads well-known text, as a .prj file holds it; Nothing for empty text.</summary>
+        Public Shared Function FromWkt(ByVal wkt As String) As ISpatialReference
+            If String.IsNullOrWhiteSpace(wkt) Then Return New UnknownCoordinateSystem()
+            Dim system = CType(New CoordinateSystemFactory().CreateFromWkt(wkt), CoordinateSystem)
+            If TypeOf system Is ProjectedCoordinateSystem Then Return New ProjectedCoordinateSystemReference(system)
+            If TypeOf system Is GeographicCoordinateSystem Then Return New GeographicCoordinateSystemReference(system)
+            Return New UnknownCoordinateSystem()
+        End Function
+
+        Public ReadOnly Property Wkt() As String
+            Get
+                Return If(m_system Is Nothing, "", m_system.WKT)
+            End Get
+        End Property
+
+        Public ReadOnly Property Name() As String Implements ISpatialReference.Name
+            Get
+                Return If(m_system Is Nothing, "Unknown", m_system.Name)
+            End Get
+        End Property
+
+        Public ReadOnly Property FactoryCode() As Integer Implements ISpatialReference.FactoryCode
+            Get
+                Return If(m_system Is Nothing, 0, CInt(m_system.AuthorityCode))
+            End Get
+        End Property
+
+        Public Sub GetFalseOriginAndUnits(ByRef falseX As Double, ByRef falseY As Double, ByRef xyUnits As Double) Implements ISpatialReference.GetFalseOriginAndUnits
+            falseX = m_falseX
+            falseY = m_falseY
+            xyUnits = m_units
+        End Sub
+
+        Public Sub SetFalseOriginAndUnits(ByVal falseX As Double, ByVal falseY As Double, ByVal xyUnits As Double) Implements ISpatialReference.SetFalseOriginAndUnits
+            m_falseX = falseX
+            m_falseY = falseY
+            m_units = xyUnits
+        End Sub
+
+        ''' <summary>A point moved from one system into another.</summary>
+        Friend Shared Function Convert(ByVal source As CoordinateSystemReference, ByVal target As CoordinateSystemReference, ByVal p As Point) As Point
+            If source.m_system Is Nothing OrElse target.m_system Is Nothing OrElse source.Wkt = target.Wkt Then Return New Point(p.X, p.Y, p.Z)
+            Dim transform = New CoordinateTransformationFactory().CreateFromCoordinateSystems(source.m_system, target.m_system)
+            Dim xy = transform.MathTransform.Transform(New Double() {p.X, p.Y})
+            Return New Point(xy(0), xy(1), p.Z)
+        End Function
+
+        Protected ReadOnly Property System() As CoordinateSystem
+            Get
+                Return m_system
+            End Get
+        End Property
+    End Class
+
+    Public Class ProjectedCoordinateSystemReference
+        Inherits CoordinateSystemReference
+        Implements IProjectedCoordinateSystem
+
+        Public Sub New(ByVal system As CoordinateSystem)
+            MyBase.New(system)
+        End Sub
+
+        Public ReadOnly Property CoordinateUnit() As ILinearUnit Implements IProjectedCoordinateSystem.CoordinateUnit
+            Get
+                Dim unit = CType(System, ProjectedCoordinateSystem).LinearUnit
+                Return New LinearUnit(unit.Name, unit.MetersPerUnit)
+            End Get
+        End Property
+
+        ''' <summary>Heights are taken in the same unit as the coordinates.</summary>
+        Public ReadOnly Property ZCoordinateUnit() As ILinearUnit Implements IProjectedCoordinateSystem.ZCoordinateUnit
+            Get
+                Return CoordinateUnit
+            End Get
+        End Property
+    End Class
+
+    Public Class GeographicCoordinateSystemReference
+        Inherits CoordinateSystemReference
+        Implements IGeographicCoordinateSystem
+
+        Public Sub New(ByVal system As CoordinateSystem)
+            MyBase.New(system)
+        End Sub
+    End Class
+
+    Public Class UnknownCoordinateSystem
+        Inherits CoordinateSystemReference
+
+        Public Sub New()
+            MyBase.New(Nothing)
+        End Sub
+    End Class
+
+    Public Class SpatialReferenceEnvironment
+        Implements ISpatialReferenceFactory2
+
+        Private Const Nad83 As String = "GEOGCS[""GCS_North_American_1983"",DATUM[""D_North_American_1983"",SPHEROID[""GRS_1980"",6378137.0,298.257222101]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433],AUTHORITY[""EPSG"",4269]]"
+        Private Const Wgs84 As String = "GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433],AUTHORITY[""EPSG"",4326]]"
+
+        Public Function CreateGeographicCoordinateSystem(ByVal gcsType As Integer) As IGeographicCoordinateSystem Implements ISpatialReferenceFactory.CreateGeographicCoordinateSystem
+            Select Case gcsType
+                Case esriSRGeoCSType.esriSRGeoCS_NAD1983 : Return CType(CoordinateSystemReference.FromWkt(Nad83), IGeographicCoordinateSystem)
+                Case esriSRGeoCSType.esriSRGeoCS_WGS1984 : Return CType(CoordinateSystemReference.FromWkt(Wgs84), IGeographicCoordinateSystem)
+            End Select
+            Throw New ArgumentException("Geographic coordinate system " & gcsType & " is not known here.")
+        End Function
+    End Class
+
+End Namespace
