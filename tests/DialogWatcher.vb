@@ -8,6 +8,8 @@ Friend NotInheritable Class DialogWatcher
     Implements IDisposable
 
     Public ReadOnly Seen As New List(Of String)
+    ''' <summary>When set, answers each dialog that is not a message box instead of closing it.</summary>
+    Public Answer As Action(Of Form)
     Private ReadOnly m_timer As New Timer() With {.Interval = 100}
 
     Public Sub New()
@@ -20,7 +22,7 @@ Friend NotInheritable Class DialogWatcher
             ' Mono's message box draws its text itself and keeps it in this field.
             Dim message = dialog.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
             Seen.Add(If(message Is Nothing, dialog.Text, CStr(message.GetValue(dialog))))
-            dialog.Close()
+            If Answer Is Nothing OrElse message IsNot Nothing Then dialog.Close() Else Answer(dialog)
         Next
     End Sub
 

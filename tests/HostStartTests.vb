@@ -12,9 +12,10 @@ Public Class HostStartTests
 
     <Fact>
     Public Sub HostBuildsTheToolbarMenusWithTheirCommands()
-        Using host As New MainForm(New HostApplication())
-            Assert.Equal({"Terrain Preprocessing", "HMS Project Setup", "Hydrologic Parameters", "HMS", "Utility"},
+        Using host As New MainForm(TestHost.App)
+            Assert.Equal({"Terrain Preprocessing", "HMS Project Setup", "Basin Processing", "Basin Characteristics", "Hydrologic Parameters", "HMS", "Utility"},
                          host.MenuBar.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
+            Assert.Equal(9, host.ToolBar.Items.Count)
             Dim enabled = MenuItems(host).Where(Function(i) i.Enabled AndAlso i.Tag IsNot Nothing).Select(Function(i) i.Text).ToList()
             For Each caption In {"DEM Reconditioning", "Build Walls", "Fill Sinks", "Flow Direction", "Flow Accumulation",
                                  "Stream Definition", "Stream Segmentation", "Catchment Grid Delineation",
@@ -25,6 +26,10 @@ Public Class HostStartTests
             Assert.Contains("Toggle Legend", MenuItems(host).Select(Function(i) i.Text))
             Assert.Contains("Met Model File", MenuItems(host).Select(Function(i) i.Text))
         End Using
+        Dim workManager = CType(TestHost.App.FindExtensionByCLSID(New UID() With {.Value = "ApFramework9.ApProgWorkMgr"}), ApFramework9.ApProgWorkMgr)
+        Assert.Same(TestHost.App, workManager.pApp)
+        Assert.Equal("GeoHMSConfig", ApFramework9.ApConfig.configNodeName)
+        Assert.NotNull(TestHost.App.Editor.FindExtension(New UID() With {.Value = "ApUniqueIDMgrExt.UniqueIDMgr"}))
     End Sub
 
 End Class

@@ -691,7 +691,8 @@ Namespace ApFramework9
                     Next
                 End If
                 If request.AllowNull Then box.Items.Add("Null")
-                box.Text = request.Name
+                ' An input that may be left out and is not in the map is preselected as left out.
+                box.Text = If(request.ForInput AndAlso request.AllowNull AndAlso Not box.Items.Contains(request.Name), "Null", request.Name)
                 grid.Controls.Add(box)
                 m_boxes(request) = box
             Next

@@ -89,13 +89,24 @@ Namespace ApUniqueIDMgr
 
         ''' <summary>The sequence a layer's field draws from, as the key table names it; "" when none.</summary>
         Public Function GetIDName(ByVal keyTable As ITable, ByVal layerName As String, ByVal fieldName As String) As String
-            Dim where = FD_LayerName & " = '" & layerName.Replace("'", "''") & "'"
-            If fieldName <> "" AndAlso keyTable.FindField(FD_IDFLDName) >= 0 Then where &= " AND " & FD_IDFLDName & " = '" & fieldName.Replace("'", "''") & "'"
-            Dim cursor = keyTable.Search(New QueryFilter() With {.WhereClause = where}, False)
+            Dim byField = fieldName <> "" AndAlso keyTable.FindField(FD_IDFLDName) >= 0
+            Dim row = FindRow(keyTable, Function(r) TextOf(r, FD_LayerName).Equals(layerName, StringComparison.OrdinalIgnoreCase) AndAlso
+                                                    (Not byField OrElse TextOf(r, FD_IDFLDName).Equals(fieldName, StringComparison.OrdinalIgnoreCase)))
+            Return If(row Is Nothing, "", TextOf(row, FD_IDName))
+        End Function
+
+        Private Shared Function TextOf(ByVal row As IRow, ByVal field As String) As String
+            Dim v = row.Value(row.Fields.FindField(field))
+            Return If(TypeOf v Is String, CStr(v), If(v Is Nothing OrElse v Is DBNull.Value, "", CStr(v)))
+        End Function
+
+        Private Shared Function FindRow(ByVal table As ITable, ByVal matches As Func(Of IRow, Boolean)) As IRow
+            Dim cursor = table.Search(Nothing, False)
             Dim row = cursor.NextRow()
-            If row Is Nothing Then Return ""
-            Dim v = row.Value(keyTable.FindField(FD_IDName))
-            Return If(v Is DBNull.Value, "", CStr(v))
+            Do While row IsNot Nothing AndAlso Not matches(row)
+                row = cursor.NextRow()
+            Loop
+            Return row
         End Function
 
         ''' <summary>Adds increment to the sequence's last ID in the workspace and returns the new last ID.</summary>
@@ -108,8 +119,7 @@ Namespace ApUniqueIDMgr
                 fields.AddField(New Field() With {.Name = FD_LastID, .Type = esriFieldType.esriFieldTypeInteger})
                 table = CType(workspace, IFeatureWorkspace).CreateTable(TB_UniqueID, fields, Nothing, Nothing, "")
             End If
-            Dim cursor = table.Search(New QueryFilter() With {.WhereClause = FD_IDName & " = '" & idName.Replace("'", "''") & "'"}, False)
-            Dim row = cursor.NextRow()
+            Dim row = FindRow(table, Function(r) TextOf(r, FD_IDName).Equals(idName, StringComparison.OrdinalIgnoreCase))
             If row Is Nothing Then
                 row = table.CreateRow()
                 row.Value(table.FindField(FD_IDName)) = idName

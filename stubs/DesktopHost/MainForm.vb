@@ -14,7 +14,7 @@ Public Class MainForm
 
     Public Sub New(ByVal app As HostApplication)
         m_app = app
-        Size = New Drawing.Size(900, 600)
+        Size = New Drawing.Size(1200, 700)
         Controls.Add(MapPanel)
         Controls.Add(ToolBar)
         Controls.Add(MenuBar)
@@ -26,6 +26,8 @@ Public Class MainForm
             Dim item As Object = ItemResolver.Create(itemDef.ID)
             If TypeOf item Is IMenuDef Then
                 MenuBar.Items.Add(BuildMenu(item))
+            ElseIf TypeOf item Is IToolControl Then
+                ToolBar.Items.Add(BuildControl(itemDef.ID, item))
             Else
                 ToolBar.Items.Add(BuildItem(itemDef.ID, item, New ToolStripButton()))
             End If
@@ -78,6 +80,16 @@ Public Class MainForm
             control.Text = id & " (failed to start: " & ex.Message & ")"
         End Try
         Return control
+    End Function
+
+    ''' <summary>A tool control gets OnCreate, then its window stands on the tool strip.</summary>
+    Private Function BuildControl(ByVal id As String, ByVal item As Object) As ToolStripItem
+        Try
+            CType(item, ICommand).OnCreate(m_app)
+            Return New ToolStripControlHost(Control.FromHandle(New IntPtr(CType(item, IToolControl).hWnd)))
+        Catch ex As Exception
+            Return New ToolStripLabel(id & " (failed to start: " & ex.Message & ")")
+        End Try
     End Function
 
     Private Sub Run(ByVal command As ICommand, ByVal control As ToolStripItem)

@@ -175,6 +175,7 @@ Public Class HMSElementList
 
     Public Overrides Sub OnCreate(ByVal hook As Object)
         m_app = hook
+        m_hmsConfig = New HMSConfig(m_app)
 
         ' The shared field must be set before hWnd or OnFocus run, since both read it rather than
         ' m_hmsElementListForm. If a second instance is created, its OnCreate replaces the shared
