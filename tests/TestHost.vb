@@ -8,6 +8,9 @@ Friend NotInheritable Class TestHost
 
     Public Shared ReadOnly App As New HostApplication()
 
+    ''' <summary>A projected system in meters, the maps' own.</summary>
+    Public Const UtmZone15 As String = "PROJCS[""WGS 84 / UTM zone 15N"",GEOGCS[""WGS 84"",DATUM[""WGS_1984"",SPHEROID[""WGS 84"",6378137,298.257223563]],PRIMEM[""Greenwich"",0],UNIT[""degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""latitude_of_origin"",0],PARAMETER[""central_meridian"",-93],PARAMETER[""scale_factor"",0.9996],PARAMETER[""false_easting"",500000],PARAMETER[""false_northing"",0],UNIT[""metre"",1]]"
+
     ''' <summary>Builds the host window once, as the program does at its start, so that the plug-in reads its configuration.</summary>
     Shared Sub New()
         Using New MainForm(App)
@@ -16,15 +19,15 @@ Friend NotInheritable Class TestHost
 
     ''' <summary>A new focus map with a name of its own, so that no choice saved for another map shows in it.</summary>
     Public Shared Function NewMap() As Map
-        Dim map As New Map() With {.Name = "Test" & Guid.NewGuid().ToString("N")}
+        Dim map As New Map() With {.Name = "Test" & Guid.NewGuid().ToString("N"), .SpatialReference = CoordinateSystemReference.FromWkt(UtmZone15)}
         App.HostDocument.Add(map)
         App.HostDocument.FocusMap = map
         Return map
     End Function
 
-    ''' <summary>Adds a feature layer over a new feature class in an in-memory workspace, with integer fields.</summary>
+    ''' <summary>Adds a feature layer over a new feature class in the map's in-memory workspace, with integer fields.</summary>
     Public Shared Function AddLayer(ByVal map As Map, ByVal name As String, ByVal shape As esriGeometryType, ParamArray fieldNames As String()) As FeatureLayer
-        Dim ws = CType(New ESRI.ArcGIS.DataSourcesGDB.InMemoryWorkspaceFactory().OpenFromFile(Guid.NewGuid().ToString("N"), 0), IFeatureWorkspace)
+        Dim ws = CType(New ESRI.ArcGIS.DataSourcesGDB.InMemoryWorkspaceFactory().OpenFromFile(map.Name, 0), IFeatureWorkspace)
         Dim fields As New Fields()
         fields.AddField(New Field() With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = New GeometryDef() With {.GeometryType = shape}})
         For Each fieldName In fieldNames
@@ -33,6 +36,28 @@ Friend NotInheritable Class TestHost
         Dim layer As New FeatureLayer() With {.FeatureClass = ws.CreateFeatureClass(name, fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")}
         map.AddLayer(layer)
         Return layer
+    End Function
+
+    ''' <summary>Stores a feature with a shape and field values given as name, value pairs.</summary>
+    Public Shared Function AddFeature(ByVal layer As FeatureLayer, ByVal shape As IGeometry, ParamArray values As Object()) As IFeature
+        Dim feature = layer.FeatureClass.CreateFeature()
+        feature.Shape = shape
+        For i As Integer = 0 To values.Length - 1 Step 2
+            feature.Value(layer.FeatureClass.FindField(CStr(values(i)))) = values(i + 1)
+        Next
+        feature.Store()
+        Return feature
+    End Function
+
+    ''' <summary>A line or a closed ring of points, given as x, y pairs.</summary>
+    Public Shared Function Shape(ByVal closed As Boolean, ParamArray xy As Double()) As IGeometry
+        Dim geometry As IPointCollection = If(closed, CType(New Polygon(), IPointCollection), New Polyline())
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            Dim p As New Point()
+            p.PutCoords(xy(i), xy(i + 1))
+            geometry.AddPoint(p)
+        Next
+        Return CType(geometry, IGeometry)
     End Function
 
     ''' <summary>Clicks a menu item of a new host window, the item found by the captions on its path.</summary>

@@ -8,7 +8,7 @@ Public Class MenuBasinProcessing
 
     Public Sub New()
         MyBase.New("Basin Processing", {"DataMgtBasinProcessing", "BasinMerge", "BasinSplit", "SubbasinDivideByMaxArea",
-            "RiverMerge", "RiverProfile", "ImportBatchPoints", "BatchPointsDelineate", "IdentifyOutlets"}, {0, 1, 5, 6})
+            "RiverMerge", "RiverProfile", "ImportBatchPoints", "BatchPointsDelineate", "IdentifyOutlets", "AssignIDs"}, {0, 1, 5, 6, 9})
     End Sub
 End Class
 
