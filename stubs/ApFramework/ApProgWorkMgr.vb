@@ -501,7 +501,13 @@ Namespace ApFramework9
                     Next
                     For Each tf As ApField In t.Fields
                         Dim f = layer.Fields.GetApFieldByTagName(tf.TagName)
-                        If f IsNot Nothing AndAlso f.Name.Equals(f.TagName, StringComparison.OrdinalIgnoreCase) AndAlso tf.Name <> "" Then f.Name = tf.Name
+                        If f Is Nothing Then
+                            ' A field the template defines and the request does not ask for is found if present, never made.
+                            tf.MustExist = ApFieldMustExist.apFieldNoCheck
+                            layer.Fields.Add(tf)
+                        ElseIf f.Name.Equals(f.TagName, StringComparison.OrdinalIgnoreCase) AndAlso tf.Name <> "" Then
+                            f.Name = tf.Name
+                        End If
                     Next
                 End If
                 If chosen IsNot Nothing Then
