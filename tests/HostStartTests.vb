@@ -27,6 +27,7 @@ Public Class HostStartTests
             Assert.Contains("Met Model File", MenuItems(host).Select(Function(i) i.Text))
         End Using
         Dim workManager = CType(TestHost.App.FindExtensionByCLSID(New UID() With {.Value = "ApFramework9.ApProgWorkMgr"}), ApFramework9.ApProgWorkMgr)
+        Assert.Empty(TestHost.StartMessages)
         Assert.Same(TestHost.App, workManager.pApp)
         Assert.Equal("GeoHMSConfig", ApFramework9.ApConfig.configNodeName)
         Assert.NotNull(TestHost.App.Editor.FindExtension(New UID() With {.Value = "ApUniqueIDMgrExt.UniqueIDMgr"}))

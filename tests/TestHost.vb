@@ -13,9 +13,13 @@ Friend NotInheritable Class TestHost
 
     ''' <summary>Builds the host window once, as the program does at its start, so that the plug-in reads its configuration.</summary>
     Shared Sub New()
-        Using New MainForm(App)
+        Using watcher As New DialogWatcher(), host As New MainForm(App)
+            StartMessages = watcher.Seen
         End Using
     End Sub
+
+    ''' <summary>The dialogs and messages shown while the host window was built.</summary>
+    Public Shared ReadOnly StartMessages As List(Of String)
 
     ''' <summary>A new focus map with a name of its own, so that no choice saved for another map shows in it.</summary>
     Public Shared Function NewMap() As Map

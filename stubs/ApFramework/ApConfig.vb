@@ -138,7 +138,7 @@ Namespace ApFramework9
         ''' error whose message is "20000"; any other failure raises its description.
         ''' </summary>
         Public Shared Function findLayers(ByVal layers As ApLayers, ByVal caption As String, ByVal helpTopic As String, ByVal nFlag As Integer, ByVal helpFile As String,
-                                          ByVal debug As Integer, ByVal mapName As String, ByVal configNode As String) As ApLayers
+                                          ByVal debug As Integer, Optional ByVal mapName As String = "", Optional ByVal configNode As String = "") As ApLayers
             Dim request As New dCollection()
             request.Add(caption, m_ApProgMgr.GetResString(101))
             request.Add(helpFile, m_ApProgMgr.GetResString(136))

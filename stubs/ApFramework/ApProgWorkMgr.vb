@@ -286,7 +286,7 @@ Namespace ApFramework9
         End Function
 
         ''' <summary>The layer definitions under an ApLayers node, keyed by the attribute named.</summary>
-        Public Function GetApLayers(ByVal node As IXMLDOMNode, ByVal keyAttribute As String) As ApLayers
+        Public Function GetApLayers(ByVal node As IXMLDOMNode, Optional ByVal keyAttribute As String = "TagName") As ApLayers
             Dim layers As New ApLayers()
             If node Is Nothing Then Return layers
             For Each e As XmlElement In CType(node, DOMNode).Node.SelectNodes("ApLayer")

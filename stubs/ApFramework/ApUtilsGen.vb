@@ -25,6 +25,23 @@ Namespace ApFramework9
             Return name
         End Function
 
+        ''' <summary>The map of the document with this name, or Nothing.</summary>
+        Public Function GetMapByName(ByVal doc As IMxDocument, ByVal mapName As String) As IMap
+            For i As Integer = 0 To doc.Maps.Count - 1
+                If doc.Maps.Item(i).Name.Equals(mapName, StringComparison.OrdinalIgnoreCase) Then Return doc.Maps.Item(i)
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>The workspace of the map's first feature layer, or Nothing.</summary>
+        Public Function getWorkSpace(ByVal map As IMap) As IWorkspace
+            For i As Integer = 0 To map.LayerCount - 1
+                Dim layer = TryCast(map.Layer(i), IFeatureLayer)
+                If layer IsNot Nothing AndAlso layer.FeatureClass IsNot Nothing Then Return CType(layer.FeatureClass, IDataset).Workspace
+            Next
+            Return Nothing
+        End Function
+
         Public Function GetMapElementName(ByVal doc As IMxDocument, ByVal mapName As String, Optional ByVal map As IMap = Nothing) As String
             Return ElementNameOf(mapName)
         End Function
@@ -43,10 +60,10 @@ Namespace ApFramework9
         End Function
 
         ''' <summary>True when the map document has been saved to a file; otherwise tells the user.</summary>
-        Public Function IsDocumentSaved(ByVal app As IApplication, ByVal msg As String, ByVal caption As String, Optional ByVal bShowMsg As Boolean = True) As Boolean
+        Public Function IsDocumentSaved(ByVal app As IApplication, Optional ByVal msg As String = "", Optional ByVal caption As String = "", Optional ByVal bShowMsg As Boolean = True) As Boolean
             Dim full = GetMxdFullName(app)
             If full <> "" AndAlso IO.File.Exists(full.Replace("\"c, IO.Path.DirectorySeparatorChar)) Then Return True
-            If bShowMsg Then ApConfigBasic.ShowMsg(If(msg = "", "Please save the map document first.", msg), MsgBoxStyle.Information, caption)
+            If bShowMsg Then ApConfigBasic.ShowMsg(If(msg = "", ApMessages.MSG_SAVE_DOCUMENT, msg), MsgBoxStyle.Information, caption)
             Return False
         End Function
 

@@ -193,6 +193,11 @@ Namespace ApFramework9
             Next
         End Sub
 
+        ''' <summary>The same for a table.</summary>
+        Public Sub UpdateFieldsIndex2(ByVal table As Object)
+            UpdateFieldsIndex(table)
+        End Sub
+
         Public ReadOnly Property Count() As Integer
             Get
                 Return m_items.Count

@@ -361,6 +361,35 @@ Namespace ApFramework9
         End Enum
     End Class
 
+    ''' <summary>Result codes of a framework function: success, or input cancelled by the user.</summary>
+    Public Enum ue
+        UE_SUCCESS = 0
+        UE_INPUTCANCEL = 20000
+    End Enum
+
+    Public Enum uerror
+        UE_SUCCESS = ue.UE_SUCCESS
+        UE_INPUTCANCEL = ue.UE_INPUTCANCEL
+    End Enum
+
+    ''' <summary>The resource keys and result codes the code names without their enum.</summary>
+    Public Module ApResourceKeys
+        Public Const UE_SUCCESS As Integer = ue.UE_SUCCESS
+        Public Const UE_INPUTCANCEL As Integer = ue.UE_INPUTCANCEL
+        Public Const Key_PrepareParamFormTitle As Integer = ApKeyConstants.apkCaption
+        Public Const Key_PrepareParamHelpTopic As Integer = ApKeyConstants.apkHelpFile
+        Public Const Key_HelpFile As Integer = ApKeyConstants.apkHelpTopic
+        Public Const Key_HelpTopic As Integer = ApKeyConstants.apkHelpTopic
+        Public Const Key_CheckProgDebug As Integer = ApKeyConstants.apkProgDebug
+        Public Const Key_PrepareParamCurMapName As Integer = ApKeyConstants.apkMapName
+        Public Const Key_PrepareParamConfigNodeName As Integer = ApKeyConstants.apkConfigNodeName
+    End Module
+
+    ''' <summary>The framework's fixed message texts.</summary>
+    Public NotInheritable Class ApMessages
+        Public Const MSG_SAVE_DOCUMENT As String = "Please save the map document first."
+    End Class
+
 End Namespace
 
 ' HG/GridCellFile.vb:55 names MyGlobals without importing ApFramework9, so it lives in the

@@ -6,6 +6,11 @@ Imports ESRI.ArcGIS.Framework
 Namespace ESRI.ArcGIS.ArcMapUI
 
     Public Interface IMxApplication
+        ReadOnly Property Display() As IAppDisplay
+    End Interface
+
+    Public Interface IAppDisplay
+        ReadOnly Property FocusScreen() As ESRI.ArcGIS.Display.IScreenDisplay
     End Interface
 
     Public Interface IMxDocument
@@ -15,6 +20,11 @@ Namespace ESRI.ArcGIS.ArcMapUI
         ReadOnly Property PageLayout() As IPageLayout
         Property SearchTolerance() As Double
         Sub UpdateContents()
+    End Interface
+
+    ''' <summary>The map document object, with its document and map-document contracts.</summary>
+    Public Interface MxDocument
+        Inherits IMxDocument, IDocument
     End Interface
 
     Public Interface IMaps
@@ -59,10 +69,10 @@ Namespace ESRI.ArcGIS.ArcMapUI
     End Class
 
     Public Interface IDocumentEvents_Event
-        Event NewDocument()
-        Event OpenDocument()
-        Event MapsChanged()
-        Event ActiveViewChanged()
+        Event NewDocument As IDocumentEvents_NewDocumentEventHandler
+        Event OpenDocument As IDocumentEvents_OpenDocumentEventHandler
+        Event MapsChanged As IDocumentEvents_MapsChangedEventHandler
+        Event ActiveViewChanged As IDocumentEvents_ActiveViewChangedEventHandler
     End Interface
 
     Public Delegate Sub IDocumentEvents_NewDocumentEventHandler()

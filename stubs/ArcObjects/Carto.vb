@@ -128,6 +128,7 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property ScreenDisplay() As IScreenDisplay
         ReadOnly Property FocusMap() As IMap
         Sub Refresh()
+        Sub ContentsChanged()
         Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope)
     End Interface
 

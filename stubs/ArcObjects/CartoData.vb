@@ -150,6 +150,10 @@ Namespace ESRI.ArcGIS.Carto
             RaiseEvent Refreshed()
         End Sub
 
+        ''' <summary>The table of contents would redraw; the host shows none.</summary>
+        Public Sub ContentsChanged() Implements IActiveView.ContentsChanged
+        End Sub
+
         Public Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope) Implements IActiveView.PartialRefresh
             RaiseEvent Refreshed()
         End Sub
@@ -252,7 +256,7 @@ Namespace ESRI.ArcGIS.Carto
 
     ''' <summary>A layer of features with its selection, definition expression and display settings.</summary>
     Public Class FeatureLayer
-        Implements IGeoFeatureLayer, IFeatureSelection, IFeatureLayerDefinition, IDisplayTable, IGeoDataset, ILegendInfo, IDataset
+        Implements IGeoFeatureLayer, IFeatureSelection, IFeatureLayerDefinition, IDisplayTable, IGeoDataset, ILegendInfo, IDataset, IDisplayRelationshipClass
 
         Private m_featureClass As IFeatureClass
         Private m_selection As ISelectionSet
@@ -354,11 +358,22 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
 
         ''' <summary>The table the layer shows: its feature class, or the result of its joins.</summary>
-        Public Property JoinedTable() As ITable
+        Private ReadOnly m_joins As New List(Of KeyValuePair(Of MemoryRelationshipClass, esriJoinType))
+
+        ''' <summary>Joins a relationship class to the layer's table; Nothing removes every join.</summary>
+        Public Sub DisplayRelationshipClass(ByVal relClass As IRelationshipClass, ByVal JoinType As esriJoinType) Implements IDisplayRelationshipClass.DisplayRelationshipClass
+            If relClass Is Nothing Then m_joins.Clear() Else m_joins.Add(New KeyValuePair(Of MemoryRelationshipClass, esriJoinType)(CType(relClass, MemoryRelationshipClass), JoinType))
+        End Sub
+
+        Public ReadOnly Property RelationshipClass() As IRelationshipClass Implements IDisplayRelationshipClass.RelationshipClass
+            Get
+                Return If(m_joins.Count = 0, Nothing, m_joins(m_joins.Count - 1).Key)
+            End Get
+        End Property
 
         Public ReadOnly Property DisplayTable() As ITable Implements IDisplayTable.DisplayTable
             Get
-                Return If(JoinedTable, CType(m_featureClass, ITable))
+                Return If(m_joins.Count = 0, CType(m_featureClass, ITable), JoinedTable.Build(CType(m_featureClass, Table), m_joins))
             End Get
         End Property
 

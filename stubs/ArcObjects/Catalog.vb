@@ -39,4 +39,15 @@ Namespace ESRI.ArcGIS.CartoUI
         ReadOnly Property ClassID() As UID
     End Interface
 
+    ''' <summary>The property page of unique-value renderers, named by its class ID.</summary>
+    Public Class UniqueValuePropertyPage
+        Implements IRendererPropertyPage
+
+        Public ReadOnly Property ClassID() As UID Implements IRendererPropertyPage.ClassID
+            Get
+                Return New UID() With {.Value = "esriCartoUI.UniqueValuePropertyPage"}
+            End Get
+        End Property
+    End Class
+
 End Namespace

@@ -176,3 +176,11 @@ Namespace ESRI.ArcGIS.Display
     End Class
 
 End Namespace
+
+Namespace ESRI.ArcGIS.Carto
+
+    Public Class TrackCancel
+        Inherits ESRI.ArcGIS.Display.CancelTracker
+    End Class
+
+End Namespace

@@ -148,6 +148,12 @@ Namespace ESRI.ArcGIS.Framework
                 Return App.Templates
             End Get
         End Property
+
+        Public ReadOnly Property Display() As ESRI.ArcGIS.ArcMapUI.IAppDisplay Implements ESRI.ArcGIS.ArcMapUI.IMxApplication.Display
+            Get
+                Return CType(App, ESRI.ArcGIS.ArcMapUI.IMxApplication).Display
+            End Get
+        End Property
     End Class
 
     Public Interface IApplicationWindows

@@ -121,9 +121,11 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Function OpenDatasetFromLocation(ByVal catalogPath As String) As Object Implements IGPUtilities.OpenDatasetFromLocation
             Dim local = catalogPath.Replace("\"c, IO.Path.DirectorySeparatorChar)
             If local.EndsWith(".asc", StringComparison.OrdinalIgnoreCase) OrElse IO.File.Exists(local & ".asc") Then Return RasterDataset.Open(local)
-            Dim folder = IO.Path.GetDirectoryName(local)
+            ' Inside a geodatabase the workspace is the .gdb or .mdb part, whatever feature dataset follows it.
+            Dim database = System.Text.RegularExpressions.Regex.Match(local, "^.*?\.(gdb|mdb)(?=[\\/]|$)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim folder = If(database.Success, database.Value, IO.Path.GetDirectoryName(local))
             If String.IsNullOrEmpty(folder) Then Return Nothing
-            Dim name = IO.Path.GetFileNameWithoutExtension(local)
+            Dim name = If(database.Success, IO.Path.GetFileName(local), IO.Path.GetFileNameWithoutExtension(local))
             Dim ws = CType(WorkspaceFactoryBase.OpenPath(folder), ESRI.ArcGIS.Geodatabase.Workspace)
             Return ws.OpenTableOrClass(name)
         End Function

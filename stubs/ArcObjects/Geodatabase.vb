@@ -229,6 +229,9 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IFeatureSort
     End Interface
 
+    Public Interface IRowChanges
+    End Interface
+
     Public Interface IGeoDataset
         ReadOnly Property Extent() As IEnvelope
         ReadOnly Property SpatialReference() As ISpatialReference

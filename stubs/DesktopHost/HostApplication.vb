@@ -5,7 +5,7 @@ Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.esriSystem
 
 Public Class HostApplication
-    Implements IApplication, IMxApplication, IApplicationWindows, ITemplates
+    Implements IApplication, IMxApplication, IApplicationWindows, ITemplates, IAppDisplay
 
     Private ReadOnly m_extensions As New List(Of IExtension)
     Public ReadOnly HostDocument As New HostDocument()
@@ -64,6 +64,19 @@ Public Class HostApplication
     Private ReadOnly Property TemplateItem(ByVal index As Integer) As String Implements ITemplates.Item
         Get
             Return If(index = 0, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Normal.mxt"), HostDocument.FilePath)
+        End Get
+    End Property
+
+    Public ReadOnly Property Display() As IAppDisplay Implements IMxApplication.Display
+        Get
+            Return Me
+        End Get
+    End Property
+
+    ''' <summary>The screen of the focus map.</summary>
+    Public ReadOnly Property FocusScreen() As ESRI.ArcGIS.Display.IScreenDisplay Implements IAppDisplay.FocusScreen
+        Get
+            Return HostDocument.ActiveView.ScreenDisplay
         End Get
     End Property
 

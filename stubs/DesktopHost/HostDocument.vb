@@ -5,7 +5,7 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.esriSystem
 
 Public Class HostDocument
-    Implements IDocument, IMxDocument, IMaps, IDocumentEvents_Event
+    Implements IDocument, IMxDocument, MxDocument, IMaps, IDocumentEvents_Event
 
     Private ReadOnly m_maps As New List(Of IMap)
     Private m_focusMap As IMap
@@ -16,10 +16,10 @@ Public Class HostDocument
     Public Property SearchTolerance() As Double = 1 Implements IMxDocument.SearchTolerance
     Public Property CommandBars() As ICommandBars Implements IDocument.CommandBars
 
-    Public Event NewDocument() Implements IDocumentEvents_Event.NewDocument
-    Public Event OpenDocument() Implements IDocumentEvents_Event.OpenDocument
-    Public Event MapsChanged() Implements IDocumentEvents_Event.MapsChanged
-    Public Event ActiveViewChanged() Implements IDocumentEvents_Event.ActiveViewChanged
+    Public Event NewDocument As IDocumentEvents_NewDocumentEventHandler Implements IDocumentEvents_Event.NewDocument
+    Public Event OpenDocument As IDocumentEvents_OpenDocumentEventHandler Implements IDocumentEvents_Event.OpenDocument
+    Public Event MapsChanged As IDocumentEvents_MapsChangedEventHandler Implements IDocumentEvents_Event.MapsChanged
+    Public Event ActiveViewChanged As IDocumentEvents_ActiveViewChangedEventHandler Implements IDocumentEvents_Event.ActiveViewChanged
 
     Public Sub New()
         Add(New Map())

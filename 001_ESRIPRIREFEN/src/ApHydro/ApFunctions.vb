@@ -55,6 +55,38 @@ Namespace ApHydro
             Return IIf(index < entries.Length, Trim(entries(index)), "")
         End Function
 
+        ''' <summary>Deletes a folder with everything in it; True when it is gone.</summary>
+        Public Shared Function DeleteFolder(ByVal folderPath As String) As Boolean
+            Try
+                If IO.Directory.Exists(folderPath) Then IO.Directory.Delete(folderPath, True)
+                Return Not IO.Directory.Exists(folderPath)
+            Catch ex As Exception
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>Deletes a dataset (a feature dataset with its classes); True when it could be deleted.</summary>
+        Public Shared Function DeleteDataset(ByVal dataset As ESRI.ArcGIS.Geodatabase.IDataset) As Boolean
+            Try
+                If dataset Is Nothing OrElse Not dataset.CanDelete Then Return False
+                dataset.Delete()
+                Return True
+            Catch ex As Exception
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>Deletes a file, or a geodatabase kept as a folder; True when it is gone.</summary>
+        Public Shared Function DeleteFile(ByVal filePath As String) As Boolean
+            Try
+                If IO.File.Exists(filePath) Then IO.File.Delete(filePath)
+                If IO.Directory.Exists(filePath) Then IO.Directory.Delete(filePath, True)
+                Return Not IO.File.Exists(filePath) AndAlso Not IO.Directory.Exists(filePath)
+            Catch ex As Exception
+                Return False
+            End Try
+        End Function
+
         ''' <summary>Adds to the target workspace every domain of the source workspace that it does not hold yet.</summary>
         Public Shared Sub CopyAllDomains(ByVal sourceWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspaceDomains, ByVal targetWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspaceDomains)
             Dim domains As ESRI.ArcGIS.Geodatabase.IEnumDomain = sourceWorkspace.Domains

@@ -336,7 +336,7 @@ Public Class AddHMSElements
             Dim pGeo As IGeometry = pTopoOp.Buffer(m_doc.SearchTolerance)
 
             Dim lCount As Long
-            pFCursor = m_hmsConfig.SpatialQuery(pFClass, pGeo, esriSpatialRelEnum.esriSpatialRelIntersects, lCount)
+            pFCursor = HMSFunctions.SpatialQuery(pFClass, pGeo, esriSpatialRelEnum.esriSpatialRelIntersects, lCount)
 
             ' Zero hits or several overlapping hits both refuse the edit, so exactly one feature
             ' is changed.

@@ -422,7 +422,7 @@ Public Class GageWeights
             If writeGageFile Then
                 gageFileStream = New FileStream(gageFileName, FileMode.OpenOrCreate, FileAccess.Write)
                 gageFileWriter = New StreamWriter(gageFileStream)
-                gageFileWriter.WriteLine("Gage Manager: " & Path.GetFileNameWithoutExtension(fileStream.Name))
+                gageFileWriter.WriteLine("Gage Manager: " & IO.Path.GetFileNameWithoutExtension(fileStream.Name))
                 gageFileWriter.WriteLine("     Version: " & metVersion)
                 gageFileWriter.WriteLine("End:")
                 gageFileWriter.WriteLine("")
@@ -566,7 +566,7 @@ Public Class GageWeights
             '--------------------------------------------------------------------------
             'Met file header
             '--------------------------------------------------------------------------
-            fileWriter.WriteLine("Meteorology: " & Path.GetFileNameWithoutExtension(fileStream.Name))
+            fileWriter.WriteLine("Meteorology: " & IO.Path.GetFileNameWithoutExtension(fileStream.Name))
             fileWriter.WriteLine("   Description: Met model created with HEC-GeoHMS v5.0")
             fileWriter.WriteLine("   Last Modified Date: " & DateTime.Now.Date)
             fileWriter.WriteLine("   Last Modified Time: " & DateTime.Now.ToString("hh:mm:ss"))

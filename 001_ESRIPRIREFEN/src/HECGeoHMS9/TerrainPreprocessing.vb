@@ -358,7 +358,7 @@ Public Class TerrainPreprocessing
                     If gpResult.MaxSeverity < 2 Then
                         TerrainPreprocessingWk = ""
                     Else
-                        TerrainPreprocessingWk = ReturnGPMessages(gpResult)
+                        TerrainPreprocessingWk = HMSConfig.ReturnGPMessages(gpResult)
                     End If
 
                     If TerrainPreprocessingWk = "" Then
