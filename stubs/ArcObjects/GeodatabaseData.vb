@@ -935,8 +935,9 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Case esriSpatialRelEnum.esriSpatialRelTouches : Return g.Touches(probe)
                 Case esriSpatialRelEnum.esriSpatialRelOverlaps : Return g.Overlaps(probe)
                 Case esriSpatialRelEnum.esriSpatialRelCrosses : Return g.Crosses(probe)
-                Case esriSpatialRelEnum.esriSpatialRelWithin : Return g.Within(probe)
-                Case esriSpatialRelEnum.esriSpatialRelContains : Return g.Contains(probe)
+                ' Within and contains read with the query geometry first: the query lies within, or contains, the feature.
+                Case esriSpatialRelEnum.esriSpatialRelWithin : Return probe.Within(g)
+                Case esriSpatialRelEnum.esriSpatialRelContains : Return probe.Contains(g)
                 Case Else : Return g.Intersects(probe)
             End Select
         End Function
