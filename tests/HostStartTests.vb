@@ -13,7 +13,7 @@ Public Class HostStartTests
     <Fact>
     Public Sub HostBuildsTheToolbarMenusWithTheirCommands()
         Using host As New MainForm(TestHost.App)
-            Assert.Equal({"Terrain Preprocessing", "HMS Project Setup", "Basin Processing", "Basin Characteristics", "Hydrologic Parameters", "HMS", "Utility"},
+            Assert.Equal({"Terrain Preprocessing", "HMS Project Setup", "Basin Processing", "Basin Characteristics", "Hydrologic Parameters", "HMS", "Utility", "Toolbox"},
                          host.MenuBar.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
             Assert.Equal(9, host.ToolBar.Items.Count)
             Dim enabled = MenuItems(host).Where(Function(i) i.Enabled AndAlso i.Tag IsNot Nothing).Select(Function(i) i.Text).ToList()

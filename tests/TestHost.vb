@@ -33,7 +33,7 @@ Friend NotInheritable Class TestHost
     Public Shared Function AddLayer(ByVal map As Map, ByVal name As String, ByVal shape As esriGeometryType, ParamArray fieldNames As String()) As FeatureLayer
         Dim ws = CType(New ESRI.ArcGIS.DataSourcesGDB.InMemoryWorkspaceFactory().OpenFromFile(map.Name, 0), IFeatureWorkspace)
         Dim fields As New Fields()
-        fields.AddField(New Field() With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = New GeometryDef() With {.GeometryType = shape}})
+        fields.AddField(New Field() With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = New GeometryDef() With {.GeometryType = shape, .SpatialReference = map.SpatialReference}})
         For Each fieldName In fieldNames
             fields.AddField(New Field() With {.Name = fieldName, .Type = esriFieldType.esriFieldTypeInteger})
         Next

@@ -78,7 +78,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Function CreateDataElement(ByVal catalogPath As String, ByVal dataType As IGPDataType, ByVal container As Object) As IDataElement
         Function FindField(ByVal table As Object, ByVal name As String) As IField
         Function InternalValidate(ByVal parameters As IArray, ByVal values As IArray, ByVal updateValues As Boolean, ByVal validateOutput As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
-        Sub AddToMap(ByVal value As IGPValue, ByVal name As String, ByVal temporary As Boolean, ByVal renderer As Object)
+        Sub AddToMap(ByVal value As IGPValue, ByVal name As String, ByVal temporary As Boolean, Optional ByVal renderer As Object = Nothing)
         Function CanAddToMap() As Boolean
     End Interface
 
@@ -255,7 +255,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
 
         ''' <summary>Adds the dataset a value names to the running application's map.</summary>
-        Public Sub AddToMap(ByVal value As IGPValue, ByVal name As String, ByVal temporary As Boolean, ByVal renderer As Object) Implements IGPUtilities.AddToMap
+        Public Sub AddToMap(ByVal value As IGPValue, ByVal name As String, ByVal temporary As Boolean, Optional ByVal renderer As Object = Nothing) Implements IGPUtilities.AddToMap
             If Map Is Nothing Then Return
             Dim existing = FindMapLayer(name)
             If existing IsNot Nothing Then Map.DeleteLayer(existing)

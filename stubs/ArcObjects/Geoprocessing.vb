@@ -62,6 +62,46 @@ Namespace ESRI.ArcGIS.Geoprocessing
         ReadOnly Property Category() As String
     End Interface
 
+    Public Interface IGPFunctionName
+        Inherits IGPName
+        ReadOnly Property Factory() As IGPFunctionFactory
+    End Interface
+
+    ''' <summary>The name of a factory's function; opening it asks the factory for the function.</summary>
+    Public Class GPFunctionName
+        Implements IGPFunctionName
+
+        Public Property Name() As String Implements IGPName.Name
+        Public Property DisplayName() As String Implements IGPName.DisplayName
+        Public Property Category() As String Implements IGPName.Category
+        Public Property Factory() As IGPFunctionFactory Implements IGPFunctionName.Factory
+
+        Public Function Open() As Object Implements IName.Open
+            Return Factory.GetFunction(Name)
+        End Function
+    End Class
+
+    Public Class EnumGPName
+        Implements IEnumGPName
+
+        Private ReadOnly m_names As List(Of IGPName)
+        Private m_next As Integer
+
+        Public Sub New(ByVal names As IEnumerable(Of IGPName))
+            m_names = names.ToList()
+        End Sub
+
+        Public Function [Next]() As IGPName Implements IEnumGPName.Next
+            If m_next >= m_names.Count Then Return Nothing
+            m_next += 1
+            Return m_names(m_next - 1)
+        End Function
+
+        Public Sub Reset() Implements IEnumGPName.Reset
+            m_next = 0
+        End Sub
+    End Class
+
     Public Interface IEnumGPName
         Function [Next]() As IGPName
         Sub Reset()

@@ -70,6 +70,8 @@ Namespace ESRI.ArcGIS.Geometry
         Implements ISpatialReference
 
         Private ReadOnly m_system As CoordinateSystem
+        ''' <summary>The text the system was read from, kept because the reader does not take back every text its writer gives.</summary>
+        Friend SourceWkt As String
         Private m_falseX As Double, m_falseY As Double, m_units As Double = 1
 
         Protected Sub New(ByVal system As CoordinateSystem)
@@ -80,14 +82,14 @@ Namespace ESRI.ArcGIS.Geometry
         Public Shared Function FromWkt(ByVal wkt As String) As ISpatialReference
             If String.IsNullOrWhiteSpace(wkt) Then Return New UnknownCoordinateSystem()
             Dim system = CType(New CoordinateSystemFactory().CreateFromWkt(wkt), CoordinateSystem)
-            If TypeOf system Is ProjectedCoordinateSystem Then Return New ProjectedCoordinateSystemReference(system)
-            If TypeOf system Is GeographicCoordinateSystem Then Return New GeographicCoordinateSystemReference(system)
+            If TypeOf system Is ProjectedCoordinateSystem Then Return New ProjectedCoordinateSystemReference(system) With {.SourceWkt = wkt}
+            If TypeOf system Is GeographicCoordinateSystem Then Return New GeographicCoordinateSystemReference(system) With {.SourceWkt = wkt}
             Return New UnknownCoordinateSystem()
         End Function
 
         Public ReadOnly Property Wkt() As String
             Get
-                Return If(m_system Is Nothing, "", m_system.WKT)
+                Return If(m_system Is Nothing, "", If(SourceWkt, m_system.WKT))
             End Get
         End Property
 
@@ -183,6 +185,30 @@ Namespace ESRI.ArcGIS.Geometry
             End Select
             Throw New ArgumentException("Geographic coordinate system " & gcsType & " is not known here.")
         End Function
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Geometry
+
+    Public Interface ILatLonFormat
+        Sub GetDMS(ByVal value As Double, ByRef degrees As Integer, ByRef minutes As Integer, ByRef seconds As Double)
+    End Interface
+
+    ''' <summary>Splits decimal degrees into whole degrees, whole minutes and seconds (the sign goes with the degrees).</summary>
+    Public Class LatLonFormat
+        Implements ILatLonFormat
+
+        Public Sub GetDMS(ByVal value As Double, ByRef degrees As Integer, ByRef minutes As Integer, ByRef seconds As Double) Implements ILatLonFormat.GetDMS
+            Dim magnitude = Math.Abs(value)
+            degrees = CInt(Math.Floor(magnitude)) * Math.Sign(value)
+            minutes = CInt(Math.Floor((magnitude - Math.Floor(magnitude)) * 60))
+            seconds = (magnitude - Math.Floor(magnitude)) * 3600 - minutes * 60
+        End Sub
+    End Class
+
+    Public Class LatLonFormatClass
+        Inherits LatLonFormat
     End Class
 
 End Namespace

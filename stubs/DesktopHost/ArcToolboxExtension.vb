@@ -37,12 +37,61 @@ Public Class ArcToolboxExtension
         Dim separator As Integer = toolName.LastIndexOf("_"c)
         If separator < 0 Then Return Nothing
         Dim tool As String = toolName.Substring(0, separator)
+        Dim factory As IGPFunctionFactory = Factories().FirstOrDefault(Function(f) f.Alias.Equals(toolName.Substring(separator + 1), StringComparison.OrdinalIgnoreCase))
+        If factory IsNot Nothing Then
+            Dim gpFunction As IGPFunction = factory.GetFunction(tool)
+            Return If(gpFunction Is Nothing, Nothing, New FunctionTool(gpFunction))
+        End If
         If toolName.Substring(separator + 1).Equals("archydro", StringComparison.OrdinalIgnoreCase) AndAlso
            System.Array.Exists(ArcHydroTools, Function(t) t.Equals(tool, StringComparison.OrdinalIgnoreCase)) Then
             Return New ArcHydroTool(toolName)
         End If
         Return Nothing
     End Function
+
+    ''' <summary>The plug-ins' function factories.</summary>
+    Public Shared Function Factories() As IEnumerable(Of IGPFunctionFactory)
+        Return ItemResolver.PlugInTypes().Where(Function(t) GetType(IGPFunctionFactory).IsAssignableFrom(t)).Select(Function(t) CType(Activator.CreateInstance(t), IGPFunctionFactory))
+    End Function
+
+    ''' <summary>A tool made from a factory's function: its parameters, kept between calls, and its validation and run.</summary>
+    Public Class FunctionTool
+        Implements IGPTool
+
+        Private ReadOnly m_function As IGPFunction
+        Private m_parameters As IArray
+
+        Public Sub New(ByVal gpFunction As IGPFunction)
+            m_function = gpFunction
+        End Sub
+
+        Public ReadOnly Property Name() As String Implements IGPTool.Name
+            Get
+                Return m_function.Name
+            End Get
+        End Property
+
+        Public ReadOnly Property DisplayName() As String Implements IGPTool.DisplayName
+            Get
+                Return m_function.DisplayName
+            End Get
+        End Property
+
+        Public ReadOnly Property ParameterInfo() As IArray Implements IGPTool.ParameterInfo
+            Get
+                If m_parameters Is Nothing Then m_parameters = m_function.ParameterInfo
+                Return m_parameters
+            End Get
+        End Property
+
+        Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPTool.Validate
+            Return m_function.Validate(paramvalues, updateValues, envMgr)
+        End Function
+
+        Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPTool.Execute
+            m_function.Execute(paramvalues, trackcancel, envMgr, message)
+        End Sub
+    End Class
 
     Private Class ArcHydroTool
         Implements IGPTool

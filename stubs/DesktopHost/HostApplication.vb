@@ -17,7 +17,7 @@ Public Class HostApplication
 
     ''' <summary>Starts the extensions the plug-in registers; the editor's own extensions are started by the editor.</summary>
     Public Sub New()
-        ComReleases.Allow()
+        ComRuntime.Allow()
         HostDocument.CommandBars = New HostCommandBars(Me)
         AppRef.Current = Me
         m_extensions.Add(New ArcToolboxExtension())

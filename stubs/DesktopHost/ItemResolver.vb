@@ -15,12 +15,13 @@ Public NotInheritable Class ItemResolver
 
     ''' <summary>Creates the plug-in class with this ID, or answers Nothing when none has it.</summary>
     Public Shared Function Create(ByVal id As String) As Object
-        For Each plugIn As String In PlugIns
-            For Each type As Type In Assembly.Load(plugIn).GetTypes()
-                If Not type.IsAbstract AndAlso Matches(type, id) Then Return Activator.CreateInstance(type)
-            Next
-        Next
-        Return Nothing
+        Dim type As Type = PlugInTypes().FirstOrDefault(Function(t) Matches(t, id))
+        Return If(type Is Nothing, Nothing, Activator.CreateInstance(type))
+    End Function
+
+    ''' <summary>The classes of the plug-ins that can be made.</summary>
+    Public Shared Function PlugInTypes() As IEnumerable(Of Type)
+        Return PlugIns.SelectMany(Function(p) Assembly.Load(p).GetTypes()).Where(Function(t) t.IsClass AndAlso Not t.IsAbstract)
     End Function
 
 End Class

@@ -33,6 +33,8 @@ Public Class MainForm
             End If
         Next
 
+        MenuBar.Items.Add(BuildToolbox())
+
         AddHandler MapPanel.MouseDown, Sub(s, e) If m_activeTool IsNot Nothing Then m_activeTool.OnMouseDown(ButtonCode(e), ShiftCode(), e.X, e.Y)
         AddHandler MapPanel.MouseMove, Sub(s, e) If m_activeTool IsNot Nothing Then m_activeTool.OnMouseMove(ButtonCode(e), ShiftCode(), e.X, e.Y)
         AddHandler MapPanel.MouseUp, Sub(s, e) If m_activeTool IsNot Nothing Then m_activeTool.OnMouseUp(ButtonCode(e), ShiftCode(), e.X, e.Y)
@@ -51,6 +53,32 @@ Public Class MainForm
         Next
         Return menu
     End Function
+
+    ''' <summary>The Toolbox menu: the tools of the plug-ins' function factories by category; a click opens the tool's dialog.</summary>
+    Private Function BuildToolbox() As ToolStripMenuItem
+        Dim toolbox As New ToolStripMenuItem("Toolbox")
+        For Each factory As ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory In ArcToolboxExtension.Factories()
+            Dim names As ESRI.ArcGIS.Geoprocessing.IEnumGPName = factory.GetFunctionNames()
+            Dim name As ESRI.ArcGIS.Geoprocessing.IGPName = names.Next()
+            Do While name IsNot Nothing
+                Dim category As ToolStripMenuItem = toolbox.DropDownItems.OfType(Of ToolStripMenuItem)().FirstOrDefault(Function(i) i.Text = name.Category)
+                If category Is Nothing Then
+                    category = New ToolStripMenuItem(name.Category)
+                    toolbox.DropDownItems.Add(category)
+                End If
+                Dim toolName As String = name.Name & "_" & factory.Alias
+                category.DropDownItems.Add(name.DisplayName, Nothing, Sub() OpenTool(toolName))
+                name = names.Next()
+            Loop
+        Next
+        Return toolbox
+    End Function
+
+    Private Sub OpenTool(ByVal toolName As String)
+        Dim helper As New ESRI.ArcGIS.GeoprocessingUI.GPToolCommandHelper()
+        helper.SetTool(New ArcToolboxExtension().GetToolByNameString(toolName))
+        helper.Invoke(0)
+    End Sub
 
     ''' <summary>The items of a toolbar or menu, by position; a position with no ID is passed over.</summary>
     Private Shared Function ItemDefs(ByVal count As Integer, ByVal getItemInfo As Action(Of Integer, IItemDef)) As List(Of ItemDef)

@@ -384,7 +384,7 @@ Namespace HECGeoHMS9
 
         End Sub
 
-        Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+        Public Function GetRenderer1(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer, ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
             Return Nothing
         End Function
 
@@ -392,7 +392,7 @@ Namespace HECGeoHMS9
         ''' The members ending in 1 implement IGPFunction2 and only forward to the public members
         ''' above, so behaviour changes belong there.
         ''' </summary>
-        Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+        Private ReadOnly Property ParameterInfo1() As ESRI.ArcGIS.esriSystem.IArray Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo, ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
 
             Get
                 Return Me.ParameterInfo
@@ -400,14 +400,14 @@ Namespace HECGeoHMS9
 
         End Property
 
-        Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+        Private ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID, ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
 
             Get
                 Return Me.DialogCLSID
             End Get
         End Property
 
-        Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+        Private ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName, ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
 
             Get
                 Return Me.DisplayName
@@ -416,13 +416,13 @@ Namespace HECGeoHMS9
 
         End Property
 
-        Private Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+        Private Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute, ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
 
             Me.Execute(paramvalues, trackcancel, envMgr, message)
 
         End Sub
 
-        Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+        Private ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName, ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
             Get
                 Dim FullName As ESRI.ArcGIS.esriSystem.IName
                 FullName = Me.FullName
@@ -431,36 +431,36 @@ Namespace HECGeoHMS9
             End Get
         End Property
 
-        Private ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+        Private ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
             Get
                 Return Me.HelpContext
             End Get
         End Property
 
-        Private ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+        Private ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
             Get
                 Return Me.HelpFile
             End Get
         End Property
 
-        Private Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+        Private Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed, ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
             Return Me.IsLicensed
         End Function
 
-        Private ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+        Private ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
             Get
                 Return Me.MetadataFile
             End Get
 
         End Property
 
-        Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+        Private ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name, ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
             Get
                 Return Me.Name
             End Get
         End Property
 
-        Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+        Private Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate, ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
             Return Me.Validate(paramvalues, updateValues, envMgr)
         End Function
 
@@ -697,7 +697,7 @@ Namespace HECGeoHMS9
                 pGPUtilities2.CleanupEditSession(False)
                 ' The output layer is tagged with the alias of the subbasin layer it was built
                 ' from.
-                pCentroidalLongestFL.SetTagValue("Subbasin", pSubbasinAP.Alias)
+                pCentroidalLongestAP.SetTagValue("Subbasin", pSubbasinAP.Alias)
                 Return "Centroidal longest flowpath computed successfully!"
 
             Catch ex As Exception

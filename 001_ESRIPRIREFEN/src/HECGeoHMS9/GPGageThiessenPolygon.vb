@@ -382,12 +382,12 @@ Public Class GPGageThiessenPolygon
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunctionDE.DialogCLSID
+    Public ReadOnly Property DialogCLSID1() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
         Get
             Return Me.DialogCLSID
         End Get
     End Property
-    Public ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunctionDE.DisplayName
+    Public ReadOnly Property DisplayName1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
         Get
             Return Me.DisplayName
         End Get
@@ -402,13 +402,13 @@ Public Class GPGageThiessenPolygon
         End Get
     End Property
 
-    Public ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPHelpResource.HelpContext
+    Public ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
         Get
             Return Me.HelpContext
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPHelpResource.HelpFile
+    Public ReadOnly Property HelpFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
         Get
             Return Me.HelpFile
         End Get
@@ -417,12 +417,12 @@ Public Class GPGageThiessenPolygon
     Public Function IsLicensed1() As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
         Return Me.IsLicensed
     End Function
-    Public ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPHelpResource.MetadataFile
+    Public ReadOnly Property MetadataFile1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
         Get
             Return MetadataFile
         End Get
     End Property
-    Public ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunctionDE.Name
+    Public ReadOnly Property Name1() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
         Get
             Return Me.Name
         End Get

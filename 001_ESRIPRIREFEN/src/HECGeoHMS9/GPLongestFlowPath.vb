@@ -39,19 +39,19 @@ Public Class GPLongestFlowPath
 #End Region
 
 #Region "IGPFunction Members"
-    Public ReadOnly Property Name() As String Implements IGPFunction2.Name
+    Public ReadOnly Property Name() As String Implements IGPFunction2.Name, ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
         Get
             Return "LongestFlowpath"
         End Get
     End Property
 
-    Public ReadOnly Property DisplayName() As String Implements IGPFunction2.DisplayName
+    Public ReadOnly Property DisplayName() As String Implements IGPFunction2.DisplayName, ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
         Get
             Return "Longest Flowpath"
         End Get
     End Property
 
-    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName
+    Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements IGPFunction2.FullName, ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
             Dim factory As IGPFunctionFactory
             factory = New GPFunctionFactoryGeoHMS
@@ -59,39 +59,39 @@ Public Class GPLongestFlowPath
         End Get
     End Property
 
-    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer
+    Public Function GetRenderer(ByVal pParam As IGPParameter) As Object Implements IGPFunction2.GetRenderer, ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
         Return Nothing
     End Function
 
-    Public ReadOnly Property HelpContext() As Integer Implements IGPFunction2.HelpContext
+    Public ReadOnly Property HelpContext() As Integer Implements IGPFunction2.HelpContext, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
         Get
             Return m_helpContextID
         End Get
     End Property
 
-    Public ReadOnly Property HelpFile() As String Implements IGPFunction2.HelpFile
+    Public ReadOnly Property HelpFile() As String Implements IGPFunction2.HelpFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
         Get
             Return "Arc_Hydro_toc.chm"
         End Get
     End Property
 
-    Public Function IsLicensed() As Boolean Implements IGPFunction2.IsLicensed
+    Public Function IsLicensed() As Boolean Implements IGPFunction2.IsLicensed, ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
         Return True
     End Function
 
-    Public ReadOnly Property MetadataFile() As String Implements IGPFunction2.MetadataFile
+    Public ReadOnly Property MetadataFile() As String Implements IGPFunction2.MetadataFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
         Get
             Return m_metaDataFile
         End Get
     End Property
 
-    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID
+    Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements IGPFunction2.DialogCLSID, ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo
+    Public ReadOnly Property ParameterInfo() As ESRI.ArcGIS.esriSystem.IArray Implements IGPFunction2.ParameterInfo, ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
         Get
             Try
 
@@ -176,7 +176,7 @@ Public Class GPLongestFlowPath
 #End Region
 
 #Region "Validation"
-    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate
+    Public Function Validate(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements IGPFunction2.Validate, ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
         Try
             ' ParameterInfo also creates m_gpUtilities, so it must run before InternalValidate is
             ' called below.
@@ -287,7 +287,7 @@ Public Class GPLongestFlowPath
 #End Region
 
 #Region "Method Execution"
-    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute
+    Public Sub Execute(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction2.Execute, ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
         Try
             ' This repeats the configuration choice made in ParameterInfo, so Execute works even
             ' when ParameterInfo has not run in this instance. The two blocks have to stay in

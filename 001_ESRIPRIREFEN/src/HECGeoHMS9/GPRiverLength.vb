@@ -137,13 +137,13 @@ Public Class GPRiverLength
                 Dim inputApLayer As ApLayer
                 Dim datasetName As String
                 inputApLayer = ApConfigGPHMS.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, "River", datasetName, True)
-                inputFeatureClass = GetGPParameterFromApLayer("", inputApLayer, "in_river_features", _
+                inputFeatureClass = ApConfigGP.GetGPParameterFromApLayer("", inputApLayer, "in_river_features", _
                        ESRI.ArcGIS.Geoprocessing.esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired)
                 paramArr.Add(inputFeatureClass)
                 ' These indexes must follow the order in which parameters are added to paramArr.
                 ' UpdateParameters and Execute read values by them.
                 m_riverIndex = 0
-                outputFeatureClass = GetGPParameterDerivedFeatureTypeClass("out_river_features", "Output River Features")
+                outputFeatureClass = ApConfigGP.GetGPParameterDerivedFeatureTypeClass("out_river_features", "Output River Features")
                 paramArr.Add(outputFeatureClass)
                 m_outputIndex = 1
                 Return paramArr
@@ -218,12 +218,12 @@ Public Class GPRiverLength
             If Not pGPValue.IsEmpty Then 'Assume it is valid so long as it is not empty
                 Dim outputApLayer As ApLayer
                 outputApLayer = ApConfigGPHMS.GetApLayer(m_apProgMgr, m_configNodeName, m_ahProjName, riverApLayer.TagName, "", True)
-                UpdateGPParameterWithFields(pGPParam, riverApLayer, outputApLayer)
+                ApConfigGP.UpdateGPParameterWithFields(pGPParam, riverApLayer, outputApLayer)
             End If
 
             Dim oGPParam As IGPParameter
             oGPParam = paramvalues.Element(m_outputIndex)
-            UpdateOutputDETableWithInput(pGPParam, oGPParam)
+            ApConfigGP.UpdateOutputDETableWithInput(pGPParam, oGPParam)
         Catch ex As Exception
             write2Log(ex.ToString)
         End Try
@@ -288,7 +288,7 @@ Public Class GPRiverLength
             mapGPValue.Add(riverApLayer.TagName, pGPValue)
 
             Dim exMessage As String
-            riverApLayers = GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, riverApLayers, mapGPValue, exMessage)
+            riverApLayers = ApConfigGP.GetApLayersByGPValueCollection(m_apProgMgr, m_configNodeName, m_ahProjName, riverApLayers, mapGPValue, exMessage)
             ' exMessage starts as Nothing, and in Visual Basic Nothing compares equal to "", so
             ' this test is False unless the called code set a message.
             If exMessage <> "" Then
@@ -318,14 +318,14 @@ Public Class GPRiverLength
     ''' behaviour changes belong there.
     ''' </summary>
     Function GetRenderer1(ByVal pParam As ESRI.ArcGIS.Geoprocessing.IGPParameter) As Object Implements _
-             ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer
+             ESRI.ArcGIS.Geoprocessing.IGPFunction2.GetRenderer, ESRI.ArcGIS.Geoprocessing.IGPFunction.GetRenderer
 
         Return Nothing
 
     End Function
 
     ReadOnly Property ParameterInfo1() As IArray Implements _
-             ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo
+             ESRI.ArcGIS.Geoprocessing.IGPFunction2.ParameterInfo, ESRI.ArcGIS.Geoprocessing.IGPFunction.ParameterInfo
 
         Get
             Return ParameterInfo
@@ -334,7 +334,7 @@ Public Class GPRiverLength
     End Property
 
     ReadOnly Property DialogCLSID1() As UID Implements _
-              ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID
+              ESRI.ArcGIS.Geoprocessing.IGPFunction2.DialogCLSID, ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID
 
         Get
             Return DialogCLSID
@@ -342,7 +342,7 @@ Public Class GPRiverLength
     End Property
 
     ReadOnly Property DisplayName1() As String Implements _
-            ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName
+            ESRI.ArcGIS.Geoprocessing.IGPFunction2.DisplayName, ESRI.ArcGIS.Geoprocessing.IGPFunction.DisplayName
 
         Get
             Return DisplayName
@@ -351,14 +351,14 @@ Public Class GPRiverLength
     End Property
 
     Sub Execute1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements _
-             ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
+             ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute, ESRI.ArcGIS.Geoprocessing.IGPFunction.Execute
 
         Execute(paramvalues, trackcancel, envMgr, message)
 
     End Sub
 
     ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements _
-              ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
+              ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName, ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
 
         Get
             Dim functionName As IName = FullName
@@ -367,7 +367,7 @@ Public Class GPRiverLength
     End Property
 
     ReadOnly Property HelpContext1() As Integer Implements _
-              ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext
+              ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpContext, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext
 
         Get
             Return HelpContext
@@ -375,7 +375,7 @@ Public Class GPRiverLength
     End Property
 
     ReadOnly Property HelpFile1() As String Implements _
-              ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile
+              ESRI.ArcGIS.Geoprocessing.IGPFunction2.HelpFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpFile
 
         Get
             Return HelpFile    ' empty for page level help topics, or the name of a compiled help file
@@ -383,13 +383,13 @@ Public Class GPRiverLength
     End Property
 
     Function IsLicensed1() As Boolean Implements _
-              ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed
+              ESRI.ArcGIS.Geoprocessing.IGPFunction2.IsLicensed, ESRI.ArcGIS.Geoprocessing.IGPFunction.IsLicensed
 
         Return IsLicensed()
     End Function
 
     ReadOnly Property MetadataFile1() As String Implements _
-              ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile
+              ESRI.ArcGIS.Geoprocessing.IGPFunction2.MetadataFile, ESRI.ArcGIS.Geoprocessing.IGPFunction.MetadataFile
 
         Get
             Return MetadataFile
@@ -397,7 +397,7 @@ Public Class GPRiverLength
     End Property
 
     ReadOnly Property Name1() As String Implements _
-              ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name
+              ESRI.ArcGIS.Geoprocessing.IGPFunction2.Name, ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
 
         Get
             Return Name
@@ -406,7 +406,7 @@ Public Class GPRiverLength
     End Property
 
     Function Validate1(ByVal paramvalues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As ESRI.ArcGIS.Geoprocessing.IGPEnvironmentManager) As ESRI.ArcGIS.Geodatabase.IGPMessages Implements _
-             ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate
+             ESRI.ArcGIS.Geoprocessing.IGPFunction2.Validate, ESRI.ArcGIS.Geoprocessing.IGPFunction.Validate
 
         Return Validate(paramvalues, updateValues, envMgr)
 
