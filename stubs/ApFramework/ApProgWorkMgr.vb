@@ -98,8 +98,14 @@ Namespace ApFramework9
         Friend Sub SaveLayerChoice(ByVal layer As ApLayer, Optional ByVal mapName As String = "")
             If Config Is Nothing Then Return
             If mapName = "" Then mapName = CurrentMap
-            Dim e = Tagged(Child(MapView(mapName), "ApLayers"), "ApLayer", layer.TagName)
+            ' A tag the map has no entry for starts as a copy of the template's definition.
+            Dim views = Child(MapView(mapName), "ApLayers")
+            Dim template = ApProgWorkMgr.FindTagged(Config.SelectSingleNode("TemplateView/ApLayers"), layer.TagName)
+            If ApProgWorkMgr.FindTagged(views, layer.TagName) Is Nothing AndAlso template IsNot Nothing Then views.AppendChild(template.CloneNode(True))
+            Dim e = Tagged(views, "ApLayer", layer.TagName)
             e.SetAttribute("Name", layer.Name)
+            ' The alias is the name the layer has in the map, which tools take as their default.
+            If Not layer.Name.Equals("Null", StringComparison.OrdinalIgnoreCase) Then e.SetAttribute("Alias", layer.Name)
             Dim fields = Child(e, "ApFields")
             For Each f As ApField In layer.Fields
                 Tagged(fields, "ApField", f.TagName).SetAttribute("Name", f.Name)
@@ -522,7 +528,7 @@ Namespace ApFramework9
             Next
         End Sub
 
-        Private Shared Function FindTagged(ByVal parent As XmlNode, ByVal tag As String) As XmlElement
+        Friend Shared Function FindTagged(ByVal parent As XmlNode, ByVal tag As String) As XmlElement
             If parent Is Nothing Then Return Nothing
             For Each e As XmlElement In parent.SelectNodes("ApLayer")
                 If e.GetAttribute("TagName").Equals(tag, StringComparison.OrdinalIgnoreCase) Then Return e
