@@ -31,7 +31,11 @@ Friend NotInheritable Class TestHost
 
     ''' <summary>Adds a feature layer over a new feature class in the map's in-memory workspace, with integer fields.</summary>
     Public Shared Function AddLayer(ByVal map As Map, ByVal name As String, ByVal shape As esriGeometryType, ParamArray fieldNames As String()) As FeatureLayer
-        Dim ws = CType(New ESRI.ArcGIS.DataSourcesGDB.InMemoryWorkspaceFactory().OpenFromFile(map.Name, 0), IFeatureWorkspace)
+        Return AddLayerIn(CType(New ESRI.ArcGIS.DataSourcesGDB.InMemoryWorkspaceFactory().OpenFromFile(map.Name, 0), IFeatureWorkspace), map, name, shape, fieldNames)
+    End Function
+
+    ''' <summary>The same, in a workspace of the caller's.</summary>
+    Public Shared Function AddLayerIn(ByVal ws As IFeatureWorkspace, ByVal map As Map, ByVal name As String, ByVal shape As esriGeometryType, ParamArray fieldNames As String()) As FeatureLayer
         Dim fields As New Fields()
         fields.AddField(New Field() With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = New GeometryDef() With {.GeometryType = shape, .SpatialReference = map.SpatialReference}})
         For Each fieldName In fieldNames

@@ -352,6 +352,10 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Delegate Sub Tool(ByVal arguments As IVariantArray, ByVal result As GeoProcessorResult)
 
         Public Shared ReadOnly Tools As New Dictionary(Of String, Tool)(StringComparer.OrdinalIgnoreCase)
+
+        Shared Sub New()
+            SystemTools.Register(Tools)
+        End Sub
         Private Shared ReadOnly Environment As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
         Public Property AddOutputsToMap() As Boolean = True Implements IGeoProcessor.AddOutputsToMap

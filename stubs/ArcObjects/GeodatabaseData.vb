@@ -421,6 +421,12 @@ Namespace ESRI.ArcGIS.Geodatabase
             Dim def = If(shapeIndex >= 0, Fields.Field(shapeIndex).GeometryDef, Nothing)
             dt.ExtendedProperties("ShapeType") = CStr(CInt(If(def Is Nothing, esriGeometryType.esriGeometryPolygon, def.GeometryType)))
             dt.ExtendedProperties("ShapeField") = ShapeFieldName
+            ' Geodatabase classes of lines and polygons keep the length (and area) of their shapes.
+            Dim kind = If(def Is Nothing, esriGeometryType.esriGeometryPolygon, def.GeometryType)
+            If Me.Kind <> WorkspaceKind.Shapefiles AndAlso (kind = esriGeometryType.esriGeometryPolygon OrElse kind = esriGeometryType.esriGeometryPolyline) AndAlso Not dt.Columns.Contains("Shape_Length") Then
+                Table.AddColumn(dt, New Field() With {.Name = "Shape_Length", .Type = esriFieldType.esriFieldTypeDouble})
+                If kind = esriGeometryType.esriGeometryPolygon Then Table.AddColumn(dt, New Field() With {.Name = "Shape_Area", .Type = esriFieldType.esriFieldTypeDouble})
+            End If
             dt.ExtendedProperties("HasZ") = CStr(def IsNot Nothing AndAlso def.HasZ)
             Dim sr = If(def Is Nothing, Nothing, TryCast(def.SpatialReference, CoordinateSystemReference))
             dt.ExtendedProperties("SpatialReference") = If(sr Is Nothing, "", sr.Wkt)
@@ -890,13 +896,13 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Public ReadOnly Property AreaField() As IField Implements IFeatureClass.AreaField
             Get
-                Return New Field() With {.Name = "Shape_Area", .Type = esriFieldType.esriFieldTypeDouble}
+                Return If(Data.Columns.Contains("Shape_Area"), New Field() With {.Name = "Shape_Area", .Type = esriFieldType.esriFieldTypeDouble, .Editable = False}, Nothing)
             End Get
         End Property
 
         Public ReadOnly Property LengthField() As IField Implements IFeatureClass.LengthField
             Get
-                Return New Field() With {.Name = "Shape_Length", .Type = esriFieldType.esriFieldTypeDouble}
+                Return If(Data.Columns.Contains("Shape_Length"), New Field() With {.Name = "Shape_Length", .Type = esriFieldType.esriFieldTypeDouble, .Editable = False}, Nothing)
             End Get
         End Property
 
@@ -1066,6 +1072,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
             Set(ByVal value As IGeometry)
                 Data(CType(Owner, FeatureClass).ShapeFieldName) = FeatureClass.ToWkt(value)
+                ' A geodatabase keeps the length and area of each shape in fields of their own.
+                Dim g = If(value Is Nothing, Nothing, NtsBridge.ToNts(value))
+                If Owner.Data.Columns.Contains("Shape_Length") Then Data("Shape_Length") = If(g Is Nothing, CObj(DBNull.Value), g.Length)
+                If Owner.Data.Columns.Contains("Shape_Area") Then Data("Shape_Area") = If(g Is Nothing, CObj(DBNull.Value), g.Area)
             End Set
         End Property
     End Class
