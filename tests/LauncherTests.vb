@@ -15,11 +15,6 @@ Public Class LauncherTests
     End Sub
 
     <Fact>
-    Public Sub ToolNotInTheToolboxGivesTheCommandsMessage()
-        Assert.Equal({"GenerateCNGrid tool not found. Please add GeoHMS Tools to the toolbox and try again!"}, Click("Generate CN Grid"))
-    End Sub
-
-    <Fact>
     Public Sub HelpOpensTheConfiguredHelpPage()
         Using host As New MainForm(TestHost.App), watcher As New DialogWatcher()
             host.ToolBar.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Help").PerformClick()

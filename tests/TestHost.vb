@@ -46,6 +46,26 @@ Friend NotInheritable Class TestHost
         Return layer
     End Function
 
+    ''' <summary>
+    ''' Writes a grid (rows from the top, lower-left corner at 0, 0) as an ASCII grid in a folder of
+    ''' the map's and adds it to the map as a raster layer. NaN is NoData.
+    ''' </summary>
+    Public Shared Function AddGrid(ByVal map As Map, ByVal name As String, ByVal cellSize As Double, ByVal values As Double(,)) As RasterLayer
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), map.Name)
+        IO.Directory.CreateDirectory(folder)
+        Dim lines As New List(Of String) From {"ncols " & values.GetLength(1), "nrows " & values.GetLength(0), "xllcorner 0", "yllcorner 0", "cellsize " & cellSize, "NODATA_value -9999"}
+        For r As Integer = 0 To values.GetLength(0) - 1
+            lines.Add(String.Join(" ", Enumerable.Range(0, values.GetLength(1)).Select(Function(c) If(Double.IsNaN(values(r, c)), "-9999", values(r, c).ToString(Globalization.CultureInfo.InvariantCulture)))))
+        Next
+        Dim path = IO.Path.Combine(folder, name & ".asc")
+        IO.File.WriteAllLines(path, lines)
+        IO.File.WriteAllText(IO.Path.ChangeExtension(path, ".prj"), UtmZone15)
+        Dim layer As New RasterLayer()
+        layer.CreateFromFilePath(path)
+        map.AddLayer(layer)
+        Return layer
+    End Function
+
     ''' <summary>Stores a feature with a shape and field values given as name, value pairs.</summary>
     Public Shared Function AddFeature(ByVal layer As FeatureLayer, ByVal shape As IGeometry, ParamArray values As Object()) As IFeature
         Dim feature = layer.FeatureClass.CreateFeature()

@@ -225,6 +225,10 @@ Namespace ApFramework9
                 Return False
             End If
             Try
+                ' A new output takes its shape and fields from the configuration.
+                Dim requested As New ApLayers()
+                requested.Add(layer, layer.TagName)
+                mgr.ApplyConfiguration(requested, configNodeName, mapElementName)
                 mgr.FillFromValue(layer, value.GetAsText(), True)
                 Return True
             Catch ex As ApplicationException

@@ -359,7 +359,13 @@ Namespace ApFramework9
         Private Function Location(ByVal configNodeName As String, ByVal mapName As String, ByVal kind As String) As String
             If ConfigRoot(configNodeName) Is Nothing Then Return ""
             Dim node = pXMLMgr.MapView(mapName).SelectSingleNode(kind)
-            Return If(node Is Nothing, "", node.InnerText)
+            If node IsNot Nothing AndAlso node.InnerText <> "" Then Return node.InnerText
+            ' Unset, the data go to a Layers folder beside the saved document (the temporary folder
+            ' before it is saved): rasters in the folder, vectors in a geodatabase in it.
+            Dim full = pUtils.GetMxdFullName(pApp)
+            Dim folder = If(full.EndsWith(".mxd", StringComparison.OrdinalIgnoreCase), IO.Path.GetDirectoryName(full), IO.Path.GetTempPath().TrimEnd(IO.Path.DirectorySeparatorChar))
+            folder = IO.Directory.CreateDirectory(IO.Path.Combine(folder, "Layers")).FullName
+            Return If(kind = "RasterLocation", folder, IO.Path.Combine(folder, "Layers.gdb"))
         End Function
 
         Private Sub SetLocation(ByVal configNodeName As String, ByVal location As String, ByVal mapName As String, ByVal kind As String)
@@ -489,7 +495,7 @@ Namespace ApFramework9
         End Function
 
         ''' <summary>Takes kind, shape and names from the configuration: the map's choice, else the template.</summary>
-        Private Sub ApplyConfiguration(ByVal requested As ApLayers, ByVal configNodeName As String, ByVal mapName As String)
+        Friend Sub ApplyConfiguration(ByVal requested As ApLayers, ByVal configNodeName As String, ByVal mapName As String)
             Dim root = ConfigRoot(configNodeName)
             If root Is Nothing Then Return
             For Each layer As ApLayer In requested
@@ -631,9 +637,13 @@ Namespace ApFramework9
             Dim folder As String = ""
             Dim name = ApGisUtility.ApConfigBasic.getFileName(text, folder)
             folder = folder.TrimEnd("\"c, "/"c)
+            Dim mapTable = New ESRI.ArcGIS.Geoprocessing.GPUtilities().FindMapTable(text)
             If found IsNot Nothing Then
                 request.pLayer = found
                 request.Name = found.Name
+            ElseIf mapTable IsNot Nothing Then
+                request.pTable = mapTable.Table
+                request.Name = mapTable.Name
             ElseIf request.LayerType = ApLayerType.apRasterLayer Then
                 request.Name = name
                 request.TargetLocation = folder

@@ -186,7 +186,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Public Function Exists(ByVal value As Object) As Boolean Implements IGPUtilities.Exists
             Dim text = If(TypeOf value Is IGPValue, CType(value, IGPValue).GetAsText(), CStr(value))
-            Return FindMapLayer(text) IsNot Nothing OrElse OpenDatasetFromLocation(text) IsNot Nothing
+            Return FindMapLayer(text) IsNot Nothing OrElse FindMapTable(text) IsNot Nothing OrElse OpenDatasetFromLocation(text) IsNot Nothing
         End Function
 
         Public Function FindMapLayer(ByVal name As String) As ILayer Implements IGPUtilities.FindMapLayer

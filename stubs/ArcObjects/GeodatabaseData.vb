@@ -1396,6 +1396,9 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         ''' <summary>Opens whatever workspace a path names: .gdb folder, .mdb file, or folder.</summary>
         Public Shared Function OpenPath(ByVal path As String) As IWorkspace
+            ' A feature dataset inside a geodatabase (gdb\dataset) stands for the geodatabase itself.
+            Dim inside = Text.RegularExpressions.Regex.Match(path, "^(.*?\.(gdb|mdb))[\\/][^\\/]+$", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            If inside.Success Then path = inside.Groups(1).Value
             If path.EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) Then Return New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(path, 0)
             If path.EndsWith(".mdb", StringComparison.OrdinalIgnoreCase) Then Return New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactory().OpenFromFile(path, 0)
             If IO.Directory.Exists(path) AndAlso IO.Directory.GetFiles(path, "*.asc").Length > 0 AndAlso IO.Directory.GetFiles(path, "*.shp").Length = 0 Then

@@ -1,7 +1,7 @@
 ' Stand-in for the host's in-memory relationship classes and table joins (ESRI.ArcGIS.Geodatabase
 ' memory relationship classes, ESRI.ArcGIS.Carto display relationship classes): rows relate where
 ' the origin's key equals the destination's key; a joined layer shows a table whose columns are
-' named "<table>.<field>", one row per row of the layer.
+' named "<table>.<field>" ("<table>:<field>" for a table kept in a folder), one row per row of the layer.
 Imports ESRI.ArcGIS.esriSystem
 
 Namespace ESRI.ArcGIS.Geodatabase
@@ -93,7 +93,9 @@ Namespace ESRI.ArcGIS.Carto
                     ' Only the layer's object ID stays one; shapes are kept as their text.
                     If p > 0 AndAlso f.Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeOID Then f = New ESRI.ArcGIS.Geodatabase.Field() With {.Name = f.Name, .Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger}
                     If f.Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeGeometry Then f = New ESRI.ArcGIS.Geodatabase.Field() With {.Name = f.Name, .Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString}
-                    CType(f, ESRI.ArcGIS.Geodatabase.IFieldEdit).Name = CType(parts(p), ESRI.ArcGIS.Geodatabase.IDataset).BrowseName & "." & c.ColumnName
+                    ' Fields of a table kept in a folder (a dBASE table) are qualified with a colon, others with a point.
+                    Dim separator = If(parts(p).Owner.Kind = ESRI.ArcGIS.Geodatabase.WorkspaceKind.Shapefiles, ":", ".")
+                    CType(f, ESRI.ArcGIS.Geodatabase.IFieldEdit).Name = CType(parts(p), ESRI.ArcGIS.Geodatabase.IDataset).BrowseName & separator & c.ColumnName
                     ESRI.ArcGIS.Geodatabase.Table.AddColumn(result, f)
                 Next
             Next

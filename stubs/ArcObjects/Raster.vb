@@ -109,7 +109,7 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
 
     Public Interface IDistanceOp
         Function EucDistanceFull(ByVal sourceData As IGeoDataset, ByVal createDistance As Boolean, ByVal createDirection As Boolean, ByVal createAllocation As Boolean, Optional ByVal valueRaster As Object = Nothing, Optional ByVal maxDistance As Object = Nothing) As IGeoDataset
-        Function CostPathAsPolyline(ByVal sourceData As IGeoDataset, ByVal distanceRaster As IGeoDataset, ByVal backlinkRaster As IGeoDataset) As IGeoDataset
+        Function CostPathAsPolyline(ByVal sourceData As Object, ByVal distanceRaster As IGeoDataset, ByVal backlinkRaster As IGeoDataset) As IGeoDataset
     End Interface
 
     Public Interface IExtractionOp

@@ -1,5 +1,6 @@
 ' Stand-in for the host's raster datasets: ESRI ASCII grid files (.asc, with a .prj beside them for
-' the coordinate system), held in memory as arrays while in use. NoData is -9999 in files.
+' the coordinate system), held in memory as arrays while in use. NoData is -9999 in files. An
+' operator's result is a grid in memory; further outputs of one call are further bands.
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -76,7 +77,8 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
                 w.WriteLine("cellsize " & CellSize.ToString(inv))
                 w.WriteLine("NODATA_value " & NoData.ToString(inv))
                 For r As Integer = 0 To Rows - 1
-                    w.WriteLine(String.Join(" ", Enumerable.Range(0, Columns).Select(Function(c) If(Double.IsNaN(Values(r, c)), NoData, Values(r, c)).ToString(inv))))
+                    Dim row = r
+                    w.WriteLine(String.Join(" ", Enumerable.Range(0, Columns).Select(Function(c) If(Double.IsNaN(Values(row, c)), NoData, Values(row, c)).ToString(inv))))
                 Next
             End Using
             Dim sr = TryCast(m_spatialReference, CoordinateSystemReference)
@@ -89,6 +91,41 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
                 Return m_path
             End Get
         End Property
+
+        ''' <summary>The bands after the first (an operator's further outputs, e.g. an allocation).</summary>
+        Friend ReadOnly MoreBands As New List(Of RasterDataset)
+
+        ''' <summary>A grid on the same cells, all NoData.</summary>
+        Friend Function Blank() As RasterDataset
+            Dim grid As New RasterDataset(Columns, Rows, XLowerLeft, YLowerLeft, CellSize, m_spatialReference)
+            For r As Integer = 0 To Rows - 1
+                For c As Integer = 0 To Columns - 1
+                    grid.Values(r, c) = Double.NaN
+                Next
+            Next
+            Return grid
+        End Function
+
+        ''' <summary>A copy of the cells and their values, not tied to a file.</summary>
+        Friend Function Copy() As RasterDataset
+            Dim grid = Blank()
+            System.Array.Copy(Values, grid.Values, Values.Length)
+            Return grid
+        End Function
+
+        Friend Function SameCells(ByVal other As RasterDataset) As Boolean
+            Return other.Columns = Columns AndAlso other.Rows = Rows AndAlso Math.Abs(other.CellSize - CellSize) < CellSize * 0.000001 AndAlso
+                Math.Abs(other.XLowerLeft - XLowerLeft) < CellSize * 0.000001 AndAlso Math.Abs(other.YLowerLeft - YLowerLeft) < CellSize * 0.000001
+        End Function
+
+        ''' <summary>The map coordinates of a cell's center.</summary>
+        Friend Function CenterX(ByVal column As Integer) As Double
+            Return XLowerLeft + (column + 0.5) * CellSize
+        End Function
+
+        Friend Function CenterY(ByVal row As Integer) As Double
+            Return YLowerLeft + (Rows - row - 0.5) * CellSize
+        End Function
 
         ''' <summary>The row and column of the cell holding a map point, or -1s outside the grid.</summary>
         Public Sub CellOf(ByVal x As Double, ByVal y As Double, ByRef row As Integer, ByRef column As Integer)
@@ -141,13 +178,13 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
 
         Public ReadOnly Property Count() As Integer Implements IRasterBandCollection.Count
             Get
-                Return 1
+                Return 1 + MoreBands.Count
             End Get
         End Property
 
         Public ReadOnly Property Item(ByVal index As Integer) As IRasterBand Implements IRasterBandCollection.Item
             Get
-                Return Me
+                Return If(index = 0, Me, MoreBands(index - 1))
             End Get
         End Property
 

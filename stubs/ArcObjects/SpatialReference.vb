@@ -39,6 +39,7 @@ Namespace ESRI.ArcGIS.Geometry
 
     Public Interface ISpatialReferenceFactory2
         Inherits ISpatialReferenceFactory
+        Function CreateSpatialReference(ByVal wkid As Integer) As ISpatialReference
     End Interface
 
     Public Class LinearUnit
@@ -184,6 +185,11 @@ Namespace ESRI.ArcGIS.Geometry
                 Case esriSRGeoCSType.esriSRGeoCS_WGS1984 : Return CType(CoordinateSystemReference.FromWkt(Wgs84), IGeographicCoordinateSystem)
             End Select
             Throw New ArgumentException("Geographic coordinate system " & gcsType & " is not known here.")
+        End Function
+
+        ''' <summary>A coordinate system by its well-known ID; the geographic ones above are the ones known here.</summary>
+        Public Function CreateSpatialReference(ByVal wkid As Integer) As ISpatialReference Implements ISpatialReferenceFactory2.CreateSpatialReference
+            Return CreateGeographicCoordinateSystem(wkid)
         End Function
     End Class
 

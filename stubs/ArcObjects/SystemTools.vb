@@ -20,6 +20,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
             tools("FeatureClassToFeatureClass_conversion") = AddressOf CopyFeatures
             tools("SelectLayerByAttribute_management") = AddressOf SelectByAttribute
             tools("AssignHydroID_archydro") = AddressOf AssignHydroID
+            tools("FeatureToRaster_conversion") = AddressOf RasterTools.FeatureToRaster
         End Sub
 
         ''' <summary>The table or feature class an argument names.</summary>

@@ -300,7 +300,8 @@ Namespace HECGeoHMS9
                     ' the stored shape.
                     pointT = pFeature.ShapeCopy
                     ' Identify returns Nothing when the point has no raster result; only the first
-                    ' element of the array is read.
+                    ' element of the array is read. A node off the DEM or on NoData gets 0.
+                    pElevation = 0
                     identifyObjects = identify.Identify(pointT)
                     If Not identifyObjects Is Nothing Then
                         identifyObj = identifyObjects.Element(0)
