@@ -417,6 +417,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>Defines a feature class without writing the workspace out.</summary>
         Friend Function CreateFeatureClassInMemory(ByVal Name As String, ByVal Fields As IFields, ByVal ShapeFieldName As String) As IFeatureClass
             Dim dt = NewDataTable(Name, Fields)
+            ' A shapefile (a class in a folder) keeps at least one attribute: given none, it gets the integer Id the host adds.
+            If (Me.Kind = WorkspaceKind.Shapefiles OrElse Me.Kind = WorkspaceKind.Rasters) AndAlso dt.Columns.Count <= 2 Then Table.AddColumn(dt, New Field() With {.Name = "Id", .Type = esriFieldType.esriFieldTypeInteger})
             Dim shapeIndex = Fields.FindField(ShapeFieldName)
             Dim def = If(shapeIndex >= 0, Fields.Field(shapeIndex).GeometryDef, Nothing)
             dt.ExtendedProperties("ShapeType") = CStr(CInt(If(def Is Nothing, esriGeometryType.esriGeometryPolygon, def.GeometryType)))
@@ -1116,7 +1118,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
-        ''' <summary>Splits a line feature at a point into two features that keep its attributes.</summary>
+        ''' <summary>
+        ''' Splits a line feature at a point: the feature is deleted and a new feature made for each
+        ''' part, keeping its attributes.
+        ''' </summary>
         Public Function Split(ByVal geometry As IGeometry) As ISet Implements IFeatureEdit.Split
             Dim curve = CType(MyBase.Shape, ICurve)
             Dim near As New Point(), along As Double, from As Double, right As Boolean
@@ -1124,17 +1129,17 @@ Namespace ESRI.ArcGIS.Geodatabase
             Dim first As ICurve = Nothing, second As ICurve = Nothing
             curve.GetSubcurve(0, along, False, first)
             curve.GetSubcurve(along, curve.Length, False, second)
-            Dim other = CType(Owner.CreateRow(), Feature)
-            For i As Integer = 0 To Owner.Data.Columns.Count - 1
-                If Not Owner.Data.Columns(i).AutoIncrement Then other.Data(i) = Data(i)
-            Next
-            MyBase.Shape = first
-            other.Shape = second
-            Store()
-            other.Store()
             Dim result As New [Set]()
-            result.Add(Me)
-            result.Add(other)
+            For Each part In {first, second}
+                Dim piece = CType(Owner.CreateRow(), Feature)
+                For i As Integer = 0 To Owner.Data.Columns.Count - 1
+                    If Not Owner.Data.Columns(i).AutoIncrement Then piece.Data(i) = Data(i)
+                Next
+                piece.Shape = part
+                piece.Store()
+                result.Add(piece)
+            Next
+            Delete()
             Return result
         End Function
     End Class

@@ -892,7 +892,7 @@ Namespace ESRI.ArcGIS.Geometry
     ''' <summary>Paths, rings, lines, polylines and polygons: curves measured along their parts in order.</summary>
     Public MustInherit Class CurveGeometry
         Inherits PartsGeometry
-        Implements ICurve
+        Implements ICurve, IHitTest
 
         Private Function Segments() As IEnumerable(Of Tuple(Of Point, Point))
             Return Parts.SelectMany(Function(part) Enumerable.Range(0, Math.Max(0, part.Count - 1)).Select(Function(i) Tuple.Create(part(i), part(i + 1))))
@@ -1023,6 +1023,31 @@ Namespace ESRI.ArcGIS.Geometry
                 part.Reverse()
             Next
         End Sub
+
+        ''' <summary>The nearest vertex (or, for the boundary, point on the curve) within the radius of a point.</summary>
+        Public Function HitTest(ByVal QueryPoint As IPoint, ByVal searchRadius As Double, ByVal geometryPart As esriGeometryHitPartType, ByVal hitPoint As IPoint, ByRef hitDistance As Double, ByRef hitPartIndex As Integer, ByRef hitSegmentIndex As Integer, ByRef bRightSide As Boolean) As Boolean Implements IHitTest.HitTest
+            If geometryPart = esriGeometryHitPartType.esriGeometryPartBoundary Then
+                Dim along As Double
+                QueryPointAndDistance(esriSegmentExtension.esriNoExtension, QueryPoint, False, hitPoint, along, hitDistance, bRightSide)
+                Return Not IsEmpty AndAlso hitDistance <= searchRadius
+            End If
+            Dim best As Double = Double.MaxValue
+            For partIndex As Integer = 0 To Parts.Count - 1
+                For i As Integer = 0 To Parts(partIndex).Count - 1
+                    Dim v = Parts(partIndex)(i)
+                    Dim away = Math.Sqrt((v.X - QueryPoint.X) ^ 2 + (v.Y - QueryPoint.Y) ^ 2)
+                    If away <= searchRadius AndAlso away < best Then
+                        best = away
+                        hitPartIndex = partIndex
+                        hitSegmentIndex = i
+                        Put(v, hitPoint, SpatialReference)
+                    End If
+                Next
+            Next
+            If best = Double.MaxValue Then Return False
+            hitDistance = best
+            Return True
+        End Function
 
         Friend Overrides Function ToNtsGeometry() As Nts.Geometry
             Dim lines = Parts.Where(Function(p) p.Count >= 2).Select(Function(p) NtsBridge.Factory.CreateLineString(p.Select(Function(q) NtsBridge.ToCoordinate(q)).ToArray())).ToArray()

@@ -383,8 +383,8 @@ Public Class GPRiverSlope
                 ' The from point is taken as upstream and the to point as downstream.
                 pFrPt = pCurve.FromPoint
                 pToPt = pCurve.ToPoint
-                Dim elevUpVal As Double
-                Dim elevDnVal As Double
+                Dim elevUpVal As Double = 0
+                Dim elevDnVal As Double = 0
 
                 Dim id As IArray
 

@@ -228,9 +228,9 @@ Partial Public Class HMSFunctions : Inherits ApFunctions
                 hashT.Add(ApConfig.apProgMgr.GetResString(143), apLayers)
 
                 hashT.Add("ISBATCH", True)
-                ' Batch mode, with a search distance of 0, splits at exactly this point.
+                ' Batch mode. The point lies on its reach; half a cell around it finds that reach alone.
                 hashT.Add("USERPNT", pPoint)
-                hashT.Add("SEARCHDIST", 0)
+                hashT.Add("SEARCHDIST", cellSize / 2)
                 pStatusBar.Message(0) = "Splitting subbasin to limit maximum area - " & nCount
                 pMouseCursor.SetCursor(2)
                 If doRiverSplit(hashT) = False Then
