@@ -59,6 +59,12 @@ Public Class BatchTests
         Next
     End Sub
 
+    Friend Shared Function At(ByVal x As Double, ByVal y As Double) As Point
+        Dim p As New Point()
+        p.PutCoords(x, y)
+        Return p
+    End Function
+
     ''' <summary>Answers each dialog: fills the controls named, then presses its OK button.</summary>
     Friend Shared Function Answer(ByVal ParamArray nameValues As String()) As Action(Of Form)
         Return Sub(dialog)
@@ -122,6 +128,50 @@ Public Class BatchTests
         Assert.Equal({({80.0, 60.0}), ({60.0, 50.0}), ({50.0, 40.0}), ({40.0, 0.0})}, shapes.Select(Function(g) {g.Envelope.YMax, g.Envelope.YMin}))
         ' Each subbasin is drained by one reach.
         Assert.Equal(Values(basin.Subbasins, "HYDROID").Select(Function(v) CInt(v)).OrderBy(Function(v) v), Values(basin.Rivers, "DRAINID").Select(Function(v) CInt(v)).OrderBy(Function(v) v))
+    End Sub
+
+    ''' <summary>
+    ''' Of the three features selected, the two points are copied into a new BatchPoint layer, named
+    ''' after their places among the points as their layer has no names; not snapped, as the question is
+    ''' not answered Yes.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportBatchPointsCopiesTheSelectedPoints()
+        Dim basin As New Basin()
+        basin.Save()
+        Dim outlets = TestHost.AddLayer(basin.Map, "Outlets", esriGeometryType.esriGeometryPoint)
+        TestHost.AddFeature(outlets, At(25, 55))
+        TestHost.AddFeature(outlets, At(25, 15))
+        CType(outlets, IFeatureSelection).SelectFeatures(Nothing, esriSelectionResultEnum.esriSelectionResultNew, False)
+        CType(basin.Subbasins, IFeatureSelection).SelectFeatures(New QueryFilter() With {.WhereClause = "HYDROID = 101"}, esriSelectionResultEnum.esriSelectionResultNew, False)
+        Dim seen = basin.Run("Import Batch Points")
+        Assert.Equal("2 feature(s) imported from the 3 feature(s) selected", seen.Last())
+        Dim points = Enumerable.Range(0, basin.Map.LayerCount).Select(Function(i) basin.Map.Layer(i)).OfType(Of FeatureLayer)().First(Function(l) l.Name = "BatchPoint")
+        Assert.Equal({"BatchPoint1", "BatchPoint2"}, Values(points, "NAME"))
+        Assert.Equal({0, 0, 0, 0}, Values(points, "BATCHDONE").Concat(Values(points, "SNAPON")).Select(Function(v) CInt(v)))
+    End Sub
+
+    ''' <summary>
+    ''' Batch points kept in a geodatabase of their own, as Import Batch Points makes them: the one near the
+    ''' upper reach splits it and its subbasin, the one off the basin fails with the reason, the one done is
+    ''' passed over.
+    ''' </summary>
+    <Fact>
+    Public Sub DelineateBatchPointsSplitsAtEachPointNotDone()
+        Dim basin As New Basin()
+        Dim gdb = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(IO.Path.Combine(IO.Path.GetTempPath(), basin.Map.Name, "Points.gdb"), 0), IFeatureWorkspace)
+        Dim points = TestHost.AddLayerIn(gdb, basin.Map, "BatchPoint", esriGeometryType.esriGeometryPoint, "SNAPON", "BATCHDONE")
+        AddText(points, "NAME", "DESCRIPT")
+        TestHost.AddFeature(points, At(26, 55), "NAME", "Upper", "SNAPON", 1, "BATCHDONE", 0)
+        TestHost.AddFeature(points, At(75, 5), "NAME", "Away", "SNAPON", 1, "BATCHDONE", 0)
+        TestHost.AddFeature(points, At(25, 15), "NAME", "Done", "SNAPON", 1, "BATCHDONE", 1)
+        Dim seen = basin.Run("Delineate Batch Points")
+        Assert.StartsWith("1 batch point(s) processed from 3 point(s)", seen.Last())
+        Assert.EndsWith("Point: x=75,y=5" & vbCrLf & " is located outside of the study area.", seen.Last())
+        Assert.Equal({1, -1, 1}, Values(points, "BATCHDONE").Select(Function(v) CInt(v)))
+        Assert.Equal({"Upper"}, Values(basin.ProjectPoints, "NAME"))
+        Assert.Equal(3, Values(basin.Subbasins, "HYDROID").Count)
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, TestHost.App.Editor.EditState)
     End Sub
 
 End Class

@@ -271,7 +271,7 @@ Public Class BatchPointsDelineate
             fLayer = apLayer.pLayer
             userPointClass = fLayer.FeatureClass
             Dim apSubbasinLayer As ApFramework9.ApLayer = apLayers.GetApLayerByTagName("Subbasin")
-            Dim subbasinFeatureLayer As IFeatureLayer = apLayer.pLayer
+            Dim subbasinFeatureLayer As IFeatureLayer = apSubbasinLayer.pLayer
             subbasinClass = subbasinFeatureLayer.FeatureClass
             'Get needed fields from user point edited layer
             apFields = apLayer.Fields
@@ -415,6 +415,7 @@ Public Class BatchPointsDelineate
                     apStepProgressor.Message = "Delineating at batch points.." & CStr(pointIndex) & ".. Hit Esc to Cancel"
                 End If
             Loop
+            Call ApConfig.stopEditor(workspaceEdit, True, sErrMsg)
             processedFeatures = processedFeatureCount
             totalFeatures = totalFeaturesL
 

@@ -279,7 +279,7 @@ Partial Public Class HMSFunctions
             sName = htParams.Item(HMSConfig.C_NAME)
             pApLayers = htParams.Item(pProgMgr.GetResString(ApKeyConstants.C_AP_LAYERS))
 
-            ' In batch mode, messages are appended to sMsg instead of being shown in a dialog.
+            ' In batch mode, messages are added to the caller's C_MSG instead of being shown in a dialog.
             bIsBatch = htParams.Item("ISBATCH") 'if activiated within tool, ISBatch=True else False
             pUserPoint = htParams.Item("USERPNT")
             dDist = htParams.Item("SEARCHDIST")
@@ -315,7 +315,7 @@ Partial Public Class HMSFunctions
 
             If (pUSWatershedFeat Is Nothing = True) Then
                 If bIsBatch = True Then
-                    sMsg = sMsg & ", Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & vbCrLf & " is located outside of the study area."
+                    htParams(HMSConfig.C_MSG) = sMsg & ", Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & vbCrLf & " is located outside of the study area."
                 Else
                     MsgBox("Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & vbCrLf & " is located outside of the study area.")
                 End If
@@ -327,7 +327,7 @@ Partial Public Class HMSFunctions
             nRiverCount = pWatershed.FeatureCount(pSFilter)
             If nRiverCount > 1 Then
                 If bIsBatch = True Then
-                    sMsg = sMsg & "Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & " intersect with " & nRiverCount & " watersheds"
+                    htParams(HMSConfig.C_MSG) = sMsg & "Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & " intersect with " & nRiverCount & " watersheds"
                 Else
                     MsgBox("Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & " intersect with " & nRiverCount & " watersheds" & vbCrLf & "Zoom in further for the split.")
                 End If
@@ -371,7 +371,7 @@ Partial Public Class HMSFunctions
                     If bIsBatch = False Then
                         MsgBox("Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & " intersect with " & nRiverCount & " river lines" & vbCrLf & "Zoom in further for the split.")
                     Else
-                        sMsg = sMsg & ", Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & " intersect with " & nRiverCount & " river lines" & vbCrLf & "Zoom in further for the split."
+                        htParams(HMSConfig.C_MSG) = sMsg & ", Point: x=" & pUserPoint.X & ",y=" & pUserPoint.Y & " intersect with " & nRiverCount & " river lines" & vbCrLf & "Zoom in further for the split."
                     End If
 
                     doRiverSplit = False
@@ -404,7 +404,7 @@ Partial Public Class HMSFunctions
 
         Catch ex As Exception
             If bIsBatch = True Then
-                sMsg = sMsg & ", doRiverSplit: " & ex.ToString
+                htParams(HMSConfig.C_MSG) = sMsg & ", doRiverSplit: " & ex.ToString
             Else
                 MsgBox("doRiverSplit: " & ex.ToString)
             End If
