@@ -1,6 +1,7 @@
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
+Imports ApFramework9
 
 ''' <summary>
 ''' The batch jobs of basin processing on one small basin: a 5 x 8 grid of 10 m cells whose flow runs
@@ -172,6 +173,45 @@ Public Class BatchTests
         Assert.Equal({"Upper"}, Values(basin.ProjectPoints, "NAME"))
         Assert.Equal(3, Values(basin.Subbasins, "HYDROID").Count)
         Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, TestHost.App.Editor.EditState)
+    End Sub
+
+    ''' <summary>
+    ''' Project Creek as Generate Project leaves it: its area and points in the main map, a map of its own,
+    ''' its folder under the raster location of its view with its geodatabase, outside the main one. All
+    ''' of it goes; project Other stays.
+    ''' </summary>
+    <Fact>
+    Public Sub RemoveProjectDeletesTheProjectsMapDataAndFeatures()
+        Dim main = TestHost.NewMap()
+        Dim areas = TestHost.AddLayer(main, "ProjectArea", esriGeometryType.esriGeometryPolygon, "HYDROID", "ISREMOVED")
+        AddText(areas, "NAME")
+        Dim points = TestHost.AddLayer(main, "ProjectPoint", esriGeometryType.esriGeometryPoint, "PROJECTID")
+        TestHost.AddFeature(areas, TestHost.Shape(True, 0, 0, 0, 40, 50, 40, 50, 0, 0, 0), "HYDROID", 7, "NAME", "Creek", "ISREMOVED", 0)
+        TestHost.AddFeature(areas, TestHost.Shape(True, 0, 40, 0, 80, 50, 80, 50, 40, 0, 40), "HYDROID", 8, "NAME", "Other", "ISREMOVED", 0)
+        For Each id In {7, 7, 8}
+            TestHost.AddFeature(points, At(25, 5 * id), "PROJECTID", id)
+        Next
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), main.Name) & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(folder & "Creek")
+        IO.File.WriteAllText(folder & "Creek" & IO.Path.DirectorySeparatorChar & "FlowDirGrid.asc", "")
+        Dim project As New Map() With {.Name = "Creek"}
+        TestHost.App.HostDocument.Add(project)
+        Dim vectors = folder & "Creek" & IO.Path.DirectorySeparatorChar & "Creek.gdb"
+        Dim projectData = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(vectors, 0), IFeatureWorkspace)
+        TestHost.AddLayerIn(projectData, project, "Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID")
+        ApConfig.apProgMgr.SetRasterLocation(ApConfig.configNodeName, folder, "Creek")
+        ApConfig.apProgMgr.SetVectorLocation(ApConfig.configNodeName, vectors, "Creek")
+        ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName, "GenerateProject", "InsideMain", "0", "Creek")
+        ESRI.PRIREFEN.HECGeoHMS9.HMSConfig.MainProjectViewName = ApConfig.apProgMgr.GetElementName(main)
+        Using watcher As New DialogWatcher() With {.Answer = Answer("cboProjectName", "Creek")}
+            Dim seen = TestHost.Click(watcher, "HMS Project Setup", "Remove Project")
+            Assert.Equal("Project removed successfully!", seen.Last())
+        End Using
+        Assert.Null(ApConfig.apProgMgr.pUtils.GetMapByName(TestHost.App.HostDocument, "Creek"))
+        Assert.False(IO.Directory.Exists(folder & "Creek"))
+        Assert.Null(ApConfig.apProgMgr.pXMLMgr.GetChildNodeByName(ApConfig.apProgMgr.GetMapViewsNode(ApConfig.configNodeName), "Creek", True))
+        Assert.Equal({"Other"}, Values(areas, "NAME"))
+        Assert.Equal({8}, Values(points, "PROJECTID").Select(Function(v) CInt(v)))
     End Sub
 
 End Class
