@@ -355,7 +355,11 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Shared Sub New()
             SystemTools.Register(Tools)
+            ArcHydroTools.Register(Tools)
         End Sub
+
+        ''' <summary>The tools run in this session, in order, each with its arguments, as the host's results window lists them.</summary>
+        Public Shared ReadOnly Results As New List(Of String)
         Private Shared ReadOnly Environment As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
         Public Property AddOutputsToMap() As Boolean = True Implements IGeoProcessor.AddOutputsToMap
@@ -364,6 +368,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Function Execute(ByVal name As String, ByVal parameters As IVariantArray, ByVal trackCancel As ITrackCancel) As IGeoProcessorResult Implements IGeoProcessor.Execute
             Dim result As New GeoProcessorResult()
             Dim run As Tool = Nothing
+            Results.Add(name & "(" & String.Join(", ", Enumerable.Range(0, If(parameters Is Nothing, 0, parameters.Count)).Select(Function(i) CStr(parameters.Element(i)))) & ")")
             If Not Tools.TryGetValue(name, run) Then
                 result.Messages.AddError(1, "The tool " & name & " is not available.")
                 Return result

@@ -42,7 +42,7 @@ Public NotInheritable Class MenuTerrainPreprocessing
 
     ''' <summary>
     ''' Items are added by ProgID and appear in call order. Each BeginGroup puts a separator before
-    ''' the next item, which gives groups of 1, 3, 4 and 4 commands.
+    ''' the next item, which gives groups of 1, 3, 4, 4 and 1 commands.
     ''' </summary>
     Public Sub New()
         MyBase.New()
@@ -64,6 +64,9 @@ Public NotInheritable Class MenuTerrainPreprocessing
         Me.AddItem("ESRI.PRIREFEN.HECGeoHMS9.CatchmentPolygonProcessing")
         Me.AddItem("ESRI.PRIREFEN.HECGeoHMS9.DrainageLineProcessing")
         Me.AddItem("ESRI.PRIREFEN.HECGeoHMS9.AdjointCatchmentProcessing")
+        'The whole preprocessing as one batch run
+        Me.BeginGroup()
+        Me.AddItem("ESRI.PRIREFEN.HECGeoHMS9.TerrainPreprocessing")
     End Sub
 
 #Region "Overridden Class Methods"

@@ -342,8 +342,8 @@ Public Class TerrainPreprocessing
                     gp = New GeoProcessor
 
                     theOutValArr = New VarArray
-                    theOutValArr.Add(ws.PathName & "" & theinputDS.Name)
-                    theOutValArr.Add(thresholdNumCells)
+                    theOutValArr.Add(ws.PathName & "\" & theinputDS.Name)
+                    theOutValArr.Add(frmTerrainPP.txtCells.Text)
 
                     m_mousecursor.SetCursor(2)
 
