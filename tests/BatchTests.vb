@@ -79,6 +79,14 @@ Public Class BatchTests
                End Sub
     End Function
 
+    ''' <summary>Answers each dialog with OK but the form named, whose Cancel it presses.</summary>
+    Friend Shared Function CancelAt(ByVal formName As String) As Action(Of Form)
+        Dim ok = Answer()
+        Return Sub(dialog)
+                   If dialog.Name = formName Then CType(dialog.CancelButton, Button).PerformClick() Else ok(dialog)
+               End Sub
+    End Function
+
     ''' <summary>The values of a field, feature by feature.</summary>
     Friend Shared Function Values(ByVal layer As FeatureLayer, ByVal field As String) As List(Of Object)
         Dim found As New List(Of Object)
@@ -212,6 +220,61 @@ Public Class BatchTests
         Assert.Null(ApConfig.apProgMgr.pXMLMgr.GetChildNodeByName(ApConfig.apProgMgr.GetMapViewsNode(ApConfig.configNodeName), "Creek", True))
         Assert.Equal({"Other"}, Values(areas, "NAME"))
         Assert.Equal({8}, Values(points, "PROJECTID").Select(Function(v) CInt(v)))
+    End Sub
+
+    <Fact>
+    Public Sub SubbasinDivideByMaxAreaCancelledDividesNothingAndStopsEditing()
+        Dim basin As New Basin()
+        basin.Save()
+        Using watcher As New DialogWatcher() With {.Answer = CancelAt("frmStreamThreshold")}
+            Assert.Equal({"Subbasin Divide by Maximum Area", "Subbasin Divide by Maximum Area"}, TestHost.Click(watcher, "Basin Processing", "Subbasin Divide by Maximum Area"))
+        End Using
+        Assert.Equal(2, Values(basin.Subbasins, "HYDROID").Count)
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, TestHost.App.Editor.EditState)
+    End Sub
+
+    <Fact>
+    Public Sub IdentifyOutletsCancelledAddsNoGrid()
+        Dim basin As New Basin()
+        Dim layers = basin.Map.LayerCount
+        Using watcher As New DialogWatcher() With {.Answer = CancelAt("frmStreamThreshold")}
+            Assert.Equal({"Identify Outlets", "Stream Threshold"}, TestHost.Click(watcher, "Basin Processing", "Identify Outlets"))
+        End Using
+        Assert.Equal(layers, basin.Map.LayerCount)
+    End Sub
+
+    <Fact>
+    Public Sub ImportBatchPointsWithoutSelectionSaysSo()
+        Dim basin As New Basin()
+        basin.Save()
+        Assert.Equal("Select at least one point feature and try again!", basin.Run("Import Batch Points").Last())
+    End Sub
+
+    <Fact>
+    Public Sub DelineateBatchPointsCancelledLeavesThePoints()
+        Dim basin As New Basin()
+        Dim points = TestHost.AddLayer(basin.Map, "BatchPoint", esriGeometryType.esriGeometryPoint, "SNAPON", "BATCHDONE")
+        AddText(points, "NAME", "DESCRIPT")
+        TestHost.AddFeature(points, At(26, 55), "SNAPON", 1, "BATCHDONE", 0)
+        Using watcher As New DialogWatcher()
+            Assert.Equal({"Delineate Batch Points"}, TestHost.Click(watcher, "Basin Processing", "Delineate Batch Points"))
+        End Using
+        Assert.Equal({0}, Values(points, "BATCHDONE").Select(Function(v) CInt(v)))
+        Assert.Equal(2, Values(basin.Subbasins, "HYDROID").Count)
+    End Sub
+
+    <Fact>
+    Public Sub RemoveProjectCancelledRemovesNothing()
+        Dim main = TestHost.NewMap()
+        Dim areas = TestHost.AddLayer(main, "ProjectArea", esriGeometryType.esriGeometryPolygon, "HYDROID", "ISREMOVED")
+        AddText(areas, "NAME")
+        TestHost.AddLayer(main, "ProjectPoint", esriGeometryType.esriGeometryPoint, "PROJECTID")
+        TestHost.AddFeature(areas, TestHost.Shape(True, 0, 0, 0, 40, 50, 40, 50, 0, 0, 0), "HYDROID", 7, "NAME", "Creek", "ISREMOVED", 0)
+        ESRI.PRIREFEN.HECGeoHMS9.HMSConfig.MainProjectViewName = ApConfig.apProgMgr.GetElementName(main)
+        Using watcher As New DialogWatcher() With {.Answer = CancelAt("frmSelectProject")}
+            Assert.Equal({"Remove Project", "Browse for projects to remove"}, TestHost.Click(watcher, "HMS Project Setup", "Remove Project"))
+        End Using
+        Assert.Equal({"Creek"}, Values(areas, "NAME"))
     End Sub
 
 End Class

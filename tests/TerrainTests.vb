@@ -20,4 +20,15 @@ Public Class TerrainTests
                      GeoProcessor.Results.Skip(before))
     End Sub
 
+    <Fact>
+    Public Sub TerrainPreprocessingCancelledRunsNothing()
+        Dim basin As New BatchTests.Basin()
+        basin.Save()
+        Dim before = GeoProcessor.Results.Count
+        Using watcher As New DialogWatcher() With {.Answer = BatchTests.CancelAt("frmTerrainPreProSelection")}
+            TestHost.Click(watcher, "Terrain Preprocessing", "Terrain Preprocessing")
+        End Using
+        Assert.Equal(before, GeoProcessor.Results.Count)
+    End Sub
+
 End Class

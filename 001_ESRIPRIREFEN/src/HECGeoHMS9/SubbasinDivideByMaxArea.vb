@@ -310,6 +310,7 @@ Namespace HECGeoHMS9
                 HMSThresholdForms.ThresholdForm.ShowDialog()
                 ' An empty result makes the caller show no message box.
                 If (HMSThresholdForms.ThresholdForm Is Nothing) Then
+                    ApConfig.stopEditor(pWorkspace, False, "")
                     SubBasinDivideByMaxAreaWk = ""
                 Else
                     ' Text that cannot be converted to Long throws here. That lands in the Catch,
