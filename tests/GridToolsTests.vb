@@ -55,6 +55,8 @@ Public Class GridToolsTests
     <Fact>
     Public Sub GenerateASCIIGridWritesTheAreaWeightedValueOfEachCell()
         Dim map = TestHost.NewMap()
+        Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), map.Name)).FullName
+        TestHost.App.HostDocument.Save(IO.Path.Combine(folder, "Grid.mxd"))
         Dim cells = TestHost.AddLayer(map, "GridCellIntersect", esriGeometryType.esriGeometryPolygon, "CELL_X", "CELL_Y", "CELL_Area", "FLOWLENGTH")
         TestHost.AddFeature(cells, TestHost.Shape(True, 0, 0, 0, 2000, 1500, 2000, 1500, 0, 0, 0), "CELL_X", 3, "CELL_Y", 5, "FLOWLENGTH", 10)
         TestHost.AddFeature(cells, TestHost.Shape(True, 1500, 0, 1500, 2000, 2000, 2000, 2000, 0, 1500, 0), "CELL_X", 3, "CELL_Y", 5, "FLOWLENGTH", 20)
@@ -62,8 +64,8 @@ Public Class GridToolsTests
         Using watcher As New DialogWatcher() With {.Answer = AddLatLongTests.Fill("in_parameter_tag", "FLOWLENGTH", "in_gridcellintersect_features", "GridCellIntersect")}
             TestHost.Click(watcher, "Utility", "Generate ASCII Grid")
         End Using
-        ' Unset, the raster location is a Layers folder in the temporary folder.
-        Dim grid = IO.File.ReadAllLines(IO.Path.Combine(IO.Path.GetTempPath(), "Layers", map.Name & "FlowLength.asc"))
+        ' Unset, the raster location is a Layers folder beside the document.
+        Dim grid = IO.File.ReadAllLines(IO.Path.Combine(folder, "Layers", map.Name & "FlowLength.asc"))
         Assert.Equal({"xllcorner     6000", "yllcorner     10000", "-9999 7", "12.5 -9999"}, {grid(2), grid(3), grid(6).Trim(), grid(7).Trim()})
     End Sub
 
