@@ -21,6 +21,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
             tools("SelectLayerByAttribute_management") = AddressOf SelectByAttribute
             tools("AssignHydroID_archydro") = AddressOf AssignHydroID
             tools("FeatureToRaster_conversion") = AddressOf RasterTools.FeatureToRaster
+            tools("ExportToXML_archydro") = AddressOf XmlTools.ExportToXML
+            tools("TransformXML_archydro") = AddressOf XmlTools.TransformXML
         End Sub
 
         ''' <summary>The table or feature class an argument names.</summary>

@@ -11,8 +11,8 @@ Public Class ArcToolboxExtension
     Implements IExtension, IArcToolboxExtension, IArcToolbox
 
     Private Shared ReadOnly ArcHydroTools As String() = {"AdjointCatchment", "AssignHydroID", "BuildWalls",
-        "CatchmentGridDelineation", "CatchmentPolyProcessing", "DEMReconditioning", "DrainageLineProcessing",
-        "FillSinks", "FlowAccumulation", "FlowDirection", "StreamDefinition", "StreamSegmentation"}
+        "CatchmentGridDelineation", "CatchmentPolyProcessing", "DEMReconditioning", "DrainageLineProcessing", "ExportToXML",
+        "FillSinks", "FlowAccumulation", "FlowDirection", "StreamDefinition", "StreamSegmentation", "TransformXML"}
 
     Public ReadOnly Property Name() As String Implements IExtension.Name
         Get
