@@ -440,6 +440,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             For i As Integer = 0 To fields.FieldCount - 1
                 Table.AddColumn(dt, fields.Field(i))
             Next
+            ' A shapefile (a class made in a folder) keeps at least one attribute besides its shape: the host adds "Id" when none is given.
+            If (Kind = WorkspaceKind.Shapefiles OrElse Kind = WorkspaceKind.Rasters) AndAlso dt.Columns.Cast(Of DataColumn)().All(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeGeometry OrElse Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID) Then
+                Table.AddColumn(dt, New Field() With {.Name = "Id", .Type = esriFieldType.esriFieldTypeInteger})
+            End If
             If Not dt.Columns.Cast(Of DataColumn)().Any(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID) Then
                 Table.AddColumn(dt, New Field() With {.Name = If(Kind = WorkspaceKind.Shapefiles, "FID", "OBJECTID"), .Type = esriFieldType.esriFieldTypeOID})
             End If
@@ -1116,7 +1120,11 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
-        ''' <summary>Splits a line feature at a point into two features that keep its attributes.</summary>
+        ''' <summary>
+        ''' Splits a line feature at a point: two new features, from its start to the point and from
+        ''' the point to its end, take its attributes (and, in an edit session, new IDs from the
+        ''' editor's extensions); the feature itself is deleted.
+        ''' </summary>
         Public Function Split(ByVal geometry As IGeometry) As ISet Implements IFeatureEdit.Split
             Dim curve = CType(MyBase.Shape, ICurve)
             Dim near As New Point(), along As Double, from As Double, right As Boolean
@@ -1124,17 +1132,17 @@ Namespace ESRI.ArcGIS.Geodatabase
             Dim first As ICurve = Nothing, second As ICurve = Nothing
             curve.GetSubcurve(0, along, False, first)
             curve.GetSubcurve(along, curve.Length, False, second)
-            Dim other = CType(Owner.CreateRow(), Feature)
-            For i As Integer = 0 To Owner.Data.Columns.Count - 1
-                If Not Owner.Data.Columns(i).AutoIncrement Then other.Data(i) = Data(i)
-            Next
-            MyBase.Shape = first
-            other.Shape = second
-            Store()
-            other.Store()
             Dim result As New [Set]()
-            result.Add(Me)
-            result.Add(other)
+            For Each part In {first, second}
+                Dim piece = CType(Owner.CreateRow(), Feature)
+                For i As Integer = 0 To Owner.Data.Columns.Count - 1
+                    If Not Owner.Data.Columns(i).AutoIncrement Then piece.Data(i) = Data(i)
+                Next
+                piece.Shape = part
+                piece.Store()
+                result.Add(piece)
+            Next
+            Delete()
             Return result
         End Function
     End Class
