@@ -16,6 +16,7 @@ Public Class MainForm
         m_app = app
         Size = New Drawing.Size(1200, 700)
         Controls.Add(MapPanel)
+        Dim view As New MapPanelView(MapPanel, app)
         Controls.Add(ToolBar)
         Controls.Add(MenuBar)
         MainMenuStrip = MenuBar
@@ -120,9 +121,11 @@ Public Class MainForm
         End Try
     End Function
 
+    ''' <summary>A click runs the command; a tool becomes the current one, unless its OnClick drops it from the application.</summary>
     Private Sub Run(ByVal command As ICommand, ByVal control As ToolStripItem)
+        If TypeOf command Is ITool Then m_app.CurrentTool = New CommandItem(command)
         command.OnClick()
-        If TypeOf command Is ITool Then
+        If TypeOf command Is ITool AndAlso m_app.CurrentTool IsNot Nothing Then
             If m_activeTool IsNot Nothing AndAlso m_activeTool IsNot command AndAlso Not m_activeTool.Deactivate() Then Return
             m_activeTool = command
             For Each other As ToolStripItem In ToolBar.Items
