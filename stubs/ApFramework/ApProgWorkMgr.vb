@@ -520,6 +520,7 @@ Namespace ApFramework9
                         ElseIf f.Name.Equals(f.TagName, StringComparison.OrdinalIgnoreCase) AndAlso tf.Name <> "" Then
                             f.Name = tf.Name
                         End If
+                        If f IsNot Nothing AndAlso f.DomainName = "" Then f.DomainName = tf.DomainName
                     Next
                 End If
                 If chosen IsNot Nothing Then
@@ -614,7 +615,7 @@ Namespace ApFramework9
                     Case ApFieldMustExist.apFieldMustExist, ApFieldMustExist.apFieldMustExistUseName
                         missing.Add(f.Name)
                     Case ApFieldMustExist.apFieldCreateIfMissing
-                        table.AddField(New Field() With {.Name = f.Name, .Type = f.FieldType, .Length = If(f.FieldWidth > 0, f.FieldWidth, 50), .AliasName = f.Alias})
+                        table.AddField(New Field() With {.Name = f.Name, .Type = f.FieldType, .Length = If(f.FieldWidth > 0, f.FieldWidth, 50), .AliasName = f.Alias, .Domain = DomainOf(CType(table, IDataset).Workspace, f)})
                         f.index = table.FindField(f.Name)
                 End Select
             Next
@@ -672,6 +673,11 @@ Namespace ApFramework9
             If table IsNot Nothing Then CheckFields(request, table)
         End Sub
 
+        ''' <summary>The domain the configuration names for a field, as the workspace holds it; Nothing when it names none or the workspace lacks it.</summary>
+        Private Shared Function DomainOf(ByVal workspace As IWorkspace, ByVal f As ApField) As IDomain
+            Return If(f.DomainName = "", Nothing, CType(workspace, IWorkspaceDomains).DomainByName(f.DomainName))
+        End Function
+
         ''' <summary>Makes a new feature class for an output request in a folder or geodatabase.</summary>
         Private Function CreateOutput(ByVal request As ApLayer, ByVal location As String) As ILayer
             Dim ws = CType(WorkspaceFactoryBase.OpenPath(location), IFeatureWorkspace)
@@ -680,7 +686,7 @@ Namespace ApFramework9
             fields.AddField(New Field() With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry,
                 .GeometryDef = New GeometryDef() With {.GeometryType = shapeType, .SpatialReference = If(pMap Is Nothing, Nothing, pMap.SpatialReference), .HasZ = request.hasZ = ApHas.apHasTrue}})
             For Each f As ApField In request.Fields
-                fields.AddField(New Field() With {.Name = f.Name, .Type = f.FieldType, .Length = If(f.FieldWidth > 0, f.FieldWidth, 50), .AliasName = f.Alias})
+                fields.AddField(New Field() With {.Name = f.Name, .Type = f.FieldType, .Length = If(f.FieldWidth > 0, f.FieldWidth, 50), .AliasName = f.Alias, .Domain = DomainOf(CType(ws, IWorkspace), f)})
             Next
             Dim fc = ws.CreateFeatureClass(request.Name, fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
             Return New FeatureLayer() With {.FeatureClass = fc, .Name = request.Name}
