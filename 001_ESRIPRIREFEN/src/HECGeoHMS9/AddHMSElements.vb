@@ -295,6 +295,7 @@ Public Class AddHMSElements
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Information, "CreateHEPWp")
+            Return vbObjectError + 1
         Finally
 
         End Try

@@ -102,10 +102,14 @@ Public Class LongestFpInteractive
     ''' </summary>
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         Dim lErr As Long
-        lErr = InteractiveFlowpathWk(m_apLayers, m_title)
-        If lErr <> UE_INPUTCANCEL AndAlso lErr <> UE_SUCCESS Then
-            MsgBox("Error occurred while longest flow path computation!", MsgBoxStyle.Information, m_title)
-        End If
+        Try
+            lErr = InteractiveFlowpathWk(m_apLayers, m_title)
+            If lErr <> UE_INPUTCANCEL AndAlso lErr <> UE_SUCCESS Then
+                MsgBox("Error occurred while longest flow path computation!", MsgBoxStyle.Information, m_title)
+            End If
+        Catch ex As Exception
+            If StrComp(ex.Message, CStr(UE_INPUTCANCEL), 1) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_title)
+        End Try
     End Sub
     Public Overrides Sub OnMouseDown(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         If Button = 1 Then  ' button
@@ -450,9 +454,9 @@ Public Class LongestFpInteractive
 
             fillinFeature = lfpFeatClass.CreateFeature()
 
-            ' The full traced path is stored and measured first. LengthDown and LongestFL both
-            ' take that full length. Only after that is the shape replaced by the part clipped to
-            ' the subbasin.
+            ' The full traced path is stored and measured first: LengthDown takes that full
+            ' length. The shape is then replaced by the part clipped to the subbasin, whose length
+            ' LongestFL takes.
             fillinFeature.Shape = eventQuery.Geometry(0)
             fillinFeature.Store()
 
@@ -465,7 +469,7 @@ Public Class LongestFpInteractive
             ' DrainID links the path to the subbasin through its HydroID.
             fillinFeature.Value(drainIDField.index) = subbasinFeature.Value(subbasinHydroIDField.index)
             fillinFeature.Value(lngthDownField.index) = downLen
-            fillinFeature.Value(longestFLField.index) = longestFL.Length
+            fillinFeature.Value(longestFLField.index) = CType(outPath, ICurve).Length
 
             fillinFeature.Store()
             longestFL = fillinFeature.Shape

@@ -17,15 +17,14 @@ Partial Public Class frmHMSElementList
     End Sub
 
     ''' <summary>
-    ''' Fills the combo box with the element names and selects the first one.
+    ''' Fills the combo box with the names of the elements a project point can be changed to (those whose TYPE
+    ''' the Add HMS Elements tool sets) and selects the first one.
     ''' </summary>
     Public Sub init()
         cboElements.Items.Clear()
         cboElements.Items.Add(HMSConfig.C_RESERVOIR)
         cboElements.Items.Add(HMSConfig.C_DIVERSION)
         cboElements.Items.Add(HMSConfig.C_SOURCE)
-        cboElements.Items.Add(HMSConfig.C_SINK)
-        cboElements.Items.Add(HMSConfig.C_JUNCTION)
         cboElements.SelectedIndex = 0
     End Sub
 
