@@ -443,6 +443,11 @@ Namespace ESRI.ArcGIS.Geodatabase
             If Not dt.Columns.Cast(Of DataColumn)().Any(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID) Then
                 Table.AddColumn(dt, New Field() With {.Name = If(Kind = WorkspaceKind.Shapefiles, "FID", "OBJECTID"), .Type = esriFieldType.esriFieldTypeOID})
             End If
+            ' A shapefile (any class made in a folder) holds at least one attribute: given none, it
+            ' gets the host's integer "Id".
+            If (Kind = WorkspaceKind.Shapefiles OrElse Kind = WorkspaceKind.Rasters) AndAlso dt.Columns.Cast(Of DataColumn)().All(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID OrElse Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeGeometry) Then
+                Table.AddColumn(dt, New Field() With {.Name = "Id", .Type = esriFieldType.esriFieldTypeInteger})
+            End If
             ' Shapefile rows are numbered from 0, geodatabase rows from 1.
             If Kind = WorkspaceKind.Shapefiles Then dt.Columns.Cast(Of DataColumn)().First(Function(c) c.AutoIncrement).AutoIncrementSeed = 0
             Return dt
@@ -1028,8 +1033,12 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
+        ''' <summary>The object ID a deleted row had: its object still answers with it.</summary>
+        Private m_deletedOID As Integer = -1
+
         Public ReadOnly Property OID() As Integer Implements IRow.OID
             Get
+                If Data.RowState = DataRowState.Detached AndAlso m_deletedOID >= 0 Then Return m_deletedOID
                 Dim v = Data(Owner.OIDFieldName)
                 Return If(v Is DBNull.Value, -1, CInt(v))
             End Get
@@ -1062,7 +1071,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Sub
 
         Public Sub Delete() Implements IRow.Delete
-            If Data.RowState <> DataRowState.Detached Then Owner.Data.Rows.Remove(Data)
+            If Data.RowState <> DataRowState.Detached Then
+                m_deletedOID = OID
+                Owner.Data.Rows.Remove(Data)
+            End If
             Owner.Owner.Changed()
         End Sub
 
@@ -1116,25 +1128,27 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
-        ''' <summary>Splits a line feature at a point into two features that keep its attributes.</summary>
+        ''' <summary>
+        ''' Splits a line feature at a point into two new features that keep its attributes (each
+        ''' created as a new feature is); the feature itself is deleted.
+        ''' </summary>
         Public Function Split(ByVal geometry As IGeometry) As ISet Implements IFeatureEdit.Split
             Dim curve = CType(MyBase.Shape, ICurve)
             Dim near As New Point(), along As Double, from As Double, right As Boolean
             curve.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, CType(geometry, IPoint), False, near, along, from, right)
-            Dim first As ICurve = Nothing, second As ICurve = Nothing
-            curve.GetSubcurve(0, along, False, first)
-            curve.GetSubcurve(along, curve.Length, False, second)
-            Dim other = CType(Owner.CreateRow(), Feature)
-            For i As Integer = 0 To Owner.Data.Columns.Count - 1
-                If Not Owner.Data.Columns(i).AutoIncrement Then other.Data(i) = Data(i)
-            Next
-            MyBase.Shape = first
-            other.Shape = second
-            Store()
-            other.Store()
             Dim result As New [Set]()
-            result.Add(Me)
-            result.Add(other)
+            For Each range In {({0.0, along}), ({along, curve.Length})}
+                Dim part As ICurve = Nothing
+                curve.GetSubcurve(range(0), range(1), False, part)
+                Dim piece = CType(Owner.CreateRow(), Feature)
+                For i As Integer = 0 To Owner.Data.Columns.Count - 1
+                    If Not Owner.Data.Columns(i).AutoIncrement Then piece.Data(i) = Data(i)
+                Next
+                piece.Shape = part
+                piece.Store()
+                result.Add(piece)
+            Next
+            Delete()
             Return result
         End Function
     End Class

@@ -384,6 +384,12 @@ Namespace ESRI.ArcGIS.Geometry
 
         Public Function Union(ByVal other As IGeometry) As IGeometry Implements ITopologicalOperator.Union
             Dim u = ToNtsGeometry().Union(NtsBridge.ToNts(other))
+            If GeometryType = esriGeometryType.esriGeometryPolyline Then
+                ' Paths that meet end to end become one path, as in the host's simple polylines.
+                Dim merger As New NetTopologySuite.Operation.Linemerge.LineMerger()
+                merger.Add(u)
+                u = NtsBridge.Factory.BuildGeometry(merger.GetMergedLineStrings())
+            End If
             Return Result(u, If(GeometryType = esriGeometryType.esriGeometryPoint, ResultType(u), GeometryType))
         End Function
 
