@@ -27,6 +27,8 @@ Public Class CheckDataTests
         Assert.DoesNotContain("basin ID: 2 - PROBLEM: no matching river segments.", log)
         Assert.Contains("river: oid=" & outlet.OID & " - PROBLEM: connectivity missing.", log)
         Assert.DoesNotContain("connectivity missing.", log.Replace("river: oid=" & outlet.OID & " - PROBLEM: connectivity missing.", ""))
+        ' The shared document is left unsaved again, as the other tests find it.
+        TestHost.App.HostDocument.FilePath = ""
         IO.Directory.Delete(folder, True)
     End Sub
 
