@@ -271,7 +271,7 @@ Public Class BatchTests
         TestHost.AddLayer(main, "ProjectPoint", esriGeometryType.esriGeometryPoint, "PROJECTID")
         TestHost.AddFeature(areas, TestHost.Shape(True, 0, 0, 0, 40, 50, 40, 50, 0, 0, 0), "HYDROID", 7, "NAME", "Creek", "ISREMOVED", 0)
         ESRI.PRIREFEN.HECGeoHMS9.HMSConfig.MainProjectViewName = ApConfig.apProgMgr.GetElementName(main)
-        Using watcher As New DialogWatcher() With {.Answer = CancelAt("frmSelectProject")}
+        Using watcher As New DialogWatcher() With {.Answer = CancelAt("SelectProject")}
             Assert.Equal({"Remove Project", "Browse for projects to remove"}, TestHost.Click(watcher, "HMS Project Setup", "Remove Project"))
         End Using
         Assert.Equal({"Creek"}, Values(areas, "NAME"))
