@@ -139,7 +139,9 @@ Public Class AddHMSElements
             End If
 
         Catch ex As Exception
-            MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
+            If StrComp(ex.Message, 20000, CompareMethod.Text) <> 0 Then
+                MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
+            End If
         End Try
 
 
