@@ -23,4 +23,11 @@ Namespace ESRI.ArcGIS.ADF.CATIDs
         End Sub
     End Class
 
+    Public NotInheritable Class MxDockableWindows
+        Public Shared Sub Register(ByVal regKey As String)
+        End Sub
+        Public Shared Sub Unregister(ByVal regKey As String)
+        End Sub
+    End Class
+
 End Namespace

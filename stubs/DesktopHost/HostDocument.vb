@@ -9,6 +9,7 @@ Public Class HostDocument
 
     Private ReadOnly m_maps As New List(Of IMap)
     Private m_focusMap As IMap
+    Private ReadOnly m_pageLayout As New PageLayout()
 
     ''' <summary>The file the document is saved in, or "" while it has never been saved.</summary>
     Public Property FilePath() As String = ""
@@ -31,6 +32,7 @@ Public Class HostDocument
         End Get
         Set(ByVal value As IMap)
             m_focusMap = value
+            m_pageLayout.OnFocusMapChanged()
             RaiseEvent ActiveViewChanged()
         End Set
     End Property
@@ -52,7 +54,7 @@ Public Class HostDocument
 
     Public ReadOnly Property PageLayout() As IPageLayout Implements IMxDocument.PageLayout
         Get
-            Return Nothing
+            Return m_pageLayout
         End Get
     End Property
 
