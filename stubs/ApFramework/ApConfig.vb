@@ -177,9 +177,10 @@ Namespace ApFramework9
             If selectText <> "" Then cbo.SelectedItem = selectText
         End Sub
 
-        ''' <summary>True when every requested layer has a map layer or table; msg lists the others.</summary>
+        ''' <summary>True when every requested layer has a map layer or table; msg lists the others. False while no layers were requested yet.</summary>
         Public Shared Function allLayersOk(ByVal layers As ApLayers, ByRef msg As String) As Boolean
             msg = ""
+            If layers Is Nothing Then Return False
             For Each l As ApLayer In layers
                 If l.pLayer Is Nothing AndAlso l.pTable Is Nothing AndAlso Not l.AllowNull Then msg &= l.TagName & " "
             Next

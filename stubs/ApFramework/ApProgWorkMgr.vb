@@ -170,7 +170,7 @@ Namespace ApFramework9
         Implements IExtension
 
         Private m_app As IApplication
-        Public ReadOnly pUtils As New ApUtilsGen()
+        Public ReadOnly Property pUtils As New ApUtilsGen()
         Public ReadOnly pXMLMgr As New ApXmlMgr()
         ''' <summary>Debug flags: 1 logs timings, 2 draws intermediate graphics.</summary>
         Public Property iProgDebug() As Integer

@@ -443,6 +443,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             If Not dt.Columns.Cast(Of DataColumn)().Any(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID) Then
                 Table.AddColumn(dt, New Field() With {.Name = If(Kind = WorkspaceKind.Shapefiles, "FID", "OBJECTID"), .Type = esriFieldType.esriFieldTypeOID})
             End If
+            ' A shapefile (a class made in a folder) keeps at least one attribute: the host adds an integer Id when none is given.
+            If (Kind = WorkspaceKind.Shapefiles OrElse Kind = WorkspaceKind.Rasters) AndAlso dt.Columns.Cast(Of DataColumn)().All(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID OrElse Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeGeometry) Then
+                Table.AddColumn(dt, New Field() With {.Name = "Id", .Type = esriFieldType.esriFieldTypeInteger})
+            End If
             ' Shapefile rows are numbered from 0, geodatabase rows from 1.
             If Kind = WorkspaceKind.Shapefiles Then dt.Columns.Cast(Of DataColumn)().First(Function(c) c.AutoIncrement).AutoIncrementSeed = 0
             Return dt
@@ -1116,7 +1120,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
-        ''' <summary>Splits a line feature at a point into two features that keep its attributes.</summary>
+        ''' <summary>
+        ''' Splits a line feature at a point: two new features that copy its attributes replace it (as
+        ''' new features they get new IDs from an edit session's extensions), and it is deleted.
+        ''' </summary>
         Public Function Split(ByVal geometry As IGeometry) As ISet Implements IFeatureEdit.Split
             Dim curve = CType(MyBase.Shape, ICurve)
             Dim near As New Point(), along As Double, from As Double, right As Boolean
@@ -1124,17 +1131,17 @@ Namespace ESRI.ArcGIS.Geodatabase
             Dim first As ICurve = Nothing, second As ICurve = Nothing
             curve.GetSubcurve(0, along, False, first)
             curve.GetSubcurve(along, curve.Length, False, second)
-            Dim other = CType(Owner.CreateRow(), Feature)
-            For i As Integer = 0 To Owner.Data.Columns.Count - 1
-                If Not Owner.Data.Columns(i).AutoIncrement Then other.Data(i) = Data(i)
-            Next
-            MyBase.Shape = first
-            other.Shape = second
-            Store()
-            other.Store()
             Dim result As New [Set]()
-            result.Add(Me)
-            result.Add(other)
+            For Each piece In {first, second}
+                Dim part = CType(Owner.CreateRow(), Feature)
+                For i As Integer = 0 To Owner.Data.Columns.Count - 1
+                    If Not Owner.Data.Columns(i).AutoIncrement Then part.Data(i) = Data(i)
+                Next
+                part.Shape = piece
+                part.Store()
+                result.Add(part)
+            Next
+            Delete()
             Return result
         End Function
     End Class
