@@ -124,6 +124,7 @@ Public Class frmProfileWin
         Dim nCount As Long = DateTime.Now.Ticks
 
         pApProgMgr = pApProgMgrIn
+        nSearch = nSearchIn
 
         pApp = pApProgMgr.pApp
         pMap = pApProgMgr.pMap
