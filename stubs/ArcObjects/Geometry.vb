@@ -1013,7 +1013,10 @@ Namespace ESRI.ArcGIS.Geometry
                 End If
                 walked += d
             Next
-            If pts.Count > 0 Then result.Parts.Add(pts)
+            ' A range that starts or ends on a vertex meets it twice; the repeat is dropped.
+            Dim kept = pts.Where(Function(p, i) i = 0 OrElse Dist(pts(i - 1), p) > 0).ToList()
+            If kept.Count = 1 AndAlso pts.Count > 1 Then kept.Add(pts(pts.Count - 1))
+            If kept.Count > 0 Then result.Parts.Add(kept)
             outSubcurve = result
         End Sub
 
