@@ -54,6 +54,8 @@ Public Class GridToolsTests
     ''' <summary>Cell (3, 5) holds two pieces, 10 over three quarters and 20 over one; cell (4, 6) one piece; the others none.</summary>
     <Fact>
     Public Sub GenerateASCIIGridWritesTheAreaWeightedValueOfEachCell()
+        ' The document that other tests saved is set aside, so that the raster location is the unsaved default.
+        TestHost.App.HostDocument.FilePath = ""
         Dim map = TestHost.NewMap()
         Dim cells = TestHost.AddLayer(map, "GridCellIntersect", esriGeometryType.esriGeometryPolygon, "CELL_X", "CELL_Y", "CELL_Area", "FLOWLENGTH")
         TestHost.AddFeature(cells, TestHost.Shape(True, 0, 0, 0, 2000, 1500, 2000, 1500, 0, 0, 0), "CELL_X", 3, "CELL_Y", 5, "FLOWLENGTH", 10)
