@@ -1,45 +1,49 @@
-' Stand-in for the host's hit test of lines (ESRI.ArcGIS.Geometry.IHitTest): the vertex, or the
-' point on the line, nearest to a query point within a search radius.
+' Stand-in for the host's hit test of lines, polygons and multipoints (IHitTest): the vertex, or the
+' point on a line or boundary, nearest a query point within a search radius.
+
 Namespace ESRI.ArcGIS.Geometry
 
-    Partial Public Class CurveGeometry
+    Partial Public MustInherit Class PartsGeometry
         Implements IHitTest
 
         ''' <summary>
-        ''' For a vertex: the nearest vertex within the radius, with its part and its index in the part
-        ''' as the segment index. For the boundary: the nearest point on the curve within the radius.
-        ''' The side tells whether the query point lies right of the curve. False when nothing is that near.
+        ''' Finds the nearest vertex (esriGeometryPartVertex) or point on the curve (any other part)
+        ''' within the radius; it gives that point, its distance, the part and the vertex or segment
+        ''' index, and whether the query point lies right of the curve.
         ''' </summary>
         Public Function HitTest(ByVal QueryPoint As IPoint, ByVal searchRadius As Double, ByVal geometryPart As esriGeometryHitPartType, ByVal hitPoint As IPoint, ByRef hitDistance As Double, ByRef hitPartIndex As Integer, ByRef hitSegmentIndex As Integer, ByRef bRightSide As Boolean) As Boolean Implements IHitTest.HitTest
-            Dim along, away As Double
-            Dim nearest As New Point()
-            QueryPointAndDistance(esriSegmentExtension.esriNoExtension, QueryPoint, False, nearest, along, away, bRightSide)
-            Select Case geometryPart
-                Case esriGeometryHitPartType.esriGeometryPartVertex
-                    Dim best As Double = Double.MaxValue
-                    For partIndex As Integer = 0 To Parts.Count - 1
-                        For i As Integer = 0 To Parts(partIndex).Count - 1
-                            Dim v = Parts(partIndex)(i)
-                            Dim d = Math.Sqrt((v.X - QueryPoint.X) ^ 2 + (v.Y - QueryPoint.Y) ^ 2)
-                            If d <= searchRadius AndAlso d < best Then
-                                best = d
-                                hitPoint.PutCoords(v.X, v.Y)
-                                hitPoint.Z = v.Z
-                                hitPartIndex = partIndex
-                                hitSegmentIndex = i
-                            End If
-                        Next
-                    Next
-                    If best = Double.MaxValue Then Return False
-                    hitDistance = best
-                    Return True
-                Case esriGeometryHitPartType.esriGeometryPartBoundary
-                    If IsEmpty OrElse away > searchRadius Then Return False
-                    hitPoint.PutCoords(nearest.X, nearest.Y)
-                    hitDistance = away
-                    Return True
-            End Select
-            Return False
+            Dim best As Double = Double.MaxValue
+            Dim nearest As Point = Nothing
+            For p As Integer = 0 To Parts.Count - 1
+                Dim part = Parts(p)
+                For i As Integer = 0 To part.Count - 1
+                    Dim candidate As Point = part(i)
+                    If geometryPart <> esriGeometryHitPartType.esriGeometryPartVertex AndAlso TypeOf Me Is CurveGeometry Then
+                        If i = part.Count - 1 Then Exit For
+                        Dim a = part(i), b = part(i + 1)
+                        Dim d2 = (b.X - a.X) ^ 2 + (b.Y - a.Y) ^ 2
+                        Dim t As Double = If(d2 > 0, Math.Max(0, Math.Min(1, ((QueryPoint.X - a.X) * (b.X - a.X) + (QueryPoint.Y - a.Y) * (b.Y - a.Y)) / d2)), 0)
+                        candidate = New Point(a.X + t * (b.X - a.X), a.Y + t * (b.Y - a.Y), a.Z + t * (b.Z - a.Z))
+                    End If
+                    Dim away = Math.Sqrt((candidate.X - QueryPoint.X) ^ 2 + (candidate.Y - QueryPoint.Y) ^ 2)
+                    If away <= searchRadius AndAlso away < best Then
+                        best = away
+                        nearest = candidate
+                        hitPartIndex = p
+                        hitSegmentIndex = i
+                        If part.Count > 1 Then
+                            Dim a = part(Math.Min(i, part.Count - 2)), b = part(Math.Min(i, part.Count - 2) + 1)
+                            bRightSide = ((b.X - a.X) * (QueryPoint.Y - a.Y) - (b.Y - a.Y) * (QueryPoint.X - a.X)) < 0
+                        End If
+                    End If
+                Next
+            Next
+            If nearest Is Nothing Then Return False
+            hitDistance = best
+            hitPoint.PutCoords(nearest.X, nearest.Y)
+            hitPoint.Z = nearest.Z
+            hitPoint.SpatialReference = SpatialReference
+            Return True
         End Function
 
     End Class
