@@ -18,6 +18,7 @@ Public Class HostApplication
     ''' <summary>Starts the extensions the plug-in registers; the editor's own extensions are started by the editor.</summary>
     Public Sub New()
         ComRuntime.Allow()
+        FormsRuntime.Allow()
         HostDocument.CommandBars = New HostCommandBars(Me)
         AppRef.Current = Me
         m_extensions.Add(New ArcToolboxExtension())

@@ -47,7 +47,7 @@ Public Class frmMuskingumParam
 
             'Add current value to address situation where user got grid code not in domain
             cboKinematicShape.Items.Add("[Current Shape]")
-            cboKinematicShape.SelectedIndex = cboKinematicShape.Items.Count() - 1
+            cboKinematicShape.SelectedIndex = cboKinematicShape.Items.IndexOf("[Current Shape]")
         End If
 
         If Not m_muskingumShapeDomain Is Nothing Then
@@ -56,7 +56,7 @@ Public Class frmMuskingumParam
 
             'Add current value to address situation where user got grid code not in domain
             cboMuskingumShape.Items.Add("[Current Shape]")
-            cboMuskingumShape.SelectedIndex = cboMuskingumShape.Items.Count() - 1
+            cboMuskingumShape.SelectedIndex = cboMuskingumShape.Items.IndexOf("[Current Shape]")
         End If
 
         ' Reset on every load so m_bok is True only after OK in this showing.

@@ -1,0 +1,65 @@
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+
+''' <summary>The hydrologic parameter jobs on the scene of <see cref="BasinCharacteristicsTests"/>.</summary>
+Public Class HydroParamsTests
+
+    ''' <summary>Sets a form's controls by name and presses its button; a dialog without them (the layer assignment) is accepted as it comes.</summary>
+    Friend Shared Function Press(ByVal button As String, ByVal ParamArray nameValues As String()) As Action(Of Form)
+        Return Sub(dialog)
+                   If dialog.Controls.Find(button, True).Length = 0 Then
+                       dialog.DialogResult = DialogResult.OK
+                       Return
+                   End If
+                   For i As Integer = 0 To nameValues.Length - 1 Step 2
+                       Dim control = dialog.Controls.Find(nameValues(i), True)(0)
+                       If TypeOf control Is ComboBox Then CType(control, ComboBox).SelectedItem = nameValues(i + 1) Else control.Text = nameValues(i + 1)
+                   Next
+                   CType(dialog.Controls.Find(button, True)(0), Button).PerformClick()
+               End Sub
+    End Function
+
+    <Fact>
+    Public Sub SubbasinParametersFromRasterStoreTheMeanOfEachSubbasin()
+        Dim scene As New BasinCharacteristicsTests.Scene()
+        Dim cn(5, 5) As Double
+        For r As Integer = 0 To 5
+            For c As Integer = 0 To 5
+                cn(r, c) = If(r < 3, 60 + c, 80)
+            Next
+        Next
+        TestHost.AddGrid(scene.Map, "CNGrid", 10, cn)
+        scene.Run("Hydrologic Parameters", "Subbasin Parameters from Raster", "in_subbasin_features", "Subbasin", "in_param_raster_1", "CNGrid")
+        Assert.Equal(62.5, CDbl(BasinCharacteristicsTests.Value(scene.Subbasins, "HYDROID", 1, "BASINCN")), 6)
+        Assert.Equal(80.0, CDbl(BasinCharacteristicsTests.Value(scene.Subbasins, "HYDROID", 2, "BASINCN")), 6)
+    End Sub
+
+    ''' <summary>Only the selected reach takes the dialog's values; the Kinematic shape left at its current value stays.</summary>
+    <Fact>
+    Public Sub MuskingumCungeWritesTheDialogsValuesToTheSelectedReach()
+        Dim scene As New BasinCharacteristicsTests.Scene()
+        Dim rivers = scene.Rivers.FeatureClass
+        For Each name In {"CHNWIDTH", "CHNSDSLP", "CHNMANN"}
+            rivers.AddField(New Field() With {.Name = name, .Type = esriFieldType.esriFieldTypeDouble})
+        Next
+        Dim shapes As New CodedValueDomain() With {.Name = "ChannelShape"}
+        shapes.AddCode("CIRC", "Circle")
+        shapes.AddCode("TRAP", "Trapezoid")
+        CType(CType(rivers, IDataset).Workspace, IWorkspaceDomains).AddDomain(shapes)
+        For Each name In {"CHNSHAPEMUSK", "CHNSHAPEKINE"}
+            rivers.AddField(New Field() With {.Name = name, .Type = esriFieldType.esriFieldTypeString, .Domain = shapes})
+        Next
+        Dim upper = rivers.Search(New QueryFilter() With {.WhereClause = "HYDROID = 11"}, False).NextFeature()
+        upper.Value(rivers.FindField("CHNSHAPEKINE")) = "CIRC"
+        upper.Store()
+        CType(scene.Rivers, IFeatureSelection).Add(upper)
+        Using watcher As New DialogWatcher() With {.Answer = Press("btnOK", "txtwidth", "12.5", "txtSlope", "2", "txtN", "0.035", "cboMuskingumShape", "Trapezoid")}
+            Assert.Equal("Muskingum-Cunge and Kinematic Wave parameter assignment is completed!", TestHost.Click(watcher, "Hydrologic Parameters", "Muskingum-Cunge and Kinematic Wave Parameters").Last())
+        End Using
+        Assert.Equal({12.5, 2.0, 0.035}, {"CHNWIDTH", "CHNSDSLP", "CHNMANN"}.Select(Function(f) CDbl(BasinCharacteristicsTests.Value(scene.Rivers, "HYDROID", 11, f))))
+        Assert.Equal({"TRAP", "CIRC"}, {"CHNSHAPEMUSK", "CHNSHAPEKINE"}.Select(Function(f) BasinCharacteristicsTests.Value(scene.Rivers, "HYDROID", 11, f)))
+        Assert.True(IsDBNull(BasinCharacteristicsTests.Value(scene.Rivers, "HYDROID", 12, "CHNWIDTH")))
+    End Sub
+
+End Class
