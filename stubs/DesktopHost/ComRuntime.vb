@@ -18,6 +18,8 @@ Public NotInheritable Class ComRuntime
         Dim harmony As New HarmonyLib.Harmony("DesktopHost.ComRuntime")
         harmony.Patch(GetType(Marshal).GetMethod("ReleaseComObject"), New HarmonyLib.HarmonyMethod(GetType(ComRuntime).GetMethod("Release")))
         harmony.Patch(GetType(Type).GetMethod("GetTypeFromProgID", {GetType(String)}), New HarmonyLib.HarmonyMethod(GetType(ComRuntime).GetMethod("FromProgId")))
+        ' The programs registered beside the host: the spreadsheet program's stand-in.
+        Assembly.Load("Excel")
     End Sub
 
     ''' <summary>Runs before the runtime's release: an object that is not a COM object is left to the garbage collector.</summary>
