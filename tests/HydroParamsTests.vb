@@ -62,4 +62,50 @@ Public Class HydroParamsTests
         Assert.True(IsDBNull(BasinCharacteristicsTests.Value(scene.Rivers, "HYDROID", 12, "CHNWIDTH")))
     End Sub
 
+    ''' <summary>A subbasin of 100 m by 100 m gets its area in square kilometres; the project's header records SI.</summary>
+    <Fact>
+    Public Sub MapToHMSUnitsConvertsTheAreaAndRecordsTheUnit()
+        Dim map = TestHost.NewMap()
+        ' Saved in the map's folder, the document has its data in a geodatabase there.
+        Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), map.Name)).FullName
+        TestHost.App.HostDocument.Save(IO.Path.Combine(folder, "Basin.mxd"))
+        Dim gdb = IO.Path.Combine(folder, "Layers", "Layers.gdb")
+        Dim ws = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(gdb, 0), IFeatureWorkspace)
+        TestHost.AddGrid(map, "RawDEM", 10, New Double(1, 1) {{1, 1}, {1, 1}})
+        Dim subbasins = TestHost.AddLayerIn(ws, map, "Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID")
+        subbasins.FeatureClass.AddField(New Field() With {.Name = "Area_HMS", .Type = esriFieldType.esriFieldTypeDouble})
+        TestHost.AddFeature(subbasins, TestHost.Shape(True, 0, 0, 0, 100, 100, 100, 100, 0, 0, 0), "HYDROID", 1)
+        Dim units As New CodedValueDomain() With {.Name = "HMSUnits"}
+        units.AddCode("E", "English")
+        units.AddCode("S", "SI")
+        CType(ws, IWorkspaceDomains).AddDomain(units)
+        Dim fields As New Fields()
+        fields.AddField(New Field() With {.Name = "PROJUNIT", .Type = esriFieldType.esriFieldTypeString, .Domain = units})
+        Dim header = ws.CreateTable("BasinHeader999", fields, Nothing, Nothing, "")
+        header.CreateRow().Store()
+        Using watcher As New DialogWatcher() With {.Answer = Press("btnOK", "cboUnits", "SI")}
+            Assert.Equal({"Map to HMS Units", "HMS Units", "MapToHMS unit conversion is completed!"}, TestHost.Click(watcher, "HMS", "Map to HMS Units"))
+        End Using
+        TestHost.App.HostDocument.FilePath = ""
+        Assert.Equal(0.01, CDbl(BasinCharacteristicsTests.Value(subbasins, "HYDROID", 1, "Area_HMS")), 9)
+        Assert.Equal("S", header.Search(Nothing, False).NextRow().Value(header.FindField("PROJUNIT")))
+    End Sub
+
+    ''' <summary>The HMS layers take the renderers of the HMS layer files, then of the regular ones.</summary>
+    <Fact>
+    Public Sub HMSLegendAndRegularLegendApplyTheLayerFiles()
+        Dim map = TestHost.NewMap()
+        Dim nodes = TestHost.AddLayer(map, "HMSNode", esriGeometryType.esriGeometryPoint, "HYDROID")
+        Dim links = TestHost.AddLayer(map, "HMSLink", esriGeometryType.esriGeometryPolyline, "HYDROID")
+        Dim labels = Function() {nodes, links}.Select(Function(l) CType(l.Renderer, SimpleRenderer).Label)
+        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) dialog.DialogResult = DialogResult.OK}
+            TestHost.Click(watcher, "HMS", "Toggle Legend", "HMS Legend")
+            Assert.Equal({"HMS element", "HMS connection"}, labels())
+            TestHost.Click(watcher, "HMS", "Toggle Legend", "Regular Legend")
+            Assert.Equal({"Node", "Link"}, labels())
+            Assert.Equal({"HMS Legend", "Regular Legend"}, watcher.Seen)
+        End Using
+        Assert.Equal(4.0, CType(CType(nodes.Renderer, SimpleRenderer).Symbol, ESRI.ArcGIS.Display.SimpleMarkerSymbol).Size)
+    End Sub
+
 End Class

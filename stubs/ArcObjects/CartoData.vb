@@ -756,6 +756,14 @@ Namespace ESRI.ArcGIS.Carto
         Inherits UniqueValueRenderer
     End Class
 
+    ''' <summary>Draws every feature with one symbol, shown in the legend under its label.</summary>
+    Public Class SimpleRenderer
+        Implements IFeatureRenderer
+
+        Public Property Symbol() As ISymbol
+        Public Property Label() As String
+    End Class
+
     ''' <summary>Turns window pixels into map coordinates for the area the window shows.</summary>
     Public Class DisplayTransformation
         Implements IDisplayTransformation
