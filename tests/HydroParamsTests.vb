@@ -108,4 +108,68 @@ Public Class HydroParamsTests
         Assert.Equal(4.0, CType(CType(nodes.Renderer, SimpleRenderer).Symbol, ESRI.ArcGIS.Display.SimpleMarkerSymbol).Size)
     End Sub
 
+    ''' <summary>A grid row turns the CN of two soil polygons into a grid of 10 m cells.</summary>
+    <Fact>
+    Public Sub FeaturesToRastersMakesAGridPerRow()
+        Dim map = TestHost.NewMap()
+        Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), map.Name)).FullName
+        Dim soils = TestHost.AddLayer(map, "Soils", esriGeometryType.esriGeometryPolygon, "CN")
+        TestHost.AddFeature(soils, TestHost.Shape(True, 0, 0, 0, 20, 30, 20, 30, 0, 0, 0), "CN", 60)
+        TestHost.AddFeature(soils, TestHost.Shape(True, 30, 0, 30, 20, 60, 20, 60, 0, 30, 0), "CN", 80)
+        TestHost.App.HostDocument.Save(IO.Path.Combine(folder, "Basin.mxd"))
+        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog)
+                                                                  CType(dialog.Controls.Find("dgrdFeatures", True)(0), DataGridView).Rows.Add("CNGrid", "Soils", "CN", "CNGrid")
+                                                                  Press("btnOK", "txtCellsize", "10")(dialog)
+                                                              End Sub}
+            Assert.Equal({"Features to Raster", "Feature to raster conversion successfully completed!"}, TestHost.Click(watcher, "Utility", "Features to Rasters"))
+        End Using
+        TestHost.App.HostDocument.FilePath = ""
+        Dim grid = IO.File.ReadAllLines(IO.Path.Combine(folder, "Layers", "CNGrid.asc"))
+        Assert.Equal({"60 60 60 80 80 80", "60 60 60 80 80 80"}, grid.Skip(6).Select(Function(l) l.Trim()))
+    End Sub
+
+    ''' <summary>The project view's Data Management lists the project view's layers (no Catchment) and keeps the choice for the map.</summary>
+    <Fact>
+    Public Sub LayerSetupKeepsTheProjectViewsLayersForTheMap()
+        Dim map = TestHost.NewMap()
+        TestHost.AddLayer(map, "Basins", esriGeometryType.esriGeometryPolygon)
+        Dim shown As New List(Of String)
+        For Each layerName In {"Basins", ""}
+            Using watcher As New DialogWatcher() With {.Answer = Sub(dialog)
+                                                                      Dim subbasin = dialog.Controls.Find("Subbasin", True)(0)
+                                                                      shown.AddRange({subbasin.Text, dialog.Controls.Find("Catchment", True).Length.ToString()})
+                                                                      If layerName <> "" Then subbasin.Text = layerName
+                                                                      dialog.DialogResult = DialogResult.OK
+                                                                  End Sub}, host As New DesktopHost.MainForm(TestHost.App)
+                Dim setup = host.MenuBar.Items.OfType(Of ToolStripMenuItem)().First(Function(m) m.Text = "HMS Project Setup")
+                setup.DropDownItems.OfType(Of ToolStripMenuItem)().Last(Function(i) i.Text = "Data Management").PerformClick()
+                Assert.Equal({"Data Management"}, watcher.Seen)
+            End Using
+        Next
+        Assert.Equal({"Null", "0", "Basins", "0"}, shown)
+    End Sub
+
+    <Fact>
+    Public Sub MuskingumCungeCancelledWritesNothing()
+        Dim scene As New BasinCharacteristicsTests.Scene()
+        scene.Rivers.FeatureClass.AddField(New Field() With {.Name = "CHNWIDTH", .Type = esriFieldType.esriFieldTypeDouble})
+        Using watcher As New DialogWatcher() With {.Answer = Press("btnCancel", "txtwidth", "12.5")}
+            Assert.Equal(2, TestHost.Click(watcher, "Hydrologic Parameters", "Muskingum-Cunge and Kinematic Wave Parameters").Count)
+        End Using
+        Assert.True(IsDBNull(BasinCharacteristicsTests.Value(scene.Rivers, "HYDROID", 11, "CHNWIDTH")))
+    End Sub
+
+    <Fact>
+    Public Sub MapToHMSUnitsWithoutBasinHeaderSaysSo()
+        Dim map = TestHost.NewMap()
+        Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), map.Name)).FullName
+        TestHost.App.HostDocument.Save(IO.Path.Combine(folder, "Basin.mxd"))
+        TestHost.AddGrid(map, "RawDEM", 10, New Double(1, 1) {{1, 1}, {1, 1}})
+        TestHost.AddLayer(map, "Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID").FeatureClass.AddField(New Field() With {.Name = "Area_HMS", .Type = esriFieldType.esriFieldTypeDouble})
+        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) dialog.DialogResult = DialogResult.OK}
+            Assert.Equal({"Map to HMS Units", "BasinHeader table could not be found!"}, TestHost.Click(watcher, "HMS", "Map to HMS Units"))
+        End Using
+        TestHost.App.HostDocument.FilePath = ""
+    End Sub
+
 End Class

@@ -73,4 +73,14 @@ Public Class TR55Tests
         Assert.Equal({"Subbasin", "1", "1", "100.00", "0.10", "228.08", "0.10", "295.28", "0.10"}, {1, 4, 6, 7, 8, 9, 10, 11, 12}.Select(Function(r) column2(r)))
     End Sub
 
+    ''' <summary>Without a river, BB goes to the end of the flow path and the user is told.</summary>
+    <Fact>
+    Public Sub FlowPathSegmentsWithoutRiverPutBBAtThePathsEnd()
+        Layer("River").FeatureClass.GetFeature(1).Delete()
+        Dim seen = Click("TR55 Flow Path Segments")
+        Assert.Contains("A river is not found for the subbasin with DRAINID = 1.", seen(1))
+        Dim bb = CType(Layer("FlowBreakPoints999").FeatureClass.Search(New QueryFilter() With {.WhereClause = "NAME = 'BB'"}, False).NextFeature().Shape, IPoint)
+        Assert.Equal({195.0, 15.0}, {bb.X, bb.Y})
+    End Sub
+
 End Class

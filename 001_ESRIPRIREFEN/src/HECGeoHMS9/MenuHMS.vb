@@ -278,6 +278,9 @@ Public Class MenuHMSProjectSetup
             Case 0
                 itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.DataMgtTerrainPreprocessing"
                 itemDef.Group = True
+            Case 1
+                itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.LayerSetup"
+                itemDef.Group = False
             Case 2
                 itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.StartNewProject"
                 itemDef.Group = True
