@@ -86,7 +86,6 @@ Public Class HydroParamsTests
         Using watcher As New DialogWatcher() With {.Answer = Press("btnOK", "cboUnits", "SI")}
             Assert.Equal({"Map to HMS Units", "HMS Units", "MapToHMS unit conversion is completed!"}, TestHost.Click(watcher, "HMS", "Map to HMS Units"))
         End Using
-        TestHost.App.HostDocument.FilePath = ""
         Assert.Equal(0.01, CDbl(BasinCharacteristicsTests.Value(subbasins, "HYDROID", 1, "Area_HMS")), 9)
         Assert.Equal("S", header.Search(Nothing, False).NextRow().Value(header.FindField("PROJUNIT")))
     End Sub
@@ -108,7 +107,7 @@ Public Class HydroParamsTests
         Assert.Equal(4.0, CType(CType(nodes.Renderer, SimpleRenderer).Symbol, ESRI.ArcGIS.Display.SimpleMarkerSymbol).Size)
     End Sub
 
-    ''' <summary>A grid row turns the CN of two soil polygons into a grid of 10 m cells.</summary>
+    ''' <summary>A grid row turns the CN of two soil polygons into a grid on the reference raster's 10 m cells.</summary>
     <Fact>
     Public Sub FeaturesToRastersMakesAGridPerRow()
         Dim map = TestHost.NewMap()
@@ -116,14 +115,14 @@ Public Class HydroParamsTests
         Dim soils = TestHost.AddLayer(map, "Soils", esriGeometryType.esriGeometryPolygon, "CN")
         TestHost.AddFeature(soils, TestHost.Shape(True, 0, 0, 0, 20, 30, 20, 30, 0, 0, 0), "CN", 60)
         TestHost.AddFeature(soils, TestHost.Shape(True, 30, 0, 30, 20, 60, 20, 60, 0, 30, 0), "CN", 80)
+        TestHost.AddGrid(map, "RawDEM", 10, New Double(1, 5) {})
         TestHost.App.HostDocument.Save(IO.Path.Combine(folder, "Basin.mxd"))
         Using watcher As New DialogWatcher() With {.Answer = Sub(dialog)
                                                                   CType(dialog.Controls.Find("dgrdFeatures", True)(0), DataGridView).Rows.Add("CNGrid", "Soils", "CN", "CNGrid")
-                                                                  Press("btnOK", "txtCellsize", "10")(dialog)
+                                                                  Press("btnOK", "txtRefRaster", IO.Path.Combine(folder, "RawDEM.asc"))(dialog)
                                                               End Sub}
             Assert.Equal({"Features to Raster", "Feature to raster conversion successfully completed!"}, TestHost.Click(watcher, "Utility", "Features to Rasters"))
         End Using
-        TestHost.App.HostDocument.FilePath = ""
         Dim grid = IO.File.ReadAllLines(IO.Path.Combine(folder, "Layers", "CNGrid.asc"))
         Assert.Equal({"60 60 60 80 80 80", "60 60 60 80 80 80"}, grid.Skip(6).Select(Function(l) l.Trim()))
     End Sub
@@ -169,7 +168,6 @@ Public Class HydroParamsTests
         Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) dialog.DialogResult = DialogResult.OK}
             Assert.Equal({"Map to HMS Units", "BasinHeader table could not be found!"}, TestHost.Click(watcher, "HMS", "Map to HMS Units"))
         End Using
-        TestHost.App.HostDocument.FilePath = ""
     End Sub
 
 End Class

@@ -8,7 +8,6 @@ Imports System.Xml.Linq
 ''' longest flow path along its middle from x = 5 to x = 195 and a river from x = 105 on.
 ''' </summary>
 Public Class TR55Tests
-    Implements IDisposable
 
     Private ReadOnly m_map As Map = TestHost.NewMap()
     Private ReadOnly m_paths As FeatureLayer = TestHost.AddLayer(m_map, "LongestFlowpath", esriGeometryType.esriGeometryPolyline, "DRAINID")
@@ -26,10 +25,6 @@ Public Class TR55Tests
         TestHost.AddFeature(m_paths, TestHost.Shape(False, 5, 15, 195, 15), "DRAINID", 1)
         ' Saved in the map's folder, the document keeps the new layers and workbooks there.
         TestHost.App.HostDocument.Save(IO.Path.Combine(IO.Path.GetTempPath(), m_map.Name, "TR55.mxd"))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        TestHost.App.HostDocument.FilePath = ""
     End Sub
 
     Private Shared Function Click(ByVal caption As String) As List(Of String)

@@ -26,6 +26,8 @@ Friend NotInheritable Class TestHost
         Dim map As New Map() With {.Name = "Test" & Guid.NewGuid().ToString("N"), .SpatialReference = CoordinateSystemReference.FromWkt(UtmZone15)}
         App.HostDocument.Add(map)
         App.HostDocument.FocusMap = map
+        ' The document is not saved for the new map until a test saves it.
+        App.HostDocument.FilePath = ""
         Return map
     End Function
 

@@ -93,8 +93,9 @@ Namespace ESRI.ArcGIS.Carto
                     ' Only the layer's object ID stays one; shapes are kept as their text.
                     If p > 0 AndAlso f.Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeOID Then f = New ESRI.ArcGIS.Geodatabase.Field() With {.Name = f.Name, .Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger}
                     If f.Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeGeometry Then f = New ESRI.ArcGIS.Geodatabase.Field() With {.Name = f.Name, .Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString}
-                    ' Fields of a table kept in a folder (a dBASE table) are qualified with a colon, others with a point.
-                    Dim separator = If(parts(p).Owner.Kind = ESRI.ArcGIS.Geodatabase.WorkspaceKind.Shapefiles, ":", ".")
+                    ' Fields of a table kept in a folder (a dBASE table) are qualified with a colon, others with a point;
+                    ' a folder opened for its grids first holds its tables too.
+                    Dim separator = If(parts(p).Owner.Kind = ESRI.ArcGIS.Geodatabase.WorkspaceKind.Shapefiles OrElse parts(p).Owner.Kind = ESRI.ArcGIS.Geodatabase.WorkspaceKind.Rasters, ":", ".")
                     CType(f, ESRI.ArcGIS.Geodatabase.IFieldEdit).Name = CType(parts(p), ESRI.ArcGIS.Geodatabase.IDataset).BrowseName & separator & c.ColumnName
                     ESRI.ArcGIS.Geodatabase.Table.AddColumn(result, f)
                 Next
