@@ -107,9 +107,8 @@ Public Class HydroParamsTests
         Assert.Equal(4.0, CType(CType(nodes.Renderer, SimpleRenderer).Symbol, ESRI.ArcGIS.Display.SimpleMarkerSymbol).Size)
     End Sub
 
-    ''' <summary>A grid row turns the CN of two soil polygons into a grid on the reference raster's 10 m cells.</summary>
-    <Fact>
-    Public Sub FeaturesToRastersMakesAGridPerRow()
+    ''' <summary>A map with two soil polygons (CN 60 and 80) and a 10 m reference raster, saved in its own folder, which it returns.</summary>
+    Private Shared Function SoilsMap() As String
         Dim map = TestHost.NewMap()
         Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), map.Name)).FullName
         Dim soils = TestHost.AddLayer(map, "Soils", esriGeometryType.esriGeometryPolygon, "CN")
@@ -117,14 +116,42 @@ Public Class HydroParamsTests
         TestHost.AddFeature(soils, TestHost.Shape(True, 30, 0, 30, 20, 60, 20, 60, 0, 30, 0), "CN", 80)
         TestHost.AddGrid(map, "RawDEM", 10, New Double(1, 5) {})
         TestHost.App.HostDocument.Save(IO.Path.Combine(folder, "Basin.mxd"))
+        Return folder
+    End Function
+
+    ''' <summary>Fills one grid row (a field of Soils into CNGrid) and presses a button of the form.</summary>
+    Private Shared Function FeaturesToRasters(ByVal folder As String, ByVal field As String, ByVal button As String) As List(Of String)
         Using watcher As New DialogWatcher() With {.Answer = Sub(dialog)
-                                                                  CType(dialog.Controls.Find("dgrdFeatures", True)(0), DataGridView).Rows.Add("CNGrid", "Soils", "CN", "CNGrid")
-                                                                  Press("btnOK", "txtRefRaster", IO.Path.Combine(folder, "RawDEM.asc"))(dialog)
+                                                                  CType(dialog.Controls.Find("dgrdFeatures", True)(0), DataGridView).Rows.Add("CNGrid", "Soils", field, "CNGrid")
+                                                                  Press(button, "txtRefRaster", IO.Path.Combine(folder, "RawDEM.asc"))(dialog)
                                                               End Sub}
-            Assert.Equal({"Features to Raster", "Feature to raster conversion successfully completed!"}, TestHost.Click(watcher, "Utility", "Features to Rasters"))
+            Return TestHost.Click(watcher, "Utility", "Features to Rasters")
         End Using
+    End Function
+
+    ''' <summary>A grid row turns the CN of two soil polygons into a grid on the reference raster's 10 m cells.</summary>
+    <Fact>
+    Public Sub FeaturesToRastersMakesAGridPerRow()
+        Dim folder = SoilsMap()
+        Assert.Equal({"Features to Raster", "Feature to raster conversion successfully completed!"}, FeaturesToRasters(folder, "CN", "btnOK"))
         Dim grid = IO.File.ReadAllLines(IO.Path.Combine(folder, "Layers", "CNGrid.asc"))
         Assert.Equal({"60 60 60 80 80 80", "60 60 60 80 80 80"}, grid.Skip(6).Select(Function(l) l.Trim()))
+    End Sub
+
+    <Fact>
+    Public Sub FeaturesToRastersCancelledMakesNoGrid()
+        Dim folder = SoilsMap()
+        Assert.Equal({"Features to Raster"}, FeaturesToRasters(folder, "CN", "btnCancel"))
+        Assert.False(IO.File.Exists(IO.Path.Combine(folder, "Layers", "CNGrid.asc")))
+    End Sub
+
+    ''' <summary>A value field the features lack fails the tool, whose messages are shown instead of the success.</summary>
+    <Fact>
+    Public Sub FeaturesToRastersShowsTheToolsErrors()
+        Dim seen = FeaturesToRasters(SoilsMap(), "SOILCN", "btnOK")
+        Assert.Equal(2, seen.Count)
+        Assert.StartsWith(vbCrLf & "Executing: FeatureToRaster_conversion", seen(1))
+        Assert.Contains("SOILCN", seen(1))
     End Sub
 
     ''' <summary>The project view's Data Management lists the project view's layers (no Catchment) and keeps the choice for the map.</summary>

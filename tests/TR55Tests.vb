@@ -78,4 +78,12 @@ Public Class TR55Tests
         Assert.Equal({195.0, 15.0}, {bb.X, bb.Y})
     End Sub
 
+    ''' <summary>A subbasin whose flow path is gone is skipped with a message.</summary>
+    <Fact>
+    Public Sub FlowPathParametersWithoutFlowPathSkipTheSubbasin()
+        Click("TR55 Flow Path Segments")
+        m_paths.FeatureClass.GetFeature(1).Delete()
+        Assert.Equal({"TR55 Flow Segment Parameters Computation", "No flow path found for the selected drainage area: 1,Skipping..!", "TR55 flow segment parameters computation is completed!"}, Click("TR55 Flow Path Parameters"))
+    End Sub
+
 End Class
