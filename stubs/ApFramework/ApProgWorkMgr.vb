@@ -675,6 +675,9 @@ Namespace ApFramework9
         ''' <summary>Makes a new feature class for an output request in a folder or geodatabase.</summary>
         Private Function CreateOutput(ByVal request As ApLayer, ByVal location As String) As ILayer
             Dim ws = CType(WorkspaceFactoryBase.OpenPath(location), IFeatureWorkspace)
+            ' One made by an earlier run is taken as it is.
+            Dim existing = TryCast(CType(ws, ESRI.ArcGIS.Geodatabase.Workspace).OpenTableOrClass(request.Name), IFeatureClass)
+            If existing IsNot Nothing Then Return New FeatureLayer() With {.FeatureClass = existing, .Name = request.Name}
             Dim fields As New Fields()
             Dim shapeType = If(request.ShapeType = esriGeometryType.esriGeometryAny OrElse request.ShapeType = esriGeometryType.esriGeometryLine, If(request.ShapeType = esriGeometryType.esriGeometryLine, esriGeometryType.esriGeometryPolyline, esriGeometryType.esriGeometryPolygon), request.ShapeType)
             fields.AddField(New Field() With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry,

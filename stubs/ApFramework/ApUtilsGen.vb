@@ -319,37 +319,30 @@ Namespace ApFramework9
             Return If(value Is Nothing OrElse value Is DBNull.Value, -1, CInt(value))
         End Function
 
-        ''' <summary>Copies a feature class into a workspace under a new name.</summary>
+        ''' <summary>A new empty feature class in a workspace with the fields of another (the caller copies the features).</summary>
         Public Function CopyFeatureClass2Workspace(ByVal workspace As IWorkspace, ByVal source As IFeatureClass, ByVal name As String) As IFeatureClass
-            Return CopyFeatureClass(CType(workspace, IFeatureWorkspace), source, name, Nothing)
+            Return CopyFeatureClass(CType(workspace, IFeatureWorkspace), source, name, Nothing, CType(source, IGeoDataset).SpatialReference)
         End Function
 
-        ''' <summary>Copies a feature class into a feature dataset, leaving out the fields named.</summary>
+        ''' <summary>The same in a feature dataset, in the dataset's spatial reference, leaving out the fields named.</summary>
         Public Function CopyFeatureClass2Dataset(ByVal dataset As IFeatureDataset, ByVal source As IFeatureClass, ByVal name As String, Optional ByVal excludedFields As Object = Nothing) As IFeatureClass
-            Return CopyFeatureClass(CType(dataset.Workspace, IFeatureWorkspace), source, name, TryCast(excludedFields, IFields))
+            Dim sr = CType(dataset, FeatureDataset).SpatialReference
+            If TypeOf sr Is UnknownCoordinateSystem Then sr = CType(source, IGeoDataset).SpatialReference
+            Return CopyFeatureClass(CType(dataset.Workspace, IFeatureWorkspace), source, name, TryCast(excludedFields, IFields), sr)
         End Function
 
-        Private Shared Function CopyFeatureClass(ByVal target As IFeatureWorkspace, ByVal source As IFeatureClass, ByVal name As String, ByVal excluded As IFields) As IFeatureClass
+        Private Shared Function CopyFeatureClass(ByVal target As IFeatureWorkspace, ByVal source As IFeatureClass, ByVal name As String, ByVal excluded As IFields, ByVal sr As ISpatialReference) As IFeatureClass
             Dim fields As New Fields()
             For i As Integer = 0 To source.Fields.FieldCount - 1
                 Dim f = source.Fields.Field(i)
                 If f.Type = esriFieldType.esriFieldTypeOID Then Continue For
                 If excluded IsNot Nothing AndAlso excluded.FindField(f.Name) >= 0 Then Continue For
+                If f.Type = esriFieldType.esriFieldTypeGeometry Then
+                    f = New Field() With {.Name = f.Name, .Type = f.Type, .GeometryDef = New GeometryDef() With {.GeometryType = source.ShapeType, .SpatialReference = sr, .HasZ = f.GeometryDef.HasZ}}
+                End If
                 fields.AddField(f)
             Next
-            Dim copy = target.CreateFeatureClass(name, fields, Nothing, Nothing, esriFeatureType.esriFTSimple, source.ShapeFieldName, "")
-            Dim cursor = source.Search(Nothing, False)
-            Dim feature = cursor.NextFeature()
-            While feature IsNot Nothing
-                Dim made = copy.CreateFeature()
-                For i As Integer = 0 To fields.FieldCount - 1
-                    Dim from = source.FindField(fields.Field(i).Name)
-                    made.Value(copy.FindField(fields.Field(i).Name)) = feature.Value(from)
-                Next
-                made.Store()
-                feature = cursor.NextFeature()
-            End While
-            Return copy
+            Return target.CreateFeatureClass(name, fields, Nothing, Nothing, esriFeatureType.esriFTSimple, source.ShapeFieldName, "")
         End Function
 
         ''' <summary>Opens the help: a window with the text of the help page the path names.</summary>

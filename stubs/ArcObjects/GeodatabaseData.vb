@@ -398,6 +398,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function CreateFeatureDataset(ByVal Name As String, ByVal SpatialReference As ISpatialReference) As IFeatureDataset Implements IFeatureWorkspace.CreateFeatureDataset
             Dim list = CType(Data.ExtendedProperties("FeatureDatasets"), String)
             Data.ExtendedProperties("FeatureDatasets") = If(String.IsNullOrEmpty(list), Name, list & "|" & Name)
+            Dim sr = TryCast(SpatialReference, CoordinateSystemReference)
+            Data.ExtendedProperties("FeatureDatasetSR_" & Name) = If(sr Is Nothing, "", sr.Wkt)
             Changed()
             Return New FeatureDataset(Me, Name)
         End Function
@@ -613,6 +615,13 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
+        ''' <summary>The spatial reference the dataset was created with, which its feature classes share.</summary>
+        Public ReadOnly Property SpatialReference() As ISpatialReference
+            Get
+                Return CoordinateSystemReference.FromWkt(CStr(m_workspace.Data.ExtendedProperties("FeatureDatasetSR_" & m_name)))
+            End Get
+        End Property
+
         Public ReadOnly Property Type() As esriDatasetType Implements IDataset.Type
             Get
                 Return esriDatasetType.esriDTFeatureDataset
@@ -703,6 +712,9 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Sub
 
         Public Sub DeleteField(ByVal Field As IField) Implements IClass.DeleteField
+            ' The object ID, the shape and the fields the geodatabase keeps of it are required.
+            Dim f = Fields.Field(FindField(Field.Name))
+            If f.Type = esriFieldType.esriFieldTypeOID OrElse f.Type = esriFieldType.esriFieldTypeGeometry OrElse f.Name = "Shape_Length" OrElse f.Name = "Shape_Area" Then Throw New COMException("The required field " & f.Name & " cannot be deleted.")
             Data.Columns.Remove(Field.Name)
             Owner.Changed()
         End Sub

@@ -175,7 +175,10 @@ Namespace ESRI.ArcGIS.GeoAnalyst
         Friend Sub Burn(ByVal grid As RasterDataset)
             Dim size = grid.CellSize, top = grid.YLowerLeft + grid.Rows * size
             For Each item In Items()
-                Dim shape = NtsBridge.ToNts(item.Item1)
+                ' Features in another coordinate system are projected into the grid's on the fly.
+                Dim g = item.Item1
+                g.Project(grid.SpatialReference)
+                Dim shape = NtsBridge.ToNts(g)
                 For n As Integer = 0 To shape.NumGeometries - 1
                     Dim part = shape.GetGeometryN(n)
                     If part.Dimension = Nts.Dimension.Surface Then
@@ -477,7 +480,8 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
             For Each name In columns
                 fields.AddField(New Field() With {.Name = name, .Type = esriFieldType.esriFieldTypeDouble})
             Next
-            Dim ws = CType(New ESRI.ArcGIS.DataSourcesGDB.InMemoryWorkspaceFactory().OpenFromFile("RasterZonal", 0), IFeatureWorkspace)
+            ' The table is kept in a folder, as the host writes it into the analysis workspace.
+            Dim ws = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(IO.Path.Combine(IO.Path.GetTempPath(), "RasterZonal"), 0), IFeatureWorkspace)
             Dim table = ws.CreateTable("ZonalStats" & Threading.Interlocked.Increment(s_count), fields, Nothing, Nothing, "")
             For Each zone In zones.Where(Function(z) z.Value.Count > 0).OrderBy(Function(z) z.Key)
                 Dim row = table.CreateRow()

@@ -68,7 +68,7 @@ Namespace ESRI.ArcGIS.Geometry
 
     ''' <summary>A coordinate system given by its well-known text.</summary>
     Public MustInherit Class CoordinateSystemReference
-        Implements ISpatialReference
+        Implements ISpatialReference, ESRI.ArcGIS.Geodatabase.IControlPrecision2
 
         Private ReadOnly m_system As CoordinateSystem
         ''' <summary>The text the system was read from, kept because the reader does not take back every text its writer gives.</summary>
@@ -125,6 +125,9 @@ Namespace ESRI.ArcGIS.Geometry
             Dim xy = transform.MathTransform.Transform(New Double() {p.X, p.Y})
             Return New Point(xy(0), xy(1), p.Z)
         End Function
+
+        ''' <summary>Coordinates are kept as doubles here, so the precision is only remembered.</summary>
+        Public Property IsHighPrecision() As Boolean Implements ESRI.ArcGIS.Geodatabase.IControlPrecision2.IsHighPrecision
 
         Protected ReadOnly Property System() As CoordinateSystem
             Get
@@ -187,8 +190,12 @@ Namespace ESRI.ArcGIS.Geometry
             Throw New ArgumentException("Geographic coordinate system " & gcsType & " is not known here.")
         End Function
 
-        ''' <summary>A coordinate system by its well-known ID; the geographic ones above are the ones known here.</summary>
+        ''' <summary>The standard hydrologic grid's Albers equal-area system (NAD83, meters).</summary>
+        Private Const ShgAlbers As String = "PROJCS[""USA_Contiguous_Albers_Equal_Area_Conic_USGS_version"",GEOGCS[""GCS_North_American_1983"",DATUM[""D_North_American_1983"",SPHEROID[""GRS_1980"",6378137.0,298.257222101]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Albers_Conic_Equal_Area""],PARAMETER[""False_Easting"",0.0],PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-96.0],PARAMETER[""Standard_Parallel_1"",29.5],PARAMETER[""Standard_Parallel_2"",45.5],PARAMETER[""Latitude_Of_Origin"",23.0],UNIT[""Meter"",1.0]]"
+
+        ''' <summary>A coordinate system by its well-known ID; the geographic ones above and the standard hydrologic grid's (5070, 102039) are the ones known here.</summary>
         Public Function CreateSpatialReference(ByVal wkid As Integer) As ISpatialReference Implements ISpatialReferenceFactory2.CreateSpatialReference
+            If wkid = 5070 OrElse wkid = 102039 Then Return CoordinateSystemReference.FromWkt(ShgAlbers)
             Return CreateGeographicCoordinateSystem(wkid)
         End Function
     End Class

@@ -150,7 +150,20 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Dim table = Dataset(a.Element(0))
             Dim index = table.FindField(CStr(a.Element(1)))
             Dim evaluator As New DataTable()
-            For Each row In table.Matching(Nothing)
+            Dim rows = table.Matching(Nothing)
+            ' A layer with selected features gives only those.
+            Dim selection = If(TypeOf a.Element(0) Is IFeatureSelection, CType(a.Element(0), IFeatureSelection).SelectionSet, Nothing)
+            If selection IsNot Nothing AndAlso selection.Count > 0 Then
+                Dim ids As New HashSet(Of Integer)
+                Dim enumIDs = selection.IDs
+                Dim id = enumIDs.Next()
+                While id >= 0
+                    ids.Add(id)
+                    id = enumIDs.Next()
+                End While
+                rows = rows.Where(Function(row) ids.Contains(CInt(row(table.OIDFieldName)))).ToList()
+            End If
+            For Each row In rows
                 Dim expression = System.Text.RegularExpressions.Regex.Replace(CStr(a.Element(2)), "\[([^\]]+)\]",
                     Function(m) Convert.ToString(row(m.Groups(1).Value), Globalization.CultureInfo.InvariantCulture))
                 row(index) = evaluator.Compute(expression, "")

@@ -12,9 +12,10 @@ Namespace ApHydro
 
         ''' <summary>
         ''' Asks the framework for the layers a command works on, described the wrapper's way. Of the
-        ''' ten comma lists in layerSpec (one entry per layer, in order) [0] holds the tags, [2] "2"
-        ''' for an output the command creates, [4] the kind (1 point, 3 polyline, 4 polygon layer, 7
-        ''' raster) and [7] the name an output gets. The header holds the dialog's title, help file,
+        ''' ten comma lists in layerSpec (one entry per layer, in order) [0] holds the tags, [2] a code
+        ''' other than 0 (2; 1 and 6 for the grid cell outputs) for an output the command creates, [4]
+        ''' the kind (1 point, 3 polyline, 4 polygon layer, 7 raster) and [7] the name an output gets.
+        ''' The header holds the dialog's title, help file,
         ''' help topic, display flag, map element name and configuration node. Each field spec reads
         ''' "Layer,FIELD, read (1) or written (0), esriFieldType code, width, precision, 1, name,
         ''' alias, description"; a written field is created when missing. The result is the
@@ -25,7 +26,7 @@ Namespace ApHydro
             Dim layers As New ApFramework9.ApLayers
             For i As Integer = 0 To tags.Length - 1
                 Dim kind As Integer = CInt(Val(Entry(layerSpec(4), i)))
-                Dim layer As ApFramework9.ApLayer = layers.Create(Trim(tags(i)), Entry(layerSpec(2), i) <> "2", _
+                Dim layer As ApFramework9.ApLayer = layers.Create(Trim(tags(i)), Val(Entry(layerSpec(2), i)) = 0, _
                     IIf(kind = 7, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerType.apFeatureLayer))
                 If kind <> 7 Then layer.ShapeType = kind
                 If Not layer.ForInput Then layer.Name = Entry(layerSpec(7), i)

@@ -424,17 +424,16 @@ Public Class GPGridCellProcessing
         Dim MsgErr As String = Nothing
         Try
 
-            ' Execute runs only inside ArcMap. Even then it loads a fresh manager from
-            ' HECGeoHMS.xml instead of the map's manager used when the parameters were built.
+            ' Execute runs only inside ArcMap, with the map's manager that the parameters were
+            ' built with.
             If ApConfigGP.ApProgMgrInMap Is Nothing Then  '--meta tool
                 MsgBox("This tool can be run from ArcMap only!", , "HEC-GeoHMS")
                 Return
             Else
                 '--gives path name of the project
                 ApHydroOP = New ArcHydroOp
-                m_apProgMgr = New ApProgWorkMgr
-                m_ahdName = ApConfig.appPath & "HECGeoHMS.xml"
-                m_configNodeName = m_apProgMgr.LoadXml(m_ahdName)
+                m_apProgMgr = ApConfigGP.ApProgMgrInMap
+                m_configNodeName = "GeoHMSConfig"
 
             End If
 
@@ -469,7 +468,7 @@ Public Class GPGridCellProcessing
             'get grid cell intersect layer
             gpParam = paramvalues.Element(m_gciIndex)
             gpValue = m_gpUtilities.UnpackGPValue(gpParam)
-            newApLayer = layerList.Create("GridCellIntersect", True, 0, 0, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", 0, 0, "", True)
+            newApLayer = layerList.Create("GridCellIntersect", False, 0, 0, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", 0, 0, "", True)
             layerList.Add(newApLayer, newApLayer.TagName)
             GPValueTable.Add(newApLayer.TagName, gpValue)
 
@@ -521,6 +520,16 @@ Public Class GPGridCellProcessing
                 Exit Sub
             End If
 
+            ' The cells are made as the command makes them: the method form, not shown, carries
+            ' the method and spatial reference chosen here, and the SHG cell size goes to the
+            ' configuration, where the grid is sized from.
+            m_hmsConfig = New HMSConfig(Nothing, True, "hms")
+            HMSModClarkMethodForms.ModClarkMethodForm = New frmModClarkMethod(newSR)
+            HMSModClarkMethodForms.ModClarkMethodForm.optSHG.Checked = (GridCellMethod = "SHG")
+            HMSModClarkMethodForms.ModClarkMethodForm.optHRAP.Checked = (GridCellMethod = "HRAP")
+            If GridCellMethod = "SHG" Then ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName, "GridCellProcess", "CellSize", Input_Grid_Cell_Size, "")
+            Dim gcStatus As String = ModclarkWk(gcLayers, DisplayName)
+            If gcStatus <> "" Then message.AddMessage(gcStatus)
 
         Catch ex As Exception
             ApConfigBasic.write2Log(ex.ToString, False, -1, True)

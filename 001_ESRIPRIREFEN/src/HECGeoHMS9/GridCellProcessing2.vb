@@ -720,7 +720,7 @@ Namespace HECGeoHMS9
             araTest = New GeoProcessor
             va = New VarArray
             ' Selects the cells whose flow length stayed null so the field calculation below sets
-            ' only those to 0.
+            ' only those to 0 (with none selected it would take every cell, so it runs only then).
             req = "FLOWLENGTH Is Null"
             va = New VarArray
             va.Add(pGridCellLayer)
@@ -732,7 +732,7 @@ Namespace HECGeoHMS9
             va.Add(pGridCellLayer)
             va.Add("FLOWLENGTH")
             va.Add("0")
-            araTest.Execute("CalculateField_management", va, Nothing)
+            If CType(pGridCellLayer, IFeatureSelection).SelectionSet.Count > 0 Then araTest.Execute("CalculateField_management", va, Nothing)
             ModclarkWk = "Grid cell computation is successfully completed!"
 
         Catch ex As Exception
