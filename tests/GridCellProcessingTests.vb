@@ -105,4 +105,21 @@ Public Class GridCellProcessingTests
         Assert.Equal(3, scene.Map.LayerCount)
     End Sub
 
+    ''' <summary>A subbasin without a NAME, the question answered No: no grid cells, no new map.</summary>
+    <Fact>
+    Public Sub ASubbasinWithoutNameAnsweredNoMakesNoGridCells()
+        Dim scene As New Scene()
+        Dim subbasins = CType(Enumerable.Range(0, scene.Map.LayerCount).Select(Function(i) scene.Map.Layer(i)).First(Function(l) l.Name = "Subbasin"), IFeatureLayer).FeatureClass
+        Dim first = subbasins.GetFeature(1)
+        first.Value(subbasins.FindField("NAME")) = DBNull.Value
+        first.Store()
+        Dim seen As List(Of String)
+        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) CType(dialog.AcceptButton, Button).PerformClick()}
+            seen = TestHost.Click(watcher, "Hydrologic Parameters", "Grid Cell Processing")
+        End Using
+        Assert.Contains(seen, Function(m) m.StartsWith("Null value found for NAME field."))
+        Dim maps = TestHost.App.HostDocument.Maps
+        Assert.DoesNotContain("GridCell_" & scene.Map.Name, Enumerable.Range(0, maps.Count).Select(Function(i) maps.Item(i).Name))
+    End Sub
+
 End Class
