@@ -170,7 +170,7 @@ Namespace ApFramework9
         Implements IExtension
 
         Private m_app As IApplication
-        Public ReadOnly pUtils As New ApUtilsGen()
+        Public ReadOnly Property pUtils As New ApUtilsGen()
         Public ReadOnly pXMLMgr As New ApXmlMgr()
         ''' <summary>Debug flags: 1 logs timings, 2 draws intermediate graphics.</summary>
         Public Property iProgDebug() As Integer
@@ -681,6 +681,9 @@ Namespace ApFramework9
         ''' <summary>Makes a new feature class for an output request in a folder or geodatabase.</summary>
         Private Function CreateOutput(ByVal request As ApLayer, ByVal location As String) As ILayer
             Dim ws = CType(WorkspaceFactoryBase.OpenPath(location), IFeatureWorkspace)
+            ' One made by an earlier run is taken as it is.
+            Dim existing = TryCast(CType(ws, ESRI.ArcGIS.Geodatabase.Workspace).OpenTableOrClass(request.Name), IFeatureClass)
+            If existing IsNot Nothing Then Return New FeatureLayer() With {.FeatureClass = existing, .Name = request.Name}
             Dim fields As New Fields()
             Dim shapeType = If(request.ShapeType = esriGeometryType.esriGeometryAny OrElse request.ShapeType = esriGeometryType.esriGeometryLine, If(request.ShapeType = esriGeometryType.esriGeometryLine, esriGeometryType.esriGeometryPolyline, esriGeometryType.esriGeometryPolygon), request.ShapeType)
             fields.AddField(New Field() With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry,
