@@ -368,7 +368,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Function Execute(ByVal name As String, ByVal parameters As IVariantArray, ByVal trackCancel As ITrackCancel) As IGeoProcessorResult Implements IGeoProcessor.Execute
             Dim result As New GeoProcessorResult()
             Dim run As Tool = Nothing
-            Results.Add(name & "(" & String.Join(", ", Enumerable.Range(0, If(parameters Is Nothing, 0, parameters.Count)).Select(Function(i) CStr(parameters.Element(i)))) & ")")
+            Results.Add(name & "(" & String.Join(", ", Enumerable.Range(0, If(parameters Is Nothing, 0, parameters.Count)).Select(Function(i) Convert.ToString(parameters.Element(i)))) & ")")
             If Not Tools.TryGetValue(name, run) Then
                 result.Messages.AddError(1, "The tool " & name & " is not available.")
                 Return result
