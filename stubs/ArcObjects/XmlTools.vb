@@ -3,9 +3,11 @@
 ' file, and TransformXML applies an XSL stylesheet to an XML file (System.Xml.Xsl).
 '
 ' Control file: <ExportControl><Layer Name="map layer or table name"/>…</ExportControl>.
-' Dump: <Dump Category="…"><Layer Name="…"><Row><FIELD>value</FIELD>…<Shape Type="…">
-' <Part><Point X="…" Y="…"/>…</Part></Shape></Row>…</Layer>…</Dump>; a point shape is one
-' part of one point. A layer the map does not hold is left out.
+' Dump: <Dump Category="…" Map="focus map name"><Layer Name="…"><Row><FIELD>value</FIELD>…
+' <Shape Type="…"><Part><Point X="…" Y="…"/>…</Part></Shape></Row>…</Layer>…</Dump>; a point
+' shape is one part of one point. An entry names the map layer or table of that name, else the
+' first one named so with a project's number after it (HMSNode999); the dump's Layer keeps the
+' entry's name. A layer the map does not hold is left out.
 Imports System.Xml
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.esriSystem
@@ -23,13 +25,11 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Dim dump As New XmlDocument()
             Dim root = dump.AppendChild(dump.CreateElement("Dump"))
             CType(root, XmlElement).SetAttribute("Category", CStr(a.Element(0)))
-            Dim utilities As New GPUtilities()
+            Dim map = CType(ESRI.ArcGIS.Framework.AppRef.Current.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).FocusMap
+            CType(root, XmlElement).SetAttribute("Map", map.Name)
             For Each entry As XmlElement In control.SelectNodes("//Layer")
                 Dim name = entry.GetAttribute("Name")
-                Dim table As ITable = Nothing
-                Dim layer = TryCast(utilities.FindMapLayer(name), IFeatureLayer)
-                If layer IsNot Nothing Then table = CType(layer.FeatureClass, ITable)
-                If table Is Nothing AndAlso utilities.FindMapTable(name) IsNot Nothing Then table = utilities.FindMapTable(name).Table
+                Dim table = FindTable(map, name)
                 If table Is Nothing Then Continue For
                 Dim element = CType(root.AppendChild(dump.CreateElement("Layer")), XmlElement)
                 element.SetAttribute("Name", name)
@@ -50,6 +50,24 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Next
             dump.Save(CStr(a.Element(2)).Replace("\"c, IO.Path.DirectorySeparatorChar))
         End Sub
+
+        ''' <summary>The map's layer or table of that name, else of that name and a number.</summary>
+        Private Shared Function FindTable(ByVal map As IMap, ByVal name As String) As ITable
+            Dim candidates As New List(Of KeyValuePair(Of String, ITable))
+            For i As Integer = 0 To map.LayerCount - 1
+                Dim layer = TryCast(map.Layer(i), IFeatureLayer)
+                If layer IsNot Nothing AndAlso layer.FeatureClass IsNot Nothing Then candidates.Add(New KeyValuePair(Of String, ITable)(layer.Name, CType(layer.FeatureClass, ITable)))
+            Next
+            Dim tables = CType(map, IStandaloneTableCollection)
+            For i As Integer = 0 To tables.StandaloneTableCount - 1
+                candidates.Add(New KeyValuePair(Of String, ITable)(tables.StandaloneTable(i).Name, tables.StandaloneTable(i).Table))
+            Next
+            Dim numbered As New Text.RegularExpressions.Regex("^" & Text.RegularExpressions.Regex.Escape(name) & "[0-9]+$", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            For Each c In candidates
+                If c.Key.Equals(name, StringComparison.OrdinalIgnoreCase) Then Return c.Value
+            Next
+            Return candidates.FirstOrDefault(Function(c) numbered.IsMatch(c.Key)).Value
+        End Function
 
         Private Shared Function ShapeElement(ByVal dump As XmlDocument, ByVal shape As IGeometry) As XmlElement
             Dim element = dump.CreateElement("Shape")

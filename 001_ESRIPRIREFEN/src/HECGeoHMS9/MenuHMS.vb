@@ -104,10 +104,13 @@ Public Class MenuHMS
                 itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.PrepareDataForModelExport"
                 itemDef.Group = True
             Case 7
-                itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.ExportShapeFiles"
+                itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.MenuBackgroundMap"
                 itemDef.Group = False
             Case 8
                 itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.LumpedBasinModel"
+                itemDef.Group = False
+            Case 9
+                itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.DistributedBasinModel"
                 itemDef.Group = False
             Case 10
                 itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.GridCellFile"
