@@ -702,7 +702,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
 
         Public Function FindField(ByVal Name As String) As Integer Implements IClass.FindField
-            Return Data.Columns.IndexOf(Name)
+            Dim index = Data.Columns.IndexOf(Name)
+            ' A joined table also finds a field by its bare name when one column alone holds it.
+            Dim qualified = Data.Columns.Cast(Of DataColumn)().Where(Function(c) c.ColumnName.EndsWith("." & Name, StringComparison.OrdinalIgnoreCase) OrElse c.ColumnName.EndsWith(":" & Name, StringComparison.OrdinalIgnoreCase)).ToList()
+            If index < 0 AndAlso qualified.Count = 1 Then index = qualified(0).Ordinal
+            Return index
         End Function
 
         Public Sub AddField(ByVal Field As IField) Implements IClass.AddField

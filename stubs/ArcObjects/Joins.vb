@@ -1,7 +1,8 @@
 ' Stand-in for the host's in-memory relationship classes and table joins (ESRI.ArcGIS.Geodatabase
 ' memory relationship classes, ESRI.ArcGIS.Carto display relationship classes): rows relate where
 ' the origin's key equals the destination's key; a joined layer shows a table whose columns are
-' named "<table>.<field>" ("<table>:<field>" for a table kept in a folder), one row per row of the layer.
+' named "<table>.<field>" ("<table>:<field>" for a table kept in a folder), one row per row of the layer;
+' a bare field name finds the one column so qualified.
 Imports ESRI.ArcGIS.esriSystem
 
 Namespace ESRI.ArcGIS.Geodatabase

@@ -419,6 +419,9 @@ Public Class GageWeights
             Else
                 writeGageFile = True
             End If
+            metVersion = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "HMSModel", "HMSVersion", "")
+            ' A missing setting falls back to version "3.4.0".
+            metVersion = IIf(metVersion = "", "3.4.0", metVersion)
             If writeGageFile Then
                 gageFileStream = New FileStream(gageFileName, FileMode.OpenOrCreate, FileAccess.Write)
                 gageFileWriter = New StreamWriter(gageFileStream)
@@ -558,9 +561,7 @@ Public Class GageWeights
             projUnits = m_hmsFunctions.ReturnHMSUnit(sourceWksp, "BasinHeader" & m_hmsConfig.ProjectID, "PROJUNIT")
             subCount = 0
             tCancel = New ESRI.ArcGIS.Display.CancelTracker
-            metVersion = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "HMSModel", "HMSVersion", "")
-            ' Missing settings fall back to version "3.4.0" and method "Weighted Gages".
-            metVersion = IIf(metVersion = "", "3.4.0", metVersion)
+            ' A missing setting falls back to method "Weighted Gages".
             precipMethod = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "Weighted Gage", "PrecipitationMethod", "")
             precipMethod = IIf(precipMethod = "", "Weighted Gages", precipMethod)
             '--------------------------------------------------------------------------

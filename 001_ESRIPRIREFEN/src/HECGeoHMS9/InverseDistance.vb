@@ -389,6 +389,9 @@ Public Class InverseDistance
                 writeGage = True
             End If
 
+            modelVersion = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "HMSModel", "HMSVersion")
+            ' Uses "3.4.0" when no model version is configured.
+            modelVersion = IIf(modelVersion = "", "3.4.0", modelVersion)
             If (writeGage) Then
                 fsGageFile = New FileStream(gagFile, FileMode.OpenOrCreate, FileAccess.Write)
                 swGageFile = New StreamWriter(fsGageFile)
@@ -452,9 +455,6 @@ Public Class InverseDistance
 
             Dim metMess As String
 
-            modelVersion = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "HMSModel", "HMSVersion")
-            ' Uses "3.4.0" when no model version is configured.
-            modelVersion = IIf(modelVersion = "", "3.4.0", modelVersion)
 
             swMetFile.WriteLine("Meteorology: " & System.IO.Path.GetFileNameWithoutExtension(fsMetFile.Name))
             swMetFile.WriteLine("   Description: Met model created with HEC-GeoHMS v5.0")
@@ -523,12 +523,12 @@ Public Class InverseDistance
                         tmpArray = latDMS.ToString.Split("_"c)
                         ' DMS text is split on underscores and needs at least three parts; strings
                         ' convert implicitly to Double. Example: "29_45_30" gives 29 + 45/60 +
-                        ' 30/3600 = 29.7583.
-                        degrees = tmpArray(0) + (tmpArray(1) / 60) + (tmpArray(2) / 3600)
+                        ' 30/3600 = 29.7583; minutes and seconds take the sign of the degrees.
+                        degrees = tmpArray(0) + If(tmpArray(0).StartsWith("-"), -1, 1) * ((tmpArray(1) / 60) + (tmpArray(2) / 3600))
                         swGageFile.WriteLine("     Latitude Degrees: " & degrees)
 
                         tmpArray2 = longDMS.ToString.Split("_"c)
-                        degrees = tmpArray2(0) + (tmpArray2(1) / 60) + (tmpArray2(2) / 3600)
+                        degrees = tmpArray2(0) + If(tmpArray2(0).StartsWith("-"), -1, 1) * ((tmpArray2(1) / 60) + (tmpArray2(2) / 3600))
                         swGageFile.WriteLine("     Longitude Degrees: " & degrees)
                     End If
                     swGageFile.WriteLine("End:")
@@ -594,11 +594,11 @@ Public Class InverseDistance
                     swMetFile.WriteLine("Node: " & subbasinName)
                     tmpArray = latDMS.ToString.Split("_"c)
                     ' Same DMS conversion as for gages, e.g. "35_0_0" gives 35.
-                    degrees = tmpArray(0) + (tmpArray(1) / 60) + (tmpArray(2) / 3600)
+                    degrees = tmpArray(0) + If(tmpArray(0).StartsWith("-"), -1, 1) * ((tmpArray(1) / 60) + (tmpArray(2) / 3600))
                     swMetFile.WriteLine("Node Latitude Degrees: " & degrees)
 
                     tmpArray2 = longDMS.ToString.Split("_"c)
-                    degrees = tmpArray2(0) + (tmpArray2(1) / 60) + (tmpArray2(2) / 3600)
+                    degrees = tmpArray2(0) + If(tmpArray2(0).StartsWith("-"), -1, 1) * ((tmpArray2(1) / 60) + (tmpArray2(2) / 3600))
                     swMetFile.WriteLine("Node Longitude Degrees: " & degrees)
                     swMetFile.WriteLine("Node Weight: 1.0")
                 End If
