@@ -188,6 +188,34 @@ Public Class ModelExportTests
                                  "Subbasin: W2", "     Grid Cell: 633 358 0.01 0.0018", "End:", "", ""), project.Text(project.Map.Name & ".mod"))
     End Sub
 
+    ''' <summary>The project files name the run, met and basin models; the model files and the background map beside them are copied into the HMS folder.</summary>
+    <Fact>
+    Public Sub CreateHMSProjectWritesTheProjectRunAndControlFilesAndCopiesTheModelFiles()
+        Dim project As New Project()
+        Click(AddLatLongTests.Fill(), "HMS", "Prepare Data for Model Export")
+        Click(AddLatLongTests.Fill(), "HMS", "Basin Model File")
+        Click(AddLatLongTests.Fill(), "HMS", "Background Map", "Background Map File")
+        Click(AddLatLongTests.Fill(), "HMS", "Met Model File", "Specified Hyetograph")
+        Dim seen = Click(AddLatLongTests.Fill("txtRunName", "Run1", "cboInterval", "15"), "HMS", "Create HEC-HMS Project")
+        Dim name = project.Map.Name
+        Assert.StartsWith("--- HMS project file copy report ---", seen.Last())
+        Assert.Contains("Precipitation: " & name & vbLf & "     FileName: " & name & ".met", project.Text("HMS/" & name & ".hms"))
+        Assert.Contains("Basin: " & name & vbLf & "     FileName: " & name & ".basin", project.Text("HMS/" & name & ".hms"))
+        Assert.Contains("Control: Run1_control" & vbLf & "     FileName: Run1_control.control", project.Text("HMS/" & name & ".hms"))
+        Assert.Equal(String.Join(vbLf, "Run: Run1", "      Default Description: Yes", "      Basin: " & name, "      Precip: " & name, "      Control: Run1_control", "End:", ""), project.Text("HMS/" & name & ".run"))
+        Assert.Contains("     Time Interval: 15" & vbLf & "End:", project.Text("HMS/Run1_control.control"))
+        For Each copied In {".basin", ".met", ".gage", ".map"}
+            Assert.Equal(project.Text(name & copied), project.Text("HMS/" & name & copied))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub CreateHMSProjectCancelledWritesNothing()
+        Dim project As New Project()
+        Click(Sub(dialog) dialog.CancelButton.PerformClick(), "HMS", "Create HEC-HMS Project")
+        Assert.False(IO.Directory.Exists(IO.Path.Combine(project.Output, "HMS")))
+    End Sub
+
     <Fact>
     Public Sub ModelFilesAskForASavedDocument()
         TestHost.NewMap()

@@ -180,7 +180,7 @@ Public Class CreateHMSProject
             If Not HMSCreateHMSProjectForms.CreateHMSProject.bOK Then Exit Function
 
             sHMSdir = HMSCreateHMSProjectForms.CreateHMSProject.txtHMSLocation.Text
-            ApConfig.MakeSureDirectoryPathExists(sHMSdir)
+            ApConfig.MakeSureDirectoryPathExists(sHMSdir & "\")
             HMSdir = sHMSdir & "\" & projname & ".hms"
 
             s_file = HMSCreateHMSProjectForms.CreateHMSProject.txtMetFile.Text
