@@ -111,6 +111,15 @@ Public Class ModelExportTests
     End Sub
 
     <Fact>
+    Public Sub PrepareDataStopsAtASubbasinWithoutHydroID()
+        Dim project As New Project()
+        TestHost.AddFeature(project.Subbasins, TestHost.Shape(True, 60, 0, 60, 30, 90, 30, 90, 0, 60, 0), "NAME", "W3", "LOSSMET", "SCS")
+        Dim seen = Click(AddLatLongTests.Fill(), "HMS", "Prepare Data for Model Export")
+        Assert.Contains("Null HydroID found for Subbasin layer!", seen)
+        Assert.Empty(Rows(project.Map, "LossRate_SCS"))
+    End Sub
+
+    <Fact>
     Public Sub BackgroundShapeFileWritesTheSubbasinsAndRiversAsShapefiles()
         Dim project As New Project()
         Assert.Equal("Subbasin and River shape files successfully created!", Click(AddLatLongTests.Fill(), "HMS", "Background Map", "Background Shape File").Last())
