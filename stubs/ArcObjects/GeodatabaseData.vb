@@ -443,6 +443,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             If Not dt.Columns.Cast(Of DataColumn)().Any(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID) Then
                 Table.AddColumn(dt, New Field() With {.Name = If(Kind = WorkspaceKind.Shapefiles, "FID", "OBJECTID"), .Type = esriFieldType.esriFieldTypeOID})
             End If
+            ' A shapefile's table holds an attribute besides the shape; without one it gets Id.
+            If Kind = WorkspaceKind.Shapefiles AndAlso Not dt.Columns.Cast(Of DataColumn)().Any(Function(c) Table.FieldTypeOf(c) <> esriFieldType.esriFieldTypeOID AndAlso Table.FieldTypeOf(c) <> esriFieldType.esriFieldTypeGeometry) Then
+                Table.AddColumn(dt, New Field() With {.Name = "Id", .Type = esriFieldType.esriFieldTypeInteger})
+            End If
             ' Shapefile rows are numbered from 0, geodatabase rows from 1.
             If Kind = WorkspaceKind.Shapefiles Then dt.Columns.Cast(Of DataColumn)().First(Function(c) c.AutoIncrement).AutoIncrementSeed = 0
             Return dt
@@ -1385,10 +1389,12 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         Friend Shared Function Acquire(ByVal path As String, ByVal kind As WorkspaceKind, ByVal factory As IWorkspaceFactory) As Workspace
-            Dim key = If(kind = WorkspaceKind.Memory, "memory:" & path, Normalize(path))
+            ' A folder is a raster workspace and a shapefile workspace at once, each of its own.
+            Dim full = If(kind = WorkspaceKind.Memory, path, Normalize(path))
+            Dim key = If(kind = WorkspaceKind.Memory, "memory:", If(kind = WorkspaceKind.Rasters, "rasters:", "")) & full
             Dim ws As Workspace = Nothing
             If Not Opened.TryGetValue(key, ws) Then
-                ws = New Workspace(If(kind = WorkspaceKind.Memory, path, key), kind, factory)
+                ws = New Workspace(full, kind, factory)
                 Opened(key) = ws
             End If
             Return ws

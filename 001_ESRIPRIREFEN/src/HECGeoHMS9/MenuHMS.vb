@@ -282,7 +282,7 @@ Public Class MenuHMSProjectSetup
                 itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.StartNewProject"
                 itemDef.Group = True
             Case 3
-                itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.GenerateProject"
+                itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.HMSGenerateProject"
                 itemDef.Group = False
             Case 4
                 itemDef.ID = "ESRI.PRIREFEN.HECGeoHMS9.RemoveProject"

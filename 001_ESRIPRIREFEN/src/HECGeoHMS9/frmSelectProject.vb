@@ -94,8 +94,9 @@ Partial Public Class frmSelectProject
     End Sub
 
     Private Sub SelectProject_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
-        ' Only a user close clears the shared reference; other close reasons leave it set.
-        If e.CloseReason = CloseReason.UserClosing Then
+        ' Only a user close of the shown form clears the shared reference; other close reasons,
+        ' and the end of the dialog when OK hides it, leave it set.
+        If e.CloseReason = CloseReason.UserClosing AndAlso Me.Visible Then
             hmsSelectProjectForm = Nothing
         End If
     End Sub

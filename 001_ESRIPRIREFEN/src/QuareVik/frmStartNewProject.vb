@@ -72,8 +72,9 @@ Public Class frmStartNewProject
     End Sub
 
     Private Sub DefineNewProject_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        ' Only user closes clear the shared form reference. Closes for other reasons leave it set.
-        If e.CloseReason = CloseReason.UserClosing Then
+        ' Only user closes of the shown form clear the shared form reference. Closes for other
+        ' reasons, and the end of the dialog when OK hides it, leave it set.
+        If e.CloseReason = CloseReason.UserClosing AndAlso Me.Visible Then
             HMSNewProjectForms.newProjectForm = Nothing
         End If
     End Sub

@@ -1,0 +1,142 @@
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.PRIREFEN.HECGeoHMS9
+
+''' <summary>
+''' Start New Project and Generate Project on a saved main view whose geodatabase holds the project
+''' areas and points, and (for Generate Project) the terrain of BasinCharacteristicsTests: a 6 x 6
+''' grid of 10 m cells draining to the bottom of its middle column, with an upper and a lower
+''' catchment and a drainage line down the middle of each.
+''' </summary>
+Public Class ProjectTests
+
+    Friend Class MainView
+        Public ReadOnly Map As Map = TestHost.NewMap()
+        Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), Map.Name)
+        Public ReadOnly Gdb As IFeatureWorkspace
+        Public ReadOnly Areas As FeatureLayer
+        Public ReadOnly Points As FeatureLayer
+
+        Public Sub New()
+            IO.Directory.CreateDirectory(Folder)
+            TestHost.App.HostDocument.Save(IO.Path.Combine(Folder, "Main.mxd"))
+            HMSConfig.MainProjectViewName = ""
+            Gdb = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(IO.Path.Combine(Folder, "Main.gdb"), 0), IFeatureWorkspace)
+            Areas = TestHost.AddLayerIn(Gdb, Map, "ProjectArea", esriGeometryType.esriGeometryPolygon, "HYDROID", "ISDONE", "ISREMOVED")
+            Points = TestHost.AddLayerIn(Gdb, Map, "ProjectPoint", esriGeometryType.esriGeometryPoint, "HYDROID", "TYPE", "PROJECTID", "ISDONE")
+            For Each name In {"NAME", "DESCRIPTION", "METADATA"}
+                Areas.FeatureClass.AddField(New Field() With {.Name = name, .Type = esriFieldType.esriFieldTypeString})
+            Next
+        End Sub
+
+        ''' <summary>The grids and catchments of the terrain and an outlet of the project at the foot of the upper catchment.</summary>
+        Public Sub AddTerrain(ByVal projectID As Integer)
+            Dim directions(5, 5) As Double, elevations(5, 5) As Double, accumulations(5, 5) As Double, links(5, 5) As Double
+            For r As Integer = 0 To 5
+                For c As Integer = 0 To 5
+                    directions(r, c) = If(c < 2, 1, If(c = 2, 4, 16))
+                    elevations(r, c) = 20 * (6 - r) + 10 * Math.Abs(c - 2)
+                    accumulations(r, c) = If(c < 2, c, If(c = 2, 6 * r + 5, 5 - c))
+                    links(r, c) = If(c = 2, If(r < 3, 1, 2), Double.NaN)
+                Next
+            Next
+            TestHost.AddGrid(Map, "RawDEM", 10, elevations)
+            TestHost.AddGrid(Map, "FlowDirGrid", 10, directions)
+            TestHost.AddGrid(Map, "FlowAccGrid", 10, accumulations)
+            TestHost.AddGrid(Map, "StreamLink", 10, links)
+            Dim catchments = TestHost.AddLayerIn(Gdb, Map, "Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID", "GRIDID")
+            Dim lines = TestHost.AddLayerIn(Gdb, Map, "DrainageLine", esriGeometryType.esriGeometryPolyline, "HYDROID", "DRAINID", "NEXTDOWNID")
+            TestHost.AddFeature(catchments, TestHost.Shape(True, 0, 30, 0, 60, 60, 60, 60, 30, 0, 30), "HYDROID", 1, "GRIDID", 1)
+            TestHost.AddFeature(catchments, TestHost.Shape(True, 0, 0, 0, 30, 60, 30, 60, 0, 0, 0), "HYDROID", 2, "GRIDID", 2)
+            TestHost.AddFeature(lines, TestHost.Shape(False, 25, 60, 25, 30), "HYDROID", 11, "DRAINID", 1, "NEXTDOWNID", 12)
+            TestHost.AddFeature(lines, TestHost.Shape(False, 25, 30, 25, 0), "HYDROID", 12, "DRAINID", 2, "NEXTDOWNID", -1)
+            TestHost.AddFeature(Points, New ESRI.ArcGIS.Geometry.Point(25, 35), "PROJECTID", projectID, "TYPE", 0)
+        End Sub
+
+        Public Function Value(ByVal layer As FeatureLayer, ByVal field As String) As Object
+            Return layer.FeatureClass.Search(Nothing, False).NextFeature().Value(layer.FeatureClass.FindField(field))
+        End Function
+    End Class
+
+    ''' <summary>Answers the layer dialog with OK and the new-project dialog with a name and description.</summary>
+    Friend Shared Function NameProject(ByVal name As String) As Action(Of Form)
+        Return Sub(dialog)
+                   If TypeOf dialog Is frmStartNewProject Then
+                       dialog.Controls.Find("cboProjectName", True)(0).Text = name
+                       dialog.Controls.Find("txtDescription", True)(0).Text = "Upper part"
+                       CType(dialog.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                   Else
+                       dialog.DialogResult = DialogResult.OK
+                   End If
+               End Sub
+    End Function
+
+    Friend Shared Function StartNewProject(ByVal name As String) As List(Of String)
+        Using watcher As New DialogWatcher() With {.Answer = NameProject(name)}
+            Return TestHost.Click(watcher, "HMS Project Setup", "Start New Project ")
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub StartNewProjectAddsAProjectArea()
+        Dim main As New MainView()
+        Dim seen = StartNewProject("Upper Creek")
+        Assert.StartsWith("Project UpperCreek has been successfully defined.", seen.Last())
+        Assert.Equal("UpperCreek", main.Value(main.Areas, "NAME"))
+        Assert.Equal("Upper part", main.Value(main.Areas, "DESCRIPTION"))
+        Assert.Equal(1, main.Value(main.Areas, "HYDROID"))
+    End Sub
+
+    <Fact>
+    Public Sub StartNewProjectRefusesTheNameOfAFinishedProject()
+        Dim main As New MainView()
+        TestHost.AddFeature(main.Areas, TestHost.Shape(True, 0, 0, 0, 10, 10, 10, 10, 0, 0, 0), "NAME", "Upper", "ISDONE", 1)
+        Dim seen = StartNewProject("Upper")
+        Assert.Equal("Project with the same name exists. Please enter a new name!", seen.Last())
+        Assert.Equal(1, main.Areas.FeatureClass.FeatureCount(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub StartNewProjectCancelledAddsNothing()
+        Dim main As New MainView()
+        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) If TypeOf dialog Is frmStartNewProject Then CType(dialog.Controls.Find("btnCancel", True)(0), Button).PerformClick() Else dialog.DialogResult = DialogResult.OK}
+            Assert.Equal({"Start New Project", "Define a New Project"}, TestHost.Click(watcher, "HMS Project Setup", "Start New Project "))
+        End Using
+        Assert.Equal(0, main.Areas.FeatureClass.FeatureCount(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateProjectMakesTheProjectMapOfTheOutletsWatershed()
+        Dim main As New MainView()
+        StartNewProject("Upper")
+        main.AddTerrain(CInt(main.Value(main.Areas, "HYDROID")))
+        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) dialog.DialogResult = DialogResult.OK}
+            Assert.Equal("Project generated successfully!", TestHost.Click(watcher, "HMS Project Setup", "Generate Project").Last())
+        End Using
+        ' The outlet at the foot of the upper catchment drains exactly that catchment.
+        Dim project = TestHost.App.HostDocument.FocusMap
+        Assert.Equal("Upper", project.Name)
+        Dim layers = Enumerable.Range(0, project.LayerCount).Select(Function(i) project.Layer(i)).OfType(Of FeatureLayer)().ToDictionary(Function(l) l.Name)
+        Assert.Equal(1, layers("Subbasin").FeatureClass.FeatureCount(Nothing))
+        Assert.Equal(1800.0, CType(layers("Subbasin").FeatureClass.Search(Nothing, False).NextFeature().Shape, IArea).Area, 6)
+        Assert.Equal(11, main.Value(layers("River"), "HYDROID"))
+        Assert.Equal(1, layers("ProjectPoint").FeatureClass.FeatureCount(Nothing))
+        Assert.Contains("nrows 3", IO.File.ReadAllText(IO.Path.Combine(main.Folder, "Upper", "FlowAccGrid.asc")))
+        ' The area takes the watershed's shape and is done; the tools of the project read its ID.
+        Assert.Equal(1, main.Value(main.Areas, "ISDONE"))
+        Assert.Equal(1800.0, CType(main.Areas.FeatureClass.Search(Nothing, False).NextFeature().Shape, IArea).Area, 6)
+        Assert.Equal("1", ApFramework9.ApConfig.apProgMgr.GetFunctionParam(ApFramework9.ApConfig.configNodeName, "GenerateProject", "ActiveProjectID", ""))
+        Assert.Equal("0", ApFramework9.ApConfig.apProgMgr.GetFunctionParam(ApFramework9.ApConfig.configNodeName, "GenerateProject", "InsideMain", ""))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateProjectWithoutANewProjectSaysSo()
+        Dim main As New MainView()
+        HMSNewProjectForms.newProjectForm = Nothing
+        Using watcher As New DialogWatcher()
+            Assert.Equal({"No new project defined, start a new project and try again!"}, TestHost.Click(watcher, "HMS Project Setup", "Generate Project"))
+        End Using
+    End Sub
+
+End Class
