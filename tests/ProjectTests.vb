@@ -11,7 +11,9 @@ Imports ESRI.PRIREFEN.HECGeoHMS9
 ''' </summary>
 Public Class ProjectTests
 
+    ''' <summary>A saved main view; disposed, the document is unsaved again, as the other tests expect it.</summary>
     Friend Class MainView
+        Implements IDisposable
         Public ReadOnly Map As Map = TestHost.NewMap()
         Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), Map.Name)
         Public ReadOnly Gdb As IFeatureWorkspace
@@ -54,6 +56,10 @@ Public Class ProjectTests
             TestHost.AddFeature(Points, New ESRI.ArcGIS.Geometry.Point(25, 35), "PROJECTID", projectID, "TYPE", 0)
         End Sub
 
+        Public Sub Dispose() Implements IDisposable.Dispose
+            TestHost.App.HostDocument.FilePath = ""
+        End Sub
+
         Public Function Value(ByVal layer As FeatureLayer, ByVal field As String) As Object
             Return layer.FeatureClass.Search(Nothing, False).NextFeature().Value(layer.FeatureClass.FindField(field))
         End Function
@@ -80,62 +86,67 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub StartNewProjectAddsAProjectArea()
-        Dim main As New MainView()
-        Dim seen = StartNewProject("Upper Creek")
-        Assert.StartsWith("Project UpperCreek has been successfully defined.", seen.Last())
-        Assert.Equal("UpperCreek", main.Value(main.Areas, "NAME"))
-        Assert.Equal("Upper part", main.Value(main.Areas, "DESCRIPTION"))
-        Assert.Equal(1, main.Value(main.Areas, "HYDROID"))
+        Using main As New MainView()
+            Dim seen = StartNewProject("Upper Creek")
+            Assert.StartsWith("Project UpperCreek has been successfully defined.", seen.Last())
+            Assert.Equal("UpperCreek", main.Value(main.Areas, "NAME"))
+            Assert.Equal("Upper part", main.Value(main.Areas, "DESCRIPTION"))
+            Assert.Equal(1, main.Value(main.Areas, "HYDROID"))
+        End Using
     End Sub
 
     <Fact>
     Public Sub StartNewProjectRefusesTheNameOfAFinishedProject()
-        Dim main As New MainView()
-        TestHost.AddFeature(main.Areas, TestHost.Shape(True, 0, 0, 0, 10, 10, 10, 10, 0, 0, 0), "NAME", "Upper", "ISDONE", 1)
-        Dim seen = StartNewProject("Upper")
-        Assert.Equal("Project with the same name exists. Please enter a new name!", seen.Last())
-        Assert.Equal(1, main.Areas.FeatureClass.FeatureCount(Nothing))
+        Using main As New MainView()
+            TestHost.AddFeature(main.Areas, TestHost.Shape(True, 0, 0, 0, 10, 10, 10, 10, 0, 0, 0), "NAME", "Upper", "ISDONE", 1)
+            Dim seen = StartNewProject("Upper")
+            Assert.Equal("Project with the same name exists. Please enter a new name!", seen.Last())
+            Assert.Equal(1, main.Areas.FeatureClass.FeatureCount(Nothing))
+        End Using
     End Sub
 
     <Fact>
     Public Sub StartNewProjectCancelledAddsNothing()
-        Dim main As New MainView()
-        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) If TypeOf dialog Is frmStartNewProject Then CType(dialog.Controls.Find("btnCancel", True)(0), Button).PerformClick() Else dialog.DialogResult = DialogResult.OK}
-            Assert.Equal({"Start New Project", "Define a New Project"}, TestHost.Click(watcher, "HMS Project Setup", "Start New Project "))
+        Using main As New MainView()
+            Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) If TypeOf dialog Is frmStartNewProject Then CType(dialog.Controls.Find("btnCancel", True)(0), Button).PerformClick() Else dialog.DialogResult = DialogResult.OK}
+                Assert.Equal({"Start New Project", "Define a New Project"}, TestHost.Click(watcher, "HMS Project Setup", "Start New Project "))
+            End Using
+            Assert.Equal(0, main.Areas.FeatureClass.FeatureCount(Nothing))
         End Using
-        Assert.Equal(0, main.Areas.FeatureClass.FeatureCount(Nothing))
     End Sub
 
     <Fact>
     Public Sub GenerateProjectMakesTheProjectMapOfTheOutletsWatershed()
-        Dim main As New MainView()
-        StartNewProject("Upper")
-        main.AddTerrain(CInt(main.Value(main.Areas, "HYDROID")))
-        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) dialog.DialogResult = DialogResult.OK}
-            Assert.Equal("Project generated successfully!", TestHost.Click(watcher, "HMS Project Setup", "Generate Project").Last())
+        Using main As New MainView()
+            StartNewProject("Upper")
+            main.AddTerrain(CInt(main.Value(main.Areas, "HYDROID")))
+            Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) dialog.DialogResult = DialogResult.OK}
+                Assert.Equal("Project generated successfully!", TestHost.Click(watcher, "HMS Project Setup", "Generate Project").Last())
+            End Using
+            ' The outlet at the foot of the upper catchment drains exactly that catchment.
+            Dim project = TestHost.App.HostDocument.FocusMap
+            Assert.Equal("Upper", project.Name)
+            Dim layers = Enumerable.Range(0, project.LayerCount).Select(Function(i) project.Layer(i)).OfType(Of FeatureLayer)().ToDictionary(Function(l) l.Name)
+            Assert.Equal(1, layers("Subbasin").FeatureClass.FeatureCount(Nothing))
+            Assert.Equal(1800.0, CType(layers("Subbasin").FeatureClass.Search(Nothing, False).NextFeature().Shape, IArea).Area, 6)
+            Assert.Equal(11, main.Value(layers("River"), "HYDROID"))
+            Assert.Equal(1, layers("ProjectPoint").FeatureClass.FeatureCount(Nothing))
+            Assert.Contains("nrows 3", IO.File.ReadAllText(IO.Path.Combine(main.Folder, "Upper", "FlowAccGrid.asc")))
+            ' The area takes the watershed's shape and is done; the tools of the project read its ID.
+            Assert.Equal(1, main.Value(main.Areas, "ISDONE"))
+            Assert.Equal(1800.0, CType(main.Areas.FeatureClass.Search(Nothing, False).NextFeature().Shape, IArea).Area, 6)
+            Assert.Equal("1", ApFramework9.ApConfig.apProgMgr.GetFunctionParam(ApFramework9.ApConfig.configNodeName, "GenerateProject", "ActiveProjectID", ""))
+            Assert.Equal("0", ApFramework9.ApConfig.apProgMgr.GetFunctionParam(ApFramework9.ApConfig.configNodeName, "GenerateProject", "InsideMain", ""))
         End Using
-        ' The outlet at the foot of the upper catchment drains exactly that catchment.
-        Dim project = TestHost.App.HostDocument.FocusMap
-        Assert.Equal("Upper", project.Name)
-        Dim layers = Enumerable.Range(0, project.LayerCount).Select(Function(i) project.Layer(i)).OfType(Of FeatureLayer)().ToDictionary(Function(l) l.Name)
-        Assert.Equal(1, layers("Subbasin").FeatureClass.FeatureCount(Nothing))
-        Assert.Equal(1800.0, CType(layers("Subbasin").FeatureClass.Search(Nothing, False).NextFeature().Shape, IArea).Area, 6)
-        Assert.Equal(11, main.Value(layers("River"), "HYDROID"))
-        Assert.Equal(1, layers("ProjectPoint").FeatureClass.FeatureCount(Nothing))
-        Assert.Contains("nrows 3", IO.File.ReadAllText(IO.Path.Combine(main.Folder, "Upper", "FlowAccGrid.asc")))
-        ' The area takes the watershed's shape and is done; the tools of the project read its ID.
-        Assert.Equal(1, main.Value(main.Areas, "ISDONE"))
-        Assert.Equal(1800.0, CType(main.Areas.FeatureClass.Search(Nothing, False).NextFeature().Shape, IArea).Area, 6)
-        Assert.Equal("1", ApFramework9.ApConfig.apProgMgr.GetFunctionParam(ApFramework9.ApConfig.configNodeName, "GenerateProject", "ActiveProjectID", ""))
-        Assert.Equal("0", ApFramework9.ApConfig.apProgMgr.GetFunctionParam(ApFramework9.ApConfig.configNodeName, "GenerateProject", "InsideMain", ""))
     End Sub
 
     <Fact>
     Public Sub GenerateProjectWithoutANewProjectSaysSo()
-        Dim main As New MainView()
-        HMSNewProjectForms.newProjectForm = Nothing
-        Using watcher As New DialogWatcher()
-            Assert.Equal({"No new project defined, start a new project and try again!"}, TestHost.Click(watcher, "HMS Project Setup", "Generate Project"))
+        Using main As New MainView()
+            HMSNewProjectForms.newProjectForm = Nothing
+            Using watcher As New DialogWatcher()
+                Assert.Equal({"No new project defined, start a new project and try again!"}, TestHost.Click(watcher, "HMS Project Setup", "Generate Project"))
+            End Using
         End Using
     End Sub
 
