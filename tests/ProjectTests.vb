@@ -150,4 +150,68 @@ Public Class ProjectTests
         End Using
     End Sub
 
+    ''' <summary>Subbasin W10 and reach R20 in a geodatabase with the SCS and lag method tables, and a basin file naming them.</summary>
+    Friend Shared Function BasinScene(ByVal main As MainView) As String
+        Dim subbasins = TestHost.AddLayerIn(main.Gdb, main.Map, "Subbasin", esriGeometryType.esriGeometryPolygon, "HYDROID")
+        Dim rivers = TestHost.AddLayerIn(main.Gdb, main.Map, "River", esriGeometryType.esriGeometryPolyline, "HYDROID")
+        For Each name In {"NAME", "LOSSMET", "TRANSMET", "BASEMET"}
+            subbasins.FeatureClass.AddField(New Field() With {.Name = name, .Type = esriFieldType.esriFieldTypeString})
+        Next
+        For Each name In {"Area_HMS", "BasinCN", "BasinLag"}
+            subbasins.FeatureClass.AddField(New Field() With {.Name = name, .Type = esriFieldType.esriFieldTypeDouble})
+        Next
+        For Each name In {"NAME", "ROUTEMET"}
+            rivers.FeatureClass.AddField(New Field() With {.Name = name, .Type = esriFieldType.esriFieldTypeString})
+        Next
+        TestHost.AddFeature(subbasins, TestHost.Shape(True, 0, 0, 0, 10, 10, 10, 10, 0, 0, 0), "HYDROID", 7, "NAME", "W10")
+        TestHost.AddFeature(rivers, TestHost.Shape(False, 5, 10, 5, 0), "HYDROID", 8, "NAME", "R20")
+        For Each table In {"LossRate_SCS,BasinCN", "Transform_SCS,BasinLag", "Route_Lag,BasinLag"}
+            Dim fields As New Fields()
+            fields.AddField(New Field() With {.Name = "FeatureID", .Type = esriFieldType.esriFieldTypeInteger})
+            fields.AddField(New Field() With {.Name = table.Split(","c)(1), .Type = esriFieldType.esriFieldTypeDouble})
+            main.Gdb.CreateTable(table.Split(","c)(0), fields, Nothing, Nothing, "")
+        Next
+        Dim file = IO.Path.Combine(main.Folder, "Model.basin")
+        IO.File.WriteAllLines(file, {"Basin: Model", "End:", "", "Subbasin: W10", "     Area: 1.5", "     LossRate: SCS", "     Curve Number: 75", "     Transform: SCS", "     Lag: 90", "End:", "",
+                                     "Reach: R20", "     Route: Lag", "     Lag: 12", "End:"})
+        Return file
+    End Function
+
+    ''' <summary>Answers the layer dialog with OK and the file dialog with a file.</summary>
+    Friend Shared Function ChooseFile(ByVal file As String) As Action(Of Form)
+        Return Sub(dialog)
+                   If TypeOf dialog Is frmSelectFileLocation Then dialog.Controls.Find("txtLocation", True)(0).Text = file
+                   If TypeOf dialog Is frmSelectFileLocation Then CType(dialog.Controls.Find("btnOK", True)(0), Button).PerformClick() Else dialog.DialogResult = DialogResult.OK
+               End Sub
+    End Function
+
+    <Fact>
+    Public Sub ImportBasinFileWritesSubbasinAndReachParameters()
+        Using main As New MainView()
+            Dim file = BasinScene(main)
+            Using watcher As New DialogWatcher() With {.Answer = ChooseFile(file)}
+                Assert.Equal("HMS file is successfully imported!", TestHost.Click(watcher, "HMS", "Import").Last())
+            End Using
+            Dim subbasins = CType(main.Map.Layer(1), FeatureLayer)
+            Assert.Equal({"1.5", "SCS", "SCS", "75", "1.5"}, {"Area_HMS", "LOSSMET", "TRANSMET", "BasinCN", "BasinLag"}.Select(Function(f) CStr(main.Value(subbasins, f))))
+            Assert.Equal("Lag", main.Value(CType(main.Map.Layer(0), FeatureLayer), "ROUTEMET"))
+            For Each expected In {"LossRate_SCS,BasinCN,7,75", "Transform_SCS,BasinLag,7,1.5", "Route_Lag,BasinLag,8,12"}
+                Dim parts = expected.Split(","c)
+                Dim row = main.Gdb.OpenTable(parts(0)).Search(Nothing, False).NextRow()
+                Assert.Equal({parts(2), parts(3)}, {CStr(row.Value(row.Fields.FindField("FeatureID"))), CStr(row.Value(row.Fields.FindField(parts(1))))})
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImportBasinFileOfAMissingFileSaysSo()
+        Using main As New MainView()
+            BasinScene(main)
+            Dim missing = IO.Path.Combine(main.Folder, "None.basin")
+            Using watcher As New DialogWatcher() With {.Answer = ChooseFile(missing)}
+                Assert.Equal(missing & " does not exist.", TestHost.Click(watcher, "HMS", "Import").Last())
+            End Using
+        End Using
+    End Sub
+
 End Class
