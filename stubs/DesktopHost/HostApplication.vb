@@ -18,6 +18,11 @@ Public Class HostApplication
     ''' <summary>Starts the extensions the plug-in registers; the editor's own extensions are started by the editor.</summary>
     Public Sub New()
         ComRuntime.Allow()
+        ' Programs the plug-in starts by name (the text viewer, notepad) are found in the host's folder,
+        ' as the system folder is on the search path of the host's own system.
+        Dim folder = IO.Path.GetDirectoryName(GetType(HostApplication).Assembly.Location)
+        Dim searchPath = Environment.GetEnvironmentVariable("PATH")
+        If Not searchPath.Split(IO.Path.PathSeparator).Contains(folder) Then Environment.SetEnvironmentVariable("PATH", folder & IO.Path.PathSeparator & searchPath)
         HostDocument.CommandBars = New HostCommandBars(Me)
         AppRef.Current = Me
         m_extensions.Add(New ArcToolboxExtension())
