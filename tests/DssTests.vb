@@ -21,8 +21,26 @@ Public Class DssTests
             TestHost.Click(watcher, "Utility", "Generate DSS from ASCII Grid")
         End Using
         Dim lines = Record(dssFile)
-        Assert.Equal({"RECORD /SHG/BASIN/PRECIP/01JAN2000:0000/01JAN2000:0100/GAGE/", "GRIDTYPE SHG", "ncols 2", "nrows 2"}, lines.Take(4))
+        Assert.Equal({"RECORD /SHG/BASIN/PRECIP/01JAN2000:0000/01JAN2000:0100/GAGE/", "DTYPE PER-CUM", "DUNIT MM", "GRIDTYPE SHG", "ncols 2", "nrows 2"}, lines.Take(6))
         Assert.Equal({"1.5 2", "-9999 4", "END"}, lines.Skip(lines.Length - 3))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateDSSReportsAConverterThatCannotStart()
+        Dim map = TestHost.NewMap()
+        TestHost.AddGrid(map, "Precip", 2000, New Double(,) {{1}})
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), map.Name)
+        Dim converter = ApFramework9.ApConfig.appPath & "asc2dssGrid.exe"
+        IO.File.Move(converter, converter & ".away")
+        Try
+            Using watcher As New DialogWatcher() With {.Answer = AddLatLongTests.Fill("in_asciiGrid_file", IO.Path.Combine(folder, "Precip.asc"), "output_dss_file", IO.Path.Combine(folder, "Storm.dss"))}
+                Dim seen = TestHost.Click(watcher, "Utility", "Generate DSS from ASCII Grid")
+                Assert.Contains(seen, Function(m) m.StartsWith("System.ComponentModel.Win32Exception"))
+            End Using
+        Finally
+            IO.File.Move(converter & ".away", converter)
+        End Try
+        Assert.False(IO.File.Exists(IO.Path.Combine(folder, "Storm.dss")))
     End Sub
 
 End Class
