@@ -20,6 +20,9 @@ Public Class ProjectTests
         Public ReadOnly Areas As FeatureLayer
         Public ReadOnly Points As FeatureLayer
 
+        ''' <summary>The project settings Generate Project writes, as they were; the other tests read them.</summary>
+        Private ReadOnly m_settings As Dictionary(Of String, String) = {"ActiveProjectID", "InsideMain", "MainViewName"}.ToDictionary(Function(n) n, Function(n) ApFramework9.ApConfig.apProgMgr.GetFunctionParam(ApFramework9.ApConfig.configNodeName, "GenerateProject", n, ""))
+
         Public Sub New()
             IO.Directory.CreateDirectory(Folder)
             TestHost.App.HostDocument.Save(IO.Path.Combine(Folder, "Main.mxd"))
@@ -58,6 +61,9 @@ Public Class ProjectTests
 
         Public Sub Dispose() Implements IDisposable.Dispose
             TestHost.App.HostDocument.FilePath = ""
+            For Each setting In m_settings
+                ApFramework9.ApConfig.apProgMgr.SetFunctionParam(ApFramework9.ApConfig.configNodeName, "GenerateProject", setting.Key, setting.Value)
+            Next
         End Sub
 
         Public Function Value(ByVal layer As FeatureLayer, ByVal field As String) As Object
