@@ -54,6 +54,8 @@ Public Class GridToolsTests
     ''' <summary>Cell (3, 5) holds two pieces, 10 over three quarters and 20 over one; cell (4, 6) one piece; the others none.</summary>
     <Fact>
     Public Sub GenerateASCIIGridWritesTheAreaWeightedValueOfEachCell()
+        ' The document that other tests saved is set aside, so that the raster location is the unsaved default.
+        TestHost.App.HostDocument.FilePath = ""
         Dim map = TestHost.NewMap()
         Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), map.Name)).FullName
         TestHost.App.HostDocument.Save(IO.Path.Combine(folder, "Grid.mxd"))

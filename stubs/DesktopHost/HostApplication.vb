@@ -18,6 +18,7 @@ Public Class HostApplication
     ''' <summary>Starts the extensions the plug-in registers; the editor's own extensions are started by the editor.</summary>
     Public Sub New()
         ComRuntime.Allow()
+        FormsRuntime.Allow()
         ' Programs the plug-in starts by name (the text viewer, notepad) are found in the host's folder,
         ' as the system folder is on the search path of the host's own system.
         Dim folder = IO.Path.GetDirectoryName(GetType(HostApplication).Assembly.Location)
