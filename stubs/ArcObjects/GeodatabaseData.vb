@@ -1421,12 +1421,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         Friend Shared Function Acquire(ByVal path As String, ByVal kind As WorkspaceKind, ByVal factory As IWorkspaceFactory) As Workspace
-            ' A folder is a raster workspace and a shapefile workspace at once, each of its own.
-            Dim full = If(kind = WorkspaceKind.Memory, path, Normalize(path))
-            Dim key = If(kind = WorkspaceKind.Memory, "memory:", If(kind = WorkspaceKind.Rasters, "rasters:", "")) & full
+            Dim key = If(kind = WorkspaceKind.Memory, "memory:" & path, Normalize(path))
             Dim ws As Workspace = Nothing
             If Not Opened.TryGetValue(key, ws) Then
-                ws = New Workspace(full, kind, factory)
+                ws = New Workspace(If(kind = WorkspaceKind.Memory, path, key), kind, factory)
                 Opened(key) = ws
             End If
             Return ws
