@@ -103,6 +103,7 @@ Public Class RiverProfileTool
         Dim sErr As String
         Dim appError As System.ApplicationException
         Try
+            m_progMgr = ApConfig.apProgMgr
             m_doc = m_app.Document
             m_map = m_doc.FocusMap
             m_activeview = m_map
@@ -119,9 +120,8 @@ Public Class RiverProfileTool
             m_mousecursor = New ESRI.ArcGIS.Framework.MouseCursor
             m_mousecursor.SetCursor(2)
 
-            m_progMgr = ApConfig.apProgMgr
-            ' OnMouseUp depends on m_doc, m_progMgr and m_frmProfileWin, which are set in this
-            ' method.
+            ' OnMouseUp depends on m_doc, m_progMgr (set first, as Finally reads it) and
+            ' m_frmProfileWin, which are set in this method.
             m_utilsGen = m_progMgr.pUtils()
 
             ' The profile form is taken from the dock window and initialised only once. The search
