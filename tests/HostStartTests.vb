@@ -42,7 +42,7 @@ Public Class HostStartTests
             Assert.DoesNotContain(items, Function(i) i.Text.Contains("(unresolved)") OrElse i.Text.Contains("failed to start"))
             For Each item In items.Where(Function(i) i.Enabled AndAlso i.Tag IsNot Nothing)
                 item.PerformClick()
-                For Each form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot host).ToList()
+                For Each form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot host AndAlso f.TopLevel).ToList()
                     form.Close()
                 Next
             Next
