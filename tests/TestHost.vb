@@ -28,6 +28,11 @@ Friend NotInheritable Class TestHost
         App.HostDocument.FocusMap = map
         ' The document is not saved for the new map until a test saves it.
         App.HostDocument.FilePath = ""
+        ' Nor does it keep a default raster environment that an earlier test's job made (Current is
+        ' the same object twice only while one is kept).
+        Do While ESRI.ArcGIS.GeoAnalyst.RasterAnalysis.Current Is ESRI.ArcGIS.GeoAnalyst.RasterAnalysis.Current
+            ESRI.ArcGIS.GeoAnalyst.RasterAnalysis.Current.RestoreToPreviousDefaultEnvironment()
+        Loop
         Return map
     End Function
 
