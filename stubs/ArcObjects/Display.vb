@@ -175,6 +175,33 @@ Namespace ESRI.ArcGIS.Display
         Inherits CancelTracker
     End Class
 
+    ''' <summary>A cancel tracker that is a step progressor as well: the one a tool runs with, and the status bar's progress bar.</summary>
+    Public Class StepProgressor
+        Inherits CancelTracker
+        Implements ESRI.ArcGIS.esriSystem.IStepProgressor
+
+        Public Property MinRange() As Integer Implements ESRI.ArcGIS.esriSystem.IStepProgressor.MinRange
+        Public Property MaxRange() As Integer Implements ESRI.ArcGIS.esriSystem.IStepProgressor.MaxRange
+        Public Property StepValue() As Integer = 1 Implements ESRI.ArcGIS.esriSystem.IStepProgressor.StepValue
+        Public Property Position() As Integer Implements ESRI.ArcGIS.esriSystem.IStepProgressor.Position
+        Public Property Message() As String Implements ESRI.ArcGIS.esriSystem.IStepProgressor.Message
+
+        Public Sub [Step]() Implements ESRI.ArcGIS.esriSystem.IStepProgressor.Step
+            Position += StepValue
+        End Sub
+
+        Public Function OffsetPosition(ByVal offset As Integer) As Integer Implements ESRI.ArcGIS.esriSystem.IStepProgressor.OffsetPosition
+            Position += offset
+            Return Position
+        End Function
+
+        Public Sub Show() Implements ESRI.ArcGIS.esriSystem.IStepProgressor.Show
+        End Sub
+
+        Public Sub Hide() Implements ESRI.ArcGIS.esriSystem.IStepProgressor.Hide
+        End Sub
+    End Class
+
 End Namespace
 
 Namespace ESRI.ArcGIS.Carto

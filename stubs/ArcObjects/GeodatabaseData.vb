@@ -449,11 +449,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             If Not dt.Columns.Cast(Of DataColumn)().Any(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID) Then
                 Table.AddColumn(dt, New Field() With {.Name = If(Kind = WorkspaceKind.Shapefiles, "FID", "OBJECTID"), .Type = esriFieldType.esriFieldTypeOID})
             End If
-            ' A shapefile (any class made in a folder) holds at least one attribute: given none, it
-            ' gets the host's integer "Id".
-            If (Kind = WorkspaceKind.Shapefiles OrElse Kind = WorkspaceKind.Rasters) AndAlso dt.Columns.Cast(Of DataColumn)().All(Function(c) Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeOID OrElse Table.FieldTypeOf(c) = esriFieldType.esriFieldTypeGeometry) Then
-                Table.AddColumn(dt, New Field() With {.Name = "Id", .Type = esriFieldType.esriFieldTypeInteger})
-            End If
             ' Shapefile rows are numbered from 0, geodatabase rows from 1.
             If Kind = WorkspaceKind.Shapefiles Then dt.Columns.Cast(Of DataColumn)().First(Function(c) c.AutoIncrement).AutoIncrementSeed = 0
             Return dt

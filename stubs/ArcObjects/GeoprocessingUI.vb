@@ -40,7 +40,7 @@ Namespace ESRI.ArcGIS.GeoprocessingUI
             End Using
             Dim messages As New ESRI.ArcGIS.Geodatabase.GPMessages()
             Try
-                m_tool.Execute(parameters, New ToolProgress(), Nothing, messages)
+                m_tool.Execute(parameters, New ESRI.ArcGIS.Display.StepProgressor(), Nothing, messages)
             Catch ex As Exception
                 messages.AddError(-1, ex.Message)
             End Try
@@ -49,33 +49,6 @@ Namespace ESRI.ArcGIS.GeoprocessingUI
                 If messages.GetMessage(i).Description <> "" Then lines.Add(messages.GetMessage(i).Description)
             Next
             MessageBox.Show(String.Join(Environment.NewLine, lines), m_tool.DisplayName)
-        End Sub
-    End Class
-
-    ''' <summary>The cancel tracker a tool runs with; it is the tool's step progressor as well.</summary>
-    Friend Class ToolProgress
-        Inherits ESRI.ArcGIS.Display.CancelTracker
-        Implements IStepProgressor
-
-        Public Property MinRange() As Integer Implements IStepProgressor.MinRange
-        Public Property MaxRange() As Integer Implements IStepProgressor.MaxRange
-        Public Property StepValue() As Integer = 1 Implements IStepProgressor.StepValue
-        Public Property Position() As Integer Implements IStepProgressor.Position
-        Public Property Message() As String Implements IStepProgressor.Message
-
-        Public Sub [Step]() Implements IStepProgressor.Step
-            Position += StepValue
-        End Sub
-
-        Public Function OffsetPosition(ByVal offset As Integer) As Integer Implements IStepProgressor.OffsetPosition
-            Position += offset
-            Return Position
-        End Function
-
-        Public Sub Show() Implements IStepProgressor.Show
-        End Sub
-
-        Public Sub Hide() Implements IStepProgressor.Hide
         End Sub
     End Class
 

@@ -95,9 +95,10 @@ Public Class HostApplication
 
     ''' <summary>The status bar: the message of each pane is kept; the progress bar counts its steps.</summary>
     Private Class HostStatusBar
-        Implements IStatusBar, IStepProgressor
+        Implements IStatusBar
 
         Private ReadOnly m_messages As New Dictionary(Of Integer, String)
+        Private ReadOnly m_progressBar As New ESRI.ArcGIS.Display.StepProgressor()
 
         Public Property Message(ByVal pane As Integer) As String Implements IStatusBar.Message
             Get
@@ -110,30 +111,9 @@ Public Class HostApplication
 
         Public ReadOnly Property ProgressBar() As IStepProgressor Implements IStatusBar.ProgressBar
             Get
-                Return Me
+                Return m_progressBar
             End Get
         End Property
-
-        Public Property MinRange() As Integer Implements IStepProgressor.MinRange
-        Public Property MaxRange() As Integer Implements IStepProgressor.MaxRange
-        Public Property StepValue() As Integer = 1 Implements IStepProgressor.StepValue
-        Public Property Position() As Integer Implements IStepProgressor.Position
-        Public Property ProgressMessage() As String Implements IStepProgressor.Message
-
-        Public Sub [Step]() Implements IStepProgressor.Step
-            Position += StepValue
-        End Sub
-
-        Public Function OffsetPosition(ByVal offset As Integer) As Integer Implements IStepProgressor.OffsetPosition
-            Position += offset
-            Return Position
-        End Function
-
-        Public Sub Show() Implements IStepProgressor.Show
-        End Sub
-
-        Public Sub Hide() Implements IStepProgressor.Hide
-        End Sub
     End Class
 
 End Class
