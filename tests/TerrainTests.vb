@@ -10,20 +10,9 @@ Public Class TerrainTests
         basin.Save()
         Dim before = GeoProcessor.Results.Count
         Dim seen As List(Of String)
-        ' A method of the configuration that runs the toolbox's whole model, beside the Stream Definition one.
-        Dim methods = ApFramework9.ApConfig.apProgMgr.GetFunctionParamNode(ApFramework9.ApConfig.configNodeName(""), "TerrainPrepro", "PreproMethods", "")
-        Dim model = methods.childNodes.item(0).cloneNode(True)
-        model.attributes.item(0).text = "Whole Model"
-        model.attributes.item(1).text = "TerrainPreprocessing_archydro"
-        methods.appendChild(model)
-        Try
-            Using watcher As New DialogWatcher() With {.Answer = BatchTests.Answer("DEM", "RawDEM", "cboMethods", "Whole Model", "txtCells", "12")}
-                seen = TestHost.Click(watcher, "Terrain Preprocessing", "Terrain Preprocessing")
-            End Using
-        Finally
-            methods.removeChild(model)
-            ApFramework9.ApConfig.apProgMgr.pXMLMgr.SaveNode2File("")
-        End Try
+        Using watcher As New DialogWatcher() With {.Answer = BatchTests.Answer("DEM", "RawDEM", "cboMethods", "Terrain Preprocessing", "txtCells", "12")}
+            seen = TestHost.Click(watcher, "Terrain Preprocessing", "Terrain Preprocessing")
+        End Using
         Assert.Equal("Terrain preprocessing successfully completed!", seen.Last())
         Dim arguments = "(" & IO.Path.Combine(IO.Path.GetTempPath(), basin.Map.Name) & "\RawDEM, 12)"
         Assert.Equal({"TerrainPreprocessing", "FillSinks", "FlowDirection", "FlowAccumulation", "StreamDefinition", "StreamSegmentation",
