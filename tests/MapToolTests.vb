@@ -117,6 +117,19 @@ Public Class MapToolTests
     End Sub
 
     <Fact>
+    Public Sub AddProjectPointsInANewProjectStoresTheSinkCode()
+        ' Start New Project makes the project layers in a new geodatabase beside the saved document.
+        Dim scene As New ToolScene()
+        scene.Map.DeleteLayer(scene.Points)
+        scene.Map.DeleteLayer(scene.Area)
+        TestHost.App.HostDocument.Save(IO.Path.Combine(IO.Path.GetTempPath(), scene.Map.Name, "Main.mxd"))
+        HMSConfig.MainProjectViewName = ""
+        ProjectTests.StartNewProject("Upper")
+        Assert.Equal({"Add Project Points", "Project Points for Upper"}, scene.Use(New AddProjectPoints(), 25, 5, Named("Mouth")))
+        Assert.Equal(New Object() {0, 5}, Values(scene.Layer("ProjectPoint"), "NAME", "'Mouth'", "TYPE", "HYELEMTYPE"))
+    End Sub
+
+    <Fact>
     Public Sub AddProjectPointsCancelledAddsNothing()
         Dim scene As New ToolScene()
         scene.Use(New AddProjectPoints(), 25, 5, Named(Nothing))

@@ -606,7 +606,7 @@ Namespace ApFramework9
         End Sub
 
         ''' <summary>Finds each requested field; a missing required one fails, a missing output is added.</summary>
-        Private Shared Sub CheckFields(ByVal request As ApLayer, ByVal table As ITable)
+        Private Sub CheckFields(ByVal request As ApLayer, ByVal table As ITable)
             Dim missing As New List(Of String)
             For Each f As ApField In request.Fields
                 f.index = table.FindField(f.Name)
@@ -673,9 +673,18 @@ Namespace ApFramework9
             If table IsNot Nothing Then CheckFields(request, table)
         End Sub
 
-        ''' <summary>The domain the configuration names for a field, as the workspace holds it; Nothing when it names none or the workspace lacks it.</summary>
-        Private Shared Function DomainOf(ByVal workspace As IWorkspace, ByVal f As ApField) As IDomain
-            Return If(f.DomainName = "", Nothing, CType(workspace, IWorkspaceDomains).DomainByName(f.DomainName))
+        ''' <summary>
+        ''' The domain the configuration names for a field, as the workspace holds it; one the workspace
+        ''' lacks is first added to it from the configuration's schema workspace. Nothing when it names none
+        ''' or neither holds it.
+        ''' </summary>
+        Private Function DomainOf(ByVal workspace As IWorkspace, ByVal f As ApField) As IDomain
+            If f.DomainName = "" Then Return Nothing
+            Dim domains = CType(workspace, IWorkspaceDomains)
+            Dim schema = TryCast(GetSchemaWorkspace(""), IWorkspaceDomains)
+            Dim fromSchema = If(schema Is Nothing, Nothing, schema.DomainByName(f.DomainName))
+            If domains.DomainByName(f.DomainName) Is Nothing AndAlso fromSchema IsNot Nothing Then domains.AddDomain(fromSchema)
+            Return domains.DomainByName(f.DomainName)
         End Function
 
         ''' <summary>Makes a new feature class for an output request in a folder or geodatabase.</summary>
