@@ -24,4 +24,19 @@ Public Class AssignIDsTests
         Assert.Equal(4, {lowerID, value(subbasins, upper, "HYDROID"), value(rivers, lowerReach, "HYDROID"), value(rivers, upperReach, "HYDROID")}.Distinct().Count())
     End Sub
 
+    ''' <summary>A layer of three reaches, each with HydroID 0, chosen in Assign HydroID's dialog: new IDs up to the workspace's last.</summary>
+    <Fact>
+    Public Sub AssignHydroIDNumbersTheChosenLayer()
+        Dim rivers = TestHost.AddLayer(TestHost.NewMap(), "River", esriGeometryType.esriGeometryPolyline, "HYDROID")
+        For x As Integer = 1 To 3
+            TestHost.AddFeature(rivers, TestHost.Shape(False, x, 0, x, 1), "HYDROID", 0)
+        Next
+        Using watcher As New DialogWatcher() With {.Answer = BatchTests.Answer("in_layers", "River")}
+            Assert.Contains("Succeeded: AssignHydroID_archydro", TestHost.Click(watcher, "Utility", "Assign HydroID").Last())
+        End Using
+        Dim last = CType(CType(rivers.FeatureClass, ESRI.ArcGIS.Geodatabase.IDataset).Workspace, ESRI.ArcGIS.Geodatabase.IFeatureWorkspace).OpenTable("ApUniqueID").Search(Nothing, False).NextRow()
+        Dim lastID = CInt(last.Value(last.Fields.FindField("LASTID")))
+        Assert.Equal({lastID - 2, lastID - 1, lastID}, BatchTests.Values(rivers, "HYDROID").Select(Function(v) CInt(v)).OrderBy(Function(v) v))
+    End Sub
+
 End Class

@@ -44,11 +44,11 @@ Public Class ModelExportTests
             Click(AddLatLongTests.Fill(), "HMS", "Add Coordinates")
         End Sub
 
-        ''' <summary>A layer of the project's geodatabase; a field is an integer, "NAME:" text, "NAME:D" a double, "NAME:Domain" text with that domain.</summary>
+        ''' <summary>A layer of the project's geodatabase; a field is an integer, "NAME:" text of 50 characters, "NAME:D" a double, "NAME:Domain" text with that domain.</summary>
         Public Function Add(ByVal name As String, ByVal shape As esriGeometryType, ByVal ParamArray fields As String()) As FeatureLayer
             Dim layer = TestHost.AddLayerIn(Workspace, Map, name, shape, fields.Where(Function(f) Not f.Contains(":")).ToArray())
             For Each f In fields.Where(Function(s) s.Contains(":")).Select(Function(s) s.Split(":"c))
-                layer.FeatureClass.AddField(New Field() With {.Name = f(0), .Type = If(f(1) = "D", esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeString),
+                layer.FeatureClass.AddField(New Field() With {.Name = f(0), .Length = 50, .Type = If(f(1) = "D", esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeString),
                                                               .Domain = If(f(1).Length > 1, CType(Workspace, IWorkspaceDomains).DomainByName(f(1)), Nothing)})
             Next
             Return layer
@@ -122,22 +122,13 @@ Public Class ModelExportTests
     <Fact>
     Public Sub BackgroundShapeFileWritesTheSubbasinsAndRiversAsShapefiles()
         Dim project As New Project()
+        ' The raster folder holds the project's grid.
+        IO.File.Copy(IO.Path.Combine(project.Folder, "RawDEM.asc"), IO.Path.Combine(project.Output, "RawDEM.asc"))
         Assert.Equal("Subbasin and River shape files successfully created!", Click(AddLatLongTests.Fill(), "HMS", "Background Map", "Background Shape File").Last())
-        Dim folder = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(project.Output, 0), IFeatureWorkspace)
-        Assert.Equal({"W1", "W2"}, Values(folder.OpenFeatureClass("Subbasin"), "NAME"))
-        Assert.Equal({"R11", "R12"}, Values(folder.OpenFeatureClass("River"), "NAME"))
+        Dim read = Function(name As String) NetTopologySuite.IO.Esri.Shapefile.ReadAllFeatures(IO.Path.Combine(project.Output, name & ".shp")).Select(Function(f) f.Attributes("NAME") & " " & f.Geometry.EnvelopeInternal.ToString()).ToArray()
+        Assert.Equal({"W1 Env[0 : 60, 30 : 60]", "W2 Env[0 : 60, 0 : 30]"}, read("Subbasin"))
+        Assert.Equal({"R11 Env[25 : 25, 30 : 60]", "R12 Env[25 : 25, 0 : 30]"}, read("River"))
     End Sub
-
-    Private Shared Function Values(ByVal table As ITable, ByVal field As String) As String()
-        Dim result As New List(Of String)
-        Dim cursor = table.Search(Nothing, False)
-        Dim row = cursor.NextRow()
-        Do While row IsNot Nothing
-            result.Add(CStr(row.Value(table.FindField(field))))
-            row = cursor.NextRow()
-        Loop
-        Return result.ToArray()
-    End Function
 
     <Fact>
     Public Sub BackgroundMapFileListsTheSubbasinOutlinesAndTheRiverLines()

@@ -214,7 +214,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Enum
 
     ''' <summary>
-    ''' A workspace: a geodatabase (one XML file), a folder of shapefiles, a folder of grids, or memory.
+    ''' A workspace: a geodatabase (one XML file), a folder of shapefiles beside grids, or memory.
     ''' Outside an edit session every change is written at once; inside one, on StopEditing(True).
     ''' </summary>
     Partial Public Class Workspace
@@ -233,7 +233,8 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Friend Sub New(ByVal path As String, ByVal kind As WorkspaceKind, ByVal factory As IWorkspaceFactory)
             m_path = path
-            Me.Kind = kind
+            ' A folder opened for its grids holds shapefiles too.
+            Me.Kind = If(kind = WorkspaceKind.Rasters, WorkspaceKind.Shapefiles, kind)
             m_factory = factory
             Data.EnforceConstraints = False
             Load()
@@ -349,7 +350,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                     Dim isFeature = TypeOf opened Is FeatureClass
                     If datasetType = esriDatasetType.esriDTAny OrElse (datasetType = esriDatasetType.esriDTFeatureClass AndAlso isFeature) OrElse (datasetType = esriDatasetType.esriDTTable AndAlso Not isFeature) Then all.Add(opened)
                 Next
-                If Kind = WorkspaceKind.Rasters AndAlso IO.Directory.Exists(m_path) AndAlso (datasetType = esriDatasetType.esriDTAny OrElse datasetType = esriDatasetType.esriDTRasterDataset) Then
+                If Kind = WorkspaceKind.Shapefiles AndAlso IO.Directory.Exists(m_path) AndAlso (datasetType = esriDatasetType.esriDTAny OrElse datasetType = esriDatasetType.esriDTRasterDataset) Then
                     For Each gridFile In IO.Directory.GetFiles(m_path, "*.asc")
                         all.Add(CType(ESRI.ArcGIS.DataSourcesRaster.RasterDataset.Open(gridFile), IDataset))
                     Next

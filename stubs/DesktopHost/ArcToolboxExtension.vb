@@ -1,5 +1,6 @@
 ' Stand-in for the host's toolbox extension. The tools that the plug-in's commands look up in the
-' outside hydro toolbox (alias "archydro") are plain stand-ins whose dialog only shows their name.
+' outside hydro toolbox (alias "archydro") are plain stand-ins whose dialog only shows their name,
+' but AssignHydroID: its dialog takes the layers to number, and OK runs the geoprocessor's tool.
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geoprocessing
 Imports ESRI.ArcGIS.GeoprocessingUI
@@ -97,9 +98,12 @@ Public Class ArcToolboxExtension
         Implements IGPTool
 
         Private ReadOnly m_name As String
+        ' The parameters of AssignHydroID, the one tool run here; none for the others.
+        Private ReadOnly m_parameters As IArray = New ArrayClass()
 
         Public Sub New(ByVal name As String)
             m_name = name
+            If name.Equals("AssignHydroID_archydro", StringComparison.OrdinalIgnoreCase) Then m_parameters.Add(New GPParameter() With {.Name = "in_layers", .DisplayName = "Input Layers", .DataType = New GPFeatureLayerType(), .Value = New GPFeatureLayer(), .ParameterType = esriGPParameterType.esriGPParameterTypeRequired})
         End Sub
 
         Public ReadOnly Property Name() As String Implements IGPTool.Name
@@ -110,24 +114,34 @@ Public Class ArcToolboxExtension
 
         Public ReadOnly Property DisplayName() As String Implements IGPTool.DisplayName
             Get
-                Return m_name & " (a tool of the outside hydro toolbox, not run here)"
+                Return m_name & If(m_parameters.Count > 0, "", " (a tool of the outside hydro toolbox, not run here)")
             End Get
         End Property
 
         Public ReadOnly Property ParameterInfo() As IArray Implements IGPTool.ParameterInfo
             Get
-                Return New ArrayClass()
+                Return m_parameters
             End Get
         End Property
 
         Public Function Validate(ByVal paramvalues As IArray, ByVal updateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPTool.Validate
             Dim messages As New GPMessages()
-            messages.AddError(1, DisplayName)
+            If m_parameters.Count = 0 Then messages.AddError(1, DisplayName)
             Return messages
         End Function
 
+        ''' <summary>Runs the geoprocessor's tool of this name on the layers, or gives the error of a tool not run here.</summary>
         Public Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As IGPMessages) Implements IGPTool.Execute
-            message.AddError(1, DisplayName)
+            If m_parameters.Count = 0 Then
+                message.AddError(1, DisplayName)
+                Return
+            End If
+            Dim layers As New VarArray()
+            layers.Add(CType(paramvalues.Element(0), IGPParameter).Value.GetAsText())
+            Dim result = New GeoProcessor().Execute(m_name, layers, trackcancel)
+            For i As Integer = 0 To result.MessageCount - 1
+                If result.MaxSeverity >= 2 AndAlso i = result.MessageCount - 1 Then message.AddError(1, result.GetMessage(i)) Else message.AddMessage(result.GetMessage(i))
+            Next
         End Sub
     End Class
 
