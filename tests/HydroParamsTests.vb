@@ -129,13 +129,15 @@ Public Class HydroParamsTests
         End Using
     End Function
 
-    ''' <summary>A grid row turns the CN of two soil polygons into a grid on the reference raster's 10 m cells.</summary>
+    ''' <summary>A grid row turns the CN of two soil polygons into a grid on the reference raster's 10 m cells, which joins the map.</summary>
     <Fact>
     Public Sub FeaturesToRastersMakesAGridPerRow()
         Dim folder = SoilsMap()
         Assert.Equal({"Features to Raster", "Feature to raster conversion successfully completed!"}, FeaturesToRasters(folder, "CN", "btnOK"))
         Dim grid = IO.File.ReadAllLines(IO.Path.Combine(folder, "Layers", "CNGrid.asc"))
         Assert.Equal({"60 60 60 80 80 80", "60 60 60 80 80 80"}, grid.Skip(6).Select(Function(l) l.Trim()))
+        Dim layer = CType(New ESRI.ArcGIS.Geoprocessing.GPUtilities().FindMapLayer("CNGrid"), RasterLayer)
+        Assert.Equal({60.0, 60, 60, 80, 80, 80, 60, 60, 60, 80, 80, 80}, CType(layer.Raster, ESRI.ArcGIS.DataSourcesRaster.RasterDataset).Values.Cast(Of Double)())
     End Sub
 
     <Fact>
