@@ -166,6 +166,20 @@ Public Class ModelExportTests
             "Sink: Outlet1", "     Canvas X: 25", "     Canvas Y: 0", "End:", "", ""), project.Text(project.Map.Name & ".basin"))
     End Sub
 
+    ''' <summary>The unit that Map to HMS Units records in the project's BasinHeader (not in the map) is the basin file's.</summary>
+    <Fact>
+    Public Sub BasinModelFileTakesTheUnitSystemOfMapToHMSUnits()
+        Dim project As New Project()
+        Dim fields As New Fields()
+        fields.AddField(New Field() With {.Name = "PROJUNIT", .Type = esriFieldType.esriFieldTypeString, .Domain = CType(project.Workspace, IWorkspaceDomains).DomainByName("HMSUnits")})
+        project.Workspace.CreateTable("BasinHeader", fields, Nothing, Nothing, "").CreateRow().Store()
+        For Each unit In {"SI:Metric", "English:English"}.Select(Function(u) u.Split(":"c))
+            Click(HydroParamsTests.Press("btnOK", "cboUnits", unit(0)), "HMS", "Map to HMS Units")
+            Click(AddLatLongTests.Fill(), "HMS", "Basin Model File")
+            Assert.Contains("     Unit System: " & unit(1) & vbLf, project.Text(project.Map.Name & ".basin"))
+        Next
+    End Sub
+
     ''' <summary>The pieces of the subbasins in the cells of a grid, as Grid Cell Processing leaves them.</summary>
     Private Shared Sub AddGridCells(ByVal project As Project)
         Dim cells = project.Add("GridCellIntersect", esriGeometryType.esriGeometryPolygon, "NAME:", "CELL_X:D", "CELL_Y:D", "MOD_AREA:D", "FLOWLENGTH:D")

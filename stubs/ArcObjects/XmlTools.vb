@@ -7,7 +7,8 @@
 ' <Shape Type="…"><Part><Point X="…" Y="…"/>…</Part></Shape></Row>…</Layer>…</Dump>; a point
 ' shape is one part of one point. An entry names the map layer or table of that name, else the
 ' first one named so with a project's number after it (HMSNode999); the dump's Layer keeps the
-' entry's name. A layer the map does not hold is left out.
+' entry's name. An entry the map does not hold is looked for the same way among the tables of
+' the workspaces of its layers and tables (a project's BasinHeader); else it is left out.
 Imports System.Xml
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.esriSystem
@@ -51,7 +52,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
             dump.Save(CStr(a.Element(2)).Replace("\"c, IO.Path.DirectorySeparatorChar))
         End Sub
 
-        ''' <summary>The map's layer or table of that name, else of that name and a number.</summary>
+        ''' <summary>The map's layer or table, else a table of their workspaces, of that name, else of that name and a number.</summary>
         Private Shared Function FindTable(ByVal map As IMap, ByVal name As String) As ITable
             Dim candidates As New List(Of KeyValuePair(Of String, ITable))
             For i As Integer = 0 To map.LayerCount - 1
@@ -61,6 +62,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Dim tables = CType(map, IStandaloneTableCollection)
             For i As Integer = 0 To tables.StandaloneTableCount - 1
                 candidates.Add(New KeyValuePair(Of String, ITable)(tables.StandaloneTable(i).Name, tables.StandaloneTable(i).Table))
+            Next
+            For Each ws In candidates.Select(Function(c) TryCast(c.Value, IDataset)).Where(Function(d) d IsNot Nothing AndAlso d.Workspace IsNot Nothing).Select(Function(d) d.Workspace).Distinct().ToList()
+                Dim datasets = ws.Datasets(esriDatasetType.esriDTTable)
+                Dim found = datasets.Next()
+                Do While found IsNot Nothing
+                    candidates.Add(New KeyValuePair(Of String, ITable)(found.Name, CType(found, ITable)))
+                    found = datasets.Next()
+                Loop
             Next
             Dim numbered As New Text.RegularExpressions.Regex("^" & Text.RegularExpressions.Regex.Escape(name) & "[0-9]+$", Text.RegularExpressions.RegexOptions.IgnoreCase)
             For Each c In candidates
