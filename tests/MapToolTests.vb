@@ -176,6 +176,26 @@ Public Class MapToolTests
         Assert.Equal("", Board())
     End Sub
 
+    ''' <summary>On the host's tool strip, a tool that drops itself leaves no tool to take the next map click.</summary>
+    <Fact>
+    Public Sub AHostToolThatDropsItselfLeavesNoActiveTool()
+        Dim scene As New ToolScene()
+        TestHost.App.HostDocument.Save(IO.Path.Combine(IO.Path.GetTempPath(), scene.Map.Name, "Basin.mxd"))
+        Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) dialog.DialogResult = DialogResult.Cancel},
+              host As New DesktopHost.MainForm(TestHost.App)
+            For Each caption In {"Add Project Points", "Identify Contributing Area"}
+                host.ToolBar.Items.OfType(Of ToolStripButton)().First(Function(i) i.Text = caption).PerformClick()
+            Next
+            Dim px, py As Integer
+            scene.Map.ScreenDisplay.DisplayTransformation.FromMapPoint(ModelExportTests.At(25, 5), px, py)
+            For Each handler In {"OnMouseDown", "OnMouseUp"}
+                GetType(Control).GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(host.MapPanel, {New MouseEventArgs(MouseButtons.Left, 1, px, py, 0)})
+            Next
+            Assert.Equal({"Identify Contributing Area"}, watcher.Seen)
+        End Using
+        TestHost.App.HostDocument.FilePath = ""
+    End Sub
+
     <Fact>
     Public Sub AddHMSElementsChangesTheClickedPointToTheChosenElement()
         Dim scene As New ToolScene()

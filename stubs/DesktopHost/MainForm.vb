@@ -121,15 +121,15 @@ Public Class MainForm
         End Try
     End Function
 
-    ''' <summary>A click runs the command; a tool becomes the current one, unless its OnClick drops it from the application.</summary>
+    ''' <summary>A click runs the command; a tool becomes the current one, unless its OnClick drops it from the application, which leaves no tool active.</summary>
     Private Sub Run(ByVal command As ICommand, ByVal control As ToolStripItem)
         If TypeOf command Is ITool Then m_app.CurrentTool = New CommandItem(command)
         command.OnClick()
-        If TypeOf command Is ITool AndAlso m_app.CurrentTool IsNot Nothing Then
+        If TypeOf command Is ITool Then
             If m_activeTool IsNot Nothing AndAlso m_activeTool IsNot command AndAlso Not m_activeTool.Deactivate() Then Return
-            m_activeTool = command
+            m_activeTool = If(m_app.CurrentTool Is Nothing, Nothing, command)
             For Each other As ToolStripItem In ToolBar.Items
-                If TypeOf other Is ToolStripButton Then CType(other, ToolStripButton).Checked = other Is control
+                If TypeOf other Is ToolStripButton Then CType(other, ToolStripButton).Checked = other Is control AndAlso m_activeTool IsNot Nothing
             Next
         End If
     End Sub
