@@ -681,9 +681,11 @@ Namespace ApFramework9
         Private Function DomainOf(ByVal workspace As IWorkspace, ByVal f As ApField) As IDomain
             If f.DomainName = "" Then Return Nothing
             Dim domains = CType(workspace, IWorkspaceDomains)
-            Dim schema = TryCast(GetSchemaWorkspace(""), IWorkspaceDomains)
-            Dim fromSchema = If(schema Is Nothing, Nothing, schema.DomainByName(f.DomainName))
-            If domains.DomainByName(f.DomainName) Is Nothing AndAlso fromSchema IsNot Nothing Then domains.AddDomain(fromSchema)
+            If domains.DomainByName(f.DomainName) Is Nothing Then
+                Dim schema = TryCast(GetSchemaWorkspace(""), IWorkspaceDomains)
+                Dim fromSchema = If(schema Is Nothing, Nothing, schema.DomainByName(f.DomainName))
+                If fromSchema IsNot Nothing Then domains.AddDomain(fromSchema)
+            End If
             Return domains.DomainByName(f.DomainName)
         End Function
 

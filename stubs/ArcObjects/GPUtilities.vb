@@ -378,9 +378,11 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 run(parameters, result)
                 If result.MaxSeverity < 2 Then result.Messages.AddMessage("Succeeded: " & name)
                 ' A new output (the result's value) joins the focus map as a layer named after its dataset.
-                Dim output As New GPString() With {.Value = TryCast(result.Value, String)}, utilities As New GPUtilities()
-                Dim layerName = IO.Path.GetFileNameWithoutExtension(output.Value.Replace("\"c, IO.Path.DirectorySeparatorChar))
-                If AddOutputsToMap AndAlso result.MaxSeverity < 2 AndAlso Not output.IsEmpty AndAlso utilities.FindMapLayer(layerName) Is Nothing Then utilities.AddToMap(output, layerName, False)
+                If AddOutputsToMap AndAlso result.MaxSeverity < 2 AndAlso TypeOf result.Value Is String AndAlso CStr(result.Value) <> "" Then
+                    Dim output As New GPString() With {.Value = CStr(result.Value)}, utilities As New GPUtilities()
+                    Dim layerName = IO.Path.GetFileNameWithoutExtension(output.Value.Replace("\"c, IO.Path.DirectorySeparatorChar))
+                    If utilities.FindMapLayer(layerName) Is Nothing Then utilities.AddToMap(output, layerName, False)
+                End If
             Catch ex As Exception
                 result.Messages.AddError(1, name & " failed: " & ex.Message)
             End Try
