@@ -51,7 +51,9 @@ Namespace HECGeoHMS9
             m_toolTip = m_caption
             m_helpfile = ApConfig.helpFileName
             'define help topic to be used in SetProgressor description
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AddCoordinates", ApConfig.apProgMgr.GetResString(ApKeyConstants.apWindowsHelpTopic), "")
+            If Not ApConfig.apProgMgr Is Nothing Then
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AddCoordinates", ApConfig.apProgMgr.GetResString(ApKeyConstants.apWindowsHelpTopic), "")
+            End If
             ' If the framework has no configured help topic, the caption is used instead.
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
         End Sub
@@ -208,6 +210,7 @@ Namespace HECGeoHMS9
             Dim pGeoDataset As IGeoDataset
             Dim selCount As Long
             Dim pWS As IWorkspace
+            Dim editStarted As Boolean = False
             Dim convFact As Double
             Dim metUnit As Double
             Dim pElevation As Double
@@ -278,6 +281,7 @@ Namespace HECGeoHMS9
                 ' The session is opened only on the node feature class workspace; the link
                 ' features stored later are expected to be in that same workspace.
                 ApConfig.Editor.StartEditing(pWS)
+                editStarted = True
                 ' Both the node and link loops run inside this single edit operation, so a failure
                 ' or cancel in either loop discards the edits from both when the Catch block stops
                 ' editing without saving.
@@ -421,9 +425,9 @@ Namespace HECGeoHMS9
                     m_hmsFunctions.ReAssignSelectionSet(m_map, pNode, pSelFeatCur)
                 End If
             Catch exc As Exception
-                ' Edits are rolled back only when a session is actually open; an error thrown
+                ' Edits are rolled back only when this command opened the session; an error thrown
                 ' before StartEditing leaves nothing to undo.
-                If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+                If editStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                     'if an error occurs then stop with save edits="false"
                     ApConfig.Editor.StopOperation("")
                     ApConfig.Editor.StopEditing(False)
@@ -435,6 +439,11 @@ Namespace HECGeoHMS9
             Finally
                 If Not stepProg Is Nothing Then
                     stepProg.Hide()
+                End If
+
+                If (Not pFeatCur Is Nothing) Then
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+                    pFeatCur = Nothing
                 End If
 
                 ' The view is redrawn after both success and failure.
