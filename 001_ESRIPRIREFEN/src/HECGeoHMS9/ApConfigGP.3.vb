@@ -225,9 +225,11 @@ Partial Public Class ApConfigGP
                     End If
                 Else
                     ' When the configured location already ends with "\" plus the map element
-                    ' name, the ByRef targetLocation keeps whatever value the caller passed in.
+                    ' name, the configured location is used as it is.
                     If Not pAPLayer.TargetLocation.EndsWith("\" & mapElementName) Then
                         targetLocation = pAPLayer.TargetLocation & "\" & mapElementName
+                    Else
+                        targetLocation = pAPLayer.TargetLocation
                     End If
                 End If
             End If
@@ -429,7 +431,7 @@ Partial Public Class ApConfigGP
                                              ByVal datapath As String, ByVal targetDataset As String) As IXMLDOMNode
         Try
 
-            UpdateApLayer(apProgMgr, apLayer, name, name, _
+            UpdateApLayer(apProgMgr, apLayer, name, aliasName, _
                           datapath & "\" & targetDataset, "")
             Dim apLayerNode As IXMLDOMNode = GetApLayerNode(apProgMgr, configNodeName, mapElementName, apLayer.TagName)
             UpdateAttribute(apLayerNode, ApConfigGP.K_NAME, name)
