@@ -284,9 +284,9 @@ Partial Public Class ApConfigGP
 
             If sLocationType = ApProgConstants.lmatFileGeodatabase Then  'geodatabase
                 'needs to set workspace type to NONE in case the user file geodatabase is selected
-                pGeoDatabaseWorkSpace = pProgWorkMgr.pUtils.CreateMDBWorkSpace(v, created, dlen)
-            Else
                 pGeoDatabaseWorkSpace = pProgWorkMgr.pUtils.Try2OpenOrCreateFileGDB(dlen, v & ".gdb", app.hWnd, created, Nothing, True)
+            Else
+                pGeoDatabaseWorkSpace = pProgWorkMgr.pUtils.CreateMDBWorkSpace(v, created, dlen)
             End If
 
             If Not pGeoDatabaseWorkSpace Is Nothing Then
