@@ -39,6 +39,7 @@ Namespace HECGeoHMS9
             Dim pWorkspace As IWorkspace
             Dim pMsg As String
             Dim sAppendMessage As String
+            Dim sLayerMsg As String
             Dim pApLayer As ApFramework9.ApLayer
             Dim sTagNodepath As String
             Dim pXmlDoc As XmlDocument
@@ -117,6 +118,7 @@ Namespace HECGeoHMS9
                                 ' This is cleared for each element so the previous element's
                                 ' workspace path cannot be reused for this one.
                                 sAppendMessage = ""
+                                pApLayer = Nothing
 
                                 ' Identity values are compared case-insensitively, so "tagname"
                                 ' matches "TagName".
@@ -129,11 +131,11 @@ Namespace HECGeoHMS9
                                         pAttributeNode.Value = pApLayer.Alias
                                         sAppendMessage = pApLayer.TargetLocation
                                         If sAppendMessage = "" Then
-                                            exMessage = "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
+                                            sLayerMsg = "Target location not specified for " & pApLayer.Name & " under ApLayer. The layer will not be exported."
                                             If pMsg = "" Then
-                                                pMsg = exMessage
+                                                pMsg = sLayerMsg
                                             Else
-                                                pMsg &= vbCrLf & exMessage
+                                                pMsg &= vbCrLf & sLayerMsg
                                             End If
                                         Else
                                             Try
@@ -143,15 +145,15 @@ Namespace HECGeoHMS9
                                             End Try
 
                                             If pOutWorkspace Is Nothing Then
-                                                exMessage = "Workspace " & sAppendMessage & " specified for " & pApLayer.Name & " does not exist. The layer will not be exported."
+                                                sLayerMsg = "Workspace " & sAppendMessage & " specified for " & pApLayer.Name & " does not exist. The layer will not be exported."
                                                 ' Clearing the location sends the element down the
                                                 ' no-location branch, so it is removed from the
                                                 ' output.
                                                 sAppendMessage = ""
                                                 If pMsg = "" Then
-                                                    pMsg = exMessage
+                                                    pMsg = sLayerMsg
                                                 Else
-                                                    pMsg &= vbCrLf & exMessage
+                                                    pMsg &= vbCrLf & sLayerMsg
                                                 End If
                                             Else
 
@@ -163,11 +165,11 @@ Namespace HECGeoHMS9
                                                     ' call with False.
                                                     pDataset = pGPUtil.OpenDatasetFromLocation(sAppendMessage & "\" & pApLayer.Alias)
                                                     If (pDataset Is Nothing) Then
-                                                        exMessage = "Unable to open " & pApLayer.Alias & " from " & sAppendMessage & ". The layer will not be exported."
+                                                        sLayerMsg = "Unable to open " & pApLayer.Alias & " from " & sAppendMessage & ". The layer will not be exported."
                                                         If pMsg = "" Then
-                                                            pMsg = exMessage
+                                                            pMsg = sLayerMsg
                                                         Else
-                                                            pMsg &= vbCrLf & exMessage
+                                                            pMsg &= vbCrLf & sLayerMsg
                                                         End If
                                                     End If
                                                 Catch exDataset As Exception
@@ -252,9 +254,9 @@ Namespace HECGeoHMS9
                                     ' not change while it is iterated.
                                     pNode = ApConfig.XMLNodeToIXMLNode(pVisibleNode)
                                     Dim sNodeName As String = pVisibleNode.Attributes.GetNamedItem(K_NAME).Value
-                                    ' The Name value is put between single quotes in the XPath. A
-                                    ' Name that contains an apostrophe breaks the query.
-                                    sTagNodepath = "//" & pProgWorkMgr.pXMLMgr.GetFullPath(pNode) & "[@" & K_NAME & "='" & sNodeName & "']"
+                                    ' The Name value is put between single quotes in the XPath, or
+                                    ' between double quotes when it contains an apostrophe.
+                                    sTagNodepath = "//" & pProgWorkMgr.pXMLMgr.GetFullPath(pNode) & "[@" & K_NAME & "=" & If(sNodeName.Contains("'"), """" & sNodeName & """", "'" & sNodeName & "'") & "]"
                                     ' Hashtable.Add throws on a duplicate Name, which ends the
                                     ' call with False.
                                     pHTableTagNodePath.Add(sNodeName, sTagNodepath)
