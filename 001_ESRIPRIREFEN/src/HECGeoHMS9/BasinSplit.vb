@@ -81,7 +81,7 @@ Namespace HECGeoHMS9
                 If m_helpTopic = "" Then
                     ' The help topic is looked up only on the first click and then kept for the
                     ' object's lifetime. When the configuration has none, the caption is used.
-                    m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinSplit", ApConfig.apProgMgr.GetResString(ApKeyConstants.csPm_FnTopic), "")
+                    m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinSplit", m_progMgr.GetResString(ApKeyConstants.csPm_FnTopic), "")
                     m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 End If
 
@@ -256,6 +256,7 @@ Namespace HECGeoHMS9
                                 ' of this reach's own watershed, not the one downstream.
                                 nNextDownID = m_utilsGen.GetHydroID(pNdWshFeat, hydroIDFld)
                                 m_utilsGen.SetValue(pWshFeat, nextDownIDFld, nNextDownID)
+                                pWshFeat.Store()
                                 If Not m_progMgr.iProgDebug = 0 Then
                                     m_utilsGen.AddGraphicPolygon(pNdWshFeat.ShapeCopy, m_map, esriSimpleLineStyle.esriSLSSolid, 2, Nothing, esriSimpleFillStyle.esriSFSDiagonalCross, pRgbColor, "poly", False, 0, False)
                                 End If
@@ -387,7 +388,7 @@ Namespace HECGeoHMS9
                 myCol = New dCollection
 
                 'progressor
-                myCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.csPm_FnName))
+                myCol.Add(m_caption, m_progMgr.GetResString(ApKeyConstants.csPm_FnName))
                 ' Spaces in the topic become underscores in the help anchor, so the caption
                 ' default gives "#Split_Basin_at_Confluences".
                 myCol.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & _
