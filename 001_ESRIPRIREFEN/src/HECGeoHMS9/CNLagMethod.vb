@@ -43,7 +43,9 @@ Public Class CNLagMethod
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "CNLagMethod", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apresHelpTopic), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "CNLagMethod", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apresHelpTopic), "")
+        End If
         ' Falls back to the caption when no help topic is configured.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
@@ -188,11 +190,12 @@ Public Class CNLagMethod
         '*** given the apLayers(Subbasin,LongestFlowpath) do the basin lag computation here
 
         Dim StepPro As ESRI.ArcGIS.esriSystem.IStepProgressor = Nothing
+        Dim m_pFeatureCursor As IFeatureCursor = Nothing
+        Dim editStarted As Boolean = False
 
         Try
 
 
-            Dim m_pFeatureCursor As IFeatureCursor
             Dim m_pFeature As IFeature
 
             Dim apLayerSubbasin As ApFramework9.ApLayer
@@ -310,6 +313,7 @@ Public Class CNLagMethod
             Call m_utilsGen.Try2RegisterAsVersioned(pDs, True)
 
             ApConfig.Editor.StartEditing(pWksp)
+            editStarted = True
             ' All stores go into one edit operation; StopEditing(True) saves them,
             ' StopEditing(False) in the catch throws them away.
             ApConfig.Editor.StartOperation()
@@ -353,6 +357,8 @@ Public Class CNLagMethod
                 ' every edit made so far.
                 If pFeature Is Nothing Then
                     promptStr = "Compute flow path for the drainage area and try again!"
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                    pCursor = Nothing
                     Dim myError As New System.ApplicationException(promptStr)
                     Throw myError
                 End If
@@ -434,8 +440,8 @@ Public Class CNLagMethod
                 m_pFeatureCursor = Nothing
             End If
         Catch ex As Exception
-            ' Edits are only rolled back if the editor is still in an editing session.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            ' Edits are only rolled back if this command opened the editing session.
+            If editStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
 
@@ -445,6 +451,10 @@ Public Class CNLagMethod
             Throw ex
         Finally
             If Not (StepPro Is Nothing) Then StepPro.Hide()
+            If Not m_pFeatureCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_pFeatureCursor)
+                m_pFeatureCursor = Nothing
+            End If
             m_activeview.Refresh()
         End Try
     End Function
