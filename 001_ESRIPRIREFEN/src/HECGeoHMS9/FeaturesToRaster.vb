@@ -162,7 +162,9 @@ Public Class FeaturesToRaster
         Try
             m_app = hook
             m_helpFile = ApConfig.helpFileName
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "GenerateCNLayer", ApConfig.apProgMgr.GetResString(ApKeyConstants.apcParamNotDefined), "")
+            If Not ApConfig.apProgMgr Is Nothing Then
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "GenerateCNLayer", ApConfig.apProgMgr.GetResString(ApKeyConstants.apcParamNotDefined), "")
+            End If
 
             ' When no help topic is configured, the caption is used as the topic.
             m_helpTopic = CStr(IIf(m_helpTopic = "", Caption, m_helpTopic))
@@ -361,12 +363,17 @@ Public Class FeaturesToRaster
                 args.Add(cellSize)
                 m_mousecursor.SetCursor(MouseCursorConstants.apcWait)
                 m_app.StatusBar.Message(0) = "Creating " & fullPath & "\" & newLayer.Name
-                gpResult = gp.Execute("FeatureToRaster_conversion", args, Nothing)
+                Try
+                    gpResult = gp.Execute("FeatureToRaster_conversion", args, Nothing)
+                Catch ex As Exception
+                    gpResult = Nothing
+                    strMessage = strMessage & vbCrLf & ex.Message
+                End Try
                 m_mousecursor.SetCursor(MouseCursorConstants.apcWait)
 
                 ' A severity above 1 means error; warnings (1) and information (0) are not
                 ' reported. Each message is added on its own line.
-                If gpResult.MaxSeverity > 1 Then
+                If Not gpResult Is Nothing AndAlso gpResult.MaxSeverity > 1 Then
                     For IndxMsg = 0 To gpResult.MessageCount - 1
                         strMessage = strMessage & vbCrLf & gpResult.GetMessage(IndxMsg)
                     Next
