@@ -428,9 +428,9 @@ Namespace HECGeoHMS9
                     pPro = trackcancel
                     pPro.MinRange = 0
 
-                    ' The range is twice the feature count, and each feature advances the bar by
+                    ' The range is the feature count, and each feature advances the bar by
                     ' one step.
-                    pPro.MaxRange = (selFeatCount * 2)
+                    pPro.MaxRange = selFeatCount
                     pPro.StepValue = 1
                     pPro.Message = "Adding latitude and logitude for points.."
                     pPro.Position = 0
@@ -462,8 +462,10 @@ Namespace HECGeoHMS9
                 While Not inFeature Is Nothing
                     ' The cancel check runs before each feature is edited, so features already
                     ' stored keep their new values.
-                    If Not trackcancel.Continue Then
+                    If Not trackcancel Is Nothing AndAlso Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        m_gpUtilities.CleanupEditSession(False)
+                        gpUtilities.CleanupEditSession(False)
                         ' Exit Function returns Nothing, and the Finally block still releases the
                         ' cursor. Execute sees the non-empty exMessage and reports it as an error.
                         Exit Function
@@ -481,12 +483,14 @@ Namespace HECGeoHMS9
                     ' Seconds are kept as whole numbers. Math.Round with no mode rounds halves to
                     ' even, so 44.5 becomes 44 and 45.5 becomes 46.
                     dout = Math.Round(dout, 0)
+                    CarryRoundedSeconds(ipLat, ipLong, dout)
 
                     inFeature.Value(featureIndexLat) = ipLat & "_" & ipLong & "_" & dout
                     ' The same two variables are reused with their roles swapped: ipLong now holds
                     ' degrees and ipLat minutes. The text is still degree_minute_second.
                     pLatLonFormat.GetDMS(ipLatLong.X, ipLong, ipLat, dout)
                     dout = Math.Round(dout, 0)
+                    CarryRoundedSeconds(ipLong, ipLat, dout)
                     inFeature.Value(featureIndexLong) = ipLong & "_" & ipLat & "_" & dout
                     inFeature.Store()
 
@@ -510,6 +514,7 @@ Namespace HECGeoHMS9
                 End While
                 If Not pPro Is Nothing Then pPro.Hide()
 
+                m_gpUtilities.CleanupEditSession(False)
                 gpUtilities.CleanupEditSession(False)
                 ' Setting the cursor to Nothing after release stops the Finally block from
                 ' releasing it a second time.
@@ -533,6 +538,17 @@ Namespace HECGeoHMS9
             End Try
 
         End Function
+
+        Private Sub CarryRoundedSeconds(ByRef degrees As Long, ByRef minutes As Long, ByRef seconds As Double)
+            If seconds >= 60 Then
+                seconds -= 60
+                minutes += 1
+                If minutes >= 60 Then
+                    minutes -= 60
+                    If degrees < 0 Then degrees -= 1 Else degrees += 1
+                End If
+            End If
+        End Sub
     End Class
 
 End Namespace
