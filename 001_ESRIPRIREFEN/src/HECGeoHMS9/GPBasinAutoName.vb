@@ -427,7 +427,7 @@ Public Class GPBasinAutoName
             If Not trackcancel Is Nothing Then
                 reachstepProgressor = trackcancel
                 reachstepProgressor.MinRange = 0
-                reachstepProgressor.MaxRange = featureCount * 2
+                reachstepProgressor.MaxRange = featureCount
                 reachstepProgressor.StepValue = 1
                 reachstepProgressor.Message = "Computing basin auto name.."
                 reachstepProgressor.Position = 0
@@ -441,6 +441,7 @@ Public Class GPBasinAutoName
                 If (Not (trackcancel Is Nothing)) Then
                     If (Not (trackcancel.Continue())) Then
                         exMessage = "Operation cancelled by the user!"
+                        pGPUtil.CleanupEditSession(True)
                         Return exMessage
                     End If
                 End If
@@ -449,6 +450,7 @@ Public Class GPBasinAutoName
                 ' through exMessage, and Execute reports it as an error.
                 If IsDBNull(reachID) Then
                     exMessage = "HydroID is not populated for " & subbasinLayer.Name & "."
+                    pGPUtil.CleanupEditSession(True)
                     Return exMessage
                 End If
                 ' The name is "W" followed by ten times the HydroID value, so HydroID 57 gives
