@@ -555,7 +555,7 @@ Public Class GPBasinCentroid
             If Not trackcancel Is Nothing Then
                 pStepPro = CType(trackcancel, IStepProgressor)
                 pStepPro.MinRange = 0
-                pStepPro.MaxRange = pCount * 2
+                pStepPro.MaxRange = pCount
                 pStepPro.StepValue = 1
                 pStepPro.Message = "Computing basin centroid.."
                 pStepPro.Position = 0
@@ -591,7 +591,8 @@ Public Class GPBasinCentroid
             End If
             ' The first pass consumed the cursor. The selection is searched again below so the
             ' creation loops start from the first subbasin. The edit session is closed with False
-            ' here and on the normal exit, and with True only in the exception handler.
+            ' here and on the normal exit, and with True in the exception handler and when the
+            ' run stops early.
             gpUtilities.CleanupEditSession(False)
             pSelSet.Search(Nothing, False, centroidFeatureCursor)
 
@@ -630,6 +631,7 @@ Public Class GPBasinCentroid
                 Dim flowAccRasterHelper As New ApHydro.RasterHelper
                 rasterAnalysisEnv = ApHydro.RasterHelper.SetNewDefaultEnvironment(flowAccGridGeoDataset, exMessage)
                 If (exMessage <> "") Then
+                    gpUtilities.CleanupEditSession(True)
                     Return exMessage
                 End If
 
@@ -637,6 +639,7 @@ Public Class GPBasinCentroid
                 ' line is trimmed below.
                 halfFlowAccCellSize = ApHydro.RasterHelper.GetMeanCellSize(flowAccGridGeoDataset, exMessage)
                 If (exMessage <> "") Then
+                    gpUtilities.CleanupEditSession(True)
                     Return exMessage
                 End If
 
@@ -644,6 +647,7 @@ Public Class GPBasinCentroid
                     If Not trackcancel Is Nothing Then
                         If Not trackcancel.Continue Then
                             exMessage = "Operation cancelled by the user!"
+                            gpUtilities.CleanupEditSession(True)
                             Return exMessage
                         End If
                     End If
@@ -661,6 +665,14 @@ Public Class GPBasinCentroid
                     If Not xFeatureCursor Is Nothing Then
                         ReleaseComObject(xFeatureCursor)
                         xFeatureCursor = Nothing
+                    End If
+
+                    If gpFeature Is Nothing Then
+                        If Not pStepPro Is Nothing Then
+                            pStepPro.Step()
+                        End If
+                        subFeature = centroidFeatureCursor.NextFeature
+                        Continue Do
                     End If
 
                     ' Find nextdownid
@@ -749,7 +761,7 @@ Public Class GPBasinCentroid
                     End If
 
                     ' Find zonal value for each zone
-                    Dim zoneMinGeoDataset As IGeoDataset = zOp.ZonalStatistics(zoneGeoDataset, flowAccGridGeoDataset, ESRI.ArcGIS.GeoAnalyst.esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMinority, True)
+                    Dim zoneMinGeoDataset As IGeoDataset = zOp.ZonalStatistics(zoneGeoDataset, flowAccGridGeoDataset, ESRI.ArcGIS.GeoAnalyst.esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMinimum, True)
                     If (ApConfig.apProgMgr.iProgDebug > 0) Then
                         ApHydro.RasterHelper.MakePermanentGrid(zoneMinGeoDataset, tempDir, "geoMin", True, exMessage)
                     End If
@@ -769,6 +781,7 @@ Public Class GPBasinCentroid
                     ' Every surviving cell becomes a point, but only the first point the cursor
                     ' returns is used as the centroid.
                     Dim pointFClass As IFeatureClass = rasterConvHelper.ToShapefile(pointGeoDataset, esriGeometryType.esriGeometryPoint, rasterAnalysisEnv)
+                    centroidPt = Nothing
 
                     If Not pointFClass Is Nothing Then
                         pFeatureCursor = pointFClass.Search(Nothing, False)
@@ -823,6 +836,7 @@ Public Class GPBasinCentroid
                     If Not trackcancel Is Nothing Then
                         If Not trackcancel.Continue Then
                             exMessage = "Operation cancelled by the user!"
+                            gpUtilities.CleanupEditSession(True)
                             Return exMessage
                         End If
                     End If
@@ -837,6 +851,7 @@ Public Class GPBasinCentroid
 
                     ' Extract the longest flow path and create its centroid
                     ' Assume single feature
+                    longestFlowPathPoint = Nothing
                     If Not gpFeature Is Nothing Then
                         longestFlowpath = gpFeature.ShapeCopy
                         longestFlowPathPoint = New Point
@@ -875,6 +890,7 @@ Public Class GPBasinCentroid
                     If Not trackcancel Is Nothing Then
                         If Not trackcancel.Continue Then
                             exMessage = "Operation cancelled by the user!"
+                            gpUtilities.CleanupEditSession(True)
                             Return exMessage
                         End If
                     End If
