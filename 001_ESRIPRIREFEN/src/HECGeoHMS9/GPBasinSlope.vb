@@ -296,6 +296,7 @@ Public Class GPBasinSlope
             Dim pGPValue As ESRI.ArcGIS.Geodatabase.IGPValue
 
             pApLayers = New ApFramework9.ApLayers
+            If m_parameters Is Nothing Then m_parameters = Me.ParameterInfo
             paramStreamGrid = paramvalues.Element(m_slopeGridIndex)
             pGPValue = m_gpUtilities.UnpackGPValue(paramStreamGrid)
 
@@ -407,8 +408,8 @@ Public Class GPBasinSlope
             If Not trackcancel Is Nothing Then
                 trace = CType(trackcancel, IStepProgressor)
                 trace.MinRange = 0
-                ' The range is twice the feature count, and the loop below steps once per feature.
-                trace.MaxRange = CInt(count * 2)
+                ' The range is the feature count, and the loop below steps once per feature.
+                trace.MaxRange = CInt(count)
                 trace.StepValue = 1
                 trace.Message = "Computing basin slope.."
                 trace.Position = 0
@@ -429,6 +430,8 @@ Public Class GPBasinSlope
                         ' point keep their new values.
                         If Not trackcancel.Continue Then
                             exMessage = "Operation cancelled by the user!"
+                            If Not trace Is Nothing Then trace.Hide()
+                            pUtils.CleanupEditSession(False)
                             Return exMessage
                         End If
 
@@ -479,6 +482,7 @@ Public Class GPBasinSlope
             Else
                 exMessage = "ZonalStatistics function might have failed!"
                 exMessage = exMessage & vbCrLf & "Run 'Compute Local Parameters' from ArcHydro Tools."
+                pUtils.CleanupEditSession(False)
                 Return exMessage
             End If
 
