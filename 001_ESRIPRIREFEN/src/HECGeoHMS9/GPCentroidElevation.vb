@@ -465,7 +465,7 @@ Public Class GPCentroidElevation
             If Not trackcancel Is Nothing Then
                 pStepprogressor = trackcancel
                 pStepprogressor.MinRange = 0
-                pStepprogressor.MaxRange = pTotalFeatures * 2
+                pStepprogressor.MaxRange = pTotalFeatures
                 pStepprogressor.StepValue = 1
                 pStepprogressor.Message = "Computing centroid elevation.."
                 pStepprogressor.Position = 0
@@ -482,6 +482,10 @@ Public Class GPCentroidElevation
                     ' written.
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        If Not pStepprogressor Is Nothing Then
+                            pStepprogressor.Hide()
+                        End If
+                        m_gpUtilities.CleanupEditSession(False)
                         Return exMessage
                     End If
                 End If
