@@ -543,7 +543,7 @@ Namespace HECGeoHMS9
                 If Not trackcancel Is Nothing Then
                     pStepprogressor = trackcancel
                     pStepprogressor.MinRange = 0
-                    pStepprogressor.MaxRange = numSelected * 2
+                    pStepprogressor.MaxRange = numSelected
                     pStepprogressor.StepValue = 1
                     pStepprogressor.Message = "Computing centroidal longest flowpath.."
                     pStepprogressor.Position = 0
@@ -566,11 +566,16 @@ Namespace HECGeoHMS9
                     If Not trackcancel Is Nothing Then
                         If Not trackcancel.Continue Then
                             exMessage = "Operation cancelled by the user!"
+                            pGPUtilities2.CleanupEditSession(True)
                             Return exMessage
                         End If
                     End If
 
                     HydroId = thisSubbasinFeature.Value(pSubbasinHydroIDField.index)
+                    If IsDBNull(HydroId) Then
+                        thisSubbasinFeature = pSubbasinCursor.NextFeature
+                        Continue While
+                    End If
                     If Not IsDBNull(HydroId) Then
                         'Find the corresponsing longest flow path
                         pSubbasinQF = New ESRI.ArcGIS.Geodatabase.QueryFilterClass()
@@ -585,6 +590,7 @@ Namespace HECGeoHMS9
                         ' Relase the pSubbasinQF and pSubbasinCursor otherwise they get locked
                         If thisSubbasinFlowFeature Is Nothing Then
                             exMessage = "Compute flow path for the drainage area and try again!"
+                            pGPUtilities2.CleanupEditSession(True)
                             Return exMessage
                         Else
                             ' Only the first matching path is used; its cursor is released at once
@@ -603,6 +609,7 @@ Namespace HECGeoHMS9
                         ' Relase the pCentroidQF and pCentroidaCursor otherwise they get locked
                         If apCentroidFeature Is Nothing Then
                             exMessage = "Compute centroid for the drainage area and try again!"
+                            pGPUtilities2.CleanupEditSession(True)
                             Return exMessage
                         Else
                             System.Runtime.InteropServices.Marshal.ReleaseComObject(pCentroidFeatCursor)
