@@ -519,13 +519,20 @@ Public Class GPGageThiessenPolygon
                 Dim table As ESRI.ArcGIS.Geodatabase.ITable = CType(resultFC, ESRI.ArcGIS.Geodatabase.ITable)
                 table.DeleteSearchedRows(Nothing)
             Catch ex As Exception
-
+                exMessage = ex.ToString
+                returnString = exMessage
+                Return returnString
             End Try
             ' The export runs inside an edit session on the output class.
             m_gpUtilities.SetupEditSession(CType(resultFC, ESRI.ArcGIS.Geodatabase.IClass))
 
             ESRI.PRIREFEN.ApHydro.GDBHelper.ExportFeatureClass(thiessenFC, resultFC, False, exMessage)
             If (exMessage <> "") Then
+                m_gpUtilities.CleanupEditSession(True)
+                dataset = CType(thiessenFC, ESRI.ArcGIS.Geodatabase.IDataset)
+                If (dataset.CanDelete) Then
+                    dataset.Delete()
+                End If
                 returnString = exMessage
                 Return returnString
             End If
@@ -548,6 +555,7 @@ Public Class GPGageThiessenPolygon
             Do Until resultFeature2 Is Nothing
                 If Not trackcancel.Continue Then
                     exMessage = "Operation cancelled by the user!"
+                    m_gpUtilities.CleanupEditSession(True)
                     ' On cancel returnString is still Nothing. Failure is signalled only through
                     ' exMessage, which Execute checks via its ByRef resultMessage.
                     Return returnString
