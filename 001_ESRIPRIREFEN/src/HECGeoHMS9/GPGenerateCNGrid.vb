@@ -476,7 +476,7 @@ Public Class GPGenerateCNGrid
             If Not trackcancel Is Nothing Then
                 stepProgressor = trackcancel
                 stepProgressor.MinRange = 0
-                stepProgressor.MaxRange = selectedCount * 2
+                stepProgressor.MaxRange = selectedCount
                 stepProgressor.StepValue = 1
                 stepProgressor.Message = "Computing  curve number.."
                 stepProgressor.Position = 0
@@ -501,6 +501,10 @@ Public Class GPGenerateCNGrid
                 If Not trackcancel Is Nothing Then
                     If trackcancel.Continue = False Then
 
+                        If Not stepProgressor Is Nothing Then
+                            stepProgressor.Hide()
+                        End If
+                        gpUtilities.CleanupEditSession(True)
                         exMessage = "Operation cancelled by the user!"
                         ' exMessage being non-empty is what makes Execute report the cancel as an
                         ' error. The return value is not inspected there.
@@ -540,8 +544,10 @@ Public Class GPGenerateCNGrid
 
 
                         'calculate CN Number and assign to feature
-                        pCNFeature.Value(cn_index) = CnNumber
-                        pCNFeature.Store()
+                        If totalPCT <> 0 Then
+                            pCNFeature.Value(cn_index) = CnNumber
+                            pCNFeature.Store()
+                        End If
                     End If
                 End If
                 counter += 1
@@ -581,7 +587,7 @@ Public Class GPGenerateCNGrid
             Dim pDataset As IDataset
             ' A dataset with the output name is deleted first so the conversion can write under
             ' that name. If it cannot be deleted, it stays in place.
-            pDataset = gpUtilities.OpenDatasetFromLocation(outws.PathName & apLayer1.Name)
+            pDataset = gpUtilities.OpenDatasetFromLocation(System.IO.Path.Combine(outws.PathName, apLayer1.Name))
             If Not pDataset Is Nothing Then
                 If pDataset.CanDelete Then
                     pDataset.Delete()
