@@ -223,6 +223,7 @@ Public Class GPGenerateDSSFromASCIIGrid
 
                 Return [paramArray]
             Catch ex As Exception
+                ApConfigBasic.write2Log(ex.ToString, False, -1, True)
                 Return Nothing
             Finally
                 GC.Collect()
@@ -350,7 +351,7 @@ Public Class GPGenerateDSSFromASCIIGrid
 
             Dim pGPParam As IGPParameter = paramvalues.Element(m_outputCompleteIndex)
             ' VB compares Nothing as equal to "", so an exMessage that was never assigned counts
-            ' as success. Output Complete then reflects only whether the converter was started.
+            ' as success. Output Complete then reflects whether the converter ran and exited with code 0.
             If exMessage <> "" Then
                 pGPParam.Value.SetAsText("False")
                 message.AddError(2, exMessage)
@@ -493,16 +494,21 @@ Public Class GPGenerateDSSFromASCIIGrid
                 pArguments = pArguments & " GRIDTYPE=" & Chr(34) & StripQuotes(gridType) & Chr(34)
             End If
 
-            Dim pProcess As New Process
+            Using pProcess As New Process
 
             ' appPath is joined to the file name with no separator, so it must already end with
             ' one.
             pProcess.StartInfo.FileName = ApConfig.appPath & "asc2dssGrid.exe"
             pProcess.StartInfo.Arguments = pArguments
             pProcess.StartInfo.WorkingDirectory = ApConfig.appPath
-            ' Start returns without waiting for the converter to exit. exMessage is set only when
-            ' building the arguments or starting the process throws.
+            ' Start is followed by a wait for the converter to exit. exMessage is set when
+            ' building the arguments or starting the process throws, or the exit code is not 0.
             Dim pRunExe As Boolean = pProcess.Start()
+            pProcess.WaitForExit()
+            If pProcess.ExitCode <> 0 Then
+                exMessage = "asc2dssGrid.exe exited with code " & pProcess.ExitCode
+            End If
+            End Using
         Catch ex As Exception
             exMessage = ex.ToString
         End Try
