@@ -505,9 +505,11 @@ Public Class GPGridCellProcessing
 
             Dim pSpatialEnv As ISpatialReferenceFactory2 = New SpatialReferenceEnvironment
 
-            ' Creating from well known ID 
-            Dim wellKnownId As Integer = CType(Input_Spatial_Reference_Value, Integer)
-            newSR = pSpatialEnv.CreateSpatialReference(wellKnownId)
+            ' Taken from the spatial reference parameter value
+            Dim gpSR As IGPSpatialReference = TryCast(gpValue, IGPSpatialReference)
+            If gpSR IsNot Nothing Then newSR = gpSR.SpatialReference
+            ' A value given as a well known ID is created from that ID
+            If newSR Is Nothing AndAlso IsNumeric(Input_Spatial_Reference_Value) Then newSR = pSpatialEnv.CreateSpatialReference(CInt(Input_Spatial_Reference_Value))
 
             If TypeOf newSR Is IProjectedCoordinateSystem Then
                 MsgBox("You have a Projected Coordinate System")
@@ -816,9 +818,9 @@ Public Class GPGridCellProcessing
             Dim xy As Double
             ''--save as Temp
             Dim pFC4 As IFeatureClass
-            ' The overlay tolerance is one thousandth of the grid spatial reference's XY units
-            ' value. For example, an XY units value of 10000 gives a tolerance of 10.
-            xy = xyUnits / 1000.0
+            ' The overlay tolerance is the XY resolution of the grid spatial reference, the
+            ' reciprocal of its XY units value. For example, an XY units value of 10000 gives 0.0001.
+            xy = 1.0 / xyUnits
             pFC4 = m_hmsFunctions.IntersectFeatureClasses(newpFLayer, pFLayer, pWS, gciApLayer.Name & "ProjTmp", xy)
 
             'Final one saved as Proj
@@ -911,7 +913,7 @@ Public Class GPGridCellProcessing
             subbdset = class_desc
             Dim MinGridDataSet As IGeoDataset
             ' Zones are the ObjectIDs of the original subbasin class pfc2, not the projected copy.
-            MinGridDataSet = zonalop.ZonalStatistics(subbdset, flgdset, 5, True)
+            MinGridDataSet = zonalop.ZonalStatistics(subbdset, flgdset, esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMinimum, True)
             If ApConfig.apProgMgr.iProgDebug > 0 Then
                 m_utilsGen.AddRasterLayer(m_app, MinGridDataSet, "MinFlowLength", True, True)
             End If
