@@ -573,6 +573,7 @@ Public Class GPLongestFlowPath
                 messages.AddMessage(exMessage)
                 messages.AddWarning("Could not obtain Z factor from projection. Using a factor of 1 instead!")
                 zUnitFactor = 1
+                exMessage = ""
             End If
 
             ' A non-recycling cursor is used because each fetched feature is modified and stored
@@ -586,7 +587,7 @@ Public Class GPLongestFlowPath
                 pStepPro = trackcancel
                 With pStepPro
                     .MinRange = 0
-                    .MaxRange = longestFpFeatureClass.FeatureCount(Nothing) * 2
+                    .MaxRange = longestFpFeatureClass.FeatureCount(Nothing)
                     .StepValue = 1
                     .Message = "Computing longest flowpath parameters.."
                     .Position = 0
@@ -600,6 +601,7 @@ Public Class GPLongestFlowPath
                     ' Finally block.
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        gpUtilities.CleanupEditSession(False)
                         Return exMessage
                     End If
                 End If
@@ -624,10 +626,10 @@ Public Class GPLongestFlowPath
 
                 Dim resIdentify As IArray
                 Dim rasterDem As IRasterIdentifyObj
-                Dim zUp As Double
-                Dim zDw As Double
-                Dim elev10 As Double
-                Dim elev85 As Double
+                Dim zUp As Double = 0
+                Dim zDw As Double = 0
+                Dim elev10 As Double = 0
+                Dim elev85 As Double = 0
                 resIdentify = rasIdentify.Identify(flowPathStart)
                 If Not resIdentify Is Nothing Then
                     ' Only the first identify result is read; the DEM raster layer is assumed to
