@@ -251,6 +251,10 @@ Public Class GPRiverAutoName
       ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) _
       Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.Execute
         Try
+            If m_gpUtilities Is Nothing Then
+                m_gpUtilities = New GPUtilitiesClass
+            End If
+
             ' This uses the same configuration choice as ParameterInfo, because Execute may run on
             ' an instance whose ParameterInfo was never read.
             If ApConfigGP.ApProgMgrInMap Is Nothing Then
@@ -449,7 +453,7 @@ Public Class GPRiverAutoName
                 pStepProg = trackcancel
                 With pStepProg
                     .MinRange = 0
-                    .MaxRange = total * 2
+                    .MaxRange = total
                     .StepValue = 1
                     .Message = "Computing basin slope.."
                     .Position = 0
@@ -468,6 +472,8 @@ Public Class GPRiverAutoName
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
                         RiverAutoNameWk = exMessage
+                        If Not pStepProg Is Nothing Then pStepProg.Hide()
+                        gpUtilities.CleanupEditSession(True)
                         Exit Function
                     End If
                 End If
@@ -478,6 +484,8 @@ Public Class GPRiverAutoName
                 If IsDBNull(val) Then
                     exMessage = "HydroID is not populated for " & apLayer.Name & "."
                     RiverAutoNameWk = exMessage
+                    If Not pStepProg Is Nothing Then pStepProg.Hide()
+                    gpUtilities.CleanupEditSession(True)
                     Exit Function
                 End If
                 ' The name is "R" followed by the HydroID times ten, so a HydroID of 27 becomes
