@@ -457,7 +457,7 @@ Public Class GPRiverLength
             If Not trackcancel Is Nothing Then
                 progressor = trackcancel
                 progressor.MinRange = 0
-                progressor.MaxRange = pRiverFC.FeatureCount(Nothing) * 2
+                progressor.MaxRange = pRiverFC.FeatureCount(Nothing)
                 progressor.StepValue = 1
                 progressor.Message = "Computing river length.."
                 progressor.Position = 0
@@ -476,6 +476,7 @@ Public Class GPRiverLength
                     ' exMessage, so Execute reports it as an error. The Finally block still
                     ' releases the cursor.
                     If trackcancel.Continue = False Then
+                        gpUtilities2.CleanupEditSession(False)
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
