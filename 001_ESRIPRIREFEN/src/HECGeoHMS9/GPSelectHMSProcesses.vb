@@ -614,7 +614,7 @@ Public Class GPSelectHMSProcesses
             If Not trackcancel Is Nothing Then
                 pStepProgressor = trackcancel
                 pStepProgressor.MinRange = 0
-                pStepProgressor.MaxRange = lCount * 2
+                pStepProgressor.MaxRange = lCount
                 pStepProgressor.StepValue = 1
                 pStepProgressor.Message = "Assigning HMS process to subbasin.."
                 pStepProgressor.Position = 0
@@ -630,6 +630,8 @@ Public Class GPSelectHMSProcesses
                     ' Cancel is checked before each feature; the message set here is returned and
                     ' Execute reports it as an error.
                     If Not trackcancel.Continue Then
+                        pGpUtilities.CleanupEditSession(True)
+                        pStepProgressor.Hide()
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
@@ -707,7 +709,7 @@ Public Class GPSelectHMSProcesses
             If Not trackcancel Is Nothing Then
                 pStepProgressor = trackcancel
                 pStepProgressor.MinRange = 0
-                pStepProgressor.MaxRange = lCount * 2
+                pStepProgressor.MaxRange = lCount
                 pStepProgressor.StepValue = 1
                 pStepProgressor.Message = "Assigning HMS process to river.."
                 pStepProgressor.Position = 0
@@ -724,6 +726,8 @@ Public Class GPSelectHMSProcesses
                 'Abort the process if the user hit the cancel button
                 If Not trackcancel Is Nothing Then
                     If Not trackcancel.Continue Then
+                        pGpUtilities.CleanupEditSession(True)
+                        pStepProgressor.Hide()
                         exMessage = "Operation cancelled by the user!"
                         Return exMessage
                     End If
