@@ -172,7 +172,7 @@ Public Class GPSubbasinParametersFromRaster
                 If Not lossMethNode Is Nothing Then
                     For idx = 0 To lossMethNode.childNodes.length - 1
                         paramNode = lossMethNode.childNodes.item(idx)
-                        If paramNode.attributes.getNamedItem("Current").text = "True" Then
+                        If Not paramNode.attributes Is Nothing AndAlso Not paramNode.attributes.getNamedItem("Current") Is Nothing AndAlso paramNode.attributes.getNamedItem("Current").text = "True" Then
                             fieldNode = paramNode.selectSingleNode("ApFields[@TagName='ApFields']")
                             If Not fieldNode Is Nothing Then
                                 Dim apFields As ApFramework9.ApFields
@@ -210,6 +210,7 @@ Public Class GPSubbasinParametersFromRaster
                 ' Parameter rasters are numbered before loss rasters. With 3 parameter fields and
                 ' 2 loss fields, the rasters are elements 1 to 3 and 4 to 5, and the output is
                 ' element 6.
+                If Not m_paramApFields Is Nothing Then
                 For Each apField As ApFramework9.ApField In m_paramApFields
                     paramIdx += 1
 					Dim paramTable As ApFramework9.dCollection = apField.GetAdditionalParams()
@@ -238,6 +239,7 @@ Public Class GPSubbasinParametersFromRaster
                         m_apFieldsSubbasin.Add(newField, newField.TagName)
                     End If
                 Next
+                End If
 
                 If Not m_lossParamApFields Is Nothing Then
                     '---Loss methods 
@@ -396,6 +398,7 @@ Public Class GPSubbasinParametersFromRaster
             apLayerHash.Add(apLayer_out.TagName, gpValue)
 
             Dim paramIndex As Integer
+            If Not m_paramApFields Is Nothing Then
             For Each apField In m_paramApFields
                 ' The value comes back as Object from the Hashtable. Option Strict Off converts it
                 ' to Integer.
@@ -412,6 +415,7 @@ Public Class GPSubbasinParametersFromRaster
 					apLayerHash.Add(apLayer_out.TagName, gpValue)
 				End If
             Next
+            End If
             If Not m_lossParamApFields Is Nothing Then
                 '---Loss methods 
                 For Each apField In m_lossParamApFields
@@ -475,7 +479,7 @@ Public Class GPSubbasinParametersFromRaster
 			If Not trackcancel Is Nothing Then
 				trkProg = trackcancel
 				trkProg.MinRange = 0
-				trkProg.MaxRange = m_paramGridTags.Count * 2
+				trkProg.MaxRange = m_paramGridTags.Count
 				trkProg.StepValue = 1
 				trkProg.Message = "Computing subbasin parameters.."
 				trkProg.Position = 0
@@ -489,7 +493,9 @@ Public Class GPSubbasinParametersFromRaster
 				Dim longCount As Long = 0
 				' Only the base of the temp file name is kept, giving each statistics table its
 				' own name in the temp folder.
-				Dim statTable As String = System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName())
+				Dim tmpFile As String = System.IO.Path.GetTempFileName()
+				System.IO.File.Delete(tmpFile)
+				Dim statTable As String = System.IO.Path.GetFileNameWithoutExtension(tmpFile)
 				statTable = pWs & "\" & statTable
 				Dim apLayer As ApFramework9.ApLayer
 				apLayer = apLayers.GetApLayerByTagName(tag)
@@ -522,6 +528,8 @@ Public Class GPSubbasinParametersFromRaster
 					gpUtils.SetupEditSession(subbasinFc)
 					Do Until row Is Nothing
 						If Not trackcancel.Continue Then
+							gpUtils.CleanupEditSession(False)
+							GDBHelper.RemoveAllJoinsLayer(pSubbasinFtrLayer, exMessage)
 							exMessage = "Operation cancelled by the user!"
 							Return exMessage
 						End If
