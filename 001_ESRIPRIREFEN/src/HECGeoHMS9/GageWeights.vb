@@ -81,10 +81,12 @@ Public Class GageWeights
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
-                                          "GageWeights", _
-                                          ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.asmTI), _
-                                          "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
+                                              "GageWeights", _
+                                              ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.asmTI), _
+                                              "")
+        End If
         ' Falls back to the caption when no help topic is configured, so the help link is never
         ' empty.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -324,6 +326,7 @@ Public Class GageWeights
         Dim targetCursor As IFeatureCursor
         Dim targetFeat As IFeature
         Dim numFeat As Long
+        Dim pieceCount As Long
         Dim statBar As ESRI.ArcGIS.esriSystem.IStatusBar
         Dim stepPro As ESRI.ArcGIS.esriSystem.IStepProgressor
         Dim projUnits As String
@@ -498,7 +501,10 @@ Public Class GageWeights
                 Do While Not joinRow Is Nothing
                     If Not trackCancel.Continue() Then
                         errString = "Operation cancelled by the user!"
-                        Exit Function
+                        m_gpUtilities.CleanupEditSession(False)
+                        m_geoProcessor.AddOutputsToMap = addOutputs
+                        ex = New System.ApplicationException(errString)
+                        Throw ex
                     End If
                     ' The join's base table is the intersect class, so each joined row's OID
                     ' identifies an intersect feature.
@@ -570,7 +576,7 @@ Public Class GageWeights
             fileWriter.WriteLine("Meteorology: " & IO.Path.GetFileNameWithoutExtension(fileStream.Name))
             fileWriter.WriteLine("   Description: Met model created with HEC-GeoHMS v5.0")
             fileWriter.WriteLine("   Last Modified Date: " & DateTime.Now.Date)
-            fileWriter.WriteLine("   Last Modified Time: " & DateTime.Now.ToString("hh:mm:ss"))
+            fileWriter.WriteLine("   Last Modified Time: " & DateTime.Now.ToString("HH:mm:ss"))
             fileWriter.WriteLine("   Version: " & metVersion)
             fileWriter.WriteLine("   Unit System: " & projUnits)
             fileWriter.WriteLine("   Precipitation Method: " & precipMethod)
@@ -624,6 +630,9 @@ Public Class GageWeights
             '--------------------------------------------------------------------------
             'Gage weights for each subbasin
             '--------------------------------------------------------------------------
+            If Not targetCursor Is Nothing Then
+                Marshal.ReleaseComObject(targetCursor)
+            End If
             targetCursor = subFC.Search(Nothing, False)
             targetFeat = targetCursor.NextFeature()
             ' In-memory one-to-one links: intersect KEYTO to subbasin OID, and intersect KEYFROM
@@ -652,7 +661,7 @@ Public Class GageWeights
                 intersectSet.Reset()
                 intersectFeat = CType(intersectSet.Next(), IFeature)
                 ' The piece count is needed to recognise the last piece in the loop below.
-                numFeat = intersectSet.Count
+                pieceCount = intersectSet.Count
                 Do While Not intersectFeat Is Nothing
                     gageSet = gageRelClass.GetObjectsRelatedToObject(intersectFeat)
                     gageSet.Reset()
@@ -677,7 +686,7 @@ Public Class GageWeights
                     percToDbl = pctToValue / 100
                     ' Weights are rounded to four decimals, e.g. 0.3333333 gives 0.3333.
                     percentage = CDbl(Format(percToDbl, "0.0000"))
-                    If hydCnt <> numFeat Then
+                    If hydCnt <> pieceCount Then
                         totalPercent += percentage
                         ' The running total is rounded the same way so the remainder below also
                         ' has four decimals.
@@ -744,6 +753,10 @@ Public Class GageWeights
             If Not gageCursor Is Nothing Then
                 Marshal.ReleaseComObject(gageCursor)
                 gageCursor = Nothing
+            End If
+            If Not joinCursor Is Nothing Then
+                Marshal.ReleaseComObject(joinCursor)
+                joinCursor = Nothing
             End If
             If Not targetCursor Is Nothing Then
                 Marshal.ReleaseComObject(targetCursor)
