@@ -65,7 +65,7 @@ Partial Public Class HMSFunctions
         pGPParameter = pParameterArray.Element(2)
         pGPParameterEdit = pGPParameter
         pGPDataType = pGPParameter.DataType
-        pGPParameterEdit.Value = pGPDataType.CreateValue("GRIDCODE")
+        pGPParameterEdit.Value = pGPDataType.CreateValue(dissolveField)
         lErrore = 5
 
         ' Validation runs before Execute so bad parameters stop the tool without producing output.
@@ -292,6 +292,10 @@ ByVal weeding As Boolean) As System.Collections.Hashtable
                         sWhereClause = pField.Name & "=" & pszCode
                         pQueryFilter = New QueryFilter
                         pQueryFilter.WhereClause = sWhereClause
+                        If Not pFeatureCursorByAttributes Is Nothing Then
+                            Marshal.ReleaseComObject(pFeatureCursorByAttributes)
+                            pFeatureCursorByAttributes = Nothing
+                        End If
                         pFeatureCursorByAttributes = pPolyFeatClass.Search(pQueryFilter, False)
                         feat2 = pFeatureCursorByAttributes.NextFeature
 
@@ -437,7 +441,6 @@ ByVal weeding As Boolean) As System.Collections.Hashtable
                 pConversionOp = Nothing
             End If
             If Not pFwS Is Nothing Then
-                Marshal.ReleaseComObject(pFwS)
                 pFwS = Nothing
             End If
         End Try
@@ -596,12 +599,6 @@ ByVal weeding As Boolean) As System.Collections.Hashtable
             End If
             If Not pCursor Is Nothing Then
                 Marshal.ReleaseComObject(pCursor)
-            End If
-            If Not pDataset Is Nothing Then
-                Marshal.ReleaseComObject(pDataset)
-            End If
-            If Not pFWSpace Is Nothing Then
-                Marshal.ReleaseComObject(pFWSpace)
             End If
             If Not pRow Is Nothing Then
                 Marshal.ReleaseComObject(pRow)
