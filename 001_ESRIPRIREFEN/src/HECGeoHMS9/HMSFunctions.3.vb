@@ -23,6 +23,8 @@ Partial Public Class HMSFunctions
         Dim bEditorWasOn As Boolean
         Dim lId As Long
         Dim nRemoved As Integer
+        Dim pFeatureCursor As IFeatureCursor
+        Dim bOpStarted As Boolean
         Try
             Dim pDataSet As IDataset
             Dim pWS As IFeatureWorkspace
@@ -30,7 +32,6 @@ Partial Public Class HMSFunctions
             Dim pTopoOp As ITopologicalOperator
             Dim pGeom As IGeometry = pShape
             Dim pSpFilter As ISpatialFilter
-            Dim pFeatureCursor As IFeatureCursor
 
             ' Non-polygon features are matched against the shape buffered by dSearchDist; polygon
             ' classes, or a distance of zero or less, use the shape as given.
@@ -44,6 +45,7 @@ Partial Public Class HMSFunctions
             pSpFilter.SpatialRel = spRel
             pSpFilter.GeometryField = pFC.ShapeFieldName
             pSpFilter.Geometry = pGeom
+            pSpFilter.WhereClause = sWhere
 
             pFeatureCursor = pFC.Search(pSpFilter, False)
             pFeature = pFeatureCursor.NextFeature
@@ -64,6 +66,7 @@ Partial Public Class HMSFunctions
                         pWS = pDataSet.Workspace
                         pEditor.StartEditing(pWS)
                         pEditor.StartOperation()
+                        bOpStarted = True
                     End If
                 End If
                 ' lId stays -1 when no ID field is named or the field does not exist, and the
@@ -73,17 +76,21 @@ Partial Public Class HMSFunctions
                     If bConfirm Then
                         Dim IDStr As String
                         If lId >= 0 Then IDStr = "" & pFeature.Value(lId) Else IDStr = ""
-                        If IDStr <> "" Then sMsg = sMsg & " [" & IDStr & "]"
+                        Dim sPrompt As String = sMsg
+                        If IDStr <> "" Then sPrompt = sMsg & " [" & IDStr & "]"
 
                         ' Yes deletes the feature, No moves to the next, and Cancel ends the loop
                         ' while keeping the deletions already made.
-                        response = MsgBox(sMsg, MsgBoxStyle.YesNoCancel, sTitle)
+                        response = MsgBox(sPrompt, MsgBoxStyle.YesNoCancel, sTitle)
                         If response = MsgBoxResult.Yes Then
                             pFeature.Delete()
                             nRemoved = nRemoved + 1
                         ElseIf response = MsgBoxResult.Cancel Then
                             Exit Do
                         End If
+                    Else
+                        pFeature.Delete()
+                        nRemoved = nRemoved + 1
                     End If
                     pFeature = pFeatureCursor.NextFeature
                 Loop
@@ -94,8 +101,12 @@ Partial Public Class HMSFunctions
             bEditSaved = False
             Return nRemoved
         Finally
+            If Not pFeatureCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+                pFeatureCursor = Nothing
+            End If
             ' Save and stop edits while committing open transactions (if any)
-            If Not pEditor Is Nothing Then
+            If Not pEditor Is Nothing AndAlso bOpStarted Then
                 If bEditorWasOn = False Then
                     If pEditor.EditState = esriEditState.esriStateEditing Then
                         pEditor.StopOperation("Stop editing operation.")
@@ -191,6 +202,9 @@ Close_normal:
                 ' bEditSaved then also tells the Finally block not to call StopOperation.
                 If bEditorWasOn = True AndAlso pEditor.HasEdits Then bEditSaved = True
                 If bEditSaved = False Then pEditor.StartOperation()
+            Else
+                bEditorWasOn = True
+                bEditSaved = True
             End If
             '-----------------------------------------------------------------
             Dim pNewRiverTopLevel As IFeature
@@ -597,6 +611,8 @@ cleanup:
                     pRow.Delete()
                     pRow = pCursor.NextRow
                 Loop
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
             Next
         Catch ex As Exception
             nCount = -1
@@ -664,7 +680,7 @@ cleanup:
             Dim sWhere As String
             lFIDNEXTDOWNID = pTable.Fields.FindField(NextDownIDFldName)
             If lFIDNEXTDOWNID > 0 Then
-                sWhere = "NEXTDOWNID=" & NextDownIDOrg
+                sWhere = NextDownIDFldName & "=" & NextDownIDOrg
                 pQFilter = New QueryFilter
                 pQFilter.WhereClause = sWhere
                 pCursor = pTable.Search(pQFilter, False)
@@ -685,6 +701,7 @@ cleanup:
                 pCursor = Nothing
             End If
         End Try
+        Return nRow
     End Function
 
 End Class
