@@ -118,7 +118,7 @@ Partial Public Class HMSFunctions
                 Dim pRiverFeat As IFeature = deTmp.Value
 
                 Dim pFeatGeom As IGeometry = pRiverFeat.Shape()
-                If Not pRelationalOp.Equals(pFeatGeom) Then
+                If Not CType(pPolyline, IRelationalOperator).Equals(pFeatGeom) Then
                     If Not pRelationalOp.Disjoint(pFeatGeom) Then
                         ht.Add(deTmp.Key, pRiverFeat)
                     End If
@@ -453,13 +453,13 @@ ErrorHandler:
             ' The factory ProgID is chosen from the workspace type; for any other type it is left
             ' unset.
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then
-                pWSName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+                pWSName.WorkspaceFactoryProgID = "esriDataSourcesGDB.AccessWorkspaceFactory"
             End If
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then
-                pWSName.WorkspaceFactoryProgID = "esriCore.ShapefileWorkspaceFactory"
+                pWSName.WorkspaceFactoryProgID = "esriDataSourcesFile.ShapefileWorkspaceFactory"
             End If
             If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriRemoteDatabaseWorkspace Then
-                pWSName.WorkspaceFactoryProgID = "esriCore.SdeWorkspaceFactory"
+                pWSName.WorkspaceFactoryProgID = "esriDataSourcesGDB.SdeWorkspaceFactory"
             End If
             pWSName.PathName = pWS.PathName
             Dim pOutFCName As IDatasetName
@@ -567,7 +567,7 @@ ErrorHandler:
                                     pFeature.Store()
 
                                     'trace
-                                    TracingConnectedRiver = TracingConnectedRiver(pFcRiverTmp, pPolylineTmp, iHydroIDFC, iDrainIDThis, bUpStream, htRivers, lstRiverIds, dBuffDist, iLoopCnt)
+                                    If Not TracingConnectedRiver(pFcRiverTmp, pPolylineTmp, iHydroIDFC, iDrainIDThis, bUpStream, htRivers, lstRiverIds, dBuffDist, iLoopCnt) Then TracingConnectedRiver = False
                                 End If
                             End If
 
