@@ -397,7 +397,7 @@ Partial Public Class HMSFunctions
                 pFeatureRiver2 = CType(pRiverEnt.Value, IFeature)
                 pPline = CType(pFeatureRiver2.Shape, IPolyline)
                 If Not pDisjointq.Disjoint(pPline) Then
-                    pPointColl = GetIntersectPoints(polyOutNew, pPline, True, htParams)
+                    pPointColl = GetIntersectPoints(polyOutNew, pPline, True, htParams, dBufDist)
                     If pPointColl.PointCount > 0 Then
                         pPointEndLine = New ESRI.ArcGIS.Geometry.Point
                         pPoint = pPointColl.Point(0)
