@@ -279,7 +279,9 @@ Partial Public Class HMSFunctions
          'generate new flow dir grid by clipping with the watershed geom first
          outputRaster = ExtractByPolygonConOp(rasterSource, inputPoly, strFlowDirPath, strExtractError)
          If strExtractError <> "" Then
+            strMsgTmp = strMsgTmp & " " & strExtractError
             bSuccess = False
+            GoTo CleanUp
          End If
 
          Try
@@ -288,6 +290,7 @@ Partial Public Class HMSFunctions
             snappedRiverPoint = clickPoint
             snappedRiverPointM = New ESRI.ArcGIS.Geometry.MultipointClass
             snappedRiverPointM.AddPoint(snappedRiverPoint)
+            newRiverPonitRaster = extractOp.Points(rasterSource, snappedRiverPointM, True)
          End Try
 
          If outputRaster Is Nothing Or newRiverPonitRaster Is Nothing Then
@@ -535,7 +538,9 @@ Partial Public Class HMSFunctions
             ' This runs while the upstream part's NEXTDOWNID is still -9999, not the original
             ' HYDROID, and the upstream part is pointed at the downstream part only afterwards.
             ' Keep this order.
-            updateNextDownID(pDrainageLineFClass, firstSubbasinID, preReachID, "NEXTDOWNID")
+            If firstSubbasinID <> -9999 Then
+               updateNextDownID(pDrainageLineFClass, firstSubbasinID, preReachID, "NEXTDOWNID")
+            End If
             pFeature = splitFeaturesHash(0)
             pFeature.Value(pField5.index) = nexReachID
             pFeature.Store()
@@ -579,8 +584,8 @@ Partial Public Class HMSFunctions
             pFeature.Shape = snappedRiverPoint
             pFeature.Store()
             HMSConfig.UpdateDrainIDField(pDrainageLineFClass, listPointFeatures)
+            bSuccess = True
          End If
-         bSuccess = True
          hydOp = Nothing
       Catch ex As Exception
          bSuccess = False
@@ -647,8 +652,8 @@ Partial Public Class HMSFunctions
          inputRiverFeature = Nothing
          graphicPolygon = Nothing
          extractOp = Nothing
-         If Not pInFeatWorkspace Is Nothing Then
-            pProgressMgr.pUtils.try2RemoveTempFeatureClasses(pInFeatWorkspace, "xxply", "")
+         If Not pTempWorkspace Is Nothing Then
+            pProgressMgr.pUtils.try2RemoveTempFeatureClasses(CType(pTempWorkspace, ESRI.ArcGIS.Geodatabase.IFeatureWorkspace), "xxply", "")
          End If
          pInFeatWorkspace = Nothing
          ' A confirmed form was already closed after reading its fields, so only an unconfirmed
