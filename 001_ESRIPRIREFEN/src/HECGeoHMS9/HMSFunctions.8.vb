@@ -69,7 +69,7 @@ Partial Public Class HMSFunctions
                     pPoint = clocPoints.Point(iIndexNum)
 
                     If Not pPoint.IsEmpty Then
-                        If IsNumeric(pPoint.Z) Then
+                        If Not Double.IsNaN(pPoint.Z) Then
                             pQryPoint = New Point
                             ' With asRatio False, dPartLengthFromSegSta is the distance along this
                             ' line from its start to the vertex.
@@ -124,7 +124,7 @@ Partial Public Class HMSFunctions
         Try
             pIdentify = CType(pDEMLayer, IIdentify)
 
-            If htPolyline3D Is Nothing Then htPolyline3D = New Hashtable
+            If htPolyline3D Is Nothing Then Throw New System.ArgumentNullException("htPolyline3D")
             pRaster = pDEMLayer.Raster
             ' A negative zScale means the Z factor is read from the raster, with 1 used if that
             ' fails. A zero or positive value is used as given, so 0 sets every Z to 0.
@@ -219,7 +219,7 @@ Partial Public Class HMSFunctions
         Try
             pIdentify = CType(pDEMLayer, IIdentify)
 
-            If htPolyline3D Is Nothing Then htPolyline3D = New Hashtable
+            If htPolyline3D Is Nothing Then Throw New System.ArgumentNullException("htPolyline3D")
             pRaster = pDEMLayer.Raster
             If zScale < 0 Then
                 bstat = ApFunctions.GetDatasetZFactor(CType(pRaster, IGeoDataset), zScale, "")
@@ -315,7 +315,7 @@ Partial Public Class HMSFunctions
 
                     If Not pPoint.IsEmpty Then
                         'Only points with a numeric Z value are used
-                        If IsNumeric(pPoint.Z) Then
+                        If Not Double.IsNaN(pPoint.Z) Then
                             pQryPoint = New Point
                             locPolyline.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPoint, False, pQryPoint, dPartLengthFromSegSta, dPartLengthFromSegEnd, bPosition)
                             pQryPoint.X = dTraceLength + dPartLengthFromSegSta
@@ -364,9 +364,8 @@ Partial Public Class HMSFunctions
         Dim lRowCount As Long, lFeatureCount As Long, iIndex2 As Integer
         Dim pStatusBar As IStatusBar, pEditor As IEditor
         Dim pDEX As New ApFramework9.ApUtilsGen
-        ' A failing statement is skipped and execution carries on. FinalExit is reached only by an
-        ' explicit GoTo.
-        On Error Resume Next
+        ' A failing statement jumps to FinalExit, which reports the error.
+        On Error GoTo FinalExit
         iReturn = 0
         If Not pApp Is Nothing Then
             If pDEX.ChkEditState(pApp) = False Then
@@ -399,7 +398,7 @@ Partial Public Class HMSFunctions
         bCurrEditing = False
         If Not pTargetFeatureDataset Is Nothing Then
             pDEX.Try2RegisterAsVersioned(pTargetFeatureDataset, True)
-            pGeometricDataset = CType(pTargetFeatureDataset, INetworkCollection)
+            pGeometricDataset = TryCast(pTargetFeatureDataset, INetworkCollection)
             If Not pGeometricDataset Is Nothing Then
                 ' Feature classes in a geometric network must be edited inside an edit session. A
                 ' network here therefore forces a session below, as a remote workspace does.
@@ -415,8 +414,8 @@ Partial Public Class HMSFunctions
                 ' A session is started only if none is open. bChkEditState False marks it as this
                 ' method's own, so only that session is stopped and saved at the end.
                 If pEditor.EditState = esriEditState.esriStateNotEditing Then
-                    pDataset = pTargetFeatureClass.FeatureDataset
-                    pDEX.Try2RegisterAsVersioned(pDataset, True)
+                    pDataset = CType(pTargetFeatureDataset, IDataset)
+                    If Not pDataset Is Nothing Then pDEX.Try2RegisterAsVersioned(pDataset, True)
                     pEditor.StartEditing(pTargetWorkSpace)     'start editing on the objects.
                     pEditor.StartOperation()        'start the edit  
                     bChkEditState = False
@@ -477,7 +476,7 @@ Partial Public Class HMSFunctions
             ' With no rows the bar is hidden but the method goes on, so an empty target class is
             ' still created.
             If lRowCount > 0 Then
-                ' A count above Integer.MaxValue overflows CInt, and the range is then left unset.
+                ' A count above Integer.MaxValue overflows CInt, and the copy then ends at FinalExit.
                 pStepProgressor.MaxRange = CInt(lRowCount)
                 pStepProgressor.MinRange = 0
                 pStepProgressor.Message = "Copy features."
@@ -544,9 +543,8 @@ Partial Public Class HMSFunctions
         lngCopy = 0
         pMouseCursor.SetCursor(2)
         Do Until pFeatureBuffer Is Nothing
-            ' The counter rises before the feature is created, so under Resume Next a row that
-            ' fails to store is still counted.
-            lngCopy = lngCopy + 1
+            ' The counter rises only after the feature is stored, so a row that fails to store
+            ' is not counted.
 
             pTargetFeature = pTargetFeatureClass.CreateFeature
             For iIndex = 0 To iCnt - 1
@@ -573,6 +571,7 @@ Partial Public Class HMSFunctions
             End If
 
             pTargetFeature.Store()
+            lngCopy = lngCopy + 1
 
             If Not pApp Is Nothing Then
                 pStepProgressor.Step()
