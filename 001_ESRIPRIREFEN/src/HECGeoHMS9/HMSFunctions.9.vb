@@ -380,10 +380,12 @@ Partial Public Class HMSFunctions
                             End If
                         End If
                     Else
-                        pGeoFLayerFile.Renderer = pGeoFLayerFile.Renderer
+                        pGeoFLayer = pLayerIn
+                        pGeoFLayerFile = layerFile.Layer
+                        pGeoFLayer.Renderer = pGeoFLayerFile.Renderer
                     End If
                 Catch ex As Exception
-                    setLayerRenderer = False
+                    Return False
                 End Try
             End If
             Return True
@@ -616,6 +618,7 @@ Partial Public Class HMSFunctions
             pFeatureSelection.SelectionSet = selectionset
             Dim pSelectionEvents As ISelectionEvents = map
             pSelectionEvents.SelectionChanged()
+            Return True
         Catch ex As Exception
 
         End Try
