@@ -204,7 +204,13 @@ line_error:
         MsgBox(Err.Number & " " & Err.Description, , "WshDelineateFromPoint")
 
 line_exit:
+        If Not pFeatCur Is Nothing Then
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+        End If
         pFeatCur = Nothing
+        If Not pQueryFeatureCursor Is Nothing Then
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pQueryFeatureCursor)
+        End If
         pQueryFeatureCursor = Nothing
 
         pCollec = Nothing
@@ -688,6 +694,7 @@ line_error:
         Dim bContinue As Boolean
         Dim pCTrack As ITrackCancel
         Dim lType As Integer
+        Dim bEditStarted As Boolean = False
         Const c_sMODULE As String = "PopulateHydroIDGridID"
 
 
@@ -719,8 +726,8 @@ line_error:
 
             '      Find the field of HYDROID
             lHydroID = pFeatureClass.FindField("HYDROID")
-            ' Jumping out of the Try block runs Finally first, which stops editing with bContinue
-            ' still False, so nothing is saved.
+            ' Jumping out of the Try block runs Finally first. No edit session has been started
+            ' here yet, so none is stopped.
             If lHydroID < 0 Then
                 lErrCode = 20002
                 sError = "HYDROID could not be found"
@@ -730,6 +737,7 @@ line_error:
 
             pApUtils.Try2RegisterAsVersioned(pFeatureDS, True)
             pEditor.StartEditing(pWs)
+            bEditStarted = True
             pEditor.StartOperation()
             pFeatureCursor = pFeatureClass.Search(Nothing, False)
             pFeature = pFeatureCursor.NextFeature
@@ -758,25 +766,22 @@ line_error:
 
         Catch ex As Exception
             bContinue = False
+            lReturn = Err.Number
         Finally
             ' dArray is ByRef, so the caller's array is cleared as well.
             Erase dArray
-            If Not pFeatureLayer Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureLayer)
-            End If
             pFeatureLayer = Nothing
-            If Not pFeatureClass Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureClass)
-            End If
             pFeatureClass = Nothing
             If Not pFeatureCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
             End If
             pFeatureCursor = Nothing
-            pEditor.StopOperation("HydroIDGridID")
-            ' Edits are saved only when the loop ran to the end. A cancel or exception stops
-            ' editing without saving.
-            pEditor.StopEditing(bContinue)
+            If bEditStarted AndAlso pEditor.EditState = esriEditState.esriStateEditing Then
+                pEditor.StopOperation("HydroIDGridID")
+                ' Edits are saved only when the loop ran to the end. A cancel or exception stops
+                ' editing without saving.
+                pEditor.StopEditing(bContinue)
+            End If
         End Try
         GoTo line_exit
 
@@ -794,19 +799,13 @@ line_error:
             pStepProg.Hide()
         End If
         If Not pEditor Is Nothing Then
-            If pEditor.EditState = esriEditState.esriStateEditing Then
+            If bEditStarted AndAlso pEditor.EditState = esriEditState.esriStateEditing Then
                 pEditor.StopOperation("HydroIDGridID")
                 pEditor.StopEditing(False)
             End If
         End If
 
-        If Not pFeatureLayer Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureLayer)
-        End If
         pFeatureLayer = Nothing
-        If Not pFeatureClass Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureClass)
-        End If
         pFeatureClass = Nothing
         If Not pFeatureCursor Is Nothing Then
             System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
