@@ -23,15 +23,17 @@ Partial Public Class HMSFunctions : Inherits ApFunctions
     Public Shared Function ConvertGeometryToGrid(ByVal path As String, ByVal geometry As ESRI.ArcGIS.Geometry.IGeometry, ByRef exMessage As String) As ESRI.ArcGIS.Geodatabase.IRaster
         ' Returns a grid that is 1 inside the geometry and NoData elsewhere. On failure it returns
         ' Nothing and sets exMessage.
+        Dim pDataset As ESRI.ArcGIS.Geodatabase.IDataset = Nothing
+        Dim tempFileName As String = ""
         Try
             Dim pWorkspace, pTempWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace
-            Dim pDataset As ESRI.ArcGIS.Geodatabase.IDataset
             Dim pFeatureClassDesc As IFeatureClassDescriptor
             Dim pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
             Dim pFeature As ESRI.ArcGIS.Geodatabase.IFeature
             ' GetTempFileName creates a zero-byte file in the temp folder. Only its base name is
-            ' used, as a unique shapefile name inside path.
-            Dim shapeFilePath As String = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
+            ' used, as a unique shapefile name inside path; the file is deleted at the end.
+            tempFileName = IO.Path.GetTempFileName
+            Dim shapeFilePath As String = IO.Path.GetFileNameWithoutExtension(tempFileName)
             pFeatureClass = CreateShapefile(path, shapeFilePath, geometry)
             pDataset = pFeatureClass
             pWorkspace = pDataset.Workspace
@@ -54,7 +56,7 @@ Partial Public Class HMSFunctions : Inherits ApFunctions
             pConversionOp = New RasterConversionOp
             Dim pRasterDs As IRasterDataset
             ' A fresh temp name is used for the output grid, which stays in the temp raster
-            ' workspace.
+            ' workspace. Its temp file stays too, so the grid's name is not handed out again.
             shapeFilePath = IO.Path.GetFileNameWithoutExtension(IO.Path.GetTempFileName)
             pRasterDs = pConversionOp.ToRasterDataset(pFeatureClassDesc, "GRID", pTempWorkspace, shapeFilePath)
             Dim pGeoDs As IGeoDataset = pRasterDs.CreateDefaultRaster
@@ -65,7 +67,12 @@ Partial Public Class HMSFunctions : Inherits ApFunctions
             Return pGeoDs
         Catch ex As Exception
             exMessage = ex.ToString
+            Try
+                If pDataset IsNot Nothing AndAlso pDataset.CanDelete Then pDataset.Delete()
+            Catch
+            End Try
         Finally
+            If tempFileName <> "" Then IO.File.Delete(tempFileName)
         End Try
     End Function
 
@@ -132,6 +139,7 @@ Partial Public Class HMSFunctions : Inherits ApFunctions
             pInGeo = pCondOp.Con(pSRaster, inGeo)
             Return pInGeo
         Catch ex As Exception
+            exMessage = ex.ToString
         Finally
             ' Runs even after a failure, so the previous default environment is always restored.
             pEnv.RestoreToPreviousDefaultEnvironment()
