@@ -427,6 +427,7 @@ Label_Exit:
                     End If
                 Else
                     IsFromHead = False
+                    GoTo Label_Exit
                 End If
                 pFea = pFeaCursor.NextFeature
             End While
