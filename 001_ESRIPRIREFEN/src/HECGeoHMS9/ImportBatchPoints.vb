@@ -75,10 +75,12 @@ Public Class ImportBatchPoints
             m_toolTip = m_caption
             m_helpFile = ApConfig.helpFileName
 
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), _
-                                                           Me.GetType().Name, _
-                                                           ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpTopic), _
-                                                           "")
+            If Not ApConfig.apProgMgr Is Nothing Then
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), _
+                                                               Me.GetType().Name, _
+                                                               ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpTopic), _
+                                                               "")
+            End If
             ' Without a configured help topic, the caption serves as the topic.
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
@@ -261,6 +263,7 @@ Public Class ImportBatchPoints
                                         ByRef totalFeatures As Long, _
                                         ByRef processedFeatures As Long) As Long
         Dim pStepProgressor As IStepProgressor
+        Dim editStarted As Boolean = False
         Try
             Dim pStatusBar As IStatusBar
             Dim pApLayer As ApLayer
@@ -351,6 +354,7 @@ Public Class ImportBatchPoints
             ' The edit session is opened on the target layer's workspace. All features are stored
             ' inside a single operation, so the whole import is one undo step.
             ApConfig.Editor.StartEditing(ws)
+            editStarted = True
             ApConfig.Editor.StartOperation()
 
             counter = 0
@@ -422,8 +426,8 @@ Public Class ImportBatchPoints
 
         Catch ex As Exception
             ' Discards every feature stored so far, so a cancel or failure part-way leaves no
-            ' partial import. This runs only if the session was actually started.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            ' partial import. This runs only if this command actually started the session.
+            If editStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
