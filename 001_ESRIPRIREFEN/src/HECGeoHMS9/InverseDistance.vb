@@ -67,7 +67,9 @@ Public Class InverseDistance
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
 
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "Weighted Gage", ApConfig.apProgMgr.GetResString(102))
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "Weighted Gage", ApConfig.apProgMgr.GetResString(102))
+        End If
         ' Falls back to the caption when no help topic is configured, so the help anchor built
         ' later is never empty.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -290,6 +292,7 @@ Public Class InverseDistance
         Dim msgTitle As String
         Dim modelVersion As String
         Dim bNullSub As Boolean
+        Dim joinedLayer As ESRI.ArcGIS.Carto.IFeatureLayer = Nothing
 
         '-------------------------------------------------
         Try
@@ -459,7 +462,7 @@ Public Class InverseDistance
             swMetFile.WriteLine("Meteorology: " & System.IO.Path.GetFileNameWithoutExtension(fsMetFile.Name))
             swMetFile.WriteLine("   Description: Met model created with HEC-GeoHMS v5.0")
             swMetFile.WriteLine("   Last Modified Date: " & Date.Now.Date)
-            swMetFile.WriteLine("   Last Modified Time: " & Date.Now.ToString("hh:mm:ss"))
+            swMetFile.WriteLine("   Last Modified Time: " & Date.Now.ToString("HH:mm:ss"))
             swMetFile.WriteLine("   Version: " & modelVersion)
             swMetFile.WriteLine("   Unit System: " & unitSystem)
             swMetFile.WriteLine("   Precipitation Method: Inverse Distance Squared")
@@ -555,6 +558,7 @@ Public Class InverseDistance
             If (msgTitle <> "") Then
                 Return msgTitle
             End If
+            joinedLayer = clyrSubbasin
             srDispTable = clyrSubbasin
             srTable = srDispTable.DisplayTable
 
@@ -628,11 +632,9 @@ Public Class InverseDistance
             End If
             Return ""
         Catch ex As Exception
-            ' On error, an open edit operation is stopped without saving. The full exception text
-            ' is then returned to the caller for display.
-            If (ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing) Then
-                ApConfig.Editor.StopOperation("")
-                ApConfig.Editor.StopEditing(False)
+            ' The full exception text is returned to the caller for display.
+            If Not (joinedLayer Is Nothing) Then
+                ESRI.PRIREFEN.ApHydro.GDBHelper.RemoveAllJoinsLayer(joinedLayer, msgTitle)
             End If
             Return ex.ToString
         Finally
