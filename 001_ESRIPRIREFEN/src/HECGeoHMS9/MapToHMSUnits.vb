@@ -60,7 +60,9 @@ Public Class MapToHMSUnits
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
 
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MapToHMSUnits", ApConfig.apProgMgr.GetResString(ApKeyConstants.uchClass), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MapToHMSUnits", ApConfig.apProgMgr.GetResString(ApKeyConstants.uchClass), "")
+        End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub
 
@@ -381,7 +383,7 @@ Public Class MapToHMSUnits
                                             ' two names differ, a rerun recomputes from the
                                             ' map-unit values instead of scaling an already
                                             ' converted value.
-                                            expression = "[" & fieldName & "]" & " * " & unitValue
+                                            expression = "[" & fieldName & "]" & " * " & unitValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
                                             variantArray = New VarArray
                                             variantArray.Add(layerFCTemp)
                                             variantArray.Add(layerField.Name)
@@ -389,7 +391,7 @@ Public Class MapToHMSUnits
                                             outgeoProcessor.Execute("CalculateField_management", variantArray, Nothing)
                                         End If
                                         If CInt(fieldDim) = 2 Then
-                                            expression = "[" & fieldName & "]" & " * " & squareUnitValue
+                                            expression = "[" & fieldName & "]" & " * " & squareUnitValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
                                             variantArray = New VarArray
                                             variantArray.Add(layerFCTemp)
                                             variantArray.Add(layerField.Name)
@@ -425,7 +427,7 @@ Public Class MapToHMSUnits
                     inRow = inCursor.NextRow
                     If Not inRow Is Nothing Then
                         'start editing
-                        ApConfig.Editor.StartEditing(ws)
+                        ApConfig.Editor.StartEditing(CType(inTable, IDataset).Workspace)
                         ApConfig.Editor.StartOperation()
                         Dim fldIdx As Int32
 
@@ -438,6 +440,7 @@ Public Class MapToHMSUnits
                         ApConfig.Editor.StopOperation("")
                         ApConfig.Editor.StopEditing(True)
                     End If
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(inCursor)
                 End If
 
             End If
