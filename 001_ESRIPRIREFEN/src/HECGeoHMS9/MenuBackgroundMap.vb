@@ -50,7 +50,7 @@ Public Class MenuBackgroundMap
         Dim pToolBarKey As RegistryKey = Registry.CurrentUser.OpenSubKey(keyStr, True)
         If Not pToolBarKey Is Nothing Then
             ' Removes the same subkey Reg created. Nothing happens when the parent key is absent.
-            pToolBarKey.DeleteSubKey(keyName)
+            pToolBarKey.DeleteSubKey(keyName, False)
             pToolBarKey.Close()
         End If
     End Sub
