@@ -63,7 +63,9 @@ Public Class MuskingumCunge
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MuskingumCunge", ApConfig.apProgMgr.GetResString(ApKeyConstants.newParam), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MuskingumCunge", ApConfig.apProgMgr.GetResString(ApKeyConstants.newParam), "")
+        End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
         m_helpTopic = "Muskingum Cunge and Kinematic Wave Parameters"
 
@@ -232,6 +234,7 @@ Public Class MuskingumCunge
         Dim selectionCount As System.Int64
         Dim pSelectionSet As ISelectionSet
         Dim bSelection As Boolean
+        Dim editStarted As Boolean = False
 
         Try
             'Get the user input
@@ -325,6 +328,7 @@ Public Class MuskingumCunge
 
             'Start Editing
             ApConfig.Editor.StartEditing(pWorkspace)
+            editStarted = True
             ApConfig.Editor.StartOperation()
 
             'Define the CancelTracker
@@ -349,7 +353,7 @@ Public Class MuskingumCunge
                 End If
 
                 'Check whether HydroID is null or not
-                IDValue = pFeature.Value(i)
+                IDValue = pFeature.Value(pApLayer.Fields.GetApFieldByTagName("HYDROID").index)
                 If IsDBNull(IDValue) Then
                     errorMsg = "Null HydroID found for " + pApLayer.Alias + " layer!"
                     Throw New System.ApplicationException(errorMsg)
@@ -398,10 +402,10 @@ Public Class MuskingumCunge
             End If
 
         Catch ex As Exception
-            ' Edits are undone only when a session is open, so errors raised before StartEditing
-            ' skip this. 20003 is set, but the rethrow means callers receive the exception
-            ' instead.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' Edits are undone only when this command opened the session, so errors raised before
+            ' StartEditing skip this. 20003 is set, but the rethrow means callers receive the
+            ' exception instead.
+            If editStarted AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
