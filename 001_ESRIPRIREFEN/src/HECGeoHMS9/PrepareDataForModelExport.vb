@@ -41,7 +41,9 @@ Public Class PrepareDataForModelExport
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "PrepareDataForModelExport", apProgMgr.GetResString(ApKeyConstants.ErrMsg), "")
+        If Not apProgMgr Is Nothing Then
+            m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "PrepareDataForModelExport", apProgMgr.GetResString(ApKeyConstants.ErrMsg), "")
+        End If
         ' Falls back to the caption when no help topic is configured.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
@@ -198,6 +200,7 @@ Public Class PrepareDataForModelExport
     Public Function PopulateModelTable(ByVal apLayers As ApLayers, ByVal modelMethodsNode As MSXML2.IXMLDOMNode) As Long
         Dim mFeatCur As IFeatureCursor
         Dim sProgressor As IStepProgressor
+        Dim bEditStarted As Boolean = False
         Try
             Dim pDSet As IDataset
             Dim pInWs As IWorkspace
@@ -323,6 +326,7 @@ Public Class PrepareDataForModelExport
                 ' All row writes for every model table happen in one edit session on the project
                 ' workspace. It is saved at the end, or discarded in the Catch if any table fails.
                 ApConfig.startEditor(pInWs, pFClass)
+                bEditStarted = True
                 For Each apLayer In inApLayers
 
                     cnt = cnt + 1
@@ -425,7 +429,7 @@ Public Class PrepareDataForModelExport
                                         If primaryKeyIndex > 0 Then
                                             Dim fieldIndexOfTableRow As Long
                                             fieldIndexOfTableRow = pRow.Table.FindField(apField.Name)
-                                            If fieldIndexOfTableRow > 0 Then
+                                            If fieldIndexOfTableRow > 0 AndAlso Not pTempFeature Is Nothing Then
                                                 pRow.Value(fieldIndexOfTableRow) = pTempFeature.Value(primaryKeyIndex)
                                             End If
                                         End If
@@ -457,7 +461,7 @@ Public Class PrepareDataForModelExport
                 ApConfig.stopEditor(pInWs, True, "")
                 Return 0
             Catch ex As Exception
-                ApConfig.stopEditor(pInWs, False, "")
+                If bEditStarted Then ApConfig.stopEditor(pInWs, False, "")
                 MsgBox(ex.Message, , "PopulateModelTable")
                 ' Any failure returns 20003 after its message has already been shown.
                 Return 20003
