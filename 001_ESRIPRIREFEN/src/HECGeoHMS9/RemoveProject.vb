@@ -42,7 +42,9 @@ Public Class RemoveProject
     Me.m_name = Me.m_category & "_" & Me.m_caption
     Me.m_toolTip = Me.m_caption
     Me.m_helpFile = ApConfig.helpFileName
-    m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "RemoveProject", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResourceKeyName), "")
+    If Not ApConfig.apProgMgr Is Nothing Then
+      m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "RemoveProject", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResourceKeyName), "")
+    End If
     m_helpTopic = IIf(m_helpTopic = "", Me.m_caption, m_helpTopic)
     m_helpTopic = "Start New Project"
   End Sub
@@ -268,6 +270,7 @@ Public Class RemoveProject
     Dim SuccessRa As Boolean
     Dim SuccessGra As Boolean
     Dim strMsg As String
+    Dim bEditStarted As Boolean = False
 
     Try
       '1) Get project area Grid and update ISREMOVED field value = TRUE for selected project in project area 
@@ -401,6 +404,7 @@ Public Class RemoveProject
       m_utilsGen.Try2RegisterAsVersioned(dSet, True)
       'Start Edit
       ApConfig.Editor.StartEditing(ws)
+      bEditStarted = True
       ' One operation wraps both the area edit and the point deletions, so they are stopped
       ' together below.
       ApConfig.Editor.StartOperation()  'We could turn this off
@@ -429,7 +433,7 @@ Public Class RemoveProject
       pQF = New QueryFilter
 
       ' A null HydroID skips the point search entirely, so no points are touched.
-      If Not IsDBNull(markravalue) Then
+      If Not markravalue Is Nothing AndAlso Not IsDBNull(markravalue) Then
         pQF.WhereClause = pApField.Name & " = " & CLng(markravalue)
 
         pFC = pPTFC.Search(pQF, False)
@@ -468,9 +472,9 @@ Public Class RemoveProject
       Return 0
 
     Catch e As Exception
-      ' When an exception occurs during an edit session, the open operation is closed and the
-      ' edits are discarded with StopEditing(False).
-      If (ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing) Then
+      ' When an exception occurs during the edit session started here, the open operation is
+      ' closed and the edits are discarded with StopEditing(False).
+      If bEditStarted AndAlso (ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing) Then
         ApConfig.Editor.StopOperation("")
         ApConfig.Editor.StopEditing(False)
       End If
