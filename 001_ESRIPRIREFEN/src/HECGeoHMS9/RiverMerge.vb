@@ -95,6 +95,11 @@ Partial Public Class RiverMerge
             ' created.
             If (m_progMgr Is Nothing) Then m_progMgr = ApConfig.apProgMgr
 
+            If (m_progMgr Is Nothing) Then
+                MsgBox("ApFramework9.ApProgWorkMgr is not loaded.")
+                Exit Sub
+            End If
+
             ' The help topic is looked up once and cached; an empty config value falls back to the
             ' caption.
             If (m_helpTopic = "") Then
@@ -114,11 +119,6 @@ Partial Public Class RiverMerge
                 err = FindLayers()
             Else
                 err = 0
-            End If
-
-            If (m_progMgr Is Nothing) Then
-                MsgBox("ApFramework9.ApProgWorkMgr is not loaded.")
-                Exit Sub
             End If
 
             ' Merging runs only when FindLayers returned 0.
