@@ -53,13 +53,15 @@ Public Class RiverProfile
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
 
-        ' ApConfig.apProgMgr is used here without a check, so it must already be set when the
-        ' command is created.
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam( _
-                                            ApConfig.configNodeName, _
-                                            Me.GetType.Name, _
-                                            ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigHelp), _
-                                            "")
+        ' ApConfig.apProgMgr may not be set yet when the command is created; the help topic
+        ' is then left empty.
+        If ApConfig.apProgMgr IsNot Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam( _
+                                                ApConfig.configNodeName, _
+                                                Me.GetType.Name, _
+                                                ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigHelp), _
+                                                "")
+        End If
         ' An empty config value falls back to the caption as help topic.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub
