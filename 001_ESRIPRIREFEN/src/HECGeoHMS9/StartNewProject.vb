@@ -88,7 +88,9 @@ Public NotInheritable Class StartNewProject
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = helpFileName
-        m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "StartNewProject", apProgMgr.GetResString(ApKeyConstants.afKeyHelpID), "")
+        If apProgMgr IsNot Nothing Then
+            m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "StartNewProject", apProgMgr.GetResString(ApKeyConstants.afKeyHelpID), "")
+        End If
         ' Falls back to the caption when no help ID is configured, so the help link always has a
         ' topic.
         m_helpTopic = IIf((m_helpTopic = ""), m_caption, m_helpTopic)
@@ -228,7 +230,7 @@ Public NotInheritable Class StartNewProject
             'pItemDef= progName,funcName, paramDefNames,  ParamValueDefault]
             If apProgMgr Is Nothing Then
                 MsgBox("ApFramework9 is not loaded, load the framework and try again!")
-                Exit Function
+                Return 1
             End If
 
             Dim pUID As New UIDClass
@@ -241,7 +243,7 @@ Public NotInheritable Class StartNewProject
             'Register the Project Area and project point layers
             If pUniqueIDMgrExt Is Nothing Then
                 MsgBox("UniqueIDMgrExt is not found, load the extension and try again!")
-                Exit Function
+                Return 1
             End If
 
             Dim ProjectAreaProjectPoint$ = "ProjectArea,ProjectPoint"
@@ -307,7 +309,7 @@ Public NotInheritable Class StartNewProject
             Dim pApError As ApError = Nothing
             If pApLayers Is Nothing Then
                 pApError = apLayersWp.GetValue(1)
-                If pApError Is Nothing Then Exit Try
+                If pApError Is Nothing Then Return 1
                 Dim errorText As String = "Problem with input themes.  Operation cancelled!"
                 ' Error 20000 returns 1 without a message, and the caller stops quietly. Any other
                 ' error is shown together with its own text.
@@ -332,6 +334,7 @@ Public NotInheritable Class StartNewProject
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Information, "StartNewProjectWk")
+            Return 1
         Finally
         End Try
     End Function
@@ -340,6 +343,8 @@ Public NotInheritable Class StartNewProject
     ''' single edit operation. Returns 0 on success and 20003 on any failure.
     ''' </summary>
     Private Function StartNewProjectWk(ByVal pApLayers As ApLayers, ByVal title As String) As Long
+        Dim bEditStarted As Boolean = False
+        Dim bOpStarted As Boolean = False
         Try
             Dim pAreaLayer As ApLayer = pApLayers.GetApLayerByTagName("ProjectArea")
             Dim pFeatureLayer As IFeatureLayer = pAreaLayer.pLayer
@@ -360,6 +365,7 @@ Public NotInheritable Class StartNewProject
 
             pfCursor = pFeatureClass.Search(pQueryFilter, False)
             pFeature = pfCursor.NextFeature
+            Marshal.ReleaseComObject(pfCursor)
             ' Any feature that matches the name means the project already exists, so nothing is
             ' written.
             If pFeature IsNot Nothing Then
@@ -375,7 +381,9 @@ Public NotInheritable Class StartNewProject
             'Check versioned workspace registration
             m_utilsGen.Try2RegisterAsVersioned(pDataset, True)
             ApConfig.Editor.StartEditing(workspace)
+            bEditStarted = True
             ApConfig.Editor.StartOperation()
+            bOpStarted = True
             pFeature = pFeatureClass.CreateFeature()
 
             pFeature.Value(projectNameIndex) = newProjectForm.cboProjectName.Text
@@ -384,15 +392,16 @@ Public NotInheritable Class StartNewProject
             pFeature.Store()
 
             ApConfig.Editor.StopOperation("")
+            bOpStarted = False
             ' Passing True saves the edits.
             ApConfig.Editor.StopEditing(True)
             Return 0
 
         Catch ex As Exception
-            ' When an edit session is still open, the operation is closed and the edits are
+            ' When this function opened an edit session that is still open, the operation is closed and the edits are
             ' discarded so no partial feature is kept.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
-                ApConfig.Editor.StopOperation("")
+            If bEditStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+                If bOpStarted Then ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
             If StrComp(ex.Message, 20000, CompareMethod.Text) <> 0 Then _
