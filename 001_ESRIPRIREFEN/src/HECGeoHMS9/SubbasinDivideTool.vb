@@ -317,11 +317,11 @@ Partial Public Class SubbasinDivideTool
 				End If
 			End If
 			If Not workspace Is Nothing Then
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(workspace)
+				workspace = Nothing
 			End If
 			If Not fClass Is Nothing Then
 				If Not dataset Is Nothing Then
-					System.Runtime.InteropServices.Marshal.ReleaseComObject(dataset)
+					dataset = Nothing
 				End If
 				System.Runtime.InteropServices.Marshal.ReleaseComObject(fClass)
 				fClass = Nothing
@@ -332,11 +332,11 @@ Partial Public Class SubbasinDivideTool
 			End If
 			ht = Nothing
 			'''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-			If m_progMgr.iProgDebug = 0 Then
+			If Not m_progMgr Is Nothing AndAlso m_progMgr.iProgDebug = 0 Then
 				Call m_utilsGen.try2RemoveTempFeatureClasses(Nothing, "", "")
 			End If
 			''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-			Call m_progMgr.pUtils.RemoveElementsByName(m_map, "UserPnt")
+			Call m_utilsGen.RemoveElementsByName(m_map, "UserPnt")
 			m_activeview.Refresh()
 		End Try
 	End Sub
