@@ -60,7 +60,9 @@ Public Class TR55ExportTt
         m_toolTip = m_caption  'localizable text
         m_helpFile = ApConfig.helpFileName
 
-        Me.m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "TR55ExportTt", apProgMgr.GetResString(ApKeyConstants.rsKey_HelpFile), "")
+        If Not apProgMgr Is Nothing Then
+            Me.m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "TR55ExportTt", apProgMgr.GetResString(ApKeyConstants.rsKey_HelpFile), "")
+        End If
         ' Without a configured help topic, the caption is used as the topic.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
@@ -260,6 +262,7 @@ Public Class TR55ExportTt
         Dim MXDPathArray() As String
 
         Dim LayerCluster As ApLayers
+        Dim wasEditing As Boolean = (ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing)
 
         Try
             'get feature layers
@@ -533,9 +536,9 @@ Public Class TR55ExportTt
             End With
 
         Catch e As Exception
-            ' Any open edit operation is abandoned and editing stops without saving, so a failed
-            ' export does not leave a half-done edit session.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' An edit session that was not already open when the export began is abandoned and
+            ' stopped without saving, so a failed export does not leave a half-done edit session.
+            If Not wasEditing AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
