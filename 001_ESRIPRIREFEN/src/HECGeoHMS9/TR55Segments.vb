@@ -51,7 +51,9 @@ Public Class TR55Segments
         m_toolTip = m_caption
         m_name = m_category & "_" & m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "TR55Segments", ApConfig.apProgMgr.GetResString(ApKeyConstants.keyFunctionHelpTopic))
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "TR55Segments", ApConfig.apProgMgr.GetResString(ApKeyConstants.keyFunctionHelpTopic))
+        End If
         ' Falls back to the caption when no help topic is configured.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub
@@ -267,6 +269,7 @@ Public Class TR55Segments
         Dim distance As Double
         Dim pPointCollection As IPointCollection
         Dim iStep As Long
+        Dim bEditStarted As Boolean = False
 
         Try
             pApLayerSB = apLayers.GetApLayerByTagName("Subbasin")
@@ -341,6 +344,7 @@ Public Class TR55Segments
             ' All deletes and inserts go to the FlowBreakPoints workspace inside this edit
             ' operation.
             ApConfig.Editor.StartEditing(pWorkspace1)
+            bEditStarted = True
             ApConfig.Editor.StartOperation()
 
             lCounter = 0
@@ -363,6 +367,7 @@ Public Class TR55Segments
                     Throw New ApplicationException(sMsg)
                 End If
 
+                pFLFeature = Nothing
                 value = pFeature.Value(pApFieldSBHydroID.index)
                 ' A null HydroID skips both lookups.
                 If Not IsDBNull(value) Then
@@ -531,9 +536,9 @@ Public Class TR55Segments
             End If
 
         Catch ex As Exception
-            ' Only rolls back when an edit session is open, since a failure before StartEditing
-            ' leaves none.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            ' Only rolls back when this command opened the edit session, since a failure before
+            ' StartEditing leaves none.
+            If bEditStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
@@ -542,6 +547,8 @@ Public Class TR55Segments
             Throw ex
         Finally
             If Not pStepProg Is Nothing Then pStepProg.Hide()
+            If Not pFeatureCurRiver Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCurRiver)
+            If Not pFeatureCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
             m_activeview.Refresh()
         End Try
         Return retVal
