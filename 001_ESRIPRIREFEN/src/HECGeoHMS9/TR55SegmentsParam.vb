@@ -58,7 +58,9 @@ Public Class TR55SegmentsParam
         m_name = m_category & "_" & m_caption   'unique id, non-localizable (e.g. "MyCategory_MyCommand")
         m_toolTip = m_caption    'localizable text
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "TR55SegmentsParam", ApConfig.apProgMgr.GetResString(ApKeyConstants.apfrmwrk_HelpTopicTag), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "TR55SegmentsParam", ApConfig.apProgMgr.GetResString(ApKeyConstants.apfrmwrk_HelpTopicTag), "")
+        End If
         ' An empty configured help topic falls back to the caption.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
@@ -291,6 +293,7 @@ Public Class TR55SegmentsParam
         Dim lCount As Long
         Dim editCount As Long
         Dim recordCount As Long
+        Dim bEditStarted As Boolean = False
 
         Try
             pElevLayer = apLayers.GetApLayerByTagName("RawDEM")
@@ -389,6 +392,7 @@ Public Class TR55SegmentsParam
             ' rows are stored inside it.
             m_utilsGen.Try2RegisterAsVersioned(pLayerDataSet, True)
             ApConfig.Editor.StartEditing(pLayerWss)
+            bEditStarted = True
             ApConfig.Editor.StartOperation()
             lCount = 0
             pNearSearchTrace = New CancelTracker
@@ -450,10 +454,10 @@ Public Class TR55SegmentsParam
                     While Not sfeature Is Nothing
                         ' Only break points named "AA" and "BB" are used. If a name repeats, the
                         ' last one read wins.
-                        If sfeature.Value(pShlayerName.index) = "AA" Then
+                        If Convert.ToString(sfeature.Value(pShlayerName.index)) = "AA" Then
 
                             pFromPoint = sfeature.ShapeCopy
-                        ElseIf sfeature.Value(pShlayerName.index) = "BB" Then
+                        ElseIf Convert.ToString(sfeature.Value(pShlayerName.index)) = "BB" Then
                             pToPoint = sfeature.ShapeCopy
                         End If
                         sfeature = shcursor.NextFeature
@@ -470,15 +474,19 @@ Public Class TR55SegmentsParam
                         ' break point snapped onto the curve, and the elevation is read there.
                         pCurve.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pFromPoint, radian, pPoint, pTotalLength, pLastSegLength, pRightSide)
                         pShStatToBreakPoint = pTotalLength
+                        Dim elevNoData As Boolean = False
                         'Get the elev element of the downstream end point relative to elev
                         pResultArray = pIDentify1.Identify(pCurve.FromPoint)
                         If Not pResultArray Is Nothing Then
                             pIDrasterIdentifyObj = pResultArray.Element(0)
-                            ' The cell value arrives as MapTip text. On "NoData", or when nothing
-                            ' is identified, the elevation keeps its previously read value.
+                            ' The cell value arrives as MapTip text. On "NoData" the row is not
+                            ' stored; when nothing is identified, the elevation keeps its
+                            ' previously read value.
                             If pIDrasterIdentifyObj.MapTip <> "NoData" Then
                                 DownElev = CDbl(pIDrasterIdentifyObj.MapTip)
                                 DownElev = DownElev * z_conversion
+                            Else
+                                elevNoData = True
                             End If
                         End If
 
@@ -489,6 +497,8 @@ Public Class TR55SegmentsParam
                             If pIDrasterIdentifyObj.MapTip <> "NoData" Then
                                 UpElev = CDbl(pIDrasterIdentifyObj.MapTip)
                                 UpElev = UpElev * z_conversion
+                            Else
+                                elevNoData = True
                             End If
                         End If
 
@@ -519,6 +529,8 @@ Public Class TR55SegmentsParam
                             If pIDrasterIdentifyObj.MapTip <> "NoData" Then
                                 UpElev = CDbl(pIDrasterIdentifyObj.MapTip)
                                 UpElev = UpElev * z_conversion
+                            Else
+                                elevNoData = True
                             End If
                         End If
 
@@ -536,6 +548,8 @@ Public Class TR55SegmentsParam
                             If pIDrasterIdentifyObj.MapTip <> "NoData" Then
                                 UpElev = CDbl(pIDrasterIdentifyObj.MapTip)
                                 UpElev = UpElev * z_conversion
+                            Else
+                                elevNoData = True
                             End If
                         End If
 
@@ -546,7 +560,9 @@ Public Class TR55SegmentsParam
                         lffeature.Value(pFPFfieldChSlope.index) = pChSlopeFpf
                         lffeature.Value(pFPfieldChLength.index) = (pChLength * unitsperpixelx * 3.280839895)
 
-                        lffeature.Store()
+                        If Not elevNoData Then
+                            lffeature.Store()
+                        End If
                     End If
                     ' The curve copy is released each iteration. Paths that jump to the labels
                     ' below skip this release.
@@ -593,7 +609,7 @@ nextfeature:
 
         Catch ex As Exception
             'inform user that the process cancelled because of error
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If bEditStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ' On failure, edits since the last batch save are discarded.
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
@@ -604,6 +620,9 @@ nextfeature:
             If Not pStepProgressor Is Nothing Then
                 pStepProgressor.Hide()
             End If
+            If Not shcursor Is Nothing Then Marshal.ReleaseComObject(shcursor)
+            If Not lfcursor Is Nothing Then Marshal.ReleaseComObject(lfcursor)
+            If Not fcursor Is Nothing Then Marshal.ReleaseComObject(fcursor)
             ' The view is refreshed on both success and failure so stored values show.
             m_activeview.Refresh()
         End Try
