@@ -48,9 +48,9 @@ Public Class ToolbarGeoHMS
         Dim toolkey As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim SubKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(toolkey, True)
         If Not SubKey Is Nothing Then
-            ' DeleteSubKey throws when the subkey does not exist, e.g. when registration skipped
-            ' it because the parent key was missing.
-            SubKey.DeleteSubKey(toolreg)
+            ' The subkey may not exist, e.g. when registration skipped it because the parent key
+            ' was missing, so a missing subkey is not treated as an error.
+            SubKey.DeleteSubKey(toolreg, False)
             SubKey.Close()
         End If
 
