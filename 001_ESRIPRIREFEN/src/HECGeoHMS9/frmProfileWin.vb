@@ -354,7 +354,7 @@ Public Class frmProfileWin
             Dim aPoints As Hashtable
             ' ddslp is reset on every mouse-up and overwritten only when a point slope can be
             ' computed.
-            ddslp = -1000
+            ddslp = -9999
             dTmp = 0
             pPntZ = Nothing
             pPnt = Nothing
@@ -525,7 +525,11 @@ Public Class frmProfileWin
                                         Next
                                         bSaveOK = True
                                     Catch ex As Exception
-                                        sw.WriteLine(ex.ToString)
+                                        If sw Is Nothing Then
+                                            ApConfigBasic.write2Log(Me.GetType.ToString & ", " & ex.ToString, False, -1L, True)
+                                        Else
+                                            sw.WriteLine(ex.ToString)
+                                        End If
                                         bSaveOK = False
                                     Finally
                                         'Release the file stream objects
