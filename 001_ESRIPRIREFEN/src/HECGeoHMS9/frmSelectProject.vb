@@ -267,6 +267,7 @@ Partial Public Class frmSelectProject
             End If
 
         Catch ex As Exception
+            write2Log(Me.GetType.ToString & ", " & ex.ToString, True, -1, True)
         End Try
     End Sub
 
