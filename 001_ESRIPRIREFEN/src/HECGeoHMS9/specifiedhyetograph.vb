@@ -62,7 +62,9 @@ Public Class SpecifiedHyetograph
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MeteorologicModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.StartingPoint), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MeteorologicModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.StartingPoint), "")
+        End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
         m_helpTopic = "Meteorologic Model"
     End Sub
@@ -213,6 +215,7 @@ Public Class SpecifiedHyetograph
         Dim srMet As StreamWriter
         Dim buildGageFile As Boolean
         Dim missingFields As Boolean
+        Dim bEditStarted As Boolean = False
         Try
             Dim dataset As IDataset
             Dim apSubbasinLayer As ApLayer
@@ -345,8 +348,8 @@ Public Class SpecifiedHyetograph
             srMet.WriteLine("   Description: Met model created with HEC-GeoHMS v5.0")
             ' The date text follows the current culture's short date format.
             srMet.WriteLine("   Last Modified Date: " & Date.Now.Date)
-            ' "hh" is a 12-hour clock with no AM/PM, so 14:05:00 is written as "02:05:00".
-            srMet.WriteLine("   Last Modified Time: " & Date.Now.ToString("hh:mm:ss"))
+            ' "HH" is a 24-hour clock, so 14:05:00 is written as "14:05:00".
+            srMet.WriteLine("   Last Modified Time: " & Date.Now.ToString("HH:mm:ss"))
             srMet.WriteLine("   Version: " & modelVersion)
             srMet.WriteLine("   Unit System: " & unitSystem)
             srMet.WriteLine("   Precipitation Method: Specified Average")
@@ -361,6 +364,7 @@ Public Class SpecifiedHyetograph
             ' The default gage names written by pFeature.Store below need an open edit session.
             ' Edits are saved only after the loop completes.
             ApConfig.Editor.StartEditing(pWorkspace)
+            bEditStarted = True
             ApConfig.Editor.StartOperation()
             Do Until pFeature Is Nothing
                 lcntr = lcntr + 1
@@ -449,9 +453,9 @@ Public Class SpecifiedHyetograph
             SubbasinTimeSeriesWk = 20000
             Exit Function
         Catch ex As Exception
-            ' On any error the open edit session is discarded, so default gage names are not
-            ' saved. Files already written stay on disk, closed by the Finally block.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' On any error the edit session started here is discarded, so default gage names are
+            ' not saved. Files already written stay on disk, closed by the Finally block.
+            If bEditStarted AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
