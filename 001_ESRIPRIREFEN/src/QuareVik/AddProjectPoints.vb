@@ -92,7 +92,9 @@ Public NotInheritable Class AddProjectPoints
             ' the stream is Nothing and the bitmap constructor throws.
             m_bitmap = New System.Drawing.Bitmap(Me.GetType().Assembly.GetManifestResourceStream("ESRI.PRIREFEN.QuareVik.AddProjectPoints.bmp"))
             m_cursor = System.Windows.Forms.Cursors.Cross
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AddProjectPoints", ApConfig.apProgMgr.getResString(ApFramework9.ApKeyConstants.AP_TOPIC_NAME), "")
+            If Not ApConfig.apProgMgr Is Nothing Then
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AddProjectPoints", ApConfig.apProgMgr.getResString(ApFramework9.ApKeyConstants.AP_TOPIC_NAME), "")
+            End If
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
             m_helpTopic = "Start New Project"
         Catch ex As Exception
@@ -213,6 +215,8 @@ Public NotInheritable Class AddProjectPoints
             Dim mgrExt As ApUniqueIDMgrExt.UniqueIDMgr = CType(ApConfig.Editor.FindExtension(extUid), ApUniqueIDMgrExt.UniqueIDMgr)
             If mgrExt Is Nothing Then
                 MsgBox("UniqueIDMgrExt is not found, load the extension and try again!")
+                AddProjectPointsWp = -1
+                GoTo quitFx
             End If
 
             'layers and field Names needed (using app.LoadFunctionEx() framework calls)
@@ -296,6 +300,7 @@ quitFx:
         Dim mapLayer As IFeatureLayer
         Dim iWorkspace As IWorkspace
         Dim ans As Boolean
+        Dim editStarted As Boolean = False
         Dim apLayer As ApFramework9.ApLayer
         Dim codedDomain As ICodedValueDomain
         Dim tblRow As IFeature
@@ -344,6 +349,7 @@ quitFx:
             m_utilsGen.Try2RegisterAsVersioned(ipDataset, True)
 
             ApConfig.Editor.StartEditing(iWorkspace)
+            editStarted = True
             ApConfig.Editor.StartOperation()
 
             If m_isRemove Then
@@ -532,6 +538,15 @@ quitFx:
         Finally
             m_activeview.Refresh()
 
+            If Not pHOutletFCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pHOutletFCursor)
+                pHOutletFCursor = Nothing
+            End If
+            If Not pProjPointFCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pProjPointFCursor)
+                pProjPointFCursor = Nothing
+            End If
+
             ' Clearing the shared form reference lets the next add start with a fresh dialog.
             If Not HMSProjectPointsForms.projectPointsForm Is Nothing Then
                 HMSProjectPointsForms.projectPointsForm.Close()
@@ -539,9 +554,9 @@ quitFx:
             End If
 
             If Not (ApConfig.Editor Is Nothing) Then
-                ' StopOperation and StopEditing run only inside an active edit session, which also
-                ' covers exits before StartEditing was reached.
-                If (ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing) Then
+                ' StopOperation and StopEditing run only inside the edit session this function
+                ' started, so exits before StartEditing leave any other session alone.
+                If editStarted AndAlso (ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing) Then
                     ApConfig.Editor.StopOperation("Project Points")
                     ApConfig.Editor.StopEditing(ans)
                 End If
