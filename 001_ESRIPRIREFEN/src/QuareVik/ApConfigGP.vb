@@ -151,8 +151,7 @@ Partial Public Class ApConfigGP
     ''' </summary>
     Public Shared Function MergeXML(ByVal oXmlDoc As MSXML2.IXMLDOMDocument2) As Integer
 
-        ' Any runtime error jumps to L0 and returns whatever exitCode was set before it, which can
-        ' still be 0.
+        ' Any runtime error jumps to L0 and returns the runtime error number as the exit code.
         On Error GoTo L0
         Dim hasError As Integer = 0
         Dim exitCode As Integer = 0
@@ -217,7 +216,8 @@ Partial Public Class ApConfigGP
         Return exitCode
 
 L0:
-        If hasError = 0 Then
+        If hasError = 0 AndAlso Err.Number <> 0 Then
+            exitCode = Err.Number
         End If
 
 
@@ -287,6 +287,7 @@ L0:
                 Dim geoHMSRegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(K_REG_GEOHMSLOCATION_KEY, False)
 
                 Dim pathStr As String = geoHMSRegKey.GetValue("Path")
+                geoHMSRegKey.Close()
                 Dim configFilePath As String = pathStr & "\Bin\BrinoDor.xml"
                 Dim fileInfo As FileInfo = New FileInfo(configFilePath)
                 If fileInfo.Exists = True Then
