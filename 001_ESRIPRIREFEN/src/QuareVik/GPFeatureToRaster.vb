@@ -142,7 +142,7 @@ Public Class GPFeatureToRaster
                         Dim oNode As MSXML2.IXMLDOMNode = oLossNodeList.childNodes.item(i)
                         ' Only loss method nodes marked Current="True" contribute tags. If several
                         ' are marked, the last one in document order supplies m_lossParamApFields.
-                        If oNode.attributes.getNamedItem("Current").text = "True" Then
+                        If Not oNode.attributes Is Nothing AndAlso Not oNode.attributes.getNamedItem("Current") Is Nothing AndAlso oNode.attributes.getNamedItem("Current").text = "True" Then
                             Dim oNewParamFields As MSXML2.IXMLDOMNode = oNode.selectSingleNode("ApFields[@TagName='ApFields']")
                             If Not oNewParamFields Is Nothing Then
                                 m_lossParamApFields = m_apProgMgr.GetApFields(oNewParamFields)
@@ -170,6 +170,7 @@ Public Class GPFeatureToRaster
                 ' Element 0 becomes the default value of param_tag.
                 Dim resultNames(0) As String
                 Dim pStringDomain As IGPDomain
+                If Not m_paramApFields Is Nothing Then
                 For Each pApField In m_paramApFields
                     ReDim Preserve resultNames(i1)
                     resultNames(i1) = pApField.TagName
@@ -180,6 +181,7 @@ Public Class GPFeatureToRaster
                         m_paramApField = pApField 'default parameter field
                     End If
                 Next
+                End If
                 If Not m_lossParamApFields Is Nothing Then
                     For Each pApField In m_lossParamApFields
                         ReDim Preserve resultNames(i1)
