@@ -163,10 +163,9 @@ Public Class GPSubbasinParametersFromFeatures
                 If Not subNode Is Nothing Then
                     For i = 0 To subNode.childNodes.length - 1
                         provider = subNode.childNodes.item(i)
-                        ' Only providers marked Current="True" contribute. A child node without
-                        ' that attribute makes getNamedItem return null, the exception is logged,
-                        ' and the property returns Nothing.
-                        If provider.attributes.getNamedItem("Current").text = "True" Then
+                        ' Only providers marked Current="True" contribute. Child nodes without
+                        ' that attribute, such as comments, are skipped.
+                        If Not provider.attributes Is Nothing AndAlso Not provider.attributes.getNamedItem("Current") Is Nothing AndAlso provider.attributes.getNamedItem("Current").text = "True" Then
                             paramNode = provider.selectSingleNode("ApFields[@TagName='ApFields']")
                             If Not paramNode Is Nothing Then
                                 lossApFields = m_apProgMgr.GetApFields(paramNode)
@@ -510,8 +509,8 @@ Public Class GPSubbasinParametersFromFeatures
                 m_geoProcessor.AddOutputsToMap = True
 
                 'set output path
-                subbasinFilePath = pWorkspace.PathName & "\" & subbasinApLayer.TargetDatasets & _
-                paramLayerFC.AliasName & "_" & subbasinApLayer.Name
+                subbasinFilePath = pWorkspace.PathName & "\" & subbasinApLayer.TargetDatasets & "\" & _
+                paramApLayer.Name & "_" & subbasinApLayer.Name
                 'Perform intersection
                 pVarArray = New VarArray
                 pVarArray.Add(paramLayerFC.AliasName & " ; " & subbasinFC.AliasName)
@@ -568,6 +567,8 @@ Public Class GPSubbasinParametersFromFeatures
                     ' an error by Execute.
                     If Not trackcancel.Continue Then
                         exMessage = "Operation cancelled by the user!"
+                        m_gpUtilities.CleanupEditSession(False)
+                        m_geoProcessor.AddOutputsToMap = success
                         Exit Function
                     End If
 
@@ -706,6 +707,10 @@ Public Class GPSubbasinParametersFromFeatures
 
         Catch ex As Exception
             exMessage = ex.ToString
+            Try
+                m_gpUtilities.CleanupEditSession(False)
+            Catch
+            End Try
             Return exMessage
         Finally
             If Not subbasinFCur Is Nothing Then
@@ -719,6 +724,9 @@ Public Class GPSubbasinParametersFromFeatures
             End If
             If Not fromLayer Is Nothing Then
                 ReleaseComObject(fromLayer)
+            End If
+            If Not cursorTeb Is Nothing Then
+                ReleaseComObject(cursorTeb)
             End If
         End Try
 
