@@ -65,10 +65,12 @@ Public Class HMSCheckData
         MyClass.m_toolTip = MyClass.m_caption
         MyClass.m_helpFile = ApConfig.helpFileName
         'topic
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
-                "CheckData", _
-                ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyHelpTopic), _
-                "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
+                    "CheckData", _
+                    ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyHelpTopic), _
+                    "")
+        End If
         ' A blank configured topic falls back to the caption for the base-class help topic.
         MyClass.m_helpTopic = IIf(m_helpTopic = "", MyClass.m_caption, m_helpTopic)
 
@@ -314,9 +316,7 @@ Public Class HMSCheckData
             txtLogFile.WriteLine("")
             txtLogFile.WriteLine("Project: " & pProjectName)
             txtLogFile.WriteLine("File Creation Date: " & DateTime.Now.Date)
-            ' The format "hh" is a 12-hour clock without AM/PM, so 13:05:09 is written as
-            ' 01:05:09.
-            txtLogFile.WriteLine("File Creation Time: " & DateTime.Now.ToString("hh:mm:ss"))
+            txtLogFile.WriteLine("File Creation Time: " & DateTime.Now.ToString("HH:mm:ss"))
             txtLogFile.WriteLine("")
 
             'check uniqueness of rivers, subbasin and project pointname
@@ -354,7 +354,7 @@ Public Class HMSCheckData
 
             'print summary
             txtLogFile.WriteLine("")
-            txtLogFile.WriteLine("Checking Finished: " & DateTime.Now.ToString("hh:mm:ss"))
+            txtLogFile.WriteLine("Checking Finished: " & DateTime.Now.ToString("HH:mm:ss"))
             txtLogFile.WriteLine("")
             txtLogFile.WriteLine("")
             txtLogFile.WriteLine("CHECKING SUMMARY")
@@ -432,9 +432,9 @@ Public Class HMSCheckData
             End If
 
         Catch er As Exception
-            ' Any open edit session is stopped without saving, so a failed check leaves no pending
-            ' edits.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' An open edit session is stopped only when it holds no unsaved edits, so a failed check
+            ' keeps any pending edits.
+            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing AndAlso Not ApConfig.Editor.HasEdits() Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
@@ -676,10 +676,10 @@ Public Class HMSCheckData
                 pStepProgressor.Hide()
             End If
 
-            ' Any edit session is stopped without saving here as well, whether the check succeeded
-            ' or failed.
+            ' An edit session with no unsaved edits is stopped here as well, whether the check
+            ' succeeded or failed.
             If Not ApConfig.Editor Is Nothing Then
-                If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+                If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing AndAlso Not ApConfig.Editor.HasEdits() Then
                     ApConfig.Editor.StopOperation("")
                     ApConfig.Editor.StopEditing(False)
                 End If
@@ -767,7 +767,7 @@ Public Class HMSCheckData
 
             'Perform query
             RowsSelected = pFeatureClassA.FeatureCount(Nothing)
-            If RowsSelected > 1 Then
+            If RowsSelected > 0 Then
                 Dim pCancelTracker As ESRI.ArcGIS.esriSystem.ITrackCancel
 
                 pStepProgressor = m_app.StatusBar.ProgressBar
@@ -940,7 +940,7 @@ Public Class HMSCheckData
 
             'Perform query
             RowsSelected = pFeatureClassA.FeatureCount(Nothing)
-            If RowsSelected > 1 Then
+            If RowsSelected > 0 Then
                 Dim pCancelTracker As ESRI.ArcGIS.esriSystem.ITrackCancel
 
                 pStepProgressor = m_app.StatusBar.ProgressBar
@@ -1136,7 +1136,7 @@ Public Class HMSCheckData
 
             'Perform query
             RowsSelected = pFeatureClassL.FeatureCount(Nothing)
-            If RowsSelected > 1 Then
+            If RowsSelected > 0 Then
 
                 pStepProgressor = m_app.StatusBar.ProgressBar
                 pStepProgressor.Show()
@@ -1171,15 +1171,17 @@ Public Class HMSCheckData
                         msg = "  Checking River Connectivity: river oid=" & pFeatureL.OID & "TO_NODE field has blank value."
                         txtlogFile.WriteLine(msg)
                         errCntFea = errCntFea + 1
+                        'a blank value is logged once and no neighbours are queried
+                        iLCount = 1
                     Else
                         lVal2 = CInt(lVal1)
+                        pQueryFtr.WhereClause = "FROM_NODE=" & lVal2
+                        iLCount = pFeatureClassL.FeatureCount(pQueryFtr)
                     End If
                     ' The downstream neighbour of a river is the river whose FROM_NODE equals this
                     ' river's TO_NODE. Zero neighbours means the river must end at an outlet
                     ' project point; more than one neighbour is a split. Exactly one neighbour is
                     ' the expected case and logs nothing.
-                    pQueryFtr.WhereClause = "FROM_NODE=" & lVal2
-                    iLCount = pFeatureClassL.FeatureCount(pQueryFtr)
                     If iLCount = 0 Then
                         'usually, the point layer is made based on the raised start
                         'point/end point of the river line.
@@ -1401,7 +1403,7 @@ Public Class HMSCheckData
                     pSpatialFilter.Geometry = pGeometry
                     pSpatialFilter.GeometryField = pFeatureClassP.ShapeFieldName
                     pSpatialFilter.SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIntersects
-                    iLCount = pFeatureClassL.FeatureCount(pQueryFtr)
+                    iLCount = pFeatureClassL.FeatureCount(pSpatialFilter)
                     If iLCount = 0 Then
                         errCntFea = errCntFea + 1
                         msg = "  End of checking point: name=" & lPointIDValue & " oid=" & pFeatureP.OID & " - PROBLEM: no river under the point."
