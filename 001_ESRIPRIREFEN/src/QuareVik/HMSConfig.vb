@@ -385,7 +385,7 @@ Namespace HECGeoHMS9
 
             Try
                 If Not m_xmlLoaded Then   'only need to read once
-                    ReadXMLFile = True
+                    ReadXMLFile = False
 
                     Dim strPath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
 
@@ -406,7 +406,7 @@ Namespace HECGeoHMS9
                         m_HelpFileName = m_ApProgMgr.GetHelpFileName(m_ConfigNodeName)
 
                         ' Loading counts as successful only when LoadXml returns a non-empty node
-                        ' name. If the framework extension is not found, the result stays True and
+                        ' name. If the framework extension is not found, the result stays False and
                         ' no configuration is read.
                         ReadXMLFile = Not (m_ConfigNodeName = "")
                     End If
@@ -615,13 +615,13 @@ Namespace HECGeoHMS9
                         Else
                             pSourceLayer.Renderer = pSourceLayer.Renderer
                         End If
+                        bResult = True
                     Catch ex As Exception
                         write2Log("ApConfig.setLayerRenderer: " & ex.ToString, False, -1, True)
                         bResult = False
                     End Try
                 End If
 
-                bResult = True
             Catch ex As Exception
                 write2Log("ApConfig.setLayerRenderer: " & ex.ToString, False, -1, True)
                 bResult = False
@@ -858,10 +858,12 @@ Namespace HECGeoHMS9
                                             End If
                                         Else
                                             pFeature.Value(iDrainIDIndex) = iHydroID
+                                            pFeature.Store()
                                         End If
                                         pFeature = pCursor.NextFeature
                                     Loop
                                 Catch ex As Exception
+                                    Throw
                                 Finally
                                     If pCursor IsNot Nothing Then
                                         System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
