@@ -70,6 +70,7 @@ Partial Public Class HMSFunctions
         Dim pRowCount As ITable
         Dim pTrackCancel As ITrackCancel
         Dim pWS As IWorkspace
+        Dim bEditStarted As Boolean = False
 
         Dim pDLayer As IFeatureLayer
         Dim pFLayer As IFeatureLayer
@@ -141,6 +142,7 @@ Partial Public Class HMSFunctions
         ' the same session.
         pUtils.Try2RegisterAsVersioned(pDataSet, True)
 		pEdit.StartEditing(pWS)
+		bEditStarted = True
 		pEdit.StartOperation()
         'Loop through the watershed features, find the drain_id from the gridcode from the matching grid_code value in the drn_id feature class.
         pRivFeatureCursor = pFeatClass.Search(Nothing, False)
@@ -220,7 +222,11 @@ ErrHnd:
         If Not pStepProg Is Nothing Then
             pStepProg.Hide()
         End If
-        If pEdit.EditState = esriEditState.esriStateEditing Then
+        If Not pRivFeatureCursor Is Nothing Then
+            Marshal.ReleaseComObject(pRivFeatureCursor)
+            pRivFeatureCursor = Nothing
+        End If
+        If bEditStarted AndAlso pEdit.EditState = esriEditState.esriStateEditing Then
             pEdit.StopOperation("DrainID")
             pEdit.StopEditing(False)
         End If
@@ -276,6 +282,7 @@ ErrHnd:
         Dim lToNode As Long
         Dim lVertexCount As Long
         Dim lNodeCount As Long
+        Dim bEditStarted As Boolean = False
         '...........................................................Code
         '01.First check the framework
         pProgWorkMgr = ApConfig.apProgMgr
@@ -335,6 +342,7 @@ ErrHnd:
         pDS = pLineFeatClass
         pWS = pDS.Workspace
         pEdit.StartEditing(pWS)
+        bEditStarted = True
         pEdit.StartOperation()
 
         'SIR 10647
@@ -459,6 +467,14 @@ ErrHnd:
         If Not pStepProg Is Nothing Then
             pStepProg.Hide()
         End If
+        If Not pCursor Is Nothing Then
+            Marshal.ReleaseComObject(pCursor)
+            pCursor = Nothing
+        End If
+        If bEditStarted AndAlso pEdit.EditState = esriEditState.esriStateEditing Then
+            pEdit.StopOperation("FNODE/TNODE")
+            pEdit.StopEditing(False)
+        End If
     End Function
 
     ''' <summary>
@@ -502,6 +518,7 @@ ErrHnd:
         Dim pStepProg As IStepProgressor
         Dim pRowCount As ITable
         Dim pTrackCancel As ITrackCancel
+        Dim bEditStarted As Boolean = False
 
         Dim pUtils As New ApUtilsGen
 
@@ -551,6 +568,7 @@ ErrHnd:
         pWS = pDataSet.Workspace
 
         pEdit.StartEditing(pWS)
+        bEditStarted = True
         pEdit.StartOperation()
         pRivFeatureCursor = pRivFeatureClass.Search(Nothing, False)
         pRivFeature = pRivFeatureCursor.NextFeature
@@ -635,8 +653,12 @@ ErrHnd:
         If Not pStepProg Is Nothing Then
             pStepProg.Hide()
         End If
+        If Not pRivFeatureCursor Is Nothing Then
+            Marshal.ReleaseComObject(pRivFeatureCursor)
+            pRivFeatureCursor = Nothing
+        End If
         ' Ends the edit session without saving, so the layer keeps its state from before the run.
-        If pEdit.EditState = esriEditState.esriStateEditing Then
+        If bEditStarted AndAlso pEdit.EditState = esriEditState.esriStateEditing Then
             pEdit.StopOperation("FNODE/TNODE")
             pEdit.StopEditing(False)
         End If
@@ -667,7 +689,7 @@ ErrHnd:
                 pSpatialRef.SetFalseOriginAndUnits(dFalseX, dFalseY, dNewUnits)
             End If
             Dim pTopoOp As ITopologicalOperator2 = inGeom
-            pArea = pTopoOp
+            pArea = TryCast(pTopoOp, IArea)
             ' Clearing IsKnownSimple makes Simplify do the work instead of relying on the flag.
             pTopoOp.IsKnownSimple = False
             pTopoOp.Simplify()
@@ -683,6 +705,9 @@ ErrHnd:
             pSimplifiedGeom = pTopoOp
             SimplifyGeometry = pSimplifiedGeom
         Catch ex As Exception
+            If dNewUnits <> 0 Then
+                pSpatialRef.SetFalseOriginAndUnits(dFalseX, dFalseY, dUnits)
+            End If
             SimplifyGeometry = inGeom
         End Try
     End Function
@@ -725,13 +750,13 @@ ErrHnd:
         pOutWSName = New WorkspaceName
         ' The factory ProgID is chosen from the workspace type. Any other type leaves it unset.
         If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then
-            pOutWSName.WorkspaceFactoryProgID = "esriCore.AccessWorkspaceFactory"
+            pOutWSName.WorkspaceFactoryProgID = "esriDataSourcesGDB.AccessWorkspaceFactory"
         End If
         If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then
-            pOutWSName.WorkspaceFactoryProgID = "esriCore.ShapefileWorkspaceFactory"
+            pOutWSName.WorkspaceFactoryProgID = "esriDataSourcesFile.ShapefileWorkspaceFactory"
         End If
         If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriRemoteDatabaseWorkspace Then
-            pOutWSName.WorkspaceFactoryProgID = "esriCore.SdeWorkspaceFactory"
+            pOutWSName.WorkspaceFactoryProgID = "esriDataSourcesGDB.SdeWorkspaceFactory"
         End If
         pOutWSName.PathName = pWS.PathName
 
