@@ -264,6 +264,10 @@ errHandler:
             WatershedDelineate = Nothing
             Throw ex
         Finally
+            If pCursor IsNot Nothing Then
+                ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
             ' Reset the environment in every case, including after an error.
             If pRasterAnalyzEnv IsNot Nothing Then
                 pRasterAnalyzEnv.Reset()
@@ -520,6 +524,9 @@ errHandler:
                 If iSnapOK = 1 Then
                     pRelOp = pFeatureCopy2.ShapeCopy
                     pTemValidGeom = MergePolyFeature(pWshFC, pAggWshFC, pFeatureCopy2, pFeature, sWshIDFld, sAggWshIDFld)
+                    If pTemValidGeom Is Nothing Then
+                        pTemValidGeom = pFeatureCopy2.ShapeCopy
+                    End If
                     ' When the merge adds nothing, the geometry is used as it is and the precision
                     ' change is skipped.
                     If Not pRelOp.Equals(pTemValidGeom) Then
@@ -567,6 +574,11 @@ errHandler:
             End If
 
             pCursor2 = Nothing
+
+            If Not pCursor Is Nothing Then
+                ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
 
             ' Every pour point is written to the same key, so PourPnt holds the last one read.
             pCursor = pAggPointFC.Search(Nothing, False)
@@ -651,6 +663,8 @@ errHandler:
         Dim WshIDfld As Integer
 
         pFeature1 = pCursor3.NextFeature
+        ReleaseComObject(pCursor3)
+        pCursor3 = Nothing
         If pFeature1 Is Nothing Then
             MergePolyFeature = Nothing
             Exit Function
@@ -672,6 +686,8 @@ errHandler:
 
         Dim pFeature2 As IFeature
         pFeature2 = pCursor3.NextFeature
+        ReleaseComObject(pCursor3)
+        pCursor3 = Nothing
         AggAWshIDfld = pAggWshFC.FindField(sAggWshIDFld)
 
 
@@ -689,6 +705,10 @@ errHandler:
         Exit Function
 ' Errors are reported in a message box and the function returns Nothing.
 errHandler:
+        If Not pCursor3 Is Nothing Then
+            ReleaseComObject(pCursor3)
+            pCursor3 = Nothing
+        End If
         MsgBox("error" + Err.Description)
 
     End Function
