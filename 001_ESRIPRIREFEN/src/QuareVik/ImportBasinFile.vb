@@ -60,7 +60,9 @@ Public Class ImportBasinFile
 		m_name = m_category & "_" & m_caption
 		m_toolTip = m_caption
 		m_helpFile = ApConfig.helpFileName
-		m_helpTopic = apProgMgr.GetFunctionParam(configNodeName(""), "ImportBasinFile", apProgMgr.GetResString(ApKeyConstants.optionNoOutputTitle), "")
+		If Not apProgMgr Is Nothing Then
+			m_helpTopic = apProgMgr.GetFunctionParam(configNodeName(""), "ImportBasinFile", apProgMgr.GetResString(ApKeyConstants.optionNoOutputTitle), "")
+		End If
 		m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 		m_helpTopic = "HMS Project Setup"
 
@@ -195,6 +197,7 @@ Public Class ImportBasinFile
 	Public Function ImportHMSFileWk(ByVal apLayers As ApLayers, ByVal title As String) As String
 		Dim selectedFile As String
 		Dim reader As StreamReader = Nothing
+		Dim editStarted As Boolean = False
 		Try
 			Dim selectForm As frmSelectFileLocation
 			' Any earlier instance of the shared selection form is closed before a new one takes
@@ -313,6 +316,7 @@ Public Class ImportBasinFile
 			' Every write in the file goes into this one edit operation, which is stopped as
 			' "Import Basin" and saved at the end.
 			ApConfig.Editor.StartOperation()
+			editStarted = True
 			Dim featureName As String
 			reader = OpenText(selectedFile)
 			Dim readOutString As String
@@ -375,8 +379,14 @@ Public Class ImportBasinFile
 					' gives 0, not the previous subbasin's ID.
 					subbasinID = 0
 					GetFeatureIDFromName(basinFeatureClass, basinNameField.name, subbasinName, basinIDField.name, subbasinID)
+					isLossSCS = False : isLossGreenAmpt = False : isLossInitCon = False : isLossSMA = False : isLossExp = False
+					isLossGriddedSMA = False : isLossGriddedSCS = False : isLossGriddedDef = False : isLossDefCon = False
+					isTransClark = False : isTransModClark = False : isTransSCS = False : isTransSnyder = False
+					isTransSGraph = False : isTransUHGraph = False : isTransKW = False : isCMMC = False
+					isBaseflowLinResvr = False : isBaseflowMonthly = False : isBaseflowRecession = False : isBaseflowSMA = False
+					monthIndex = 0 : flowIndex = 0 : gwFlowIndex = 0 : gwStorageIndex = 0 : gwInitFlowIndex = 0 : rrIndex = 0 : useIndexs = 0
 
-					If Not IsDBNull(subbasinID) Then
+					If subbasinID <> 0 Then
 						endOfGroup = False
 						' The first pass sees the "Subbasin:" header itself, which matches no
 						' parameter key. The loop stops at a line starting with "End" or at end of
@@ -401,11 +411,11 @@ Public Class ImportBasinFile
 							' which parameter tables are filled.
 							If featureName.StartsWith("LossRate") Then
 								ImportValueToTable(basinFeatureClass, basinNameField.name, subbasinName, "LossMet", paramString, False)
-								If paramString.EndsWith("Deficit Constant") Then isLossDefCon = True
-								If paramString.EndsWith("SCS") Then isLossSCS = True
+								If paramString.EndsWith("Deficit Constant") AndAlso Not paramString.EndsWith("Gridded Deficit Constant") Then isLossDefCon = True
+								If paramString.EndsWith("SCS") AndAlso Not paramString.EndsWith("Gridded SCS") Then isLossSCS = True
 								If paramString.EndsWith("Green and Ampt") Then isLossGreenAmpt = True
 								If paramString.EndsWith("Initial+Constant") Then isLossInitCon = True
-								If paramString.EndsWith("Soil Moisture Account") Then isLossSMA = True
+								If paramString.EndsWith("Soil Moisture Account") AndAlso Not paramString.EndsWith("Gridded Soil Moisture Account") Then isLossSMA = True
 								If paramString.EndsWith("Gridded Soil Moisture Account") Then isLossGriddedSMA = True
 								If paramString.EndsWith("Gridded SCS") Then isLossGriddedSCS = True
 								If paramString.EndsWith("Exponential") Then isLossExp = True
@@ -415,7 +425,7 @@ Public Class ImportBasinFile
 
 							If featureName.StartsWith("Transform") Then
 								ImportValueToTable(basinFeatureClass, basinNameField.name, subbasinName, "TransMet", paramString, False)
-								If paramString.EndsWith("Clark") Then isTransClark = True
+								If paramString.EndsWith("Clark") AndAlso Not paramString.EndsWith("Modified Clark") Then isTransClark = True
 								If paramString.EndsWith("Modified Clark") Then isTransModClark = True
 								If paramString.EndsWith("SCS") Then isTransSCS = True
 								If paramString.EndsWith("Snyder") Then isTransSnyder = True
@@ -427,7 +437,7 @@ Public Class ImportBasinFile
 
 							If featureName.StartsWith("Baseflow") Then
 								ImportValueToTable(basinFeatureClass, basinNameField.name, subbasinName, "BaseMet", paramString, False)
-								If paramString.EndsWith("Recession") Then isBaseflowRecession = True
+								If paramString.EndsWith("Recession") AndAlso Not paramString.EndsWith("Bounded Recession") Then isBaseflowRecession = True
 								If paramString.EndsWith("Monthly Constant") Then isBaseflowMonthly = True
 								If paramString.EndsWith("SMA Groundwater") Then isBaseflowLinResvr = True
 								If paramString.EndsWith("Bounded Recession") Then isBaseflowSMA = True
@@ -964,10 +974,10 @@ Public Class ImportBasinFile
 								End If
 							End If
 						End While
-						' This runs once per subbasin block, whatever its transform. It writes
+						' This runs once per kinematic wave subbasin block. It writes
 						' "KW" unless a Muskingum-Cunge "Yes" line was seen, and because it
 						' creates rows, Transform_KinematicWave gets a row for that subbasin ID.
-						If Not isCMMC Then
+						If isTransKW AndAlso Not isCMMC Then
 							ImportValueToTable(dCTransKW, "FeatureID", subbasinID, "CMMethod", "KW")
 						End If
 					End If
@@ -985,8 +995,10 @@ Public Class ImportBasinFile
 					' not the last reach's ID.
 					reachID = 0
 					GetFeatureIDFromName(featureClass, subbasinNameField.name, reachName, subbasinIDField.name, reachID)
+					isRouteLag = False : isRouteMC = False : isRouteKW = False
+					isRouteMuskingum = False : isRouteSS = False : isRouteModPuls = False
 
-					If Not IsDBNull(reachID) Then
+					If reachID <> 0 Then
 						endOfGroup = False
 						While Not endOfGroup
 							splitStrings = featureName.Split(CChar(":"))
@@ -1134,6 +1146,10 @@ Public Class ImportBasinFile
 			ApConfig.Editor.StopEditing(True)
 			Return "HMS file is successfully imported!"
 		Catch ex As Exception
+			If editStarted Then
+				ApConfig.Editor.AbortOperation()
+				ApConfig.Editor.StopEditing(False)
+			End If
 			Return ex.ToString()
 		Finally
 			' The view is refreshed and the file closed on every path, including errors, which are
