@@ -204,6 +204,8 @@ Public Class frmStartNewProject
         ' The new name is appended to the main target path before verification, e.g. "D:\Hms" with
         ' name "Basin1" gives "D:\Hms\Basin1". SubProjectTargetPath falls back to this extended
         ' path when no sub-project path was set.
+        Dim sPrevMainTargetPath As String = sMainProjectTargetPath
+        Dim sPrevSubTargetPath As String = sSubProjectTargetPath
         sMainProjectTargetPath = sMainProjectTargetPath & "\" & sNewSubProjectName
         ' The sub-project path is extended only when Outside or Browse has already filled it.
         If Not sSubProjectTargetPath = "" Then
@@ -214,6 +216,8 @@ Public Class frmStartNewProject
         ' A non-zero result means the name was rejected or the geodatabase step failed. The
         ' message has already been shown, so the dialog stays open and bOK stays False.
         If Not StartNewProjectWk(m_apLayerProject, "Verify New Project Name") = 0 Then
+            sMainProjectTargetPath = sPrevMainTargetPath
+            sSubProjectTargetPath = sPrevSubTargetPath
             Exit Sub
         End If
         bOK = True
@@ -252,6 +256,8 @@ Public Class frmStartNewProject
                                        ByVal title As String) As Long
         Dim fwBrinoDor As IFeatureWorkspace = Nothing
         Dim BrinoDorWorkspace As IWorkspace = Nothing
+        Dim pCursor As IFeatureCursor = Nothing
+        Dim bStartedEditing As Boolean = False
         Try
             'check exist polygon name
             Dim apFieldTag As ApField
@@ -285,7 +291,6 @@ Public Class frmStartNewProject
             Dim lMetadataIndex As Integer
             lMetadataIndex = pFeatClass.FindField(apFieldTag.Name)
 
-            Dim pCursor As IFeatureCursor
             pCursor = pFeatClass.Search(pQF, False)
 
 
@@ -355,6 +360,7 @@ Public Class frmStartNewProject
                 ' The new record is created inside one edit operation. If anything throws, the
                 ' Catch stops editing without saving, so no partial record is kept.
                 ApConfig.Editor.StartEditing(leWorkspace)
+                bStartedEditing = True
                 ApConfig.Editor.StartOperation()
 
                 Dim pNewFeature As IFeature
@@ -371,7 +377,7 @@ Public Class frmStartNewProject
 
         Catch ex As Exception
             ' remove new project
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If bStartedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
@@ -385,6 +391,10 @@ Public Class frmStartNewProject
             Return 20003
         Finally
             ' The COM references are released on both success and failure.
+            If Not pCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
             If Not fwBrinoDor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(fwBrinoDor)
                 fwBrinoDor = Nothing
