@@ -65,7 +65,7 @@ Public Class ApConfigG
                     cboBox.Items.Add(sText)
                     Return -1
                 Else
-                    Exit Try 'no change
+                    Return -2 'no change
                 End If
             Else
                 For i As Integer = 0 To n - 1
@@ -152,6 +152,7 @@ Public Class ApConfigG
         Catch ex As Exception
             Return False
         Finally
+            If flStream IsNot Nothing Then flStream.Close()
         End Try
 
     End Function
@@ -171,6 +172,7 @@ Public Class ApConfigG
         Catch ex As Exception
             loadFromSoap = Nothing
         Finally
+            If flStream IsNot Nothing Then flStream.Close()
         End Try
     End Function
 
@@ -285,6 +287,8 @@ Public Class ApConfigIDMgr
 
         Dim res As ResourceManager
         For Each sResName In arRes
+            myStrm = Nothing
+            myReader = Nothing
             Try
                 res = New System.Resources.ResourceManager(sResName, System.Reflection.Assembly.GetExecutingAssembly())
                 myStrm = Assembly.GetExecutingAssembly.GetManifestResourceStream(sResName)
@@ -304,6 +308,9 @@ Public Class ApConfigIDMgr
             Catch ex As Exception
                 i += 1
                 HashtableAddValue(htRes, "err_res" & i, ex.Message, False)
+            Finally
+                If myReader IsNot Nothing Then myReader.Close()
+                If myStrm IsNot Nothing Then myStrm.Close()
             End Try
         Next sResName
         Return htRes
