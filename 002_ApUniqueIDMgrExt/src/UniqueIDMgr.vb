@@ -79,9 +79,9 @@ Partial Public Class UniqueIDMgr
     End Property
 
     Public Sub Shutdown() Implements IExtension.Shutdown
+        Me.RemoveEvents()
         m_editEvents = Nothing
         m_editor = Nothing
-        Me.RemoveEvents()
     End Sub
 
     Public Sub Startup(ByRef initializationData As Object) Implements IExtension.Startup
@@ -156,7 +156,7 @@ Partial Public Class UniqueIDMgr
                             Dim s_dbconn As String = ""
                             Dim s_dbfactory As String = ""
                             Dim bTmp As Boolean = False
-                            If iFieldIndex > 0 Then
+                            If iFieldIndex >= 0 Then
                                 s_dbconn = pUniq.DBConn
                                 s_dbfactory = pUniq.DBFactory
                                 ' A connection or factory set on the ID entry overrides the
