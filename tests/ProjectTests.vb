@@ -112,6 +112,21 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub StartNewProjectTakesAnotherNameAfterARefusal()
+        Using main As New MainView()
+            TestHost.AddFeature(main.Areas, TestHost.Shape(True, 0, 0, 0, 10, 10, 10, 10, 0, 0, 0), "NAME", "Upper", "ISDONE", 1)
+            Using watcher As New DialogWatcher() With {.Answer = Sub(dialog)
+                                                                     NameProject("Upper")(dialog)
+                                                                     If TypeOf dialog Is frmStartNewProject Then NameProject("Lower")(dialog)
+                                                                 End Sub}
+                Dim seen = TestHost.Click(watcher, "HMS Project Setup", "Start New Project ")
+                Assert.StartsWith("Project Lower has been successfully defined.", seen.Last())
+                Assert.Matches("Its target location is \S*" & main.Map.Name & "\W*Lower\.", seen.Last())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StartNewProjectCancelledAddsNothing()
         Using main As New MainView()
             Using watcher As New DialogWatcher() With {.Answer = Sub(dialog) If TypeOf dialog Is frmStartNewProject Then CType(dialog.Controls.Find("btnCancel", True)(0), Button).PerformClick() Else dialog.DialogResult = DialogResult.OK}
