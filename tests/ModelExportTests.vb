@@ -223,6 +223,18 @@ Public Class ModelExportTests
         Next
     End Sub
 
+    ''' <summary>Created again over the same run, the project file still names its control.</summary>
+    <Fact>
+    Public Sub CreateHMSProjectAgainKeepsTheControlEntry()
+        Dim project As New Project()
+        Click(AddLatLongTests.Fill(), "HMS", "Prepare Data for Model Export")
+        Click(AddLatLongTests.Fill(), "HMS", "Basin Model File")
+        Click(AddLatLongTests.Fill(), "HMS", "Met Model File", "Specified Hyetograph")
+        Click(AddLatLongTests.Fill("txtRunName", "Run1", "cboInterval", "15"), "HMS", "Create HEC-HMS Project")
+        Assert.StartsWith("--- HMS project file copy report ---", Click(AddLatLongTests.Fill("txtRunName", "Run1", "cboInterval", "15"), "HMS", "Create HEC-HMS Project").Last())
+        Assert.Contains("Control: Run1_control" & vbLf & "     FileName: Run1_control.control", project.Text("HMS/" & project.Map.Name & ".hms"))
+    End Sub
+
     <Fact>
     Public Sub CreateHMSProjectCancelledWritesNothing()
         Dim project As New Project()
