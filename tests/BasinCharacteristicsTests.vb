@@ -15,7 +15,7 @@ Public Class BasinCharacteristicsTests
         ''' <summary>A geodatabase for the tools' new feature classes.</summary>
         Public ReadOnly Gdb As String = IO.Path.Combine(IO.Path.GetTempPath(), Map.Name, "Layers.gdb")
 
-        Public Sub New()
+        Public Sub New(Optional ByVal lowerOutletOnNoData As Boolean = False)
             Dim directions(5, 5) As Double, elevations(5, 5) As Double, accumulations(5, 5) As Double
             For r As Integer = 0 To 5
                 For c As Integer = 0 To 5
@@ -25,6 +25,7 @@ Public Class BasinCharacteristicsTests
                     accumulations(r, c) = If(c < 2, c, If(c = 2, 6 * r + 5, 5 - c))
                 Next
             Next
+            If lowerOutletOnNoData Then elevations(5, 2) = Double.NaN
             TestHost.AddGrid(Map, "RawDEM", 10, elevations)
             TestHost.AddGrid(Map, "FlowDirGrid", 10, directions)
             TestHost.AddGrid(Map, "FlowAccGrid", 10, accumulations)
@@ -69,6 +70,14 @@ Public Class BasinCharacteristicsTests
         ' The upper path runs three cells west and two south to the upper outlet, then on for three cells below it.
         Assert.Equal({50.0, 30.0, 1.4, 80.0, 140.0, 1.6}, {"LONGESTFL", "LENGTHDOWN", "SLP", "ELEV10", "ELEV85", "SLP1085"}.Select(Function(f) CDbl(Value(paths, "DRAINID", 1, f))))
         Assert.Equal({50.0, 0.0, 90.0, 20.0}, {"LONGESTFL", "LENGTHDOWN", "ELEVUP", "ELEVDS"}.Select(Function(f) CDbl(Value(paths, "DRAINID", 2, f))))
+    End Sub
+
+    ''' <summary>A path end on NoData gets 0, not the value of the path before it.</summary>
+    <Fact>
+    Public Sub LongestFlowpathEndOnNoDataKeepsNoValueOfAnotherPath()
+        Dim scene As New Scene(lowerOutletOnNoData:=True)
+        scene.RunLongestFlowpath()
+        Assert.Equal({90.0, 0.0}, {"ELEVUP", "ELEVDS"}.Select(Function(f) CDbl(Value(scene.Layer("LongestFlowPath"), "DRAINID", 2, f))))
     End Sub
 
     <Fact>
