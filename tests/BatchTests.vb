@@ -251,6 +251,22 @@ Public Class BatchTests
     End Sub
 
     <Fact>
+    Public Sub ImportBatchPointsWithoutSelectionKeepsTheUsersEdits()
+        Dim basin As New Basin()
+        basin.Save()
+        Dim editor = TestHost.App.Editor
+        editor.StartEditing(CType(basin.Subbasins.FeatureClass, IDataset).Workspace)
+        Try
+            TestHost.AddFeature(basin.Subbasins, TestHost.Shape(True, 0, 0, 0, 10, 10, 10, 10, 0, 0, 0), "STATUS", 7)
+            Assert.Equal("Select at least one point feature and try again!", basin.Run("Import Batch Points").Last())
+            Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, editor.EditState)
+        Finally
+            editor.StopEditing(True)
+        End Try
+        Assert.Contains(CObj(7), Values(basin.Subbasins, "STATUS"))
+    End Sub
+
+    <Fact>
     Public Sub DelineateBatchPointsCancelledLeavesThePoints()
         Dim basin As New Basin()
         Dim points = TestHost.AddLayer(basin.Map, "BatchPoint", esriGeometryType.esriGeometryPoint, "SNAPON", "BATCHDONE")
