@@ -224,6 +224,27 @@ Public Class ProjectTests
         End Using
     End Sub
 
+    ''' <summary>A second subbasin with other methods writes no row into the first one's method tables.</summary>
+    <Fact>
+    Public Sub ImportBasinFileKeepsEachSubbasinsMethods()
+        Using main As New MainView()
+            Dim file = BasinScene(main)
+            TestHost.AddFeature(CType(main.Map.Layer(1), FeatureLayer), TestHost.Shape(True, 10, 0, 10, 10, 20, 10, 20, 0, 10, 0), "HYDROID", 9, "NAME", "W11")
+            IO.File.AppendAllLines(file, {"", "Subbasin: W11", "     LossRate: Initial+Constant", "     Percent Impervious Area: 5", "End:"})
+            Using watcher As New DialogWatcher() With {.Answer = ChooseFile(file)}
+                Assert.Equal("HMS file is successfully imported!", TestHost.Click(watcher, "HMS", "Import").Last())
+            End Using
+            Dim rows = main.Gdb.OpenTable("LossRate_SCS").Search(Nothing, False)
+            Dim ids As New List(Of String)
+            Dim row = rows.NextRow()
+            While row IsNot Nothing
+                ids.Add(CStr(row.Value(row.Fields.FindField("FeatureID"))))
+                row = rows.NextRow()
+            End While
+            Assert.Equal({"7"}, ids)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ImportBasinFileOfAMissingFileSaysSo()
         Using main As New MainView()
