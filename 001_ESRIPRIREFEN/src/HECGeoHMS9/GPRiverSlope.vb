@@ -357,7 +357,7 @@ Public Class GPRiverSlope
             If Not trackcancel Is Nothing Then
                 stepPro = trackcancel
                 stepPro.MinRange = 0
-                stepPro.MaxRange = riverFClass.FeatureCount(Nothing) * 2
+                stepPro.MaxRange = riverFClass.FeatureCount(Nothing)
                 stepPro.StepValue = 1
                 stepPro.Message = "Computing river slope.."
                 stepPro.Position = 0
@@ -368,6 +368,7 @@ Public Class GPRiverSlope
             Do Until pFeat Is Nothing
                 If Not trackcancel Is Nothing Then
                     If trackcancel.Continue = False Then
+                        gpUtilities.CleanupEditSession(False)
                         ' Cancelling sets exMessage, so Execute reports the cancellation as an
                         ' error.
                         exMessage = "Operation cancelled by the user!"
