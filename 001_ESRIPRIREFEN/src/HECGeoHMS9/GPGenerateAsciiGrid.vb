@@ -573,7 +573,7 @@ Namespace HECGeoHMS9
         If Not trackcancel Is Nothing Then
           Dim pStepProgressor As ESRI.ArcGIS.esriSystem.IStepProgressor = trackcancel
           pStepProgressor.MinRange = 0
-          pStepProgressor.MaxRange = cellYList.Count * 2
+          pStepProgressor.MaxRange = cellYList.Count
           pStepProgressor.StepValue = 1
           pStepProgressor.Message = "Creating ASCII grid.."
           pStepProgressor.Position = 0
