@@ -62,7 +62,9 @@ Namespace HECGeoHMS9
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "GridCellProcessing", ApConfig.apProgMgr.GetResString(102), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "GridCellProcessing", ApConfig.apProgMgr.GetResString(102), "")
+        End If
         ' An empty configured help topic falls back to the caption.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub
@@ -529,9 +531,9 @@ Namespace HECGeoHMS9
 
             'now we want to actually intersect with the proper spatial reference
             pNewSpatialRef.GetFalseOriginAndUnits(falseOriginX, falseOriginY, meter)
-            ' Divides the XY units from the new spatial reference by 1000 before passing them to
-            ' the intersect. For example, 10,000 XY units give 10.
-            units = meter / 1000
+            ' The intersect tolerance is the XY resolution of the new spatial reference, the
+            ' reciprocal of its XY units value. For example, 10,000 XY units give 0.0001.
+            units = 1.0 / meter
 
             pIntersect = m_hmsFunctions.IntersectFeatureClasses(pProjFeatureLayer, pHRAPFeatureLayer, currentWs, slayer.Name & "ProjTmp", units)
 
