@@ -73,7 +73,9 @@ Public NotInheritable Class IdentifyOutlets
             m_helpFile = ApConfig.helpFileName
             m_bitmap = New System.Drawing.Bitmap(Me.GetType.Assembly.GetManifestResourceStream("ESRI.PRIREFEN.HECGeoHMS9.globe_with_magnifying_glass.bmp"))
 
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "IdentifyOutlets", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyHmsHelpTopic), "")
+            If Not ApConfig.apProgMgr Is Nothing Then
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "IdentifyOutlets", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyHmsHelpTopic), "")
+            End If
             ' Falls back to the caption when no help topic is configured.
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
         Catch ex As Exception
@@ -109,6 +111,7 @@ Public NotInheritable Class IdentifyOutlets
             Dim UniqueIDMgrExt As ApUniqueIDMgrExt.UniqueIDMgr = ApConfig.Editor.FindExtension(UIDMgrUID)
             If UniqueIDMgrExt Is Nothing Then
                 MsgBox("UniqueIDMgrExt is not found, load the extension and try again!")
+                Return
             End If
 
             Dim reqdNames As String
