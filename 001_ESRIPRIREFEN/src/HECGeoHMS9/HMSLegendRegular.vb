@@ -173,7 +173,7 @@ Public Class HMSLegendRegular : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
             cdCollection = New dCollection
             With cdCollection
-                .Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApResFunction))
+                .Add(m_caption, m_progMgr.GetResString(ApKeyConstants.ApResFunction))
                 ' Because m_helpTopic is fixed in OnCreate, this always ends in
                 ' "...HEC-GeoHMS4.2.htm#HMS_Legend".
                 .Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApKeyConstants.ApResHelpFile))
