@@ -137,9 +137,7 @@ Public Class MenuUtility
         Dim regAeps As Microsoft.Win32.RegistryKey
         regAeps = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyAeps, True)
         If (Not regAeps Is Nothing) Then
-            ' DeleteSubKey throws when the entry is missing, so this expects Reg to have created
-            ' it for the same user.
-            regAeps.DeleteSubKey(itemName)
+            regAeps.DeleteSubKey(itemName, False)
             regAeps.Close()
         End If
     End Sub
@@ -248,7 +246,7 @@ Public Class MenuMetModel
         Dim regAeps As Microsoft.Win32.RegistryKey
         regAeps = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyAeps, True)
         If (Not regAeps Is Nothing) Then
-            regAeps.DeleteSubKey(itemName)
+            regAeps.DeleteSubKey(itemName, False)
             regAeps.Close()
         End If
     End Sub

@@ -59,10 +59,7 @@ Public Class MenuHMS
         Const addInListKey As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(addInListKey, True)
         If Not (key Is Nothing) Then
-            ' DeleteSubKey throws if the entry is absent, for example when Reg found no list key
-            ' and wrote nothing. MxCommandBars.Unregister has already run by then, so only this
-            ' per-user entry is affected.
-            key.DeleteSubKey(name)
+            key.DeleteSubKey(name, False)
             key.Close()
         End If
     End Sub
@@ -187,7 +184,7 @@ Public Class MenuHMSLegend
         Const addInListKey As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(addInListKey, True)
         If Not (key Is Nothing) Then
-            key.DeleteSubKey(name)
+            key.DeleteSubKey(name, False)
             key.Close()
         End If
     End Sub
@@ -265,7 +262,7 @@ Public Class MenuHMSProjectSetup
         Const addInListKey As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(addInListKey, True)
         If Not (key Is Nothing) Then
-            key.DeleteSubKey(name)
+            key.DeleteSubKey(name, False)
             key.Close()
         End If
     End Sub
@@ -350,7 +347,7 @@ Public Class MenuHydrologicParam
         Const addInListKey As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(addInListKey, True)
         If Not (key Is Nothing) Then
-            key.DeleteSubKey(name)
+            key.DeleteSubKey(name, False)
             key.Close()
         End If
     End Sub
