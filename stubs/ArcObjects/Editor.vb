@@ -38,7 +38,7 @@ Namespace ESRI.ArcGIS.Editor
     ''' workspace, without save puts it back as it was. A feature stored for the first time during the
     ''' session raises OnCreateFeature. Editor extensions are started with the editor as their data.
     ''' </summary>
-    <System.Runtime.InteropServices.ProgId("esriCore.Editor")>
+    <System.Runtime.InteropServices.ProgId("esriEditor.Editor")>
     Public Class Editor
         Implements IEditor, IEditEvents_Event, ESRI.ArcGIS.Framework.IExtension
 

@@ -271,10 +271,10 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Private m_editor As ESRI.ArcGIS.Editor.IEditor
 
-        ''' <summary>Opens an edit session on the dataset's workspace through the application's editor.</summary>
+        ''' <summary>Opens an edit session on the dataset's workspace through the application's editor, unless this object's session is still open.</summary>
         Public Sub SetupEditSession(ByVal dataset As Object) Implements IGPUtilities2.SetupEditSession
             Dim app = AppRef.Current
-            If app Is Nothing Then Return
+            If app Is Nothing OrElse m_editor IsNot Nothing Then Return
             m_editor = TryCast(app.FindExtensionByCLSID(New UID() With {.Value = "esriEditor.Editor"}), ESRI.ArcGIS.Editor.IEditor)
             If m_editor Is Nothing OrElse m_editor.EditState <> ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing Then
                 m_editor = Nothing

@@ -409,7 +409,7 @@ Partial Public Class HMSFunctions
         End If
         If Not pApp Is Nothing Then
             If pTargetWorkSpace.Type = esriWorkspaceType.esriRemoteDatabaseWorkspace Or bCurrEditing Then
-                pUID.Value = "esriCore.Editor"
+                pUID.Value = "esriEditor.Editor"
                 pEditor = CType(pApp.FindExtensionByCLSID(pUID), IEditor)
                 ' A session is started only if none is open. bChkEditState False marks it as this
                 ' method's own, so only that session is stopped and saved at the end.

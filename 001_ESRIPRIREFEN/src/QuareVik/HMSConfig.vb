@@ -412,7 +412,7 @@ Namespace HECGeoHMS9
                     End If
 
                     'editor environment
-                    appUid.Value = "esriCore.editor"
+                    appUid.Value = "esriEditor.Editor"
                     m_editor = m_App.FindExtensionByCLSID(appUid)
                 End If
 
