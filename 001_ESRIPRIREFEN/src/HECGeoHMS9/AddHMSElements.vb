@@ -82,9 +82,11 @@ Public Class AddHMSElements
                     m_toolTip = m_caption
                     m_name = "AddHMSElements"
                     m_helpFile = ApConfig.helpFileName
-                    m_helpTopic = apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
-                                "AddHMSElements", _
-                                apProgMgr.GetResString(102))
+                    If Not apProgMgr Is Nothing Then
+                        m_helpTopic = apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
+                                    "AddHMSElements", _
+                                    apProgMgr.GetResString(102))
+                    End If
                     ' An empty help topic from the configuration falls back to the caption.
                     m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                     m_bitmap = New System.Drawing.Bitmap(Me.GetType().Assembly.GetManifestResourceStream("ESRI.PRIREFEN.HECGeoHMS9.element.bmp"))

@@ -54,7 +54,9 @@ Public Class AssignIDs
         Me.m_name = Me.m_category & "_" & Me.m_caption 'unique id, non-localizable (e.g. "MyCategory_ArcMapCommand")
         Me.m_toolTip = Me.m_caption
         Me.m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AssignDrainID", ApConfig.apProgMgr.GetResString(102), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AssignDrainID", ApConfig.apProgMgr.GetResString(102), "")
+        End If
         ' Falls back to the caption when the configuration has no help topic.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub

@@ -53,7 +53,9 @@ Namespace HECGeoHMS9
         Me.m_name = Me.m_category & "_" & Me.m_caption 'unique id, non-localizable (e.g. "MyCategory_ArcMapCommand")
         Me.m_toolTip = Me.m_caption
         Me.m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "BackgroundMapFile", ApConfig.apProgMgr.GetResString(102), "")
+        If ApConfig.apProgMgr IsNot Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "BackgroundMapFile", ApConfig.apProgMgr.GetResString(102), "")
+        End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
         m_helpTopic = "Background Map"

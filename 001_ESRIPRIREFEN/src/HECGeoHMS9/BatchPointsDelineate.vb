@@ -66,7 +66,9 @@ Public Class BatchPointsDelineate
         MyBase.m_toolTip = MyBase.m_caption
 
         MyBase.m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DelineateBatchPoints", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.PREVAPLAYERS), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DelineateBatchPoints", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.PREVAPLAYERS), "")
+        End If
 
         m_helpTopic = IIf(m_helpTopic = "", MyBase.m_caption, m_helpTopic)
         m_helpTopic = "Batch Subbasin Delineation"

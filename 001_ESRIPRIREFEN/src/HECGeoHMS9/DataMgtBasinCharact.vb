@@ -48,8 +48,10 @@ Public Class DataMgtBasinCharact
         m_name = m_category & "_" & m_caption 'localizable text
         m_toolTip = m_caption 'localizable text
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
-                    "DataManagementBasinCharacteristics", ApConfig.apProgMgr.GetResString(ApKeyConstants.ApplicationParameter), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
+                        "DataManagementBasinCharacteristics", ApConfig.apProgMgr.GetResString(ApKeyConstants.ApplicationParameter), "")
+        End If
         m_helpTopic = IIf(m_helpTopic = "", m_message, m_helpTopic)
         ' This final assignment wins, so the help topic is always "Data Management" whatever the
         ' configuration holds.

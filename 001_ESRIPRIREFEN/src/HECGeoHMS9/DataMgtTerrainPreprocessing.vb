@@ -38,7 +38,9 @@ Public Class DataMgtTerrainPreprocessing
         m_toolTip = m_caption
 
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DataManagementMainView", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kHelpInfoKey), "")
+        If ApConfig.apProgMgr IsNot Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DataManagementMainView", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kHelpInfoKey), "")
+        End If
         m_helpTopic = IIf(m_helpTopic = "", m_message, m_helpTopic)
         ' OnClick builds the help anchor from this value, so changing it changes the linked topic.
         m_helpTopic = "Data Management"

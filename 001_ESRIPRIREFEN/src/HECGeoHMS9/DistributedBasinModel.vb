@@ -123,7 +123,9 @@ Public Class DistributedBasinModel
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DistributedBasinModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpTopic))
+        If ApConfig.apProgMgr IsNot Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DistributedBasinModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpTopic))
+        End If
         ' if help topic is not supplied, use caption
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub ' OnCreate()

@@ -139,7 +139,9 @@ Namespace HECGeoHMS9
 
                 Me.m_helpFile = ApConfig.helpFileName
                 Me.m_hmsConfig = New HMSConfig(Nothing, True, "hms")
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "ExportShapeFiles", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_DefaultAnswer), "")
+                If ApConfig.apProgMgr IsNot Nothing Then
+                    m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "ExportShapeFiles", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_DefaultAnswer), "")
+                End If
                 m_helpTopic = IIf(m_helpTopic = "", Caption, m_helpTopic)
                 m_helpTopic = "Background Map"
             Catch ex As Exception

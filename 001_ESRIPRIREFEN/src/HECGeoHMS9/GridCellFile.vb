@@ -52,7 +52,9 @@ Public Class GridCellFile
         m_name = m_category & "_" & m_caption
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "GridCellParameter", MyGlobals.apKeyConstants.HelpTopicKey, "")
+        If ApConfig.apProgMgr IsNot Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "GridCellParameter", MyGlobals.apKeyConstants.HelpTopicKey, "")
+        End If
         ' Falls back to the caption when no help topic is configured.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 

@@ -71,7 +71,9 @@ Public Class HMSLegendRegular : Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
         MyBase.m_name = MyBase.m_category & "_" & MyBase.m_caption
         MyBase.m_toolTip = MyBase.m_caption
         MyBase.m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "RegularLegend", ApConfig.apProgMgr.GetResString(ApKeyConstants.ApResHelpContext), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "RegularLegend", ApConfig.apProgMgr.GetResString(ApKeyConstants.ApResHelpContext), "")
+        End If
         m_helpTopic = IIf(m_helpTopic = "", MyBase.m_caption, m_helpTopic)
 		' This overrides the configured "RegularLegend" topic, so help always opens the HMS_Legend
 		' anchor, the same one the HMS Legend command uses.

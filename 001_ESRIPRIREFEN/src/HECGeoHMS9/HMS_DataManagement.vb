@@ -192,7 +192,9 @@ Public Class HMSElementList
         m_name = m_category & "_" & m_caption 'unique id, non-localizable (e.g. "MyCategory_ArcMapCommand")
         m_toolTip = "Select HMS Element"
         m_helpFile = ApConfig.helpFileName
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "CreateHMSElements", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyParam))
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "CreateHMSElements", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyParam))
+        End If
         ' This falls back to the caption when no help topic is configured. IIf evaluates both
         ' branches, which is harmless here because both are plain strings.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic) 'help topic in a help file

@@ -93,7 +93,9 @@ Public NotInheritable Class IdentifyContributingArea
             m_bitmap = New Bitmap(Me.GetType().Assembly.GetManifestResourceStream("ESRI.PRIREFEN.HECGeoHMS9.pin.bmp"))
             m_cursor = Cursors.Cross
 
-            m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, Name, apProgMgr.GetResString(Key_HelpTopic))
+            If Not apProgMgr Is Nothing Then
+                m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, Name, apProgMgr.GetResString(Key_HelpTopic))
+            End If
             ' If the configuration gives no help topic, the caption is used instead.
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 

@@ -41,8 +41,10 @@ Public Class LayerSetup : Inherits BaseCommand
     MyBase.m_name = MyBase.m_category & "_" & MyBase.m_caption
     MyBase.m_toolTip = MyBase.m_caption
     MyBase.m_helpFile = ApConfig.helpFileName
-    m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
-       "DataManagementProjectView", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpTopicResNum), "")
+    If Not ApConfig.apProgMgr Is Nothing Then
+      m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
+         "DataManagementProjectView", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpTopicResNum), "")
+    End If
     ' With no help topic configured, the message text is used as the topic.
     m_helpTopic = IIf(m_helpTopic = "", MyBase.m_message, m_helpTopic)
   End Sub

@@ -66,7 +66,9 @@ Public Class LongestFpInteractive
         m_helpFile = ApConfig.helpFileName
         m_cursor = System.Windows.Forms.Cursors.Cross
         m_bitmap = New System.Drawing.Bitmap(Me.GetType().Assembly.GetManifestResourceStream("ESRI.PRIREFEN.HECGeoHMS9.hand_with_pen.bmp"))
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "InteractiveFlowpath", ApConfig.apProgMgr.GetResString(ApKeyConstants.apHelpTopic), "")
+        If Not ApConfig.apProgMgr Is Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "InteractiveFlowpath", ApConfig.apProgMgr.GetResString(ApKeyConstants.apHelpTopic), "")
+        End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub
     Public Overrides Sub OnClick()

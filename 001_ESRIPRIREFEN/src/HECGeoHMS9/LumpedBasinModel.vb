@@ -53,7 +53,9 @@ Public Class LumpedBasinModel
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
 
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "LumpedBasinModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.apKeyFunctionName))
+        If ApConfig.apProgMgr IsNot Nothing Then
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "LumpedBasinModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.apKeyFunctionName))
+        End If
         ' Fall back to the caption when the configuration gives no help topic.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 

@@ -171,9 +171,11 @@ Public Class TerrainPreprocessing
             m_hmsConfig = New HMSConfig(Nothing, True, "hms")
 
 
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName("") _
-                            , "ComputeSubbasinParameters", ApConfig.apProgMgr.GetResString(102) _
-                            , "")
+            If Not ApConfig.apProgMgr Is Nothing Then
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName("") _
+                                , "ComputeSubbasinParameters", ApConfig.apProgMgr.GetResString(102) _
+                                , "")
+            End If
 
 
             ' An empty help topic falls back to the command caption.
