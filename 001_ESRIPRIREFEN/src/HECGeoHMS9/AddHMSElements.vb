@@ -314,6 +314,7 @@ Public Class AddHMSElements
         Dim pFCursor As IFeatureCursor
         Dim pFeature As IFeature
         Dim bEdit As Boolean = False
+        Dim bEditStarted As Boolean = False
 
         Try
             bEdit = False
@@ -329,6 +330,7 @@ Public Class AddHMSElements
 
             'start edit session and operation
             ApConfig.Editor.StartEditing(pWorkspace)
+            bEditStarted = True
             ApConfig.Editor.StartOperation()
             ' The element text is read once here. It is used for the default names, the TYPE
             ' choice and the HYELEMTYPE domain lookup.
@@ -482,9 +484,9 @@ ProcError:
             End If
 
             If Not ApConfig.Editor Is Nothing Then
-                ' The operation is stopped only while editing, because a failure before
-                ' StartEditing leaves no session to stop.
-                If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+                ' The operation is stopped only in the session this function started, so a
+                ' failure before StartEditing leaves any other session alone.
+                If bEditStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                     ApConfig.Editor.StopOperation("Project Points")
                     ApConfig.Editor.StopEditing(bEdit)
                 End If

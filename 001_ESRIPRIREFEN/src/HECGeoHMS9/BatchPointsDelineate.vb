@@ -250,6 +250,7 @@ Public Class BatchPointsDelineate
         Dim isSelected As Boolean = False
         Dim totalFeaturesL As Long
         Dim userSelectionSet As ESRI.ArcGIS.Geodatabase.ISelectionSet
+        Dim bEditStarted As Boolean = False
         Try
             Dim iFieldName As Long
             Dim iFieldDescript As Long
@@ -319,6 +320,7 @@ Public Class BatchPointsDelineate
             ' An edit session must be open on the subbasin workspace before the first point is
             ' delineated.
             Call ApConfig.startEditor(workspaceEdit, Nothing)
+            bEditStarted = True
 
             Dim pointIndex As Long = 0
             Dim processedFeatureCount As Long = 0
@@ -432,9 +434,9 @@ Public Class BatchPointsDelineate
             'Finished delineating basin from user points
             apStepProgressor.Hide()
         Catch ex As Exception
-            ' An open session is abandoned without saving; points committed by the per-point save
-            ' are kept.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' The session opened here is abandoned without saving; points committed by the
+            ' per-point save are kept.
+            If bEditStarted AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

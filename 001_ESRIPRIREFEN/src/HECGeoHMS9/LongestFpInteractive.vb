@@ -276,6 +276,7 @@ Public Class LongestFpInteractive
         Dim fillinCursor As IFeatureCursor
         Dim fZ As Double
         Dim lZ As Double
+        Dim bEditStarted As Boolean = False
         Try
             Dim rainApLayer As ApLayer
             Dim rain As IRasterLayer
@@ -392,6 +393,7 @@ Public Class LongestFpInteractive
             ' the catch block stops editing without saving.
             m_utilsGen.Try2RegisterAsVersioned(lfpDataset, True)
             ApConfig.Editor.StartEditing(workspace)
+            bEditStarted = True
             m_mousecursor.SetCursor(2)
 
             Dim tOperator1 As ITopologicalOperator
@@ -529,9 +531,9 @@ Public Class LongestFpInteractive
             _env.Reset()
             Exit Function
         Catch ex As Exception
-            ' The edit session is closed only if one is open. An error before StartEditing leaves
-            ' nothing to discard.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            ' The edit session is closed only if this command opened it. An error before
+            ' StartEditing leaves nothing to discard.
+            If bEditStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
