@@ -145,11 +145,11 @@ Namespace ApFramework9
         ApLayer_ConfigFile = apkConfigNodeName              ' QV/BasinMerge.vb:193
 
         ' --- 143: key of the ApLayers in the hashtable of the split workers. Written as GetResString(143)
-        '     (HG/HMSFunctions.10.vb:228) and under the names below; read back as C_AP_LAYERS
-        '     (HG/HMSFunctions.7.vb:280) and ApLayersName (HG/HMSFunctions.6.vb:162,174).
+        '     (HG/HMSFunctions.SubbasinDivide.vb:228) and under the names below; read back as C_AP_LAYERS
+        '     (HG/HMSFunctions.RiverSplit.vb:280) and ApLayersName (HG/HMSFunctions.RiverSplitPoint.vb:162,174).
         APLAYERS = apkApLayers                      ' HG/BatchPointsDelineate.vb:370
-        C_AP_LAYERS = apkApLayers                   ' HG/HMSFunctions.7.vb:280
-        ApLayersName = apkApLayers                  ' HG/HMSFunctions.6.vb:162,174
+        C_AP_LAYERS = apkApLayers                   ' HG/HMSFunctions.RiverSplit.vb:280
+        ApLayersName = apkApLayers                  ' HG/HMSFunctions.RiverSplitPoint.vb:162,174
         C_AP_CRUISE_LAYERS = apkApLayers            ' HG/frmProfileWin.vb:571
         reservedKeyApLayers = apkApLayers           ' HG/SubbasinDivideTool.vb:293
 
@@ -189,8 +189,8 @@ Namespace ApFramework9
 
         ' Feature layers. Raw 0 is passed for Subbasin/ProjectPoint/River and raw 1 for the grids
         ' (HG/SubbasinDivideByMaxArea.vb:138-169).
-        FeatureClassLayer = apFeatureLayer          ' HG/ApConfigGP.2.vb:382: the GPFeatureLayerType branch
-        VectorLayer = apFeatureLayer                ' HG/ApConfigGP.3.vb:146: takes the vector location
+        FeatureClassLayer = apFeatureLayer          ' HG/ApConfigGP.GPParameters.vb:382: the GPFeatureLayerType branch
+        VectorLayer = apFeatureLayer                ' HG/ApConfigGP.ApLayerNodes.vb:146: takes the vector location
         apVectorLayer = apFeatureLayer              ' HG/ApConfigGPHMS.vb:118: the same code
         apVector = apFeatureLayer                   ' HG/BasinSplit.vb:363-367: ProjectPoint, River, Subbasin
         Shapefile = apFeatureLayer                  ' HG/RiverProfileTool.vb:288,311,315: Line2Profile, ProjectPoint, Subbasin
@@ -206,19 +206,19 @@ Namespace ApFramework9
         apLayerTypeBase = apFeatureLayer            ' HG/GPCentroidElevation.vb:201,287,299 (Centroid, RawDEM)
 
         ' Raster layers
-        RasterLayer = apRasterLayer                 ' HG/ApConfigGP.2.vb:380: the GPRasterLayerType branch; HG/ApConfigGP.3.vb:150 raster location
+        RasterLayer = apRasterLayer                 ' HG/ApConfigGP.GPParameters.vb:380: the GPRasterLayerType branch; HG/ApConfigGP.ApLayerNodes.vb:150 raster location
         APGridLayer = apRasterLayer                 ' also apGridLayer: HG/BatchPointsDelineate.vb:132-136, HG/SubbasinDivideTool.vb:362-366 (FlowDir/FlowAcc/StreamLink)
         apGrid = apRasterLayer                      ' HG/TerrainPreprocessing.vb:211 DEM, HG/BasinSplit.vb:360 FlowDirGrid
         Grid = apRasterLayer                        ' HG/RiverProfileTool.vb:296-307
         ftRaster = apRasterLayer                    ' HG/MapToHMSUnits.vb:154 RawDEM
 
         ' Tables
-        GdbTableLayer = apTableLayer                ' HG/ApConfigGP.2.vb:384,486: the GPTableViewType branch
-        Table_File_GDB = apTableLayer               ' HG/ApConfigGP.3.vb:154,220: vector location minus its last part
-        apTinLayer = apTableLayer                   ' HG/ApConfigGPHMS.vb:130: the very code that ApConfigGP.3.vb:154 guards with Table_File_GDB
+        GdbTableLayer = apTableLayer                ' HG/ApConfigGP.GPParameters.vb:384,486: the GPTableViewType branch
+        Table_File_GDB = apTableLayer               ' HG/ApConfigGP.ApLayerNodes.vb:154,220: vector location minus its last part
+        apTinLayer = apTableLayer                   ' HG/ApConfigGPHMS.vb:130: the very code that ApConfigGP.ApLayerNodes.vb:154 guards with Table_File_GDB
 
         ' Raster catalogs
-        RasterCatalog = apRasterCatalogLayer        ' HG/ApConfigGP.2.vb:386: the GPRasterCatalogLayerType branch
+        RasterCatalog = apRasterCatalogLayer        ' HG/ApConfigGP.GPParameters.vb:386: the GPRasterCatalogLayerType branch
     End Enum
 
     ''' <summary>
@@ -240,7 +240,7 @@ Namespace ApFramework9
         apLayerCreationDefault = apLayerMustExist   ' HG/GPCentroidElevation.vb:202,288,300: input Centroid, RawDEM
         eApLayerCreationNew = apLayerMustExist      ' HG/HMSLegend.vb:148,153: existing HMSLink/HMSNode to restyle
         LoadIfExist = apLayerMustExist              ' HG/GPGenerateCNGrid.vb:193-333: three inputs and the CNGrid output;
-                                                    ' the output is opened or made by ApConfigGP.4.vb:294-305 (CanCreate <> 1)
+                                                    ' the output is opened or made by ApConfigGP.LayerData.vb:294-305 (CanCreate <> 1)
 
         ' New outputs
         ApConst_ApLayerCreation_Off = apLayerCreate ' HG/HMSSchematicTopo.vb:352,355: HMSLink<ProjectID>/HMSNode<ProjectID>,
@@ -249,7 +249,7 @@ Namespace ApFramework9
     End Enum
 
     ''' <summary>
-    ''' What the framework does with a requested field (ApField.MustExist); HG/ApConfigGP.4.vb:124-131
+    ''' What the framework does with a requested field (ApField.MustExist); HG/ApConfigGP.LayerData.vb:124-131
     ''' reports a missing field for 1 and 2 and adds it for 3.
     ''' </summary>
     Public Enum ApFieldMustExist
@@ -263,7 +263,7 @@ Namespace ApFramework9
         AP_Optional = apFieldNoCheck                ' QV/frmStartNewProject.vb:133: ApField used as a list entry only
 
         ' Inputs the code reads
-        ApFieldMustExistMust = apFieldMustExist     ' HG/HMSFunctions.9.vb:165-176: River DRAINID, FROM_NODE, TO_NODE, NEXTDOWNID, HYDROID
+        ApFieldMustExistMust = apFieldMustExist     ' HG/HMSFunctions.TablesAndFiles.vb:165-176: River DRAINID, FROM_NODE, TO_NODE, NEXTDOWNID, HYDROID
         FIELD_MUST_EXIST = apFieldMustExist         ' HG/AddHMSElements.vb:243-252: TYPE, HYELEMTYPE (its domain is read at :372)
         MustExist = apFieldMustExist                ' HG/GPBasinCentroid.vb:346-381, HG/GPGenerateCNGrid.vb:285-324: inputs read
         apMustExist = apFieldMustExist              ' HG/GPRiverAutoName.vb:287: HYDROID read
@@ -304,11 +304,11 @@ Namespace ApFramework9
     End Enum
 
     ''' <summary>
-    ''' hasZ / hasM of an ApLayer; only apHasTrue enables Z or M (HG/ApConfigGP.5.vb:593-603).
+    ''' hasZ / hasM of an ApLayer; only apHasTrue enables Z or M (HG/ApConfigGP.Schema.vb:593-603).
     ''' </summary>
     Public Enum ApHas
         apHasFalse = 0              ' HG/GPCentroidElevation.vb:203,289,301
-        apHasTrue = 1               ' HG/ApConfigGP.5.vb:593,599
+        apHasTrue = 1               ' HG/ApConfigGP.Schema.vb:593,599
         apHasNA = 2
 
         Yes = apHasTrue             ' HG/GPRiverSlope.vb:186,272
@@ -328,9 +328,9 @@ Namespace ApFramework9
     ''' of GetAppConst. The values are this stand-in's own; ApProgWorkMgr must use the same ones.
     ''' </summary>
     Public Enum ApProgConstants
-        lmatFileGeodatabase = 1     ' HG/ApConfigGP.5.vb:278,285 (compared with the Short location type)
-        lmacidTableName = 101       ' HG/ApConfigGP.5.vb:310 GetAppConst: name of the unique-ID table
-        lmacidGDBInfoTable = 102    ' HG/ApConfigGP.5.vb:310 GetAppConst: name of the geodatabase info table
+        lmatFileGeodatabase = 1     ' HG/ApConfigGP.Schema.vb:278,285 (compared with the Short location type)
+        lmacidTableName = 101       ' HG/ApConfigGP.Schema.vb:310 GetAppConst: name of the unique-ID table
+        lmacidGDBInfoTable = 102    ' HG/ApConfigGP.Schema.vb:310 GetAppConst: name of the geodatabase info table
     End Enum
 
     ''' <summary>
