@@ -2,8 +2,8 @@
 '
 ' The code spells one member of an enumeration in many ways from file to file. Every spelling
 ' below is an alias (= canonical member) of the value that its use calls for; the evidence is
-' noted where the name alone does not tell it (file:line; HG/ and QV/ are the two code folders under
-' 001_ESRIPRIREFEN/src, in that order of the solution's listing). VB is
+' noted where the name alone does not tell it (file:line; HG/ is the code folder HECGeoHMS9 under
+' 001_ESRIPRIREFEN/src). VB is
 ' case-insensitive, so spellings that differ only in case are one member.
 
 Namespace ApFramework9
@@ -20,7 +20,7 @@ Namespace ApFramework9
         apkHelpTopic = 102          ' help-topic parameter name, and slot 3 of the layer request
         apkMapName = 103            ' map name (slot 5)
         apkProgDebug = 105          ' debug / silent / verbose flag (slot 4)
-        apkcConfigRootNode = 109    ' parent node of the config nodes: QV/ApConfigGP.vb:171, used as the root of
+        apkcConfigRootNode = 109    ' parent node of the config nodes: HG/ApConfigGP.ConfigFiles.vb:171, used as the root of
                                     ' the path GetResString(109) & "/" & config & "/" & GetResString(112) in HG/HMSFunctionsML.vb:62
         apkConfigNodeName = 132     ' config node name (slot 6)
         apkHelpFile = 136           ' help file / help link (slot 2)
@@ -38,8 +38,8 @@ Namespace ApFramework9
         uchName = apkCaption                        ' HG/MapToHMSUnits.vb:164
         ApConst_ApplicationTitle = apkCaption       ' HG/HMSSchematicTopo.vb:359
         reservedKeyCaption = apkCaption             ' HG/SubbasinDivideTool.vb:386
-        ApInputNumLayers = apkCaption               ' QV/ImportBasinFile.vb:124
-        ApLayer_FormCaption = apkCaption            ' QV/BasinMerge.vb:186
+        ApInputNumLayers = apkCaption               ' HG/ImportBasinFile.vb:124
+        ApLayer_FormCaption = apkCaption            ' HG/BasinMerge.vb:186
 
         ' --- Slot 2 (136): help file & "::/…htm#topic" (HG/TerrainPreprocessing.vb:219 GetResString(136))
         apConsts_HelpTopic = apkHelpFile            ' HG/ExportShapeFiles.vb:182
@@ -53,8 +53,8 @@ Namespace ApFramework9
         uchHelp = apkHelpFile                       ' HG/MapToHMSUnits.vb:167
         ApConst_RefHTML = apkHelpFile               ' HG/HMSSchematicTopo.vb:362
         reservedKeyHelpTopic = apkHelpFile          ' HG/SubbasinDivideTool.vb:389 (slot 2 despite its name)
-        helpTopic_Key = apkHelpFile                 ' QV/ImportBasinFile.vb:128
-        ApLayer_HelpFile = apkHelpFile              ' QV/BasinMerge.vb:189
+        helpTopic_Key = apkHelpFile                 ' HG/ImportBasinFile.vb:128
+        ApLayer_HelpFile = apkHelpFile              ' HG/BasinMerge.vb:189
 
         ' --- Slot 3 (102): "" or the help topic (HG/TerrainPreprocessing.vb:220, HG/AddHMSElements.vb:263,
         '     HG/InverseDistance.vb:215 GetResString(102)); the same key names the help-topic parameter
@@ -72,8 +72,8 @@ Namespace ApFramework9
         uchErrorMsg = apkHelpTopic                  ' HG/MapToHMSUnits.vb:168
         ApConst_CheckboxMsg = apkHelpTopic          ' HG/HMSSchematicTopo.vb:363
         reservedKeyAdvanced = apkHelpTopic          ' HG/SubbasinDivideTool.vb:118,390
-        optionNoOutputTitle = apkHelpTopic          ' QV/ImportBasinFile.vb:63,129
-        ApLayer_HelpContextId = apkHelpTopic        ' QV/BasinMerge.vb:190
+        optionNoOutputTitle = apkHelpTopic          ' HG/ImportBasinFile.vb:63,129
+        ApLayer_HelpContextId = apkHelpTopic        ' HG/BasinMerge.vb:190
         ' help-topic parameter name passed to GetFunctionParam(node, function, GetResString(key), "")
         apresHelpTopic = apkHelpTopic               ' HG/CNLagMethod.vb:46
         ApKeyHmsHelpTopic = apkHelpTopic            ' HG/IdentifyOutlets.vb:76
@@ -95,9 +95,9 @@ Namespace ApFramework9
         apWindowsHelpTopic = apkHelpTopic           ' HG/AddCoordinates.vb:54
         ApConst_ModuleID = apkHelpTopic             ' HG/HMSSchematicTopo.vb:49
         apHelpTopicResNum = apkHelpTopic            ' HG/LayerSetup.vb:45
-        keyHelpTopic = apkHelpTopic                 ' QV/HMSCheckData.vb:70
-        ApHlp_Name = apkHelpTopic                   ' QV/BasinMerge.vb:115
-        AP_TOPIC_NAME = apkHelpTopic                ' QV/AddProjectPoints.vb:95
+        keyHelpTopic = apkHelpTopic                 ' HG/HMSCheckData.vb:70
+        ApHlp_Name = apkHelpTopic                   ' HG/BasinMerge.vb:115
+        AP_TOPIC_NAME = apkHelpTopic                ' HG/AddProjectPoints.vb:95
 
         ' --- Slot 4 (105): flag 0/1/iDebug (HG/TerrainPreprocessing.vb:221 GetResString(105))
         apConsts_Limit = apkProgDebug               ' HG/ExportShapeFiles.vb:184
@@ -111,8 +111,8 @@ Namespace ApFramework9
         uchInTOC = apkProgDebug                     ' HG/MapToHMSUnits.vb:169
         ApConst_CheckboxValue = apkProgDebug        ' HG/HMSSchematicTopo.vb:364
         reservedKeyLevels = apkProgDebug            ' HG/SubbasinDivideTool.vb:391
-        ApInputAllOrProcessedLayers = apkProgDebug  ' QV/ImportBasinFile.vb:130
-        ApLayer_ShowMsgOption = apkProgDebug        ' QV/BasinMerge.vb:191
+        ApInputAllOrProcessedLayers = apkProgDebug  ' HG/ImportBasinFile.vb:130
+        ApLayer_ShowMsgOption = apkProgDebug        ' HG/BasinMerge.vb:191
 
         ' --- Slot 5 (103): m_map.Name (HG/TerrainPreprocessing.vb:222 GetResString(103))
         apConsts_OutputFileName = apkMapName        ' HG/ExportShapeFiles.vb:186
@@ -126,8 +126,8 @@ Namespace ApFramework9
         uchOutputPath = apkMapName                  ' HG/MapToHMSUnits.vb:170
         ApConst_GrpMapLocatorFactory = apkMapName   ' HG/HMSSchematicTopo.vb:365
         reservedKeyMapName = apkMapName             ' HG/SubbasinDivideTool.vb:393
-        ApInputTheme = apkMapName                   ' QV/ImportBasinFile.vb:131
-        ApLayer_MapName = apkMapName                ' QV/BasinMerge.vb:192
+        ApInputTheme = apkMapName                   ' HG/ImportBasinFile.vb:131
+        ApLayer_MapName = apkMapName                ' HG/BasinMerge.vb:192
 
         ' --- Slot 6 (132): configNodeName (HG/TerrainPreprocessing.vb:223 GetResString(132))
         apConsts_ConfigReferenceFile = apkConfigNodeName    ' HG/ExportShapeFiles.vb:187
@@ -141,8 +141,8 @@ Namespace ApFramework9
         uchFunctioNodeindex = apkConfigNodeName             ' HG/MapToHMSUnits.vb:171
         ApConst_GrpSetupConfiguration = apkConfigNodeName   ' HG/HMSSchematicTopo.vb:366
         reservedKeyNodeName = apkConfigNodeName             ' HG/SubbasinDivideTool.vb:394
-        ApInputWorkspace = apkConfigNodeName                ' QV/ImportBasinFile.vb:132
-        ApLayer_ConfigFile = apkConfigNodeName              ' QV/BasinMerge.vb:193
+        ApInputWorkspace = apkConfigNodeName                ' HG/ImportBasinFile.vb:132
+        ApLayer_ConfigFile = apkConfigNodeName              ' HG/BasinMerge.vb:193
 
         ' --- 143: key of the ApLayers in the hashtable of the split workers. Written as GetResString(143)
         '     (HG/HMSFunctions.SubbasinDivide.vb:228) and under the names below; read back as C_AP_LAYERS
@@ -163,7 +163,7 @@ Namespace ApFramework9
         ' --- Result and error codes. The cancel code is the ApError.Number 20000 that the code tests
         '     elsewhere (HG/HMSLegendRegular.vb:195, HG/MapToHMSUnits.vb:207); it is also thrown and
         '     compared as message text, where VB turns the member into its number "20000".
-        AP_TOOL_CANCELLED = 20000                   ' QV/AddProjectPoints.vb:115,120,264
+        AP_TOOL_CANCELLED = 20000                   ' HG/AddProjectPoints.vb:115,120,264
         ApErrorFunctionCancelled = AP_TOOL_CANCELLED ' HG/IdentifyOutlets.vb:165,185,234,351
         ApSuccess = 0                               ' HG/IdentifyOutlets.vb:187,347
         ApErrorUnknown = -1                         ' HG/IdentifyOutlets.vb:354: any value other than ApSuccess and the cancel code
@@ -195,7 +195,7 @@ Namespace ApFramework9
         apVector = apFeatureLayer                   ' HG/BasinSplit.vb:363-367: ProjectPoint, River, Subbasin
         Shapefile = apFeatureLayer                  ' HG/RiverProfileTool.vb:288,311,315: Line2Profile, ProjectPoint, Subbasin
         FeatureLayer = apFeatureLayer               ' HG/GPBasinAutoName.vb:190,276: Subbasin
-        ApLayerTypeFeature = apFeatureLayer         ' QV/GPSubbasinParametersFromFeatures.vb:297,372,392
+        ApLayerTypeFeature = apFeatureLayer         ' HG/GPSubbasinParametersFromFeatures.vb:297,372,392
         eApLayerTypeFeature = apFeatureLayer        ' HG/HMSLegend.vb:148,153: HMSLink, HMSNode
         apPoint = apFeatureLayer                    ' HG/GPAddLatLong.vb:188,261: Point features
         APLAYER_LAYER = apFeatureLayer              ' HG/GPSelectHMSProcesses.vb:270,293: Subbasin, River
@@ -232,7 +232,7 @@ Namespace ApFramework9
         ' and HG/GPGridCellProcessing.vb:308-472).
         None = apLayerMustExist                     ' HG/RiverProfileTool.vb:288,315: input line and Subbasin
         APLCRE_NONE = apLayerMustExist              ' HG/GPSelectHMSProcesses.vb:270-394: input Subbasin, River
-        ApLayerCreationNone = apLayerMustExist      ' QV/GPSubbasinParametersFromFeatures.vb:297-392: inputs
+        ApLayerCreationNone = apLayerMustExist      ' HG/GPSubbasinParametersFromFeatures.vb:297-392: inputs
         apCreateNothing = apLayerMustExist          ' HG/GPAddLatLong.vb:188,261: input Point layer
         apCreate = apLayerMustExist                 ' HG/TerrainPreprocessing.vb:211: the input DEM, same 16-argument
                                                     ' request as HG/SubbasinDivideTool.vb:362 (apLayerMustExist)
@@ -260,7 +260,7 @@ Namespace ApFramework9
 
         ' Optional
         apFldOptional = apFieldNoCheck              ' HG/InverseDistance.vb:175: GAGETYPE, FieldExist checked before use
-        AP_Optional = apFieldNoCheck                ' QV/frmStartNewProject.vb:133: ApField used as a list entry only
+        AP_Optional = apFieldNoCheck                ' HG/frmStartNewProject.vb:133: ApField used as a list entry only
 
         ' Inputs the code reads
         ApFieldMustExistMust = apFieldMustExist     ' HG/HMSFunctions.TablesAndFiles.vb:165-176: River DRAINID, FROM_NODE, TO_NODE, NEXTDOWNID, HYDROID
@@ -269,7 +269,7 @@ Namespace ApFramework9
         apMustExist = apFieldMustExist              ' HG/GPRiverAutoName.vb:287: HYDROID read
         CanCreateByUser = apFieldMustExist          ' HG/GPBasinAutoName.vb:282: HYDROID read (comment at :280)
         AONO_MUST_EXIST = apFieldMustExist          ' HG/GPSubbasinParametersFromRaster.vb:386: HYDROID, the zone field
-        ApFieldExist = apFieldMustExist             ' also apFieldExist: QV/GPSubbasinParametersFromFeatures.vb:377 HYDROID,
+        ApFieldExist = apFieldMustExist             ' also apFieldExist: HG/GPSubbasinParametersFromFeatures.vb:377 HYDROID,
                                                     ' HG/GPGridCellProcessing.vb:314 Subbasin NAME
         apFieldMustExistMustUseMatchingName = apFieldMustExist  ' HG/GPLongestFlowPath.vb:343: input Subbasin HYDROID
         ApConst_ApFldMustExist_Yes = apFieldMustExist           ' HG/HMSSchematicTopo.vb:328,346: DRAINID, HYDROID read
@@ -282,7 +282,7 @@ Namespace ApFramework9
                                                     ' HG/SubbasinDivideTool.vb:376-382 (apFieldCreateIfMissing)
         apFldMustCreate = apFieldCreateIfMissing    ' HG/BasinSplit.vb:375-384: the same four ("fields need to create", :370)
         Show = apFieldCreateIfMissing               ' HG/RiverProfileTool.vb:320-329: the same four
-        ApFldMustBeThere = apFieldCreateIfMissing   ' QV/BasinMerge.vb:173-179: the same four
+        ApFldMustBeThere = apFieldCreateIfMissing   ' HG/BasinMerge.vb:173-179: the same four
         Yes = apFieldCreateIfMissing                ' HG/GPRiverSlope.vb:189-193,278-282: SLP, ELEVUP, ELEVDS written at :424-426
         ApFieldNeedToCreate = apFieldCreateIfMissing    ' HG/GPRiverLength.vb:207,283: RIVLEN written
         Must = apFieldCreateIfMissing               ' HG/GPBasinSlope.vb:229,319: BASINSLOPE written (:449)
@@ -294,8 +294,8 @@ Namespace ApFramework9
         apFieldMustExistMustUseExistingName = apFieldCreateIfMissing    ' HG/GPLongestFlowPath.vb:225-252,353-371: fields of
                                                                         ' the output LongestFlowPath, written at :673-685
         AONO_UNKNOWN = apFieldCreateIfMissing       ' HG/GPSubbasinParametersFromRaster.vb:324,390: parameter fields written at
-                                                    ' :534; same place as ApFieldExistOrCreate in QV/GPSubbasinParametersFromFeatures.vb:380
-        ApFieldExistOrCreate = apFieldCreateIfMissing   ' QV/GPSubbasinParametersFromFeatures.vb:218,231,302,380
+                                                    ' :534; same place as ApFieldExistOrCreate in HG/GPSubbasinParametersFromFeatures.vb:380
+        ApFieldExistOrCreate = apFieldCreateIfMissing   ' HG/GPSubbasinParametersFromFeatures.vb:218,231,302,380
         ApConst_ApFldMustExist_ForceToCreate = apFieldCreateIfMissing   ' HG/HMSSchematicTopo.vb:336,338: ISHEAD, ISDONE
         ApFieldAlways = apFieldCreateIfMissing      ' HG/GPCentroidalLongestFlowPath.vb:234-236,332-334: output fields
         emExist = apFieldCreateIfMissing            ' HG/GPGageThiessenPolygon.vb:222-225,317-319: fields of the output GagePoly
@@ -316,7 +316,7 @@ Namespace ApFramework9
         ' code writes a number there it is 0 (HG/GPGridCellProcessing.vb:308-472), and
         ' HG/TerrainPreprocessing.vb:211 (aphNA) is the same request as HG/SubbasinDivideTool.vb:362
         ' (apHasNone). So the "NA" spellings are 0 too.
-        apHasNo = apHasFalse        ' also ApHasNo: HG/GPAddLatLong.vb:190,263, QV/GPSubbasinParametersFromFeatures.vb:297-392
+        apHasNo = apHasFalse        ' also ApHasNo: HG/GPAddLatLong.vb:190,263, HG/GPSubbasinParametersFromFeatures.vb:297-392
         apHasNone = apHasFalse      ' HG/SubbasinDivideTool.vb:362-372
         eApHasNada = apHasFalse     ' HG/HMSLegend.vb:148,153, HG/HMSLegendRegular.vb:164,169
         Value_NA = apHasFalse       ' HG/GPGenerateCNGrid.vb:195-335
