@@ -15,7 +15,7 @@ Namespace ApFramework9
     ''' </summary>
     Public Enum ApKeyConstants
 
-        ' --- Canonical resource keys -------------------------------------------------------
+        ' --- Resource keys -------------------------------------------------------
         apkCaption = 101            ' dialog title / function name (slot 1 of the layer request)
         apkHelpTopic = 102          ' help-topic parameter name, and slot 3 of the layer request
         apkMapName = 103            ' map name (slot 5)
@@ -26,145 +26,15 @@ Namespace ApFramework9
         apkHelpFile = 136           ' help file / help link (slot 2)
         apkApLayers = 143           ' hashtable key of the ApLayers handed to the split workers
 
-        ' --- Slot 1 (101): the first Add of every six-slot request (HG/TerrainPreprocessing.vb:218 GetResString(101))
-        apConsts_Text = apkCaption                  ' HG/ExportShapeFiles.vb:179
-        caption = apkCaption                        ' HG/PrepareDataForModelExport.vb:102
-        apkHelpLinkFile = apkCaption                ' HG/RiverMerge.vb:174 (holds m_caption)
-        PROGRESSTITLE = apkCaption                  ' HG/BatchPointsDelineate.vb:161
-        ApResFunction = apkCaption                  ' HG/HMSLegend.vb:160, HG/HMSLegendRegular.vb:176
-        csPm_FnName = apkCaption                    ' HG/BasinSplit.vb:390
-        msgBox = apkCaption                         ' HG/RiverProfileTool.vb:333
-        resWorkingWSDelin = apkCaption              ' HG/SubbasinDivideByMaxArea.vb:174
-        uchName = apkCaption                        ' HG/MapToHMSUnits.vb:164
-        ApConst_ApplicationTitle = apkCaption       ' HG/HMSSchematicTopo.vb:359
-        reservedKeyCaption = apkCaption             ' HG/SubbasinDivideTool.vb:386
-        ApInputNumLayers = apkCaption               ' HG/ImportBasinFile.vb:124
-        ApLayer_FormCaption = apkCaption            ' HG/BasinMerge.vb:186
-
-        ' --- Slot 2 (136): help file & "::/…htm#topic" (HG/TerrainPreprocessing.vb:219 GetResString(136))
-        apConsts_HelpTopic = apkHelpFile            ' HG/ExportShapeFiles.vb:182
-        Help = apkHelpFile                          ' HG/PrepareDataForModelExport.vb:105
-        apkHelpLinkCHM = apkHelpFile                ' HG/RiverMerge.vb:177
-        HELPPARAM = apkHelpFile                     ' HG/BatchPointsDelineate.vb:163
-        ApResHelpFile = apkHelpFile                 ' HG/HMSLegend.vb:163, HG/HMSLegendRegular.vb:179
-        csPm_FnHelpKey = apkHelpFile                ' HG/BasinSplit.vb:396
-        helpFile = apkHelpFile                      ' HG/RiverProfileTool.vb:337
-        resChartsCharts = apkHelpFile               ' HG/SubbasinDivideByMaxArea.vb:177
-        uchHelp = apkHelpFile                       ' HG/MapToHMSUnits.vb:167
-        ApConst_RefHTML = apkHelpFile               ' HG/HMSSchematicTopo.vb:362
-        reservedKeyHelpTopic = apkHelpFile          ' HG/SubbasinDivideTool.vb:389 (slot 2 despite its name)
-        helpTopic_Key = apkHelpFile                 ' HG/ImportBasinFile.vb:128
-        ApLayer_HelpFile = apkHelpFile              ' HG/BasinMerge.vb:189
-
-        ' --- Slot 3 (102): "" or the help topic (HG/TerrainPreprocessing.vb:220, HG/AddHMSElements.vb:263,
-        '     HG/InverseDistance.vb:215 GetResString(102)); the same key names the help-topic parameter
-        '     read in OnCreate (GetResString(102) at HG/AssignIDs.vb:57, HG/BackgroundMap.vb:56,
-        '     HG/InverseDistance.vb:70, HG/GridCellProcessing2.vb:65), so both uses are one slot.
-        apConsts_DefaultAnswer = apkHelpTopic       ' HG/ExportShapeFiles.vb:142,183
-        ErrMsg = apkHelpTopic                       ' HG/PrepareDataForModelExport.vb:44,106
-        apkConfigHelp = apkHelpTopic                ' HG/RiverMerge.vb:104,178, HG/RiverProfile.vb:61
-        PREVAPLAYERS = apkHelpTopic                 ' HG/BatchPointsDelineate.vb:69,164
-        ApResHelpContext = apkHelpTopic             ' HG/HMSLegend.vb:61,164, HG/HMSLegendRegular.vb:74,180
-        csPm_FnTopic = apkHelpTopic                 ' HG/BasinSplit.vb:84,397
-        HelpTopic = apkHelpTopic                    ' also spelled helpTopic: HG/RiverProfileTool.vb:147,338,
-                                                    ' HG/ImportBatchPoints.vb:80, HG/DistributedBasinModel.vb:126
-        UserDefFuncForm = apkHelpTopic              ' HG/SubbasinDivideByMaxArea.vb:100,178
-        uchErrorMsg = apkHelpTopic                  ' HG/MapToHMSUnits.vb:168
-        ApConst_CheckboxMsg = apkHelpTopic          ' HG/HMSSchematicTopo.vb:363
-        reservedKeyAdvanced = apkHelpTopic          ' HG/SubbasinDivideTool.vb:118,390
-        optionNoOutputTitle = apkHelpTopic          ' HG/ImportBasinFile.vb:63,129
-        ApLayer_HelpContextId = apkHelpTopic        ' HG/BasinMerge.vb:190
-        ' help-topic parameter name passed to GetFunctionParam(node, function, GetResString(key), "")
-        apresHelpTopic = apkHelpTopic               ' HG/CNLagMethod.vb:46
-        ApKeyHmsHelpTopic = apkHelpTopic            ' HG/IdentifyOutlets.vb:76
-        apKeyFunctionName = apkHelpTopic            ' HG/LumpedBasinModel.vb:56
-        kHelpInfoKey = apkHelpTopic                 ' HG/DataMgtHydroParams.vb:41, DataMgtHMS.vb:41, DataMgtBasinProcessing.vb:41, DataMgtTerrainPreprocessing.vb:41
-        apHelpTopic = apkHelpTopic                  ' HG/LongestFpInteractive.vb:69
-        apfrmwrk_HelpTopicTag = apkHelpTopic        ' HG/TR55SegmentsParam.vb:61
-        keyFunctionHelpTopic = apkHelpTopic         ' HG/TR55Segments.vb:54
-        ResourceKeyName = apkHelpTopic              ' HG/RemoveProject.vb:45
-        rsKey_HelpFile = apkHelpTopic               ' HG/TR55ExportTt.vb:63 (a topic despite its name)
-        asmTI = apkHelpTopic                        ' HG/GageWeights.vb:86
-        afKeyHelpID = apkHelpTopic                  ' HG/StartNewProject.vb:91
-        apcParamNotDefined = apkHelpTopic           ' HG/FeaturesToRaster.vb:165
-        StartingPoint = apkHelpTopic                ' HG/specifiedhyetograph.vb:65
-        ApKeyParam = apkHelpTopic                   ' HG/HMS_DataManagement.vb:194
-        newParam = apkHelpTopic                     ' HG/MuskingumCunge.vb:66
-        ApplicationParameter = apkHelpTopic         ' HG/CreateHMSProject.vb:66, HG/DataMgtBasinCharact.vb:52
-        uchClass = apkHelpTopic                     ' HG/MapToHMSUnits.vb:63
-        apWindowsHelpTopic = apkHelpTopic           ' HG/AddCoordinates.vb:54
-        ApConst_ModuleID = apkHelpTopic             ' HG/HMSSchematicTopo.vb:49
-        apHelpTopicResNum = apkHelpTopic            ' HG/LayerSetup.vb:45
-        keyHelpTopic = apkHelpTopic                 ' HG/HMSCheckData.vb:70
-        ApHlp_Name = apkHelpTopic                   ' HG/BasinMerge.vb:115
-        AP_TOPIC_NAME = apkHelpTopic                ' HG/AddProjectPoints.vb:95
-
-        ' --- Slot 4 (105): flag 0/1/iDebug (HG/TerrainPreprocessing.vb:221 GetResString(105))
-        apConsts_Limit = apkProgDebug               ' HG/ExportShapeFiles.vb:184
-        forInput = apkProgDebug                     ' HG/PrepareDataForModelExport.vb:109
-        apkAddPoint = apkProgDebug                  ' HG/RiverMerge.vb:179
-        PROGDEBUG = apkProgDebug                    ' HG/BatchPointsDelineate.vb:165
-        ApResLegendSymbology = apkProgDebug         ' HG/HMSLegend.vb:165, HG/HMSLegendRegular.vb:181
-        csPm_FnDebug = apkProgDebug                 ' HG/BasinSplit.vb:398
-        errorVerbose = apkProgDebug                 ' HG/RiverProfileTool.vb:339
-        resMandatory = apkProgDebug                 ' HG/SubbasinDivideByMaxArea.vb:179
-        uchInTOC = apkProgDebug                     ' HG/MapToHMSUnits.vb:169
-        ApConst_CheckboxValue = apkProgDebug        ' HG/HMSSchematicTopo.vb:364
-        reservedKeyLevels = apkProgDebug            ' HG/SubbasinDivideTool.vb:391
-        ApInputAllOrProcessedLayers = apkProgDebug  ' HG/ImportBasinFile.vb:130
-        ApLayer_ShowMsgOption = apkProgDebug        ' HG/BasinMerge.vb:191
-
-        ' --- Slot 5 (103): m_map.Name (HG/TerrainPreprocessing.vb:222 GetResString(103))
-        apConsts_OutputFileName = apkMapName        ' HG/ExportShapeFiles.vb:186
-        defaultValue = apkMapName                   ' HG/PrepareDataForModelExport.vb:110
-        apkFunctionMap = apkMapName                 ' HG/RiverMerge.vb:180
-        PROGMAP = apkMapName                        ' HG/BatchPointsDelineate.vb:166
-        ApResMapName = apkMapName                   ' HG/HMSLegend.vb:166, HG/HMSLegendRegular.vb:182
-        csPm_wkMapName = apkMapName                 ' HG/BasinSplit.vb:399
-        msgNetMapName = apkMapName                  ' HG/RiverProfileTool.vb:341
-        resDataframeName = apkMapName               ' HG/SubbasinDivideByMaxArea.vb:180
-        uchOutputPath = apkMapName                  ' HG/MapToHMSUnits.vb:170
-        ApConst_GrpMapLocatorFactory = apkMapName   ' HG/HMSSchematicTopo.vb:365
-        reservedKeyMapName = apkMapName             ' HG/SubbasinDivideTool.vb:393
-        ApInputTheme = apkMapName                   ' HG/ImportBasinFile.vb:131
-        ApLayer_MapName = apkMapName                ' HG/BasinMerge.vb:192
-
-        ' --- Slot 6 (132): configNodeName (HG/TerrainPreprocessing.vb:223 GetResString(132))
-        apConsts_ConfigReferenceFile = apkConfigNodeName    ' HG/ExportShapeFiles.vb:187
-        configNode = apkConfigNodeName                      ' HG/PrepareDataForModelExport.vb:111
-        apkConfigFile = apkConfigNodeName                   ' HG/RiverMerge.vb:181
-        CONFIGNODENAME = apkConfigNodeName                  ' HG/BatchPointsDelineate.vb:167
-        ApResConfigNodeName = apkConfigNodeName             ' HG/HMSLegend.vb:167, HG/HMSLegendRegular.vb:183
-        csPm_ConfigMapNode = apkConfigNodeName              ' HG/BasinSplit.vb:400
-        msgConfigNodeName = apkConfigNodeName               ' HG/RiverProfileTool.vb:342
-        resConfigFile = apkConfigNodeName                   ' HG/SubbasinDivideByMaxArea.vb:181
-        uchFunctioNodeindex = apkConfigNodeName             ' HG/MapToHMSUnits.vb:171
-        ApConst_GrpSetupConfiguration = apkConfigNodeName   ' HG/HMSSchematicTopo.vb:366
-        reservedKeyNodeName = apkConfigNodeName             ' HG/SubbasinDivideTool.vb:394
-        ApInputWorkspace = apkConfigNodeName                ' HG/ImportBasinFile.vb:132
-        ApLayer_ConfigFile = apkConfigNodeName              ' HG/BasinMerge.vb:193
-
-        ' --- 143: key of the ApLayers in the hashtable of the split workers. Written as GetResString(143)
-        '     (HG/HMSFunctions.SubbasinDivide.vb:228) and under the names below; read back as C_AP_LAYERS
-        '     (HG/HMSFunctions.RiverSplit.vb:280) and ApLayersName (HG/HMSFunctions.RiverSplitPoint.vb:162,174).
-        APLAYERS = apkApLayers                      ' HG/BatchPointsDelineate.vb:370
-        C_AP_LAYERS = apkApLayers                   ' HG/HMSFunctions.RiverSplit.vb:280
-        ApLayersName = apkApLayers                  ' HG/HMSFunctions.RiverSplitPoint.vb:162,174
-        C_AP_CRUISE_LAYERS = apkApLayers            ' HG/frmProfileWin.vb:571
-        reservedKeyApLayers = apkApLayers           ' HG/SubbasinDivideTool.vb:293
-
         ' --- Keys of the dCollection that GetApLayersByCollection / GetApLayersByWrapper return:
         '     item 0 = ApLayers, item 1 = ApError (the code also reads them as GetValue(CStr(0)) / CStr(1)).
         ApKeyLayers = 0                             ' HG/IdentifyOutlets.vb:157 (its comment says "= 0")
-        ApResLayerGroup = ApKeyLayers               ' HG/HMSLegend.vb:171, HG/HMSLegendRegular.vb:187
         ApKeyApError = 1                            ' HG/IdentifyOutlets.vb:160
-        ApResError = ApKeyApError                   ' HG/HMSLegend.vb:175, HG/HMSLegendRegular.vb:191
 
         ' --- Result and error codes. The cancel code is the ApError.Number 20000 that the code tests
         '     elsewhere (HG/HMSLegendRegular.vb:195, HG/MapToHMSUnits.vb:207); it is also thrown and
         '     compared as message text, where VB turns the member into its number "20000".
         AP_TOOL_CANCELLED = 20000                   ' HG/AddProjectPoints.vb:115,120,264
-        ApErrorFunctionCancelled = AP_TOOL_CANCELLED ' HG/IdentifyOutlets.vb:165,185,234,351
         ApSuccess = 0                               ' HG/IdentifyOutlets.vb:187,347
         ApErrorUnknown = -1                         ' HG/IdentifyOutlets.vb:354: any value other than ApSuccess and the cancel code
     End Enum

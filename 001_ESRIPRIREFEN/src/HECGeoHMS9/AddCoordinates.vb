@@ -52,7 +52,7 @@ Namespace HECGeoHMS9
             m_helpfile = ApConfig.helpFileName
             'define help topic to be used in SetProgressor description
             If Not ApConfig.apProgMgr Is Nothing Then
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AddCoordinates", ApConfig.apProgMgr.GetResString(ApKeyConstants.apWindowsHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AddCoordinates", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
             End If
             ' If the framework has no configured help topic, the caption is used instead.
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

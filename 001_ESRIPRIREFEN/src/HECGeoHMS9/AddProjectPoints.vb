@@ -93,7 +93,7 @@ Public NotInheritable Class AddProjectPoints
             m_bitmap = New System.Drawing.Bitmap(Me.GetType().Assembly.GetManifestResourceStream("ESRI.PRIREFEN.QuareVik.AddProjectPoints.bmp"))
             m_cursor = System.Windows.Forms.Cursors.Cross
             If Not ApConfig.apProgMgr Is Nothing Then
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AddProjectPoints", ApConfig.apProgMgr.getResString(ApFramework9.ApKeyConstants.AP_TOPIC_NAME), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AddProjectPoints", ApConfig.apProgMgr.getResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
             End If
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
             m_helpTopic = "Start New Project"

@@ -112,7 +112,7 @@ Partial Public Class BasinMerge
             ' The help topic is resolved on the first click only. When the configuration has none,
             ' the caption "Basin Merge" is used.
             If m_helpTopic = "" Then
-                m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName(), "BasinMerge", m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApHlp_Name), "")
+                m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName(), "BasinMerge", m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
             End If
 
@@ -183,14 +183,14 @@ Partial Public Class BasinMerge
             '= Set the layers (by names and fields) needed by this function
             pApLayers = New ApFramework9.dCollection
             ' Settings keyed by resource strings for the layer-selection form.
-            pApLayers.Add(m_caption, m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApLayer_FormCaption))
+            pApLayers.Add(m_caption, m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))
             ' Help link, for example topic "Basin Merge" becomes
             ' "...::/GARNEMEX-GeoHMS4.2.htm#Basin_Merge".
-            pApLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/GARNEMEX-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApLayer_HelpFile))
-            pApLayers.Add("", m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApLayer_HelpContextId))
-            pApLayers.Add(iMsgProg, m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApLayer_ShowMsgOption))
-            pApLayers.Add(m_map.Name, m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApLayer_MapName))
-            pApLayers.Add(ApConfig.configNodeName(), m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApLayer_ConfigFile))
+            pApLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/GARNEMEX-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
+            pApLayers.Add("", m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
+            pApLayers.Add(iMsgProg, m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))
+            pApLayers.Add(m_map.Name, m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))
+            pApLayers.Add(ApConfig.configNodeName(), m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
 
             ' Item 0 holds the resolved layer set, or Nothing; item 1 holds the error, if any.
             pApErrors = m_progMgr.GetApLayersByCollection(m_apLayers, pApLayers)

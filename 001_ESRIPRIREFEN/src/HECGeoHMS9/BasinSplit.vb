@@ -81,7 +81,7 @@ Namespace HECGeoHMS9
                 If m_helpTopic = "" Then
                     ' The help topic is looked up only on the first click and then kept for the
                     ' object's lifetime. When the configuration has none, the caption is used.
-                    m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinSplit", m_progMgr.GetResString(ApKeyConstants.csPm_FnTopic), "")
+                    m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinSplit", m_progMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
                     m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 End If
 
@@ -388,17 +388,17 @@ Namespace HECGeoHMS9
                 myCol = New dCollection
 
                 'progressor
-                myCol.Add(m_caption, m_progMgr.GetResString(ApKeyConstants.csPm_FnName))
+                myCol.Add(m_caption, m_progMgr.GetResString(ApKeyConstants.apkCaption))
                 ' Spaces in the topic become underscores in the help anchor, so the caption
                 ' default gives "#Split_Basin_at_Confluences".
                 myCol.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & _
                             "::/HEC-GeoHMS4.2.htm#" & _
                             Replace(Trim(m_helpTopic), " ", "_"), _
-                            m_progMgr.GetResString(ApKeyConstants.csPm_FnHelpKey))
-                myCol.Add("", m_progMgr.GetResString(ApKeyConstants.csPm_FnTopic))
-                myCol.Add(iDebug, m_progMgr.GetResString(ApKeyConstants.csPm_FnDebug))
-                myCol.Add(m_map.Name, m_progMgr.GetResString(ApKeyConstants.csPm_wkMapName))
-                myCol.Add(ApConfig.configNodeName(""), m_progMgr.GetResString(ApKeyConstants.csPm_ConfigMapNode))
+                            m_progMgr.GetResString(ApKeyConstants.apkHelpFile))
+                myCol.Add("", m_progMgr.GetResString(ApKeyConstants.apkHelpTopic))
+                myCol.Add(iDebug, m_progMgr.GetResString(ApKeyConstants.apkProgDebug))
+                myCol.Add(m_map.Name, m_progMgr.GetResString(ApKeyConstants.apkMapName))
+                myCol.Add(ApConfig.configNodeName(""), m_progMgr.GetResString(ApKeyConstants.apkConfigNodeName))
 
                 pRetCol = m_progMgr.GetApLayersByCollection(m_aplayers, myCol)
 

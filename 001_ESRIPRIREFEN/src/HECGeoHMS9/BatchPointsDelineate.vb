@@ -67,7 +67,7 @@ Public Class BatchPointsDelineate
 
         MyBase.m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DelineateBatchPoints", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.PREVAPLAYERS), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DelineateBatchPoints", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
         End If
 
         m_helpTopic = IIf(m_helpTopic = "", MyBase.m_caption, m_helpTopic)
@@ -160,13 +160,13 @@ Public Class BatchPointsDelineate
             layers = New ApFramework9.dCollection
             ' Besides layers, this collection carries run parameters keyed by resource strings:
             ' title, help path, debug flag, map name and config node.
-            layers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.PROGRESSTITLE))
+            layers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))
             layers.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm" &
-                "#" & Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPPARAM))
-            layers.Add("", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.PREVAPLAYERS))
-            layers.Add(iDebug, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.PROGDEBUG))
-            layers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.PROGMAP))
-            layers.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
+                "#" & Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
+            layers.Add("", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
+            layers.Add(iDebug, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))
+            layers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))
+            layers.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
             'Get all the input layers 
             layers = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, layers)
             'Layers collection furnished include both parameter values and layers
@@ -371,7 +371,7 @@ Public Class BatchPointsDelineate
                         Else
                             arguments.Add(HMSConfig.C_DESC, descript)
                         End If
-                        arguments.Add(ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.APLAYERS), apLayers)
+                        arguments.Add(ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkApLayers), apLayers)
                         arguments.Add("ISBATCH", True)
                         ' ShapeCopy hands over a copy of the geometry, so snapping or splitting
                         ' downstream does not alter the stored point.

@@ -44,7 +44,7 @@ Public Class CNLagMethod
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "CNLagMethod", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apresHelpTopic), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "CNLagMethod", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
         End If
         ' Falls back to the caption when no help topic is configured.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

@@ -64,7 +64,7 @@ Public Class CreateHMSProject
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
             m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
-                "HMSProjectSetup", ApConfig.apProgMgr.GetResString(ApKeyConstants.ApplicationParameter), "")
+                "HMSProjectSetup", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub

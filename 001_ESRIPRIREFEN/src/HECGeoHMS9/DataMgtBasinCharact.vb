@@ -50,7 +50,7 @@ Public Class DataMgtBasinCharact
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
             m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
-                        "DataManagementBasinCharacteristics", ApConfig.apProgMgr.GetResString(ApKeyConstants.ApplicationParameter), "")
+                        "DataManagementBasinCharacteristics", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         m_helpTopic = IIf(m_helpTopic = "", m_message, m_helpTopic)
         ' This final assignment wins, so the help topic is always "Data Management" whatever the

@@ -39,7 +39,7 @@ Public Class DataMgtHydroParams
 
         m_helpFile = ApConfig.helpFileName
         If ApConfig.apProgMgr IsNot Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DataManagementHydroParams", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kHelpInfoKey), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DataManagementHydroParams", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
         End If
         m_helpTopic = IIf(m_helpTopic = "", m_message, m_helpTopic)
         ' OnClick builds the help anchor from this value, so changing it changes the linked topic.

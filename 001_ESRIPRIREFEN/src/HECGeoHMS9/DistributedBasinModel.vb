@@ -124,7 +124,7 @@ Public Class DistributedBasinModel
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
         If ApConfig.apProgMgr IsNot Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DistributedBasinModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpTopic))
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DistributedBasinModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic))
         End If
         ' if help topic is not supplied, use caption
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

@@ -140,7 +140,7 @@ Namespace HECGeoHMS9
                 Me.m_helpFile = ApConfig.helpFileName
                 Me.m_hmsConfig = New HMSConfig(Nothing, True, "hms")
                 If ApConfig.apProgMgr IsNot Nothing Then
-                    m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "ExportShapeFiles", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_DefaultAnswer), "")
+                    m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "ExportShapeFiles", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
                 End If
                 m_helpTopic = IIf(m_helpTopic = "", Caption, m_helpTopic)
                 m_helpTopic = "Background Map"
@@ -178,15 +178,15 @@ Namespace HECGeoHMS9
                 myThemes.Add(aLayer, aLayer.TagName)
 
                 Dim optValues As New DCollection
-                optValues.Add(Caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_Text))
+                optValues.Add(Caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))
                 ' Builds the help link from the topic with spaces turned into underscores, so
                 ' "Background Map" ends in "#Background_Map".
-                optValues.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_HelpTopic))
-                optValues.Add("", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_DefaultAnswer))
-                optValues.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_Limit))
+                optValues.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
+                optValues.Add("", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
+                optValues.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))
                 ' The map name is offered as the output file name.
-                optValues.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_OutputFileName))
-                optValues.Add(ApConfig.configNodeName("HECGeoHMS.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConsts_ConfigReferenceFile))
+                optValues.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))
+                optValues.Add(ApConfig.configNodeName("HECGeoHMS.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
 
                 'Collect User Inputs and put them into a DCollection with the themes
                 optValues = ApConfig.apProgMgr.GetApLayersByCollection(myThemes, optValues)

@@ -163,7 +163,7 @@ Public Class FeaturesToRaster
             m_app = hook
             m_helpFile = ApConfig.helpFileName
             If Not ApConfig.apProgMgr Is Nothing Then
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "GenerateCNLayer", ApConfig.apProgMgr.GetResString(ApKeyConstants.apcParamNotDefined), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "GenerateCNLayer", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
             End If
 
             ' When no help topic is configured, the caption is used as the topic.

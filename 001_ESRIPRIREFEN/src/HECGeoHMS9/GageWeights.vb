@@ -84,7 +84,7 @@ Public Class GageWeights
         If Not ApConfig.apProgMgr Is Nothing Then
             m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
                                               "GageWeights", _
-                                              ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.asmTI), _
+                                              ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), _
                                               "")
         End If
         ' Falls back to the caption when no help topic is configured, so the help link is never

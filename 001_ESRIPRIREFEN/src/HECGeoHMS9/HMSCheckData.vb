@@ -68,7 +68,7 @@ Public Class HMSCheckData
         If Not ApConfig.apProgMgr Is Nothing Then
             m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
                     "CheckData", _
-                    ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyHelpTopic), _
+                    ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), _
                     "")
         End If
         ' A blank configured topic falls back to the caption for the base-class help topic.

@@ -277,7 +277,7 @@ Partial Public Class HMSFunctions
 
             sMsg = htParams.Item(HMSConfig.C_MSG)
             sName = htParams.Item(HMSConfig.C_NAME)
-            pApLayers = htParams.Item(pProgMgr.GetResString(ApKeyConstants.C_AP_LAYERS))
+            pApLayers = htParams.Item(pProgMgr.GetResString(ApKeyConstants.apkApLayers))
 
             ' In batch mode, messages are added to the caller's C_MSG instead of being shown in a dialog.
             bIsBatch = htParams.Item("ISBATCH") 'if activiated within tool, ISBatch=True else False

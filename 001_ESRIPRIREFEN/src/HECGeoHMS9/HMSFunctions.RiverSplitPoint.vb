@@ -159,7 +159,7 @@ Partial Public Class HMSFunctions
       Try
          pProgressMgr = htParams(HMSConfig.C_APPROGMGR)
          pUtilsGen = pProgressMgr.pUtils
-         pLayers = htParams(pProgressMgr.GetResString(ApKeyConstants.ApLayersName))
+         pLayers = htParams(pProgressMgr.GetResString(ApKeyConstants.apkApLayers))
          pApplication = htParams(HMSConfig.C_APPLICATION)
          map = htParams(HMSConfig.C_MAP)
          activeView = map
@@ -171,7 +171,7 @@ Partial Public Class HMSFunctions
          inputRiverFeature = htParams(HMSConfig.C_RIVERLINE)
          inputPoly = inputWatershedFeature.Shape
          inputLine = inputRiverFeature.Shape
-         pLayers = htParams(pProgressMgr.GetResString(ApKeyConstants.ApLayersName))
+         pLayers = htParams(pProgressMgr.GetResString(ApKeyConstants.apkApLayers))
          bIsBatchMode = CBool(htParams("ISBATCH"))
          clickPoint = htParams("USERPNT") 'this is a clicked point or a projected point
          searchDist = CDbl(htParams("SEARCHDIST"))

@@ -46,7 +46,7 @@ Public Class HMSSchematicTopo
         Dim bSchematic As Boolean, strProjectID As String, strError As String
 
         If m_helpTopic = "" Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "HMSSchematic", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApConst_ModuleID), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "HMSSchematic", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
         End If
         m_helpTopic = "HEC HMS Basin Schematic"
@@ -356,14 +356,14 @@ Label_Exit:
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             dAPLayers = New ApFramework9.dCollection
-            dAPLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApConst_ApplicationTitle))
+            dAPLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))
             ' Spaces in the help topic become underscores, so "HEC HMS Basin Schematic" becomes
             ' "HEC_HMS_Basin_Schematic".
-            dAPLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApConst_RefHTML))
-            dAPLayers.Add("", m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApConst_CheckboxMsg))
-            dAPLayers.Add(0, m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApConst_CheckboxValue))
-            dAPLayers.Add(m_map.Name, m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApConst_GrpMapLocatorFactory))
-            dAPLayers.Add(ApConfig.configNodeName, m_progMgr.GetResString(ApFramework9.ApKeyConstants.ApConst_GrpSetupConfiguration))
+            dAPLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
+            dAPLayers.Add("", m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
+            dAPLayers.Add(0, m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))
+            dAPLayers.Add(m_map.Name, m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))
+            dAPLayers.Add(ApConfig.configNodeName, m_progMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
 
             dAPLayers = m_progMgr.GetApLayersByCollection(cApLayers, dAPLayers)
             ' Key "0" holds the resolved layers and key "1" holds the error when they are Nothing.

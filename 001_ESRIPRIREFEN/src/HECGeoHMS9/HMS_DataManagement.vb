@@ -193,7 +193,7 @@ Public Class HMSElementList
         m_toolTip = "Select HMS Element"
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "CreateHMSElements", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyParam))
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "CreateHMSElements", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
         End If
         ' This falls back to the caption when no help topic is configured. IIf evaluates both
         ' branches, which is harmless here because both are plain strings.

@@ -74,7 +74,7 @@ Public NotInheritable Class IdentifyOutlets
             m_bitmap = New System.Drawing.Bitmap(Me.GetType.Assembly.GetManifestResourceStream("ESRI.PRIREFEN.HECGeoHMS9.globe_with_magnifying_glass.bmp"))
 
             If Not ApConfig.apProgMgr Is Nothing Then
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "IdentifyOutlets", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyHmsHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "IdentifyOutlets", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
             End If
             ' Falls back to the caption when no help topic is configured.
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -165,7 +165,7 @@ Public NotInheritable Class IdentifyOutlets
                     Dim msg As String = "Problem with input themes.  Operation cancelled!"
                     ' A user cancel in the layer prompt returns quietly. Any other error is
                     ' prefixed to the generic message.
-                    If apError.Number <> ApKeyConstants.ApErrorFunctionCancelled Then
+                    If apError.Number <> ApKeyConstants.AP_TOOL_CANCELLED Then
                         msg = apError.toString & " " & msg
                         Dim ex As New ApplicationException(msg)
                         Throw ex
@@ -185,7 +185,7 @@ Public NotInheritable Class IdentifyOutlets
                 retErr = IdentifyOutletsWk(m_apLayers, funcName)
                 ' OnClick always passes silent = 1, so this box never appears from the command.
                 ' Failures are reported only by the messages inside IdentifyOutletsWk.
-                If retErr <> ApKeyConstants.ApErrorFunctionCancelled _
+                If retErr <> ApKeyConstants.AP_TOOL_CANCELLED _
                 And silent = 0 _
                 And retErr <> ApKeyConstants.ApSuccess Then
                     MsgBox("Error occurred while identifying outlets!", MsgBoxStyle.Information, funcName)
@@ -234,7 +234,7 @@ Public NotInheritable Class IdentifyOutlets
             ' dialog closes. The message carries the cancel code so the catch block below stays
             ' silent.
             If HMSThresholdForms.ThresholdForm Is Nothing Then
-                Dim msg As String = ApKeyConstants.ApErrorFunctionCancelled
+                Dim msg As String = ApKeyConstants.AP_TOOL_CANCELLED
                 Dim ex As New ApplicationException(msg)
                 Throw ex
             End If
@@ -351,7 +351,7 @@ Public NotInheritable Class IdentifyOutlets
         Catch ex As Exception
             ' The comparison ignores case. A cancel is not shown, but it still returns
             ' ApErrorUnknown rather than the cancel code.
-            If StrComp(ex.Message, ApKeyConstants.ApErrorFunctionCancelled, CompareMethod.Text) <> 0 Then
+            If StrComp(ex.Message, ApKeyConstants.AP_TOOL_CANCELLED, CompareMethod.Text) <> 0 Then
                 MsgBox(ex.Message, MsgBoxStyle.Information, title)
             End If
             Return ApKeyConstants.ApErrorUnknown

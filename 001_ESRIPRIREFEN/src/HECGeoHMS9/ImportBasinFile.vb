@@ -61,7 +61,7 @@ Public Class ImportBasinFile
 		m_toolTip = m_caption
 		m_helpFile = ApConfig.helpFileName
 		If Not apProgMgr Is Nothing Then
-			m_helpTopic = apProgMgr.GetFunctionParam(configNodeName(""), "ImportBasinFile", apProgMgr.GetResString(ApKeyConstants.optionNoOutputTitle), "")
+			m_helpTopic = apProgMgr.GetFunctionParam(configNodeName(""), "ImportBasinFile", apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
 		End If
 		m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 		m_helpTopic = "HMS Project Setup"
@@ -123,15 +123,15 @@ Public Class ImportBasinFile
 				Dim dc As dCollection
 
 				dc = New dCollection
-				dc.Add(m_caption, apProgMgr.GetResString(ApKeyConstants.ApInputNumLayers))
+				dc.Add(m_caption, apProgMgr.GetResString(ApKeyConstants.apkCaption))
 				' Spaces in the help topic become underscores for the anchor, so "HMS Project
 				' Setup" gives "HMS_Project_Setup".
 				dc.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/GARNEMEX-GeoHMS4.2.htm#" & Microsoft.VisualBasic.Strings.Replace(Trim(m_helpTopic), " ", "_"), _
-						 apProgMgr.GetResString(ApKeyConstants.helpTopic_Key))
-				dc.Add("", apProgMgr.GetResString(ApKeyConstants.optionNoOutputTitle))
-				dc.Add(1, apProgMgr.GetResString(ApKeyConstants.ApInputAllOrProcessedLayers))
-				dc.Add(m_map.Name, apProgMgr.GetResString(ApKeyConstants.ApInputTheme))
-				dc.Add(configNodeName(""), apProgMgr.GetResString(ApKeyConstants.ApInputWorkspace))
+						 apProgMgr.GetResString(ApKeyConstants.apkHelpFile))
+				dc.Add("", apProgMgr.GetResString(ApKeyConstants.apkHelpTopic))
+				dc.Add(1, apProgMgr.GetResString(ApKeyConstants.apkProgDebug))
+				dc.Add(m_map.Name, apProgMgr.GetResString(ApKeyConstants.apkMapName))
+				dc.Add(configNodeName(""), apProgMgr.GetResString(ApKeyConstants.apkConfigNodeName))
 
 				Dim layers As ApLayers
 				Dim layer As ApLayer

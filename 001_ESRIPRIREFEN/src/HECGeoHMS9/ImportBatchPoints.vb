@@ -78,7 +78,7 @@ Public Class ImportBatchPoints
             If Not ApConfig.apProgMgr Is Nothing Then
                 m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), _
                                                                Me.GetType().Name, _
-                                                               ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpTopic), _
+                                                               ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), _
                                                                "")
             End If
             ' Without a configured help topic, the caption serves as the topic.

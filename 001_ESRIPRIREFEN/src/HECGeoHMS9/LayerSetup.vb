@@ -43,7 +43,7 @@ Public Class LayerSetup : Inherits BaseCommand
     MyBase.m_helpFile = ApConfig.helpFileName
     If Not ApConfig.apProgMgr Is Nothing Then
       m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, _
-         "DataManagementProjectView", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpTopicResNum), "")
+         "DataManagementProjectView", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
     End If
     ' With no help topic configured, the message text is used as the topic.
     m_helpTopic = IIf(m_helpTopic = "", MyBase.m_message, m_helpTopic)

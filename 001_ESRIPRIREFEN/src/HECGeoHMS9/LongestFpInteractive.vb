@@ -67,7 +67,7 @@ Public Class LongestFpInteractive
         m_cursor = System.Windows.Forms.Cursors.Cross
         m_bitmap = New System.Drawing.Bitmap(Me.GetType().Assembly.GetManifestResourceStream("ESRI.PRIREFEN.HECGeoHMS9.hand_with_pen.bmp"))
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "InteractiveFlowpath", ApConfig.apProgMgr.GetResString(ApKeyConstants.apHelpTopic), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "InteractiveFlowpath", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub

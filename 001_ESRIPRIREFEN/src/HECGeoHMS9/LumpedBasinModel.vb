@@ -54,7 +54,7 @@ Public Class LumpedBasinModel
         m_helpFile = ApConfig.helpFileName
 
         If ApConfig.apProgMgr IsNot Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "LumpedBasinModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.apKeyFunctionName))
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "LumpedBasinModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic))
         End If
         ' Fall back to the caption when the configuration gives no help topic.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

@@ -61,7 +61,7 @@ Public Class MapToHMSUnits
         m_helpFile = ApConfig.helpFileName
 
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MapToHMSUnits", ApConfig.apProgMgr.GetResString(ApKeyConstants.uchClass), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MapToHMSUnits", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
     End Sub
@@ -163,14 +163,14 @@ Public Class MapToHMSUnits
 
                 'set collection of source theme and output name for each BC theme
                 collKeys = New dCollection
-                collKeys.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.uchName))
+                collKeys.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkCaption))
                 ' Spaces in the help topic become underscores to form the anchor, e.g. "Map to HMS
                 ' Units" gives "#Map_to_HMS_Units".
-                collKeys.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApKeyConstants.uchHelp))
-                collKeys.Add("", ApConfig.apProgMgr.GetResString(ApKeyConstants.uchErrorMsg))
-                collKeys.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.uchInTOC))
-                collKeys.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.uchOutputPath))
-                collKeys.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApKeyConstants.uchFunctioNodeindex))
+                collKeys.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpFile))
+                collKeys.Add("", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic))
+                collKeys.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkProgDebug))
+                collKeys.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkMapName))
+                collKeys.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkConfigNodeName))
 
                 ' rtnCollection has ApLayers for MAP_ID , cell size and SRString
                 For Each Layer In inApLayers

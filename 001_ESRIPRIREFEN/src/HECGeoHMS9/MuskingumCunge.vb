@@ -64,7 +64,7 @@ Public Class MuskingumCunge
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MuskingumCunge", ApConfig.apProgMgr.GetResString(ApKeyConstants.newParam), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MuskingumCunge", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
         m_helpTopic = "Muskingum Cunge and Kinematic Wave Parameters"

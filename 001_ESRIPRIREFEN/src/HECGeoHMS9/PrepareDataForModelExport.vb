@@ -42,7 +42,7 @@ Public Class PrepareDataForModelExport
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
         If Not apProgMgr Is Nothing Then
-            m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "PrepareDataForModelExport", apProgMgr.GetResString(ApKeyConstants.ErrMsg), "")
+            m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "PrepareDataForModelExport", apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         ' Falls back to the caption when no help topic is configured.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -101,16 +101,16 @@ Public Class PrepareDataForModelExport
             If Not modelMethodsNode Is Nothing Then
                 apLayers = apProgMgr.GetApLayers(modelMethodsNode, "TagName")
                 dcLayers = New dCollection
-                dcLayers.Add(m_caption, apProgMgr.GetResString(ApKeyConstants.caption))
+                dcLayers.Add(m_caption, apProgMgr.GetResString(ApKeyConstants.apkCaption))
                 ' Spaces in the help topic become underscores in the anchor; "Prepare Data for
                 ' Model Export" gives "#Prepare_Data_for_Model_Export".
-                dcLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), apProgMgr.GetResString(ApKeyConstants.Help))
-                dcLayers.Add("", apProgMgr.GetResString(ApKeyConstants.ErrMsg))
+                dcLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), apProgMgr.GetResString(ApKeyConstants.apkHelpFile))
+                dcLayers.Add("", apProgMgr.GetResString(ApKeyConstants.apkHelpTopic))
                 ' Every configured layer is marked as input and every field as required, so the
                 ' selection step asks for all of them.
-                dcLayers.Add(1, apProgMgr.GetResString(ApKeyConstants.forInput))
-                dcLayers.Add(m_map.Name, apProgMgr.GetResString(ApKeyConstants.defaultValue))
-                dcLayers.Add(configNodeName, apProgMgr.GetResString(ApKeyConstants.configNode))
+                dcLayers.Add(1, apProgMgr.GetResString(ApKeyConstants.apkProgDebug))
+                dcLayers.Add(m_map.Name, apProgMgr.GetResString(ApKeyConstants.apkMapName))
+                dcLayers.Add(configNodeName, apProgMgr.GetResString(ApKeyConstants.apkConfigNodeName))
                 For Each apLayer In apLayers
                     apLayer.ForInput = True
                     For Each apField In apLayer.Fields

@@ -43,7 +43,7 @@ Public Class RemoveProject
     Me.m_toolTip = Me.m_caption
     Me.m_helpFile = ApConfig.helpFileName
     If Not ApConfig.apProgMgr Is Nothing Then
-      m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "RemoveProject", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResourceKeyName), "")
+      m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "RemoveProject", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
     End If
     m_helpTopic = IIf(m_helpTopic = "", Me.m_caption, m_helpTopic)
     m_helpTopic = "Start New Project"

@@ -106,7 +106,7 @@ Partial Public Class RiverMerge
                 m_helpTopic = ApConfig.apProgMgr.GetFunctionParam( _
                                                 ApConfig.configNodeName, _
                                                 Me.GetType.Name, _
-                                                ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigHelp), _
+                                                ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), _
                                                 "")
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
             End If
@@ -171,14 +171,14 @@ Partial Public Class RiverMerge
             fResults = New ApFramework9.dCollection
             ' The collection carries the help links, map name and config node to the lookup, each
             ' keyed by a resource string.
-            fResults.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpLinkFile))
+            fResults.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))
             ' Spaces in the topic become underscores, e.g. "River Merge" gives "...#River_Merge".
             fResults.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & _
-                         Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpLinkCHM))
-            fResults.Add("", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigHelp))
-            fResults.Add(0, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkAddPoint))
-            fResults.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkFunctionMap))
-            fResults.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigFile))
+                         Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
+            fResults.Add("", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
+            fResults.Add(0, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))
+            fResults.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))
+            fResults.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
 
             '   check to see if there are any errors, if yes, output them and stop.
             lResults = ApConfig.apProgMgr.GetApLayersByCollection(m_apLayers, fResults)

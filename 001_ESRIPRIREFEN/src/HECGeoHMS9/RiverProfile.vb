@@ -59,7 +59,7 @@ Public Class RiverProfile
             m_helpTopic = ApConfig.apProgMgr.GetFunctionParam( _
                                                 ApConfig.configNodeName, _
                                                 Me.GetType.Name, _
-                                                ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigHelp), _
+                                                ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), _
                                                 "")
         End If
         ' An empty config value falls back to the caption as help topic.

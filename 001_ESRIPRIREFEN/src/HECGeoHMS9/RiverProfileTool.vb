@@ -144,7 +144,7 @@ Public Class RiverProfileTool
             bAllLayersOk = False
             VerifyLayers()
             m_frmProfileWin.bAllLayersOK = bAllLayersOk
-            If m_helpTopic = "" Then m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, c_ToolName, ApConfig.apProgMgr.GetResString(ApKeyConstants.helpTopic), "")
+            If m_helpTopic = "" Then m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, c_ToolName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
             m_helpTopic = "River Profile"
 
@@ -330,16 +330,16 @@ Public Class RiverProfileTool
             apFields.Add(apField, apField.TagName)
 
             dControl = New dCollection
-            dControl.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.msgBox))
+            dControl.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkCaption))
 
             ' Spaces in the help topic become underscores for the anchor, e.g. "River Profile"
             ' gives "#River_Profile". m_helpTopic is set in OnClick before FindLayers runs.
-            dControl.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApKeyConstants.helpFile))
-            dControl.Add("", m_progMgr.GetResString(ApKeyConstants.helpTopic))
-            dControl.Add(verbose, m_progMgr.GetResString(ApKeyConstants.errorVerbose))
+            dControl.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApKeyConstants.apkHelpFile))
+            dControl.Add("", m_progMgr.GetResString(ApKeyConstants.apkHelpTopic))
+            dControl.Add(verbose, m_progMgr.GetResString(ApKeyConstants.apkProgDebug))
 
-            dControl.Add(m_map.Name, m_progMgr.GetResString(ApKeyConstants.msgNetMapName))
-            dControl.Add(ApConfig.configNodeName, m_progMgr.GetResString(ApKeyConstants.msgConfigNodeName))
+            dControl.Add(m_map.Name, m_progMgr.GetResString(ApKeyConstants.apkMapName))
+            dControl.Add(ApConfig.configNodeName, m_progMgr.GetResString(ApKeyConstants.apkConfigNodeName))
             m_Errors_2tag = m_progMgr.GetApLayersByCollection(m_apLayers, dControl)
 
             ' Item 0 holds the resolved layers and item 1 holds the error. Layers that come back

@@ -40,7 +40,7 @@ Public Class RiverSplitTool
             Exit Sub
         End If
         If m_helpTopic = "" Then
-            m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName, "River Split", m_progMgr.GetResString(ApKeyConstants.reservedKeyAdvanced), "")
+            m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName, "River Split", m_progMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
         End If
     End Sub
@@ -83,7 +83,7 @@ Public Class RiverSplitTool
             ht.Add(HMSConfig.C_HMSCONFIG, m_hmsConfig)
             ht.Add(HMSConfig.C_MSG, "")
             ht.Add(HMSConfig.C_NAME, "")
-            ht.Add(m_progMgr.GetResString(ApKeyConstants.C_AP_LAYERS), pApLayers)
+            ht.Add(m_progMgr.GetResString(ApKeyConstants.apkApLayers), pApLayers)
             ht.Add("ISBATCH", False)
             ht.Add("USERPNT", pPoint)
             ht.Add("SEARCHDIST", dSearch * 1.05)

@@ -89,7 +89,7 @@ Public NotInheritable Class StartNewProject
         m_toolTip = m_caption
         m_helpFile = helpFileName
         If apProgMgr IsNot Nothing Then
-            m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "StartNewProject", apProgMgr.GetResString(ApKeyConstants.afKeyHelpID), "")
+            m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "StartNewProject", apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         ' Falls back to the caption when no help ID is configured, so the help link always has a
         ' topic.

@@ -97,7 +97,7 @@ Namespace HECGeoHMS9
                 ' The help topic is looked up once and cached. When the configuration has no
                 ' entry, the caption is used instead.
                 If (m_helpTopic = "") Then
-                    m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "Subbasin Divide by Maximum Area", ApConfig.apProgMgr.GetResString(ApKeyConstants.UserDefFuncForm), "")
+                    m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "Subbasin Divide by Maximum Area", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
 
                     m_helpTopic = CType(IIf(m_helpTopic = "", m_caption, m_helpTopic), String)
                 End If
@@ -171,14 +171,14 @@ Namespace HECGeoHMS9
 
                 Dim collAreasUsed As dCollection
                 collAreasUsed = New dCollection
-                collAreasUsed.Add(Caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.resWorkingWSDelin))
+                collAreasUsed.Add(Caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkCaption))
                 ' Spaces in the topic become underscores in the help anchor. "Subbasin Divide by
                 ' Maximum Area" becomes "Subbasin_Divide_by_Maximum_Area".
-                collAreasUsed.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApKeyConstants.resChartsCharts))
-                collAreasUsed.Add("", ApConfig.apProgMgr.GetResString(ApKeyConstants.UserDefFuncForm))
-                collAreasUsed.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.resMandatory))
-                collAreasUsed.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.resDataframeName))
-                collAreasUsed.Add(ApConfig.configNodeName("HECGeoHMS.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.resConfigFile))
+                collAreasUsed.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpFile))
+                collAreasUsed.Add("", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic))
+                collAreasUsed.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkProgDebug))
+                collAreasUsed.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkMapName))
+                collAreasUsed.Add(ApConfig.configNodeName("HECGeoHMS.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apkConfigNodeName))
 
                 collAreasUsed = ApConfig.apProgMgr.GetApLayersByCollection(apLayersActive, collAreasUsed)
 

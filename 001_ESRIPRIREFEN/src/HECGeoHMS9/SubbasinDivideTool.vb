@@ -115,7 +115,7 @@ Partial Public Class SubbasinDivideTool
 
 			If m_progMgr Is Nothing Then m_progMgr = ApConfig.apProgMgr
 			If m_helpTopic = "" Then
-				m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName, "Subbasin Divide", ApConfig.apProgMgr.GetResString(ApKeyConstants.reservedKeyAdvanced), "")
+				m_helpTopic = m_progMgr.GetFunctionParam(ApConfig.configNodeName, "Subbasin Divide", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
 				m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 			End If
 			m_helpTopic = "Basin Subdivision"
@@ -290,7 +290,7 @@ Partial Public Class SubbasinDivideTool
 				ht.Add(HMSConfig.C_HMSCONFIG, m_hmsConfig)
 				ht.Add(HMSConfig.C_MSG, msg)
 				ht.Add(HMSConfig.C_NAME, CStr(""))
-				ht.Add(m_progMgr.GetResString(ApKeyConstants.reservedKeyApLayers), pApLayers)
+				ht.Add(m_progMgr.GetResString(ApKeyConstants.apkApLayers), pApLayers)
 				ht.Add("ISBATCH", False)
 				ht.Add("USERPNT", m_point)
 				'SnapFeaturesToUserPoint will use a greater value than user-defined search distance.
@@ -383,15 +383,15 @@ Partial Public Class SubbasinDivideTool
 			pApFields.Add(pApField, pApField.TagName)
 
 			result = New dCollection
-			Call result.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.reservedKeyCaption))
+			Call result.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkCaption))
 			' Spaces in the topic become underscores. For example, "Basin Subdivision" gives the
 			' anchor "#Basin_Subdivision".
-			Call result.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApKeyConstants.reservedKeyHelpTopic))
-			Call result.Add("", m_progMgr.GetResString(ApKeyConstants.reservedKeyAdvanced))
-			Call result.Add(levels, m_progMgr.GetResString(ApKeyConstants.reservedKeyLevels))
+			Call result.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), m_progMgr.GetResString(ApKeyConstants.apkHelpFile))
+			Call result.Add("", m_progMgr.GetResString(ApKeyConstants.apkHelpTopic))
+			Call result.Add(levels, m_progMgr.GetResString(ApKeyConstants.apkProgDebug))
 			'----------This will make the collection specific to the map
-			Call result.Add(m_map.Name, m_progMgr.GetResString(ApKeyConstants.reservedKeyMapName))
-			Call result.Add(ApConfig.configNodeName, m_progMgr.GetResString(ApKeyConstants.reservedKeyNodeName))
+			Call result.Add(m_map.Name, m_progMgr.GetResString(ApKeyConstants.apkMapName))
+			Call result.Add(ApConfig.configNodeName, m_progMgr.GetResString(ApKeyConstants.apkConfigNodeName))
 			bFields = m_progMgr.GetApLayersByCollection(m_apLayers, result)
 			' Item 0 holds the resolved layers and item 1 holds the error. If the layers are
 			' Nothing and there is no error, the empty exception above still yields status 2.

@@ -61,7 +61,7 @@ Public Class TR55ExportTt
         m_helpFile = ApConfig.helpFileName
 
         If Not apProgMgr Is Nothing Then
-            Me.m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "TR55ExportTt", apProgMgr.GetResString(ApKeyConstants.rsKey_HelpFile), "")
+            Me.m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, "TR55ExportTt", apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         ' Without a configured help topic, the caption is used as the topic.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

@@ -52,7 +52,7 @@ Public Class TR55Segments
         m_name = m_category & "_" & m_caption
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "TR55Segments", ApConfig.apProgMgr.GetResString(ApKeyConstants.keyFunctionHelpTopic))
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "TR55Segments", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic))
         End If
         ' Falls back to the caption when no help topic is configured.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

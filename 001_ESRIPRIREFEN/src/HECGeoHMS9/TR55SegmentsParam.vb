@@ -59,7 +59,7 @@ Public Class TR55SegmentsParam
         m_toolTip = m_caption    'localizable text
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "TR55SegmentsParam", ApConfig.apProgMgr.GetResString(ApKeyConstants.apfrmwrk_HelpTopicTag), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "TR55SegmentsParam", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         ' An empty configured help topic falls back to the caption.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

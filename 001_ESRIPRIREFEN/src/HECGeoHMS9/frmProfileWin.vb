@@ -573,7 +573,7 @@ Public Class frmProfileWin
                                     aPoints.Add(HMSConfig.C_MAP, pMap)
                                     aPoints.Add(HMSConfig.C_MSG, sMsg)
                                     aPoints.Add(HMSConfig.C_NAME, "")
-                                    aPoints.Add(pApProgMgr.GetResString(ApKeyConstants.C_AP_CRUISE_LAYERS), m_apLayers)
+                                    aPoints.Add(pApProgMgr.GetResString(ApKeyConstants.apkApLayers), m_apLayers)
                                     aPoints.Add("ISBATCH", False)
                                     aPoints.Add("USERPNT", pPntZ)
                                     ' The split receives the search distance widened by 5%.

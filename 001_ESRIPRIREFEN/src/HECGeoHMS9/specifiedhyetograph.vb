@@ -63,7 +63,7 @@ Public Class SpecifiedHyetograph
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MeteorologicModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.StartingPoint), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MeteorologicModel", ApConfig.apProgMgr.GetResString(ApKeyConstants.apkHelpTopic), "")
         End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
         m_helpTopic = "Meteorologic Model"
