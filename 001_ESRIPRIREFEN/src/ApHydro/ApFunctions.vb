@@ -41,12 +41,12 @@ Namespace ApHydro
                     CInt(Val(parts(3))), Nothing, Trim(parts(8)), CInt(Val(parts(4))), CInt(Val(parts(5))), Trim(parts(9))))
             Next
             Dim request As New ApFramework9.dCollection
-            request.Add(header(0), apProgMgr.GetResString(101))
-            request.Add(header(1), apProgMgr.GetResString(136))
-            request.Add(header(2), apProgMgr.GetResString(102))
-            request.Add(header(3), apProgMgr.GetResString(105))
-            request.Add(header(4), apProgMgr.GetResString(103))
-            request.Add(header(5), apProgMgr.GetResString(132))
+            request.Add(header(0), apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))
+            request.Add(header(1), apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
+            request.Add(header(2), apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
+            request.Add(header(3), apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))
+            request.Add(header(4), apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))
+            request.Add(header(5), apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
             Return apProgMgr.GetApLayersByCollection(layers, request)
         End Function
 

@@ -85,7 +85,7 @@ Public Class AddHMSElements
                     If Not apProgMgr Is Nothing Then
                         m_helpTopic = apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
                                     "AddHMSElements", _
-                                    apProgMgr.GetResString(102))
+                                    apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
                     End If
                     ' An empty help topic from the configuration falls back to the caption.
                     m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -261,13 +261,13 @@ Public Class AddHMSElements
             End With
 
             Dim dCol As dCollection = New dCollection
-            dCol.Add(m_caption, apProgMgr.GetResString(101))  'Progress bar title
+            dCol.Add(m_caption, apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))  'Progress bar title
 
-            dCol.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, apProgMgr.GetResString(136))
-            dCol.Add(m_helpTopic, apProgMgr.GetResString(102))  'HelpTopic
-            dCol.Add(0, apProgMgr.GetResString(105))    'Silent mode
-            dCol.Add(m_map.Name, apProgMgr.GetResString(103))   'Map layers
-            dCol.Add(ApConfig.configNodeName(sFilename), apProgMgr.GetResString(132))  'associated xml config file
+            dCol.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
+            dCol.Add(m_helpTopic, apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))  'HelpTopic
+            dCol.Add(0, apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))    'Silent mode
+            dCol.Add(m_map.Name, apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))   'Map layers
+            dCol.Add(ApConfig.configNodeName(sFilename), apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))  'associated xml config file
 
             'Get apLayers from the APF
             dCol = apProgMgr.GetApLayersByCollection(m_apLayers, dCol)

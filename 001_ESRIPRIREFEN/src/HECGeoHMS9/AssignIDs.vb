@@ -55,7 +55,7 @@ Public Class AssignIDs
         Me.m_toolTip = Me.m_caption
         Me.m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AssignDrainID", ApConfig.apProgMgr.GetResString(102), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "AssignDrainID", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
         End If
         ' Falls back to the caption when the configuration has no help topic.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

@@ -54,7 +54,7 @@ Namespace HECGeoHMS9
         Me.m_toolTip = Me.m_caption
         Me.m_helpFile = ApConfig.helpFileName
         If ApConfig.apProgMgr IsNot Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "BackgroundMapFile", ApConfig.apProgMgr.GetResString(102), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "BackgroundMapFile", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
         End If
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 

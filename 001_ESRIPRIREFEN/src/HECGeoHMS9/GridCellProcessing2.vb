@@ -63,7 +63,7 @@ Namespace HECGeoHMS9
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "GridCellProcessing", ApConfig.apProgMgr.GetResString(102), "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "GridCellProcessing", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic), "")
         End If
         ' An empty configured help topic falls back to the caption.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

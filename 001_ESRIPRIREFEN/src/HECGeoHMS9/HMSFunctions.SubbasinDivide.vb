@@ -225,7 +225,7 @@ Partial Public Class HMSFunctions : Inherits ApFunctions
                 hashT.Add(C_MSG, title)
                 hashT.Add(C_NAME, sKey)
                 hashT.Add(C_DESC, sKey)
-                hashT.Add(ApConfig.apProgMgr.GetResString(143), apLayers)
+                hashT.Add(ApConfig.apProgMgr.GetResString(ApKeyConstants.apkApLayers), apLayers)
 
                 hashT.Add("ISBATCH", True)
                 ' Batch mode. The point lies on its reach; half a cell around it finds that reach alone.

@@ -59,20 +59,20 @@ Partial Public Class HMSFunctions : Inherits ApFunctions
             If MapNameTo <> "" Then
                 pnode0 = apProgMgr.GetMapViewsNode(ToConfig)
                 If pnode0 Is Nothing Then
-                    pnode0 = apProgMgr.pXMLMgr.GetSectionNode(ApConfig.apProgMgr.GetResString(109) & "/" & _
+                    pnode0 = apProgMgr.pXMLMgr.GetSectionNode(ApConfig.apProgMgr.GetResString(ApKeyConstants.apkcConfigRootNode) & "/" & _
                                                               ToConfig & "/" & _
                                                               ApConfig.apProgMgr.GetResString(112), Nothing)
                 End If
                 pnode1 = apProgMgr.pXMLMgr.GetChildNodeByName(pnode0, MapNameTo, False)
                 If pnode1 Is Nothing Then
-                    pnode1 = apProgMgr.pXMLMgr.GetSectionNode(ApConfig.apProgMgr.GetResString(109) & "/" & _
+                    pnode1 = apProgMgr.pXMLMgr.GetSectionNode(ApConfig.apProgMgr.GetResString(ApKeyConstants.apkcConfigRootNode) & "/" & _
                                                               ToConfig & "/" & _
                                                               ApConfig.apProgMgr.GetResString(112) & "/" & _
                                                               MapNameTo, Nothing)
                 End If
                 pnode3 = apProgMgr.pXMLMgr.GetChildNodeByName(pnode1, apProgMgr.GetResString(113), True)
                 If pnode3 Is Nothing Then
-                    pnode3 = apProgMgr.pXMLMgr.GetSectionNode(ApConfig.apProgMgr.GetResString(109) & "/" & _
+                    pnode3 = apProgMgr.pXMLMgr.GetSectionNode(ApConfig.apProgMgr.GetResString(ApKeyConstants.apkcConfigRootNode) & "/" & _
                                                               ToConfig & "/" & _
                                                               ApConfig.apProgMgr.GetResString(112) & "/" & _
                                                               MapNameTo & "/" & _

@@ -68,7 +68,7 @@ Public Class InverseDistance
         m_helpFile = ApConfig.helpFileName
 
         If Not ApConfig.apProgMgr Is Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "Weighted Gage", ApConfig.apProgMgr.GetResString(102))
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "Weighted Gage", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
         End If
         ' Falls back to the caption when no help topic is configured, so the help anchor built
         ' later is never empty.
@@ -206,18 +206,18 @@ Public Class InverseDistance
             dColl = New ApFramework9.dCollection
 
             ' Add required layer apLayers into collection
-            dColl.Add(Me.Caption, ApConfig.apProgMgr.GetResString(101))
+            dColl.Add(Me.Caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))
 
 
             ' Spaces in the topic become underscores to form the anchor, e.g. "Inverse Distance"
             ' gives "#Inverse_Distance".
             dColl.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & _
-                    Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(136))
+                    Replace(Trim(m_helpTopic), " ", "_"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
 
-            dColl.Add("", ApConfig.apProgMgr.GetResString(102))
-            dColl.Add(1, ApConfig.apProgMgr.GetResString(105))
-            dColl.Add(m_map.Name, ApConfig.apProgMgr.GetResString(103))
-            dColl.Add(ApConfig.configNodeName("HECGeoHMS.xml"), ApConfig.apProgMgr.GetResString(132))
+            dColl.Add("", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
+            dColl.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))
+            dColl.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))
+            dColl.Add(ApConfig.configNodeName("HECGeoHMS.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
 
             ' Items are keyed by resource strings; the returned collection holds the chosen layers
             ' at index 0 and any error at index 1.

@@ -173,7 +173,7 @@ Public Class TerrainPreprocessing
 
             If Not ApConfig.apProgMgr Is Nothing Then
                 m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName("") _
-                                , "ComputeSubbasinParameters", ApConfig.apProgMgr.GetResString(102) _
+                                , "ComputeSubbasinParameters", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic) _
                                 , "")
             End If
 
@@ -217,12 +217,12 @@ Public Class TerrainPreprocessing
 
             ' Each entry is keyed by a resource string from the program manager, and
             ' GetApLayersByCollection reads the entries by those keys.
-            theDC.Add(Caption, ApConfig.apProgMgr.GetResString(101))
-            theDC.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(136))
-            theDC.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(102))
-            theDC.Add(1, ApConfig.apProgMgr.GetResString(105))
-            theDC.Add(m_map.Name, ApConfig.apProgMgr.GetResString(103))
-            theDC.Add(ApConfig.configNodeName("HECGeoHMS.xml"), ApConfig.apProgMgr.GetResString(132))
+            theDC.Add(Caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkCaption))
+            theDC.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFile))
+            theDC.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
+            theDC.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkProgDebug))
+            theDC.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkMapName))
+            theDC.Add(ApConfig.configNodeName("HECGeoHMS.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
             ' The returned collection holds the filled ApLayers at index 0 and an ApError at index
             ' 1; Nothing means the input step failed as a whole.
             theDC = ApConfig.apProgMgr.GetApLayersByCollection(theInputLayers, theDC)
