@@ -44,8 +44,6 @@ Namespace ApFramework9
     ''' </summary>
     Public Enum ApConstants
         ApConst_UserCancel = 20000                  ' HG/HMSSchematicTopo.vb:375 (apError.Number)
-        userCancel = ApConst_UserCancel             ' HG/ImportBatchPoints.vb:108 (message text), :238
-        opCancel = ApConst_UserCancel               ' HG/ImportBatchPoints.vb:430 (return value tested against userCancel at :238)
     End Enum
 
     ''' <summary>

@@ -107,7 +107,7 @@ Public Class ImportBatchPoints
         Catch ex As Exception
             ' A user cancel is recognised by its message text, compared without case, and is not
             ' reported again.
-            If StrComp(ex.Message, ApConstants.userCancel, CompareMethod.Text) <> 0 Then
+            If StrComp(ex.Message, ApConstants.ApConst_UserCancel, CompareMethod.Text) <> 0 Then
                 MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
             End If
         Finally
@@ -237,7 +237,7 @@ Public Class ImportBatchPoints
                 retValue = ImportBatchPointsWk(apLayers, title, totalFeatures, processedFeatures)
 
                 ' The summary appears only when silent is 0 and the import was not cancelled.
-                If retValue <> ApConstants.userCancel And silent = 0 Then
+                If retValue <> ApConstants.ApConst_UserCancel And silent = 0 Then
                     If retValue = 0 Then
                         MsgBox(CStr(processedFeatures) & " feature(s) imported from the " & CStr(totalFeatures) & " feature(s) " & _
                             "selected", MsgBoxStyle.Information, title)
@@ -431,7 +431,7 @@ Public Class ImportBatchPoints
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
-            ImportBatchPointsWk = ApConstants.opCancel
+            ImportBatchPointsWk = ApConstants.ApConst_UserCancel
             Throw ex
         Finally
             ' Runs on success, cancel and error alike, so the progress bar never stays on screen
