@@ -50,43 +50,10 @@ Namespace ApFramework9
     ''' Kind of data an ApLayer asks for.
     ''' </summary>
     Public Enum ApLayerType
-        apFeatureLayer = 0          ' also spelled APFeatureLayer (HG/BatchPointsDelineate.vb:138-144)
-        apRasterLayer = 1           ' also spelled ApRasterLayer (HG/IdentifyContributingArea.vb:184)
+        apFeatureLayer = 0
+        apRasterLayer = 1
         apTableLayer = 2
         apRasterCatalogLayer = 3
-
-        ' Feature layers. Raw 0 is passed for Subbasin/ProjectPoint/River and raw 1 for the grids
-        ' (HG/SubbasinDivideByMaxArea.vb:138-169).
-        FeatureClassLayer = apFeatureLayer          ' HG/ApConfigGP.GPParameters.vb:382: the GPFeatureLayerType branch
-        VectorLayer = apFeatureLayer                ' HG/ApConfigGP.ApLayerNodes.vb:146: takes the vector location
-        apVectorLayer = apFeatureLayer              ' HG/ApConfigGPHMS.vb:118: the same code
-        apVector = apFeatureLayer                   ' HG/BasinSplit.vb:363-367: ProjectPoint, River, Subbasin
-        Shapefile = apFeatureLayer                  ' HG/RiverProfileTool.vb:288,311,315: Line2Profile, ProjectPoint, Subbasin
-        FeatureLayer = apFeatureLayer               ' HG/GPBasinAutoName.vb:190,276: Subbasin
-        ApLayerTypeFeature = apFeatureLayer         ' HG/GPSubbasinParametersFromFeatures.vb:297,372,392
-        eApLayerTypeFeature = apFeatureLayer        ' HG/HMSLegend.vb:148,153: HMSLink, HMSNode
-        apPoint = apFeatureLayer                    ' HG/GPAddLatLong.vb:188,261: Point features
-        APLAYER_LAYER = apFeatureLayer              ' HG/GPSelectHMSProcesses.vb:270,293: Subbasin, River
-        apLayerDynamic = apFeatureLayer             ' HG/ExportShapeFiles.vb:172,175: Subbasin, River exported as shapefiles
-        ' The GP templates below pass the same placeholder for every layer whatever its kind (the
-        ' GP value decides the data); HG/GPGridCellProcessing.vb:308-347 passes raw 0 in that slot.
-        Standard = apFeatureLayer                   ' HG/GPGenerateCNGrid.vb:193-333 (SoilLUPoly, HydroDEM, CNLookUp, CNGrid)
-        apLayerTypeBase = apFeatureLayer            ' HG/GPCentroidElevation.vb:201,287,299 (Centroid, RawDEM)
-
-        ' Raster layers
-        RasterLayer = apRasterLayer                 ' HG/ApConfigGP.GPParameters.vb:380: the GPRasterLayerType branch; HG/ApConfigGP.ApLayerNodes.vb:150 raster location
-        APGridLayer = apRasterLayer                 ' also apGridLayer: HG/BatchPointsDelineate.vb:132-136, HG/SubbasinDivideTool.vb:362-366 (FlowDir/FlowAcc/StreamLink)
-        apGrid = apRasterLayer                      ' HG/TerrainPreprocessing.vb:211 DEM, HG/BasinSplit.vb:360 FlowDirGrid
-        Grid = apRasterLayer                        ' HG/RiverProfileTool.vb:296-307
-        ftRaster = apRasterLayer                    ' HG/MapToHMSUnits.vb:154 RawDEM
-
-        ' Tables
-        GdbTableLayer = apTableLayer                ' HG/ApConfigGP.GPParameters.vb:384,486: the GPTableViewType branch
-        Table_File_GDB = apTableLayer               ' HG/ApConfigGP.ApLayerNodes.vb:154,220: vector location minus its last part
-        apTinLayer = apTableLayer                   ' HG/ApConfigGPHMS.vb:130: the very code that ApConfigGP.ApLayerNodes.vb:154 guards with Table_File_GDB
-
-        ' Raster catalogs
-        RasterCatalog = apRasterCatalogLayer        ' HG/ApConfigGP.GPParameters.vb:386: the GPRasterCatalogLayerType branch
     End Enum
 
     ''' <summary>
@@ -95,25 +62,6 @@ Namespace ApFramework9
     Public Enum ApLayerCreation
         apLayerMustExist = 0        ' HG/SubbasinDivideTool.vb:362-372: input grids and features
         apLayerCreate = 1
-
-        ' Inputs (the GP templates pass one placeholder for every layer; raw 0 at HG/BasinSplit.vb:360-367
-        ' and HG/GPGridCellProcessing.vb:308-472).
-        None = apLayerMustExist                     ' HG/RiverProfileTool.vb:288,315: input line and Subbasin
-        APLCRE_NONE = apLayerMustExist              ' HG/GPSelectHMSProcesses.vb:270-394: input Subbasin, River
-        ApLayerCreationNone = apLayerMustExist      ' HG/GPSubbasinParametersFromFeatures.vb:297-392: inputs
-        apCreateNothing = apLayerMustExist          ' HG/GPAddLatLong.vb:188,261: input Point layer
-        apCreate = apLayerMustExist                 ' HG/TerrainPreprocessing.vb:211: the input DEM, same 16-argument
-                                                    ' request as HG/SubbasinDivideTool.vb:362 (apLayerMustExist)
-        CreateFromBlank = apLayerMustExist          ' HG/GPBasinAutoName.vb:190,276: Subbasin (ForInput True) whose NAME is filled in
-        apLayerCreationDefault = apLayerMustExist   ' HG/GPCentroidElevation.vb:202,288,300: input Centroid, RawDEM
-        eApLayerCreationNew = apLayerMustExist      ' HG/HMSLegend.vb:148,153: existing HMSLink/HMSNode to restyle
-        LoadIfExist = apLayerMustExist              ' HG/GPGenerateCNGrid.vb:193-333: three inputs and the CNGrid output;
-                                                    ' the output is opened or made by ApConfigGP.LayerData.vb:294-305 (CanCreate <> 1)
-
-        ' New outputs
-        ApConst_ApLayerCreation_Off = apLayerCreate ' HG/HMSSchematicTopo.vb:352,355: HMSLink<ProjectID>/HMSNode<ProjectID>,
-                                                    ' ForInput False, with the new dataset name; the inputs beside them
-                                                    ' (:322-343) leave this argument at its default
     End Enum
 
     ''' <summary>

@@ -143,15 +143,15 @@ Partial Public Class ApConfigGP
             Dim pAPLayer As ApFramework9.ApLayer = apProgMgr.GetApLayer(layerNode, "TagName")
             If bUseDefaultTarget Then
                 If pAPLayer.TargetLocation = "" Then
-                    If pAPLayer.LayerType = ApLayerType.VectorLayer Then
+                    If pAPLayer.LayerType = ApLayerType.apFeatureLayer Then
                         targetLocation = apProgMgr.GetVectorLocation(configNodeName, mapElementName)
                     End If
 
-                    If pAPLayer.LayerType = ApLayerType.RasterLayer Then
+                    If pAPLayer.LayerType = ApLayerType.apRasterLayer Then
                         targetLocation = apProgMgr.GetRasterLocation(configNodeName, mapElementName)
                     End If
 
-                    If pAPLayer.LayerType = ApLayerType.Table_File_GDB Then
+                    If pAPLayer.LayerType = ApLayerType.apTableLayer Then
                         targetLocation = apProgMgr.GetVectorLocation(configNodeName, mapElementName)
                         ' Drops the last path segment but keeps the trailing separator. For
                         ' example, "C:\Proj\Proj.gdb\Layers" loses "Layers" (6 characters) and
@@ -202,7 +202,7 @@ Partial Public Class ApConfigGP
             Dim pAPLayer As ApFramework9.ApLayer = apProgMgr.GetApLayer(layerNode, "TagName")
             If bUseDefaultTarget Then
                 If pAPLayer.TargetLocation = "" Then
-                    If pAPLayer.LayerType = ApLayerType.VectorLayer Then
+                    If pAPLayer.LayerType = ApLayerType.apFeatureLayer Then
                         targetLocation = apProgMgr.GetVectorLocation(configNodeName, mapElementName)
                         ' Appends the map element name only once. For example, "C:\Proj\Vector"
                         ' with map "Map1" becomes "C:\Proj\Vector\Map1", while
@@ -211,13 +211,13 @@ Partial Public Class ApConfigGP
                             targetLocation = targetLocation & "\" & mapElementName
                         End If
                     End If
-                    If pAPLayer.LayerType = ApLayerType.RasterLayer Then
+                    If pAPLayer.LayerType = ApLayerType.apRasterLayer Then
                         targetLocation = apProgMgr.GetRasterLocation(configNodeName, mapElementName)
                         If Not targetLocation.EndsWith("\" & mapElementName) Then
                             targetLocation = targetLocation & "\" & mapElementName
                         End If
                     End If
-                    If pAPLayer.LayerType = ApLayerType.Table_File_GDB Then
+                    If pAPLayer.LayerType = ApLayerType.apTableLayer Then
                         targetLocation = apProgMgr.GetVectorLocation(configNodeName, mapElementName)
                         Dim parts As String() = targetLocation.Split("\"c)
                         If parts.Length = 1 Then parts = targetLocation.Split("/"c)

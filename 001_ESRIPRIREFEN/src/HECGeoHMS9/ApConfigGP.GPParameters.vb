@@ -377,13 +377,13 @@ Partial Public Class ApConfigGP
     Public Shared Function GetGPDataTypeFromApLayer(ByVal apLayer As ApFramework9.ApLayer) As ESRI.ArcGIS.Geodatabase.IGPDataType
         Try
             Select Case apLayer.LayerType
-                Case ApFramework9.ApLayerType.RasterLayer
+                Case ApFramework9.ApLayerType.apRasterLayer
                     Return New ESRI.ArcGIS.Geoprocessing.GPRasterLayerType
-                Case ApFramework9.ApLayerType.FeatureClassLayer
+                Case ApFramework9.ApLayerType.apFeatureLayer
                     Return New ESRI.ArcGIS.Geoprocessing.GPFeatureLayerType
-                Case ApFramework9.ApLayerType.GdbTableLayer
+                Case ApFramework9.ApLayerType.apTableLayer
                     Return New ESRI.ArcGIS.Geoprocessing.GPTableViewType
-                Case ApFramework9.ApLayerType.RasterCatalog
+                Case ApFramework9.ApLayerType.apRasterCatalogLayer
                     Return New ESRI.ArcGIS.Geoprocessing.GPRasterCatalogLayerType
                 ' Layer types not listed here give Nothing, so callers must check the result
                 ' before using it as a DataType.
@@ -398,7 +398,7 @@ Partial Public Class ApConfigGP
         Try
             Dim curApLayerType As ApFramework9.ApLayerType = apLayer.LayerType
             Select Case curApLayerType
-                Case ApFramework9.ApLayerType.FeatureClassLayer
+                Case ApFramework9.ApLayerType.apFeatureLayer
                     Dim pGpFeatureClassDomain As ESRI.ArcGIS.Geoprocessing.IGPFeatureClassDomain = New ESRI.ArcGIS.Geoprocessing.GPFeatureClassDomain
                     ' esriGeometryAny is expanded into separate line, polygon, point and polyline
                     ' entries, so any of those feature classes is accepted.
@@ -429,7 +429,7 @@ Partial Public Class ApConfigGP
             Dim curApLayerType As ApFramework9.ApLayerType = apLayer.LayerType
             Dim GpGeoProcessor As ESRI.ArcGIS.Geoprocessing.GeoProcessor = New ESRI.ArcGIS.Geoprocessing.GeoProcessor
             Select Case curApLayerType
-                Case ApFramework9.ApLayerType.RasterLayer
+                Case ApFramework9.ApLayerType.apRasterLayer
                     ' TargetLocation and TargetDatasets are joined with no separator between them.
                     ' A separator is added only after the joined result, before the alias is
                     ' appended. For example, "C:\data" and "" with the alias "Streams" give
@@ -445,7 +445,7 @@ Partial Public Class ApConfigGP
                         If pathName.EndsWith("\") = False Then pathName = pathName + "\"
                         Return m_gpUtilities.CreateParameterValue(pathName + apLayer.Alias, New ESRI.ArcGIS.Geoprocessing.GPRasterLayerType, direction)
                     End If
-                Case ApFramework9.ApLayerType.FeatureClassLayer
+                Case ApFramework9.ApLayerType.apFeatureLayer
                     Dim pathName As String = apLayer.TargetLocation + apLayer.TargetDatasets
                     If pathName = "" Then
                         Return m_gpUtilities.CreateParameterValue(apLayer.Alias, New ESRI.ArcGIS.Geoprocessing.GPFeatureLayerType, direction)
@@ -479,11 +479,11 @@ Partial Public Class ApConfigGP
             ' even after the backslash was added. The layer is then passed by its alias alone.
             If targetLocation.Contains(ApConfigGP.K_DEFAULTLOCATION) Then targetLocation = ""
             Select Case curApLayerType
-                Case ApFramework9.ApLayerType.RasterLayer
+                Case ApFramework9.ApLayerType.apRasterLayer
                     Return m_gpUtilities.CreateParameterValue(targetLocation + apLayer.Alias, New ESRI.ArcGIS.Geoprocessing.GPRasterLayerType, direction)
-                Case ApFramework9.ApLayerType.FeatureClassLayer
+                Case ApFramework9.ApLayerType.apFeatureLayer
                     Return m_gpUtilities.CreateParameterValue(targetLocation + apLayer.Alias, New ESRI.ArcGIS.Geoprocessing.GPFeatureLayerType, direction)
-                Case ApFramework9.ApLayerType.GdbTableLayer
+                Case ApFramework9.ApLayerType.apTableLayer
                     Return m_gpUtilities.CreateParameterValue(targetLocation + apLayer.Alias, New ESRI.ArcGIS.Geoprocessing.GPTableViewType, direction)
                 Case Else
                     Return Nothing

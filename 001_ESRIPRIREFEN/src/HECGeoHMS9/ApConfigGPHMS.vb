@@ -115,7 +115,7 @@ Public Class ApConfigGPHMS
                 ' raster layers get a map-element subfolder. Any other type leaves targetLocation
                 ' unchanged.
                 If pLayer.TargetLocation = "" Then
-                    If pLayer.LayerType = ApFramework9.ApLayerType.apVectorLayer Then
+                    If pLayer.LayerType = ApFramework9.ApLayerType.apFeatureLayer Then
                         targetLocation = apProgMgr.GetVectorLocation(configNodeName, mapElementName)
                         ' Appends the map element folder only when the path doesn't already end
                         ' with it, so it is never added twice.
@@ -127,7 +127,7 @@ Public Class ApConfigGPHMS
                         If Not (targetLocation.EndsWith("\" + mapElementName)) Then targetLocation = targetLocation & "\" & mapElementName
                     End If
 
-                    If pLayer.LayerType = ApFramework9.ApLayerType.apTinLayer Then
+                    If pLayer.LayerType = ApFramework9.ApLayerType.apTableLayer Then
                         targetLocation = apProgMgr.GetVectorLocation(configNodeName, mapElementName)
                         ' Splits on backslashes first and falls back to forward slashes only when
                         ' the path has no backslash.

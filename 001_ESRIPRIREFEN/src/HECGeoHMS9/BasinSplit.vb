@@ -358,14 +358,14 @@ Namespace HECGeoHMS9
                 m_aplayers = New ApLayers
 
                 'layers need for this funtion
-                myApLayer = m_aplayers.Create("FlowDirGrid", True, ApLayerType.apGrid, 0, , , , False)
+                myApLayer = m_aplayers.Create("FlowDirGrid", True, ApLayerType.apRasterLayer, 0, , , , False)
                 m_aplayers.Add(myApLayer, myApLayer.TagName)
 
-                myApLayer = m_aplayers.Create("ProjectPoint", True, ApLayerType.apVector, 0, , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+                myApLayer = m_aplayers.Create("ProjectPoint", True, ApLayerType.apFeatureLayer, 0, , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
                 m_aplayers.Add(myApLayer, myApLayer.TagName)
-                myApLayer = m_aplayers.Create("River", True, ApLayerType.apVector, 0, , esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+                myApLayer = m_aplayers.Create("River", True, ApLayerType.apFeatureLayer, 0, , esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
                 m_aplayers.Add(myApLayer, myApLayer.TagName)
-                myApLayer = m_aplayers.Create("Subbasin", True, ApLayerType.apVector, 0, , esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+                myApLayer = m_aplayers.Create("Subbasin", True, ApLayerType.apFeatureLayer, 0, , esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
                 m_aplayers.Add(myApLayer, myApLayer.TagName)
 
                 'fields need to create

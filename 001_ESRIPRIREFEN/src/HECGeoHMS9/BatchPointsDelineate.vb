@@ -131,19 +131,19 @@ Public Class BatchPointsDelineate
             Dim apError As ApFramework9.ApError
             '
             apLayers = New ApFramework9.ApLayers
-            apLayer = apLayers.Create("FlowDirGrid", True, ApFramework9.ApLayerType.APGridLayer)
+            apLayer = apLayers.Create("FlowDirGrid", True, ApFramework9.ApLayerType.apRasterLayer)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("FlowAccGrid", True, ApFramework9.ApLayerType.APGridLayer)
+            apLayer = apLayers.Create("FlowAccGrid", True, ApFramework9.ApLayerType.apRasterLayer)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("StreamLink", True, ApFramework9.ApLayerType.APGridLayer)
+            apLayer = apLayers.Create("StreamLink", True, ApFramework9.ApLayerType.apRasterLayer)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("ProjectPoint", True, ApFramework9.ApLayerType.APFeatureLayer)
+            apLayer = apLayers.Create("ProjectPoint", True, ApFramework9.ApLayerType.apFeatureLayer)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("River", True, ApFramework9.ApLayerType.APFeatureLayer, , , esriGeometryType.esriGeometryPolyline)
+            apLayer = apLayers.Create("River", True, ApFramework9.ApLayerType.apFeatureLayer, , , esriGeometryType.esriGeometryPolyline)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("Subbasin", True, ApFramework9.ApLayerType.APFeatureLayer, , , esriGeometryType.esriGeometryPolygon)
+            apLayer = apLayers.Create("Subbasin", True, ApFramework9.ApLayerType.apFeatureLayer, , , esriGeometryType.esriGeometryPolygon)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("BatchPoint", True, ApFramework9.ApLayerType.APFeatureLayer)
+            apLayer = apLayers.Create("BatchPoint", True, ApFramework9.ApLayerType.apFeatureLayer)
             apLayers.Add(apLayer, apLayer.TagName)
             'Check layer Attributes
             apFields = apLayer.Fields

@@ -171,10 +171,10 @@ Namespace HECGeoHMS9
                 Dim myThemes As ApLayers = New ApLayersClass
                 Dim aLayer As ApLayer
                 ' add sub-basin theme
-                aLayer = myThemes.Create("Subbasin", True, ApFramework9.ApLayerType.apLayerDynamic, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
+                aLayer = myThemes.Create("Subbasin", True, ApFramework9.ApLayerType.apFeatureLayer, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
                 myThemes.Add(aLayer, aLayer.TagName)
 
-                aLayer = myThemes.Create("River", True, ApFramework9.ApLayerType.apLayerDynamic, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
+                aLayer = myThemes.Create("River", True, ApFramework9.ApLayerType.apFeatureLayer, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
                 myThemes.Add(aLayer, aLayer.TagName)
 
                 Dim optValues As New DCollection

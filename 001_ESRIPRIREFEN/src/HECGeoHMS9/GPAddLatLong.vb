@@ -185,7 +185,7 @@ Namespace HECGeoHMS9
                 apLayerOuts = New ApLayersClass
                 Dim apApLayerOut As ApLayer
                 Dim fields As ApFields
-                apApLayerOut = apLayerOuts.Create("Point", True, ApLayerType.apPoint, ApLayerCreation.apCreateNothing, Nothing, _
+                apApLayerOut = apLayerOuts.Create("Point", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, _
                                                    ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFT_Simple, False, "", _
                                                    "", "", "", ApHas.apHasNo, ApHas.apHasNo, "", True)
 
@@ -258,7 +258,7 @@ Namespace HECGeoHMS9
 
                 ' This is the same template layer and field set that UpdateParameters builds, and
                 ' both definitions must agree.
-                apApLayerIn = inputApLayers.Create("Point", True, ApLayerType.apPoint, ApLayerCreation.apCreateNothing, Nothing, _
+                apApLayerIn = inputApLayers.Create("Point", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, _
   ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFT_Simple, False, "", _
   "", "", "", ApHas.apHasNo, ApHas.apHasNo, "", True)
 

@@ -187,7 +187,7 @@ Public Class GPBasinAutoName
             'create derived layer subbasin
             Dim derivedLayers As ApFramework9.ApLayers = New ApFramework9.ApLayers
             Dim subbasinLayer As ApFramework9.ApLayer
-            subbasinLayer = derivedLayers.Create(ApStandard.C_LN_Subbasin, True, ApFramework9.ApLayerType.FeatureLayer, ApFramework9.ApLayerCreation.CreateFromBlank, Nothing, esriGeometryType.esriGeometryPoint, _
+            subbasinLayer = derivedLayers.Create(ApStandard.C_LN_Subbasin, True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, _
             esriFeatureType.esriFTSimple, False)
             'create derived field TagName and NAME for subbasin
             Dim NAMEField As ApFramework9.ApField
@@ -273,7 +273,7 @@ Public Class GPBasinAutoName
             Dim HYDROIDField As ApFramework9.ApField
             Dim layerFeatureFields As ApFramework9.ApFields
 
-            subbasinLayer = subbasinLayers.Create(ApStandard.C_LN_Subbasin, True, ApFramework9.ApLayerType.FeatureLayer, ApFramework9.ApLayerCreation.CreateFromBlank, Nothing, esriGeometryType.esriGeometryPoint, _
+            subbasinLayer = subbasinLayers.Create(ApStandard.C_LN_Subbasin, True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, _
             esriFeatureType.esriFTSimple, False)
             'create derived field TagName and HYDROID for subbasin
             layerFeatureFields = subbasinLayer.Fields

@@ -198,8 +198,8 @@ Public Class GPCentroidElevation
             Dim pLayer As ApFramework9.ApLayer
             Dim pFields As ApFramework9.ApFields
             Dim pField As ApFramework9.ApField
-            pLayer = pLayers.Create("Centroid", True, ApFramework9.ApLayerType.apLayerTypeBase, _
-                                    ApFramework9.ApLayerCreation.apLayerCreationDefault, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
+            pLayer = pLayers.Create("Centroid", True, ApFramework9.ApLayerType.apFeatureLayer, _
+                                    ApFramework9.ApLayerCreation.apLayerMustExist, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                                     ARDN.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasFalse, ApFramework9.ApHas.apHasFalse, "", True)
             pFields = pLayer.fields
             ' The Centroid layer must carry an ELEVATION field, because the execute step writes
@@ -284,8 +284,8 @@ Public Class GPCentroidElevation
 
             calParam = paramvalues.Element(m_rawDEMIndex)
             Dim calGpValue As ARDN.IGPValue = m_gpUtilities.UnpackGPValue(calParam)
-            centroidElevationLayer = centroidElevationLayers.Create("RawDEM", True, ApFramework9.ApLayerType.apLayerTypeBase, _
-                                    ApFramework9.ApLayerCreation.apLayerCreationDefault, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
+            centroidElevationLayer = centroidElevationLayers.Create("RawDEM", True, ApFramework9.ApLayerType.apFeatureLayer, _
+                                    ApFramework9.ApLayerCreation.apLayerMustExist, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                                     ARDN.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasFalse, ApFramework9.ApHas.apHasFalse, "", True)
             centroidElevationLayers.Add(centroidElevationLayer, centroidElevationLayer.TagName)
             ' The tag name is the key that links this layer definition to its GP value.
@@ -296,8 +296,8 @@ Public Class GPCentroidElevation
             Dim centroidLayer As ApFramework9.ApLayer
             Dim fields As ApFramework9.ApFields
             Dim elevField As ApFramework9.ApField
-            centroidLayer = centroidElevationLayers.Create("Centroid", True, ApFramework9.ApLayerType.apLayerTypeBase, _
-                                    ApFramework9.ApLayerCreation.apLayerCreationDefault, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
+            centroidLayer = centroidElevationLayers.Create("Centroid", True, ApFramework9.ApLayerType.apFeatureLayer, _
+                                    ApFramework9.ApLayerCreation.apLayerMustExist, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                                     ARDN.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasFalse, ApFramework9.ApHas.apHasFalse, "", True)
             fields = centroidLayer.fields
             elevField = fields.create("ELEVATION", ApFramework9.ApFieldMustExist.apFieldMustExist, ARDN.esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)

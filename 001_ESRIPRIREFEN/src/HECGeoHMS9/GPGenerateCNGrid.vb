@@ -190,7 +190,7 @@ Public Class GPGenerateCNGrid
             m_parameters = paramvalues
             Dim configApLayer As ApLayer
             Dim layers As ApLayers = New ApLayersClass
-            Dim soilsClipApLayer As ApLayer = layers.Create("SoilLUPoly", True, ApLayerType.Standard, ApLayerCreation.LoadIfExist, _
+            Dim soilsClipApLayer As ApLayer = layers.Create("SoilLUPoly", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
                                              Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
                 False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", 1)
 
@@ -261,7 +261,7 @@ Public Class GPGenerateCNGrid
 
             Dim aplayer2Param As Hashtable = New Hashtable()
             'first get paramters into hashtable and then update the old paramter and add new parameters
-            Dim layer As ApLayer = layers.Create("HydroDEM", True, ApLayerType.Standard, ApLayerCreation.LoadIfExist, _
+            Dim layer As ApLayer = layers.Create("HydroDEM", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
                 Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
                 False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", True)
 
@@ -275,7 +275,7 @@ Public Class GPGenerateCNGrid
             aplayer2Param.Add(layer.TagName, gpValue)
 
 
-            layer = layers.Create("SoilLUPoly", True, ApLayerType.Standard, ApLayerCreation.LoadIfExist, _
+            layer = layers.Create("SoilLUPoly", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
                                                          Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
                 False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", 1)
 
@@ -305,7 +305,7 @@ Public Class GPGenerateCNGrid
             aplayer2Param.Add(layer.TagName, gpValue)
 
 
-            layer = layers.Create("CNLookUp", True, ApLayerType.Standard, ApLayerCreation.LoadIfExist, _
+            layer = layers.Create("CNLookUp", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
                                             Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
                 False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", True)
 
@@ -330,7 +330,7 @@ Public Class GPGenerateCNGrid
             gpValue = m_gpUtilities.UnpackGPValue(gpPara)
             aplayer2Param.Add(layer.TagName, gpValue)
 
-            layer = layers.Create("CNGrid", False, ApLayerType.Standard, ApLayerCreation.LoadIfExist, _
+            layer = layers.Create("CNGrid", False, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
             Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
                 False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", True)
 

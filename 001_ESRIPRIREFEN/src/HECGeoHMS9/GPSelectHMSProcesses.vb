@@ -267,7 +267,7 @@ Public Class GPSelectHMSProcesses
             apLayers = New ApLayersClass
             ' A temporary Subbasin layer listing the three method fields is built so the chosen
             ' input can be checked for them against the configured template layer.
-            subbasinTempLayer = apLayers.Create("Subbasin", True, ApLayerType.APLAYER_LAYER, ApLayerCreation.APLCRE_NONE, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            subbasinTempLayer = apLayers.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apFields = subbasinTempLayer.Fields
             tempField = apFields.Create("LOSSMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
@@ -290,7 +290,7 @@ Public Class GPSelectHMSProcesses
             'Init Hard-code River Layer
             apLayers = New ApLayersClass
             ' Same as the subbasin layer, with the single route field the river input must carry.
-            riverTempLayer = apLayers.Create("River", True, ApLayerType.APLAYER_LAYER, ApLayerCreation.APLCRE_NONE, Nothing, esriGeometryType.esriGeometryLine, esriFeatureType.esriFTSimple, False)
+            riverTempLayer = apLayers.Create("River", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryLine, esriFeatureType.esriFTSimple, False)
             apFields = riverTempLayer.Fields
             tempField = apFields.Create("ROUTEMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
@@ -377,7 +377,7 @@ Public Class GPSelectHMSProcesses
 
             ' This layer only describes the expected tag and fields; the real feature class is
             ' bound later from the parameter value.
-            subbasinTempLayer = apLayers.Create(Subbasin, True, ApLayerType.APLAYER_LAYER, ApLayerCreation.APLCRE_NONE, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            subbasinTempLayer = apLayers.Create(Subbasin, True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apFields = subbasinTempLayer.Fields
             tempField = apFields.Create("LOSSMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
@@ -391,7 +391,7 @@ Public Class GPSelectHMSProcesses
             param = paramvalues.Element(m_riverIndex)
             paramValue = m_gpUtilities.UnpackGPValue(param)
 
-            riverTempLayer = apLayers.Create("River", True, ApLayerType.APLAYER_LAYER, ApLayerCreation.APLCRE_NONE, Nothing, esriGeometryType.esriGeometryLine, esriFeatureType.esriFTSimple, False)
+            riverTempLayer = apLayers.Create("River", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryLine, esriFeatureType.esriFTSimple, False)
             apFields = riverTempLayer.Fields
             tempField = apFields.Create("ROUTEMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)

@@ -349,10 +349,10 @@ Label_Exit:
 
             ' Link and node layers are named per project, for example HMSLink999 when the default
             ' ID is used.
-            pApLayer = cApLayers.Create("HMSLink", False, , ApFramework9.ApLayerCreation.ApConst_ApLayerCreation_Off, , esriGeometryType.esriGeometryPolyline, , , "HMSLink" & CStr(m_HMSConfig.ProjectID), , , , , , , True)
+            pApLayer = cApLayers.Create("HMSLink", False, , ApFramework9.ApLayerCreation.apLayerCreate, , esriGeometryType.esriGeometryPolyline, , , "HMSLink" & CStr(m_HMSConfig.ProjectID), , , , , , , True)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = cApLayers.Create("HMSNode", False, , ApFramework9.ApLayerCreation.ApConst_ApLayerCreation_Off, , esriGeometryType.esriGeometryPoint, , , "HMSNode" & CStr(m_HMSConfig.ProjectID), , , , , , , True)
+            pApLayer = cApLayers.Create("HMSNode", False, , ApFramework9.ApLayerCreation.apLayerCreate, , esriGeometryType.esriGeometryPoint, , , "HMSNode" & CStr(m_HMSConfig.ProjectID), , , , , , , True)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
             dAPLayers = New ApFramework9.dCollection

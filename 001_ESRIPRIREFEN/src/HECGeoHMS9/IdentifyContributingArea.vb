@@ -183,7 +183,7 @@ Public NotInheritable Class IdentifyContributingArea
                 Dim layers As New ApLayers
                 ' The tag "FlowAccGrid" is the key that IdentifyContributingAreaWk looks up. Both
                 ' places must use the same string.
-                Dim layer As ApLayer = layers.Create("FlowAccGrid", True, ApLayerType.ApRasterLayer)
+                Dim layer As ApLayer = layers.Create("FlowAccGrid", True, ApLayerType.apRasterLayer)
                 layers.Add(layer, layer.TagName)
 
                 ' prepare apLayers from Collection

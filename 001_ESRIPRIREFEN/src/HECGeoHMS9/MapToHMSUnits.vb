@@ -153,7 +153,7 @@ Public Class MapToHMSUnits
             tempApLayers = New ApLayers
             ' RawDEM is added ahead of the configured layers so the worker can find it by tag name
             ' and derive meters per map unit.
-            Layer = tempApLayers.Create("RawDEM", True, ApLayerType.ftRaster)
+            Layer = tempApLayers.Create("RawDEM", True, ApLayerType.apRasterLayer)
             tempApLayers.Add(Layer, Layer.TagName)
 
             If Not XMLNode Is Nothing Then

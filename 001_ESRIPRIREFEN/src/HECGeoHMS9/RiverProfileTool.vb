@@ -285,7 +285,7 @@ Public Class RiverProfileTool
             m_apLayers = New ApLayers
             ' The river polyline layer and the DEM grid are required. Every layer added after the
             ' DEM sets AllowNull, so a map without them still resolves.
-            apLayer = m_apLayers.Create("Line2Profile", True, ApLayerType.Shapefile, ApLayerCreation.None, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "Line2Profile", "River (Line) Layer:")
+            apLayer = m_apLayers.Create("Line2Profile", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "Line2Profile", "River (Line) Layer:")
             apFields = HMSFunctions.GetRiverFieldsForSplitting()
             For Each apField In apFields
                 apField.MustExist = 2
@@ -293,26 +293,26 @@ Public Class RiverProfileTool
             apLayer.Fields = apFields
             m_apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = m_apLayers.Create(k_ProfileDEM, True, ApLayerType.Grid)
+            apLayer = m_apLayers.Create(k_ProfileDEM, True, ApLayerType.apRasterLayer)
             m_apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = m_apLayers.Create("FlowDirGrid", True, ApLayerType.Grid)
+            apLayer = m_apLayers.Create("FlowDirGrid", True, ApLayerType.apRasterLayer)
             apLayer.AllowNull = True
             m_apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = m_apLayers.Create("FlowAccGrid", True, ApLayerType.Grid)
+            apLayer = m_apLayers.Create("FlowAccGrid", True, ApLayerType.apRasterLayer)
             apLayer.AllowNull = True
             m_apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = m_apLayers.Create("StreamLink", True, ApLayerType.Grid)
+            apLayer = m_apLayers.Create("StreamLink", True, ApLayerType.apRasterLayer)
             apLayer.AllowNull = True
             m_apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = m_apLayers.Create("ProjectPoint", True, ApLayerType.Shapefile)
+            apLayer = m_apLayers.Create("ProjectPoint", True, ApLayerType.apFeatureLayer)
             apLayer.AllowNull = True
             m_apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = m_apLayers.Create("Subbasin", True, ApLayerType.Shapefile, ApLayerCreation.None, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon)
+            apLayer = m_apLayers.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon)
             apLayer.AllowNull = True
             m_apLayers.Add(apLayer, apLayer.TagName)
 

@@ -56,7 +56,7 @@ Public Class RiverSplitTool
             Dim pApLayers As New ApLayers
             Dim pApLayer As ApLayer
             For Each sTag In {"FlowDirGrid", "StreamLink"}
-                pApLayer = pApLayers.Create(sTag, True, ApLayerType.apGridLayer, ApLayerCreation.apLayerMustExist)
+                pApLayer = pApLayers.Create(sTag, True, ApLayerType.apRasterLayer, ApLayerCreation.apLayerMustExist)
                 pApLayers.Add(pApLayer, pApLayer.TagName)
             Next
             pApLayer = pApLayers.Create("ProjectPoint", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint)
