@@ -70,53 +70,9 @@ Namespace ApFramework9
     ''' </summary>
     Public Enum ApFieldMustExist
         apFieldNoCheck = 0          ' optional, not checked
-        apFieldMustExist = 1        ' must exist; also spelled APFieldMustExist (HG/BatchPointsDelineate.vb:148-154)
+        apFieldMustExist = 1        ' must exist
         apFieldMustExistUseName = 2 ' must exist under the name given
         apFieldCreateIfMissing = 3  ' created when missing (HG/SubbasinDivideTool.vb:376-382)
-
-        ' Optional
-        apFldOptional = apFieldNoCheck              ' HG/InverseDistance.vb:175: GAGETYPE, FieldExist checked before use
-        AP_Optional = apFieldNoCheck                ' HG/frmStartNewProject.vb:133: ApField used as a list entry only
-
-        ' Inputs the code reads
-        ApFieldMustExistMust = apFieldMustExist     ' HG/HMSFunctions.TablesAndFiles.vb:165-176: River DRAINID, FROM_NODE, TO_NODE, NEXTDOWNID, HYDROID
-        FIELD_MUST_EXIST = apFieldMustExist         ' HG/AddHMSElements.vb:243-252: TYPE, HYELEMTYPE (its domain is read at :372)
-        MustExist = apFieldMustExist                ' HG/GPBasinCentroid.vb:346-381, HG/GPGenerateCNGrid.vb:285-324: inputs read
-        apMustExist = apFieldMustExist              ' HG/GPRiverAutoName.vb:287: HYDROID read
-        CanCreateByUser = apFieldMustExist          ' HG/GPBasinAutoName.vb:282: HYDROID read (comment at :280)
-        AONO_MUST_EXIST = apFieldMustExist          ' HG/GPSubbasinParametersFromRaster.vb:386: HYDROID, the zone field
-        ApFieldExist = apFieldMustExist             ' also apFieldExist: HG/GPSubbasinParametersFromFeatures.vb:377 HYDROID,
-                                                    ' HG/GPGridCellProcessing.vb:314 Subbasin NAME
-        apFieldMustExistMustUseMatchingName = apFieldMustExist  ' HG/GPLongestFlowPath.vb:343: input Subbasin HYDROID
-        ApConst_ApFldMustExist_Yes = apFieldMustExist           ' HG/HMSSchematicTopo.vb:328,346: DRAINID, HYDROID read
-        fldExists = apFieldMustExist                ' HG/MapToHMSUnits.vb:188: existing fields converted in place
-        emMustExist = apFieldMustExist              ' HG/GPGageThiessenPolygon.vb:300,302: input GagePoint fields
-        ApFieldInput = apFieldMustExist             ' HG/GPCentroidalLongestFlowPath.vb:300-320: input HYDROID, DRAINID
-
-        ' Fields the tool writes: created when missing
-        apRequireIfMissing = apFieldCreateIfMissing ' HG/RiverMerge.vb:161-167: HIDORG, HIDNEW, STATUS, DATETIME, as in
-                                                    ' HG/SubbasinDivideTool.vb:376-382 (apFieldCreateIfMissing)
-        apFldMustCreate = apFieldCreateIfMissing    ' HG/BasinSplit.vb:375-384: the same four ("fields need to create", :370)
-        Show = apFieldCreateIfMissing               ' HG/RiverProfileTool.vb:320-329: the same four
-        ApFldMustBeThere = apFieldCreateIfMissing   ' HG/BasinMerge.vb:173-179: the same four
-        Yes = apFieldCreateIfMissing                ' HG/GPRiverSlope.vb:189-193,278-282: SLP, ELEVUP, ELEVDS written at :424-426
-        ApFieldNeedToCreate = apFieldCreateIfMissing    ' HG/GPRiverLength.vb:207,283: RIVLEN written
-        Must = apFieldCreateIfMissing               ' HG/GPBasinSlope.vb:229,319: BASINSLOPE written (:449)
-        CreateIfNotExist = apFieldCreateIfMissing   ' HG/GPGenerateCNGrid.vb:201,298: CN written
-        apFieldMustNew = apFieldCreateIfMissing     ' HG/GPAddLatLong.vb:196-272: LATDMS, LONGDMS written
-        apMustNotExist = apFieldCreateIfMissing     ' HG/GPRiverAutoName.vb:209,289: NAME written
-        UseExisting = apFieldCreateIfMissing        ' HG/GPBasinAutoName.vb:195,285: NAME written (comment at :280)
-        MustNotExist = apFieldCreateIfMissing       ' HG/GPBasinCentroid.vb:228,392: DRAINID of the output Centroid
-        apFieldMustExistMustUseExistingName = apFieldCreateIfMissing    ' HG/GPLongestFlowPath.vb:225-252,353-371: fields of
-                                                                        ' the output LongestFlowPath, written at :673-685
-        AONO_UNKNOWN = apFieldCreateIfMissing       ' HG/GPSubbasinParametersFromRaster.vb:324,390: parameter fields written at
-                                                    ' :534; same place as ApFieldExistOrCreate in HG/GPSubbasinParametersFromFeatures.vb:380
-        ApFieldExistOrCreate = apFieldCreateIfMissing   ' HG/GPSubbasinParametersFromFeatures.vb:218,231,302,380
-        ApConst_ApFldMustExist_ForceToCreate = apFieldCreateIfMissing   ' HG/HMSSchematicTopo.vb:336,338: ISHEAD, ISDONE
-        ApFieldAlways = apFieldCreateIfMissing      ' HG/GPCentroidalLongestFlowPath.vb:234-236,332-334: output fields
-        emExist = apFieldCreateIfMissing            ' HG/GPGageThiessenPolygon.vb:222-225,317-319: fields of the output GagePoly
-        APFM_DONTCHECK = apFieldCreateIfMissing     ' HG/GPSelectHMSProcesses.vb:272-396: LOSSMET, TRANSMET, BASEMET,
-                                                    ' ROUTEMET written at :641,735; no other code makes them
     End Enum
 
     ''' <summary>

@@ -244,16 +244,16 @@ Public Class AddHMSElements
                 pFields.Add(fld)
                 ' TYPE, HYELEMTYPE, ISDONE and ISINTERACTIVE are written later and so must exist.
                 ' HYDROID, NAME and DESCRIPTION are declared without that flag.
-                fld = pFields.Create("TYPE", ApFramework9.ApFieldMustExist.FIELD_MUST_EXIST, _
+                fld = pFields.Create("TYPE", ApFramework9.ApFieldMustExist.apFieldMustExist, _
                     esriFieldType.esriFieldTypeInteger)
                 pFields.Add(fld)
-                fld = pFields.Create("HYELEMTYPE", ApFramework9.ApFieldMustExist.FIELD_MUST_EXIST, _
+                fld = pFields.Create("HYELEMTYPE", ApFramework9.ApFieldMustExist.apFieldMustExist, _
                     esriFieldType.esriFieldTypeInteger)
                 pFields.Add(fld)
-                fld = pFields.Create("ISDONE", ApFramework9.ApFieldMustExist.FIELD_MUST_EXIST, _
+                fld = pFields.Create("ISDONE", ApFramework9.ApFieldMustExist.apFieldMustExist, _
                     esriFieldType.esriFieldTypeInteger)
                 pFields.Add(fld)
-                fld = pFields.Create("ISINTERACTIVE", ApFramework9.ApFieldMustExist.FIELD_MUST_EXIST, _
+                fld = pFields.Create("ISINTERACTIVE", ApFramework9.ApFieldMustExist.apFieldMustExist, _
                     esriFieldType.esriFieldTypeInteger)
                 pFields.Add(fld)
 

@@ -170,13 +170,13 @@ Partial Public Class BasinMerge
             m_apLayers.Add(pApLayer, pApLayer.TagName)
 
             pApFields = New ApFramework9.ApFields
-            pApField = pApFields.Create("HIDORG", ApFramework9.ApFieldMustExist.ApFldMustBeThere, esriFieldType.esriFieldTypeInteger, "HIDORG", "HIDORG", 8, 0, "HIDORG")
+            pApField = pApFields.Create("HIDORG", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "HIDORG", "HIDORG", 8, 0, "HIDORG")
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("HIDNEW", ApFramework9.ApFieldMustExist.ApFldMustBeThere, esriFieldType.esriFieldTypeInteger, "HIDNEW", "HIDNEW", 8, 0, "HIDNEW")
+            pApField = pApFields.Create("HIDNEW", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "HIDNEW", "HIDNEW", 8, 0, "HIDNEW")
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("STATUS", ApFramework9.ApFieldMustExist.ApFldMustBeThere, esriFieldType.esriFieldTypeInteger, "STATUS", "STATUS", 4, 0, "STATUS")
+            pApField = pApFields.Create("STATUS", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "STATUS", "STATUS", 4, 0, "STATUS")
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("DATETIME", ApFramework9.ApFieldMustExist.ApFldMustBeThere, esriFieldType.esriFieldTypeString, "DATETIME", "DATETIME", 24, 0, "DATETIME")
+            pApField = pApFields.Create("DATETIME", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, "DATETIME", "DATETIME", 24, 0, "DATETIME")
             pApFields.Add(pApField, pApField.TagName)
 
             '==============================================================

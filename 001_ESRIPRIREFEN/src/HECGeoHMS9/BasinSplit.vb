@@ -373,16 +373,16 @@ Namespace HECGeoHMS9
                 myApFields = New ApFields
 
                 'define fields
-                apFld = myApFields.Create("HIDORG", ApFieldMustExist.apFldMustCreate, esriFieldType.esriFieldTypeInteger, "HIDORG", "HIDORG", 8, 0, "HIDORG", 1)
+                apFld = myApFields.Create("HIDORG", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "HIDORG", "HIDORG", 8, 0, "HIDORG", 1)
                 myApFields.Add(apFld, apFld.TagName)
 
-                apFld = myApFields.Create("HIDNEW", ApFieldMustExist.apFldMustCreate, esriFieldType.esriFieldTypeInteger, "HIDNEW", "HIDNEW", 8, 0, "HIDNEW", 1)
+                apFld = myApFields.Create("HIDNEW", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "HIDNEW", "HIDNEW", 8, 0, "HIDNEW", 1)
                 myApFields.Add(apFld, apFld.TagName)
 
-                apFld = myApFields.Create("STATUS", ApFieldMustExist.apFldMustCreate, esriFieldType.esriFieldTypeInteger, "STATUS", "STATUS", 4, 0, "STATUS", 1)
+                apFld = myApFields.Create("STATUS", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "STATUS", "STATUS", 4, 0, "STATUS", 1)
                 myApFields.Add(apFld, apFld.TagName)
 
-                apFld = myApFields.Create("DATETIME", ApFieldMustExist.apFldMustCreate, esriFieldType.esriFieldTypeString, "DATETIME", "DATETIME", 24, 0, "DATETIME", 1)
+                apFld = myApFields.Create("DATETIME", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, "DATETIME", "DATETIME", 24, 0, "DATETIME", 1)
                 myApFields.Add(apFld, apFld.TagName)
 
                 myCol = New dCollection

@@ -147,13 +147,13 @@ Public Class BatchPointsDelineate
             apLayers.Add(apLayer, apLayer.TagName)
             'Check layer Attributes
             apFields = apLayer.Fields
-            apField = apFields.Create("NAME", ApFramework9.ApFieldMustExist.APFieldMustExist, esriFieldType.esriFieldTypeString)
+            apField = apFields.Create("NAME", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("DESCRIPT", ApFramework9.ApFieldMustExist.APFieldMustExist, esriFieldType.esriFieldTypeString)
+            apField = apFields.Create("DESCRIPT", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("SNAPON", ApFramework9.ApFieldMustExist.APFieldMustExist, esriFieldType.esriFieldTypeSmallInteger)
+            apField = apFields.Create("SNAPON", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeSmallInteger)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("BATCHDONE", ApFramework9.ApFieldMustExist.APFieldMustExist, esriFieldType.esriFieldTypeSmallInteger)
+            apField = apFields.Create("BATCHDONE", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeSmallInteger)
             apFields.Add(apField, apField.TagName)
 
             'check output layer names

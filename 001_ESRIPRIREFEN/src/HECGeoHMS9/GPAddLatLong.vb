@@ -193,10 +193,10 @@ Namespace HECGeoHMS9
 
                 'add fields
                 Dim field As ApField
-                field = fields.Create("LATDMS", ApFieldMustExist.apFieldMustNew, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+                field = fields.Create("LATDMS", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
                 fields.Add(field, field.TagName)
 
-                field = fields.Create("LONGDMS", ApFieldMustExist.apFieldMustNew, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+                field = fields.Create("LONGDMS", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
                 fields.Add(field, field.TagName)
 
                 apLayerOuts.Add(apApLayerOut, apApLayerOut.TagName)
@@ -266,10 +266,10 @@ Namespace HECGeoHMS9
 
                 'add fields
                 Dim field As ApField
-                field = fields.Create("LATDMS", ApFieldMustExist.apFieldMustNew, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+                field = fields.Create("LATDMS", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
                 fields.Add(field, field.TagName)
 
-                field = fields.Create("LONGDMS", ApFieldMustExist.apFieldMustNew, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+                field = fields.Create("LONGDMS", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
                 fields.Add(field, field.TagName)
 
                 inputApLayers.Add(apApLayerIn, apApLayerIn.TagName)

@@ -192,7 +192,7 @@ Public Class GPBasinAutoName
             'create derived field TagName and NAME for subbasin
             Dim NAMEField As ApFramework9.ApField
             Dim subbasinFields As ApFramework9.ApFields = subbasinLayer.Fields
-            NAMEField = subbasinFields.Create(ApStandard.C_fld_NAME, ApFramework9.ApFieldMustExist.UseExisting, esriFieldType.esriFieldTypeString)
+            NAMEField = subbasinFields.Create(ApStandard.C_fld_NAME, ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             subbasinFields.Add(NAMEField, NAMEField.TagName)
             derivedLayers.Add(subbasinLayer, subbasinLayer.TagName)
 
@@ -279,10 +279,10 @@ Public Class GPBasinAutoName
             layerFeatureFields = subbasinLayer.Fields
             ' The loop reads HydroID and writes NAME, so this layer definition must carry both
             ' fields. UpdateParameters declares only NAME.
-            HYDROIDField = layerFeatureFields.Create(ApStandard.C_fld_HYDROID, ApFramework9.ApFieldMustExist.CanCreateByUser, esriFieldType.esriFieldTypeString)
+            HYDROIDField = layerFeatureFields.Create(ApStandard.C_fld_HYDROID, ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
             layerFeatureFields.Add(HYDROIDField, HYDROIDField.TagName)
             'create derived field TagName and NAME for subbasin
-            NAMEField = layerFeatureFields.Create(ApStandard.C_fld_NAME, ApFramework9.ApFieldMustExist.UseExisting, esriFieldType.esriFieldTypeString)
+            NAMEField = layerFeatureFields.Create(ApStandard.C_fld_NAME, ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             layerFeatureFields.Add(NAMEField, NAMEField.TagName)
             subbasinLayers.Add(subbasinLayer, subbasinLayer.TagName)
             ' The input value is keyed by the layer's tag name so GetApLayersByGPValueCollection

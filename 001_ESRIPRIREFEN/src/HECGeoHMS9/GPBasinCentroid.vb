@@ -225,7 +225,7 @@ Public Class GPBasinCentroid
             Dim newApLayer As ApLayer = newApLayers.Create("Centroid", False)
             theApFields = newApLayer.Fields
             ' DRAINID must not already exist on the centroid layer; the tool creates it.
-            apDRAINIDField = theApFields.Create("DRAINID", ApFieldMustExist.MustNotExist, esriFieldType.esriFieldTypeString)
+            apDRAINIDField = theApFields.Create("DRAINID", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             theApFields.Add(apDRAINIDField, apDRAINIDField.TagName)
             newApLayers.Add(newApLayer, newApLayer.TagName)
 
@@ -343,7 +343,7 @@ Public Class GPBasinCentroid
             curApLayer = newApLayers.Create("Subbasin", True)
             newApLayers.Add(curApLayer, curApLayer.TagName)
             theApFields = curApLayer.Fields
-            curApField = theApFields.Create("HYDROID", ApFieldMustExist.MustExist, esriFieldType.esriFieldTypeString)
+            curApField = theApFields.Create("HYDROID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
             theApFields.Add(curApField, curApField.TagName)
             newApLayers.Add(curApLayer, curApLayer.TagName)
             valueCollection.Add(curApLayer.TagName, gpValue)
@@ -354,11 +354,11 @@ Public Class GPBasinCentroid
                 gpValue = m_gpUtilities.UnpackGPValue(gpParam)
                 curApLayer = newApLayers.Create("River", True)
                 theApFields = curApLayer.Fields
-                curApField = theApFields.Create("HYDROID", ApFieldMustExist.MustExist, esriFieldType.esriFieldTypeString)
+                curApField = theApFields.Create("HYDROID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
                 theApFields.Add(curApField, curApField.TagName)
-                curApField = theApFields.Create("DRAINID", ApFieldMustExist.MustExist, esriFieldType.esriFieldTypeString)
+                curApField = theApFields.Create("DRAINID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
                 theApFields.Add(curApField, curApField.TagName)
-                curApField = theApFields.Create("NEXTDOWNID", ApFieldMustExist.MustExist, esriFieldType.esriFieldTypeString)
+                curApField = theApFields.Create("NEXTDOWNID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
                 theApFields.Add(curApField, curApField.TagName)
                 newApLayers.Add(curApLayer, curApLayer.TagName)
                 valueCollection.Add(curApLayer.TagName, gpValue)
@@ -378,7 +378,7 @@ Public Class GPBasinCentroid
                 gpValue = m_gpUtilities.UnpackGPValue(gpParam)
                 curApLayer = newApLayers.Create("LongestFlowPath", True)
                 theApFields = curApLayer.Fields
-                curApField = theApFields.Create("DRAINID", ApFieldMustExist.MustExist, esriFieldType.esriFieldTypeString)
+                curApField = theApFields.Create("DRAINID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
                 theApFields.Add(curApField, curApField.TagName)
                 newApLayers.Add(curApLayer, curApLayer.TagName)
                 valueCollection.Add(curApLayer.TagName, gpValue)
@@ -389,7 +389,7 @@ Public Class GPBasinCentroid
             gpValue = m_gpUtilities.UnpackGPValue(gpParam)
             curApLayer = newApLayers.Create("Centroid", False)
             theApFields = curApLayer.Fields
-            curApField = theApFields.Create("DRAINID", ApFieldMustExist.MustNotExist, esriFieldType.esriFieldTypeString)
+            curApField = theApFields.Create("DRAINID", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             theApFields.Add(curApField, curApField.TagName)
             newApLayers.Add(curApLayer, curApLayer.TagName)
             valueCollection.Add(curApLayer.TagName, gpValue)

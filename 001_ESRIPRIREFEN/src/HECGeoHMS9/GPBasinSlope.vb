@@ -226,7 +226,7 @@ Public Class GPBasinSlope
             apFields = apLayer.Fields
             ' The BASINSLOPE tag is marked as a field that must exist on the subbasin layer.
             apField = apFields.Create("BASINSLOPE", _
-                ApFramework9.ApFieldMustExist.Must, esriFieldType.esriFieldTypeString, _
+                ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, _
                 Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
@@ -317,7 +317,7 @@ Public Class GPBasinSlope
                 esriFeatureType.esriFTSimple, False, "", "", "", "", Nothing, Nothing, "", True)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("BASINSLOPE", _
-                ApFramework9.ApFieldMustExist.Must, esriFieldType.esriFieldTypeString, _
+                ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, _
                 Nothing, Nothing, 0, 0, Nothing, 1)
             pApFields.Add(pApField, pApField.TagName)
 

@@ -231,9 +231,9 @@ Namespace HECGeoHMS9
                 apLyr = apLyrs.Create("CentroidalLongestFlowPath", False)
 
                 With apLyr.Fields
-                    apFld = .Create("DRAINID", ApFieldMustExist.ApFieldAlways, esriFieldType.esriFieldTypeString)
+                    apFld = .Create("DRAINID", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
                     .Add(apFld, apFld.TagName)
-                    apFld = .Create("CENTROIDALFL", ApFieldMustExist.ApFieldAlways, esriFieldType.esriFieldTypeString)
+                    apFld = .Create("CENTROIDALFL", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
                     .Add(apFld, apFld.TagName)
                 End With
                 apLyrs.Add(apLyr, apLyr.TagName)
@@ -297,7 +297,7 @@ Namespace HECGeoHMS9
                 gpVal = m_gpUtilities.UnpackGPValue(gpParam)
                 apLyr = apLayers.Create("Subbasin", True)
                 apFlds = apLyr.Fields
-                apFld = apFlds.Create("HYDROID", ApFieldMustExist.ApFieldInput, esriFieldType.esriFieldTypeString)
+                apFld = apFlds.Create("HYDROID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
                 apFlds.Add(apFld, apFld.TagName)
                 apLayers.Add(apLyr, apLyr.TagName)
                 dicLayerGPValue.Add(apLyr.TagName, gpVal)
@@ -307,7 +307,7 @@ Namespace HECGeoHMS9
                 gpVal = m_gpUtilities.UnpackGPValue(gpParam)
                 apLyr = apLayers.Create("Centroid", True)
                 apFlds = apLyr.Fields
-                apFld = apFlds.Create("DRAINID", ApFieldMustExist.ApFieldInput, esriFieldType.esriFieldTypeString)
+                apFld = apFlds.Create("DRAINID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
                 apFlds.Add(apFld, apFld.TagName)
                 apLayers.Add(apLyr, apLyr.TagName)
                 dicLayerGPValue.Add(apLyr.TagName, gpVal)
@@ -317,7 +317,7 @@ Namespace HECGeoHMS9
                 gpVal = m_gpUtilities.UnpackGPValue(gpParam)
                 apLyr = apLayers.Create("LongestFlowPath", True)
                 apFlds = apLyr.Fields
-                apFld = apFlds.Create("DRAINID", ApFieldMustExist.ApFieldInput, esriFieldType.esriFieldTypeString)
+                apFld = apFlds.Create("DRAINID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
                 apFlds.Add(apFld, apFld.TagName)
                 apLayers.Add(apLyr, apLyr.TagName)
                 dicLayerGPValue.Add(apLyr.TagName, gpVal)
@@ -329,9 +329,9 @@ Namespace HECGeoHMS9
                 gpValCentroidalLongestFlowPath = m_gpUtilities.UnpackGPValue(gpCentroidalLongestFlowPath)
                 apLyr = apLayers.Create("CentroidalLongestFlowPath", False)
                 apFlds = apLyr.Fields
-                apFld = apFlds.Create("CENTROIDALFL", ApFieldMustExist.ApFieldAlways, esriFieldType.esriFieldTypeString)
+                apFld = apFlds.Create("CENTROIDALFL", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
                 apFlds.Add(apFld, apFld.TagName)
-                apFld = apFlds.Create("DRAINID", ApFieldMustExist.ApFieldAlways, esriFieldType.esriFieldTypeString)
+                apFld = apFlds.Create("DRAINID", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
                 apFlds.Add(apFld, apFld.TagName)
                 apLayers.Add(apLyr, apLyr.TagName)
                 dicLayerGPValue.Add(apLyr.TagName, gpValCentroidalLongestFlowPath)

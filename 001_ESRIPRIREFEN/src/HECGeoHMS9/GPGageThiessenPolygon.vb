@@ -219,10 +219,10 @@ Public Class GPGageThiessenPolygon
             apLayer = layers.Create("GagePoly", False)
             fields = apLayer.Fields
 
-            gageNameField = fields.Create("NAME", ApFieldMustExist.emExist, esriFieldType.esriFieldTypeString)
+            gageNameField = fields.Create("NAME", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             fields.Add(gageNameField, gageNameField.TagName)
 
-            gageFeatureIDField = fields.Create("FEATUREID", ApFieldMustExist.emExist, esriFieldType.esriFieldTypeString)
+            gageFeatureIDField = fields.Create("FEATUREID", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             fields.Add(gageFeatureIDField, gageFeatureIDField.TagName)
             layers.Add(apLayer, apLayer.TagName)
             gagePolyGPParameter = paramvalues.Element(m_gagePolyIndex)
@@ -297,9 +297,9 @@ Public Class GPGageThiessenPolygon
             apFields = apLayer.Fields
             ' The gage point fields are declared must-exist. The output fields below are declared
             ' with emExist.
-            apField = apFields.Create("NAME", ApFieldMustExist.emMustExist, esriFieldType.esriFieldTypeString)
+            apField = apFields.Create("NAME", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("HYDROID", ApFieldMustExist.emMustExist, esriFieldType.esriFieldTypeString)
+            apField = apFields.Create("HYDROID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
             apFields.Add(apField, apField.TagName)
 
             layers.Add(apLayer, apLayer.TagName)
@@ -314,9 +314,9 @@ Public Class GPGageThiessenPolygon
             apLayer = layers.Create("GagePoly", False)
 
             apFields = apLayer.Fields
-            apField = apFields.Create("NAME", ApFieldMustExist.emExist, esriFieldType.esriFieldTypeString)
+            apField = apFields.Create("NAME", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("FEATUREID", ApFieldMustExist.emExist, esriFieldType.esriFieldTypeString)
+            apField = apFields.Create("FEATUREID", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(apField, apField.TagName)
 
             layers.Add(apLayer, apLayer.TagName)

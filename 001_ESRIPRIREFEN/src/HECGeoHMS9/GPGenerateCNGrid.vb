@@ -198,7 +198,7 @@ Public Class GPGenerateCNGrid
             Dim fields As ApFields = soilsClipApLayer.Fields
             ' CN is allowed to be created, so the soil parameter can list it before the field
             ' exists.
-            field = fields.Create("CN", ApFieldMustExist.CreateIfNotExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("CN", ApFieldMustExist.apFieldCreateIfMissing, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
 
 
@@ -282,20 +282,20 @@ Public Class GPGenerateCNGrid
             Dim field As ApField
             Dim fields As ApFields = layer.Fields
             ' LANDUSE and the four share fields must already exist on the soil layer.
-            field = fields.Create("LANDUSE", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("LANDUSE", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
 
 
-            field = fields.Create("PCTA", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("PCTA", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
-            field = fields.Create("PCTB", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("PCTB", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
-            field = fields.Create("PCTC", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("PCTC", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
-            field = fields.Create("PCTD", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("PCTD", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
             ' CN is the only soil field that may be created, because the loop writes into it.
-            field = fields.Create("CN", ApFieldMustExist.CreateIfNotExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("CN", ApFieldMustExist.apFieldCreateIfMissing, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
 
 
@@ -313,15 +313,15 @@ Public Class GPGenerateCNGrid
             fields = layer.Fields
             ' One curve number per hydrologic soil group, keyed by LUVALUE, which is matched
             ' against the polygons' LANDUSE.
-            field = fields.Create("A", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("A", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
-            field = fields.Create("B", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("B", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
-            field = fields.Create("C", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("C", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
-            field = fields.Create("D", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("D", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
-            field = fields.Create("LUVALUE", ApFieldMustExist.MustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            field = fields.Create("LUVALUE", ApFieldMustExist.apFieldMustExist, esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(field, field.TagName)
 
 

@@ -311,7 +311,7 @@ Public Class GPGridCellProcessing
             Dim fields As ApFields
             fields = curLayer.Fields
 
-            newfield = fields.Create("NAME", ApFieldMustExist.apFieldExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            newfield = fields.Create("NAME", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             fields.Add(newfield, newfield.TagName)
             layerList.Add(curLayer, curLayer.TagName)
             gpParam = paramvalues.Element(m_subbasinIndex)

@@ -222,34 +222,34 @@ Public Class GPLongestFlowPath
 
             ' This list defines the output schema that is applied to the output parameter below.
             ' It is applied only when an output value has been set.
-            longestFpField = longestFpFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("LONGESTFL", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("LONGESTFL", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("SLP", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("SLP", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("ELEVUP", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("ELEVUP", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("ELEVDS", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("ELEVDS", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("ELEV10", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("ELEV10", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("ELEV85", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("ELEV85", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("SLP1085", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("SLP1085", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
-            longestFpField = longestFpFields.Create("LENGTHDOWN", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            longestFpField = longestFpFields.Create("LENGTHDOWN", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             longestFpFields.Add(longestFpField, longestFpField.TagName)
 
             longestFpLayers.Add(longestFpFCL, longestFpFCL.TagName)
@@ -340,7 +340,7 @@ Public Class GPLongestFlowPath
             inputFields = inputFCL.Fields
             ' The subbasin HYDROID field is requested with a matching-name rule, while the output
             ' fields use existing-name rules.
-            inputField = inputFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseMatchingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
             inputLayers.Add(inputFCL, inputFCL.TagName)
             exArgsH.Add(inputFCL.TagName, valInput)
@@ -350,25 +350,25 @@ Public Class GPLongestFlowPath
             valInput = m_gpUtilities.UnpackGPValue(varInput)
             inputFCL = inputLayers.Create("LongestFlowPath", False)
             inputFields = inputFCL.Fields
-            inputField = inputFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("LONGESTFL", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("LONGESTFL", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("SLP", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("SLP", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("ELEVUP", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("ELEVUP", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("ELEVDS", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("ELEVDS", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("LENGTHDOWN", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("LENGTHDOWN", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("ELEV10", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("ELEV10", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("ELEV85", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("ELEV85", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
-            inputField = inputFields.Create("SLP1085", ApFramework9.ApFieldMustExist.apFieldMustExistMustUseExistingName, esriFieldType.esriFieldTypeString)
+            inputField = inputFields.Create("SLP1085", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             inputFields.Add(inputField, inputField.TagName)
             inputLayers.Add(inputFCL, inputFCL.TagName)
             exArgsH.Add(inputFCL.TagName, valInput)

@@ -206,7 +206,7 @@ Public Class GPRiverAutoName
             ' only to extend the input parameter's field description.
             pOutputApLayer = pOutLayers.Create("River", True, , , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
             pOutFields = pOutputApLayer.Fields
-            pOutFieldHydroID = pOutFields.Create("NAME", ApFramework9.ApFieldMustExist.apMustNotExist, esriFieldType.esriFieldTypeString)
+            pOutFieldHydroID = pOutFields.Create("NAME", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             pOutFields.Add(pOutFieldHydroID, pOutFieldHydroID.TagName)
             pOutLayers.Add(pOutputApLayer, pOutputApLayer.TagName)
 
@@ -288,9 +288,9 @@ Public Class GPRiverAutoName
             pInputApLayer = pLayersInput.Create("River", True, , , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
             pInFields = pInputApLayer.Fields
             ' HYDROID must already exist on the input. NAME is the field this tool writes.
-            pInputField = pInFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString)
+            pInputField = pInFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString)
             pInFields.Add(pInputField, pInputField.TagName)
-            pInputField = pInFields.Create("NAME", ApFramework9.ApFieldMustExist.apMustNotExist, esriFieldType.esriFieldTypeString)
+            pInputField = pInFields.Create("NAME", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             pInFields.Add(pInputField, pInputField.TagName)
             pLayersInput.Add(pInputApLayer, pInputApLayer.TagName)
             ' The "River" tag is mapped to the chosen input value so

@@ -204,7 +204,7 @@ Public Class GPRiverLength
             riverApFlds = riverApLayer.Fields
             ' The tags "River" and "RIVLEN" must match those built in Execute and looked up in
             ' RiverLengthWk; otherwise the layer or field lookups there find nothing.
-            riverFld = riverApFlds.Create("RIVLEN", ApFieldMustExist.ApFieldNeedToCreate, esriFieldType.esriFieldTypeString)
+            riverFld = riverApFlds.Create("RIVLEN", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             riverApFlds.Add(riverFld, riverFld.TagName)
             pApLayers.Add(riverApLayer, riverApLayer.TagName)
 
@@ -280,7 +280,7 @@ Public Class GPRiverLength
             riverApLayers = New ApLayers
             riverApLayer = riverApLayers.Create("River", True)
             riverApFlds = riverApLayer.Fields
-            riverFld = riverApFlds.Create("RIVLEN", ApFieldMustExist.ApFieldNeedToCreate, esriFieldType.esriFieldTypeString)
+            riverFld = riverApFlds.Create("RIVLEN", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             riverApFlds.Add(riverFld, riverFld.TagName)
             riverApLayers.Add(riverApLayer, riverApLayer.TagName)
             ' The input value is keyed by the layer tag, which pairs it with the River layer

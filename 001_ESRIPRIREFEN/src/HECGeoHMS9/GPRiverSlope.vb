@@ -186,11 +186,11 @@ Public Class GPRiverSlope
             riverLayer = riverLayers.Create("River", , , , , , , , , , , , ApHas.Yes)
             riverFields = riverLayer.Fields
 
-            riverField = riverFields.Create("SLP", ApFieldMustExist.Yes, esriFieldType.esriFieldTypeString, , , , , , 1)
+            riverField = riverFields.Create("SLP", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, , , , , , 1)
             riverFields.Add(riverField, riverField.TagName)
-            riverField = riverFields.Create("ELEVUP", ApFieldMustExist.Yes, esriFieldType.esriFieldTypeString, , , , , , 1)
+            riverField = riverFields.Create("ELEVUP", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, , , , , , 1)
             riverFields.Add(riverField, riverField.TagName)
-            riverField = riverFields.Create("ELEVDS", ApFieldMustExist.Yes, esriFieldType.esriFieldTypeString, , , , , , 1)
+            riverField = riverFields.Create("ELEVDS", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, , , , , , 1)
             riverFields.Add(riverField, riverField.TagName)
 
             riverLayers.Add(riverLayer, riverLayer.TagName)
@@ -275,11 +275,11 @@ Public Class GPRiverSlope
             Dim riverField As ApField
             riverFields = inApLayerRiver.Fields
 
-            riverField = riverFields.Create("SLP", ApFieldMustExist.Yes, esriFieldType.esriFieldTypeString, , , , , , 1)
+            riverField = riverFields.Create("SLP", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, , , , , , 1)
             riverFields.Add(riverField, riverField.TagName)
-            riverField = riverFields.Create("ELEVUP", ApFieldMustExist.Yes, esriFieldType.esriFieldTypeString, , , , , , 1)
+            riverField = riverFields.Create("ELEVUP", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, , , , , , 1)
             riverFields.Add(riverField, riverField.TagName)
-            riverField = riverFields.Create("ELEVDS", ApFieldMustExist.Yes, esriFieldType.esriFieldTypeString, , , , , , 1)
+            riverField = riverFields.Create("ELEVDS", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, , , , , , 1)
             riverFields.Add(riverField, riverField.TagName)
             inApLayers.Add(inApLayerRiver, inApLayerRiver.TagName)
             apLayerGPValues.Add(inApLayerRiver.TagName, inputValueRiver)

@@ -269,11 +269,11 @@ Public Class GPSelectHMSProcesses
             ' input can be checked for them against the configured template layer.
             subbasinTempLayer = apLayers.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apFields = subbasinTempLayer.Fields
-            tempField = apFields.Create("LOSSMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
+            tempField = apFields.Create("LOSSMET", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
-            tempField = apFields.Create("TRANSMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
+            tempField = apFields.Create("TRANSMET", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
-            tempField = apFields.Create("BASEMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
+            tempField = apFields.Create("BASEMET", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
             apLayers.Add(subbasinTempLayer, subbasinTempLayer.TagName)
 
@@ -292,7 +292,7 @@ Public Class GPSelectHMSProcesses
             ' Same as the subbasin layer, with the single route field the river input must carry.
             riverTempLayer = apLayers.Create("River", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryLine, esriFeatureType.esriFTSimple, False)
             apFields = riverTempLayer.Fields
-            tempField = apFields.Create("ROUTEMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
+            tempField = apFields.Create("ROUTEMET", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
             apLayers.Add(riverTempLayer, riverTempLayer.TagName)
 
@@ -379,11 +379,11 @@ Public Class GPSelectHMSProcesses
             ' bound later from the parameter value.
             subbasinTempLayer = apLayers.Create(Subbasin, True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apFields = subbasinTempLayer.Fields
-            tempField = apFields.Create("LOSSMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
+            tempField = apFields.Create("LOSSMET", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
-            tempField = apFields.Create("TRANSMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
+            tempField = apFields.Create("TRANSMET", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
-            tempField = apFields.Create("BASEMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
+            tempField = apFields.Create("BASEMET", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
             apLayers.Add(subbasinTempLayer, subbasinTempLayer.TagName)
             hmsTable.Add(subbasinTempLayer.TagName, paramValue)
@@ -393,7 +393,7 @@ Public Class GPSelectHMSProcesses
 
             riverTempLayer = apLayers.Create("River", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryLine, esriFeatureType.esriFTSimple, False)
             apFields = riverTempLayer.Fields
-            tempField = apFields.Create("ROUTEMET", ApFieldMustExist.APFM_DONTCHECK, esriFieldType.esriFieldTypeString)
+            tempField = apFields.Create("ROUTEMET", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString)
             apFields.Add(tempField, tempField.TagName)
             apLayers.Add(riverTempLayer, riverTempLayer.TagName)
             hmsTable.Add(riverTempLayer.TagName, paramValue)

@@ -214,7 +214,7 @@ Public Class GPSubbasinParametersFromFeatures
                         Dim apSourceField As ApField
                         ' Each tag becomes a Double subbasin field that is created if it does not
                         ' exist. The output field chosen by param_tag must be one of these.
-                        apSourceField = m_apFieldsSubbasin.Create(apFieldItem.TagName, ApFieldMustExist.ApFieldExistOrCreate, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 2, Nothing, 1)
+                        apSourceField = m_apFieldsSubbasin.Create(apFieldItem.TagName, ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 2, Nothing, 1)
                         paramApField = m_apFieldsSubbasin.GetApFieldByTagName(apSourceField.TagName)
                         If paramApField Is Nothing Then
                             m_apFieldsSubbasin.Add(apSourceField, apSourceField.TagName)
@@ -227,7 +227,7 @@ Public Class GPSubbasinParametersFromFeatures
                         paramTagNames(iTagName) = apFieldItem.TagName
                         iTagName = iTagName + 1
                         Dim apSourceField As ApField
-                        apSourceField = m_apFieldsSubbasin.Create(apFieldItem.TagName, ApFieldMustExist.ApFieldExistOrCreate, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 2, Nothing, 1)
+                        apSourceField = m_apFieldsSubbasin.Create(apFieldItem.TagName, ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 2, Nothing, 1)
                         paramApField = m_apFieldsSubbasin.GetApFieldByTagName(apSourceField.TagName)
                         If paramApField Is Nothing Then
                             m_apFieldsSubbasin.Add(apSourceField, apSourceField.TagName)
@@ -298,7 +298,7 @@ Public Class GPSubbasinParametersFromFeatures
             Dim apFieldItem As ApField
 
             For Each apFieldItem In m_apFieldsSubbasin
-                apFieldItem.MustExist = ApFieldMustExist.ApFieldExistOrCreate
+                apFieldItem.MustExist = ApFieldMustExist.apFieldCreateIfMissing
                 apFieldsSubbasin.Add(apFieldItem, apFieldItem.TagName)
             Next
             apLayersSubbasin.Add(pApLayer, pApLayer.TagName)
@@ -373,10 +373,10 @@ Public Class GPSubbasinParametersFromFeatures
             ' HYDROID must already exist, while the parameter fields may be created. The tag names
             ' "Subbasin" and "ParamLayer" used here are the keys looked up again in
             ' SubbasinParamsFromFeaturesWk.
-            apFieldItem = layerApFields.Create("HYDROID", ApFieldMustExist.ApFieldExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            apFieldItem = layerApFields.Create("HYDROID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             layerApFields.Add(apFieldItem, apFieldItem.TagName)
             For Each apFieldItem In m_apFieldsSubbasin
-                apFieldItem.MustExist = ApFieldMustExist.ApFieldExistOrCreate
+                apFieldItem.MustExist = ApFieldMustExist.apFieldCreateIfMissing
                 layerApFields.Add(apFieldItem, apFieldItem.TagName)
             Next
 

@@ -323,7 +323,7 @@ Public Class GPSubbasinParametersFromRaster
             For Each apField In m_apFieldsSubbasin
                 ' Set to unknown so that the parameter fields do not have to exist on the input
                 ' layer yet.
-                apField.MustExist = ApFramework9.ApFieldMustExist.AONO_UNKNOWN
+                apField.MustExist = ApFramework9.ApFieldMustExist.apFieldCreateIfMissing
                 apFields.Add(apField, apField.TagName)
             Next
             apLayers.Add(apLayer_out, apLayer_out.TagName)
@@ -385,11 +385,11 @@ Public Class GPSubbasinParametersFromRaster
             apLayer_out = apLayers.Create("Subbasin")
             apFields = apLayer_out.Fields
             ' HYDROID must exist. It is the zone field for the zonal statistics and the join key.
-            apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.AONO_MUST_EXIST, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
             For Each apField In m_apFieldsSubbasin
-                apField.MustExist = ApFramework9.ApFieldMustExist.AONO_UNKNOWN
+                apField.MustExist = ApFramework9.ApFieldMustExist.apFieldCreateIfMissing
                 apFields.Add(apField, apField.TagName)
             Next
             apLayers.Add(apLayer_out, apLayer_out.TagName)

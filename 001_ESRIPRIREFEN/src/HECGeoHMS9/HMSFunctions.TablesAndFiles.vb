@@ -162,18 +162,18 @@ Partial Public Class HMSFunctions
         Try
             ApFields = New ApFields()
 
-            pApField = ApFields.Create("DRAINID", ApFieldMustExist.ApFieldMustExistMust, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pApField = ApFields.Create("DRAINID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             ApFields.Add(pApField, pApField.TagName)
 
-            pApField = ApFields.Create("FROM_NODE", ApFieldMustExist.ApFieldMustExistMust, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pApField = ApFields.Create("FROM_NODE", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             ApFields.Add(pApField, pApField.TagName)
 
-            pApField = ApFields.Create("TO_NODE", ApFieldMustExist.ApFieldMustExistMust, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pApField = ApFields.Create("TO_NODE", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             ApFields.Add(pApField, pApField.TagName)
 
-            pApField = ApFields.Create("NEXTDOWNID", ApFieldMustExist.ApFieldMustExistMust, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pApField = ApFields.Create("NEXTDOWNID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             ApFields.Add(pApField, pApField.TagName)
-            pApField = ApFields.Create("HYDROID", ApFieldMustExist.ApFieldMustExistMust, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pApField = ApFields.Create("HYDROID", ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             ApFields.Add(pApField, pApField.TagName)
 
 

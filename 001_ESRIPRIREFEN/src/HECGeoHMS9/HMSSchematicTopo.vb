@@ -325,7 +325,7 @@ Label_Exit:
 
             pApLayer = cApLayers.Create("Centroid", True, , , , esriGeometryType.esriGeometryPoint, , , , , , , , , , True)
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("DRAINID", ApFramework9.ApFieldMustExist.ApConst_ApFldMustExist_Yes, esriFieldType.esriFieldTypeInteger)
+            pApField = pApFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger)
             pApFields.Add(pApField, pApField.TagName)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 
@@ -333,9 +333,9 @@ Label_Exit:
             pApFields = pApLayer.Fields
             ' ISHEAD and ISDONE are created on the river layer if absent, because isNetPoint and
             ' IsFromHead read ISHEAD.
-            pApField = pApFields.Create("ISHEAD", ApFramework9.ApFieldMustExist.ApConst_ApFldMustExist_ForceToCreate, esriFieldType.esriFieldTypeSmallInteger)
+            pApField = pApFields.Create("ISHEAD", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeSmallInteger)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("ISDONE", ApFramework9.ApFieldMustExist.ApConst_ApFldMustExist_ForceToCreate, esriFieldType.esriFieldTypeSmallInteger)
+            pApField = pApFields.Create("ISDONE", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeSmallInteger)
             pApFields.Add(pApField, pApField.TagName)
 
             cApLayers.Add(pApLayer, pApLayer.TagName)
@@ -343,7 +343,7 @@ Label_Exit:
             pApLayer = cApLayers.Create("Subbasin", True, , , , esriGeometryType.esriGeometryPolygon, , , , , , , , , , True)
 
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("HYDROID", ApFramework9.ApFieldMustExist.ApConst_ApFldMustExist_Yes, esriFieldType.esriFieldTypeInteger)
+            pApField = pApFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger)
             pApFields.Add(pApField, pApField.TagName)
             cApLayers.Add(pApLayer, pApLayer.TagName)
 

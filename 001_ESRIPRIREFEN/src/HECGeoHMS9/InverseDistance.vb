@@ -174,7 +174,7 @@ Public Class InverseDistance
 
             ' GAGETYPE is optional, so the layer can be accepted without it; FieldExist is checked
             ' before its index is used.
-            apField = apFields.Create("GAGETYPE", ApFramework9.ApFieldMustExist.apFldOptional)
+            apField = apFields.Create("GAGETYPE", ApFramework9.ApFieldMustExist.apFieldNoCheck)
 
             apFields.Add(apField, apField.TagName)
 

@@ -187,7 +187,7 @@ Public Class MapToHMSUnits
                     ' Each configured field is declared as a required, existing Double, so layer
                     ' selection checks it before any conversion.
                     For Each VarField In Layer.Fields
-                        VarDestinationField = VarFields.Create(VarField.TagName, ApFieldMustExist.fldExists, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
+                        VarDestinationField = VarFields.Create(VarField.TagName, ApFieldMustExist.apFieldMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
                         'set the output field
                         VarDestinationField.Required = True
 

@@ -158,13 +158,13 @@ Partial Public Class RiverMerge
             m_apLayers.Add(fProject, fProject.TagName)
 
             fFields = New ApFramework9.ApFields
-            fField = fFields.Create("HIDORG", ApFramework9.ApFieldMustExist.apRequireIfMissing, esriFieldType.esriFieldTypeInteger, "HIDORG", "HIDORG", 8, 0, "HIDORG")
+            fField = fFields.Create("HIDORG", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "HIDORG", "HIDORG", 8, 0, "HIDORG")
             fFields.Add(fField, fField.TagName)
-            fField = fFields.Create("HIDNEW", ApFramework9.ApFieldMustExist.apRequireIfMissing, esriFieldType.esriFieldTypeInteger, "HIDNEW", "HIDNEW", 8, 0, "HIDNEW")
+            fField = fFields.Create("HIDNEW", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "HIDNEW", "HIDNEW", 8, 0, "HIDNEW")
             fFields.Add(fField, fField.TagName)
-            fField = fFields.Create("STATUS", ApFramework9.ApFieldMustExist.apRequireIfMissing, esriFieldType.esriFieldTypeInteger, "STATUS", "STATUS", 4, 0, "STATUS")
+            fField = fFields.Create("STATUS", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeInteger, "STATUS", "STATUS", 4, 0, "STATUS")
             fFields.Add(fField, fField.TagName)
-            fField = fFields.Create("DATETIME", ApFramework9.ApFieldMustExist.apRequireIfMissing, esriFieldType.esriFieldTypeString, "DATETIME", "DATETIME", 24, 0, "DATETIME")
+            fField = fFields.Create("DATETIME", ApFramework9.ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, "DATETIME", "DATETIME", 24, 0, "DATETIME")
             fFields.Add(fField, fField.TagName)
 
             '   load up the dCollection object for the tool

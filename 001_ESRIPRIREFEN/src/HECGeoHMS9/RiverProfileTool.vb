@@ -317,16 +317,16 @@ Public Class RiverProfileTool
             m_apLayers.Add(apLayer, apLayer.TagName)
 
             apFields = New ApFields
-            apField = apFields.Create("HIDORG", ApFieldMustExist.Show, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, "HIDORG", "HIDORG", 8, 0, "HIDORG", 1)
+            apField = apFields.Create("HIDORG", ApFieldMustExist.apFieldCreateIfMissing, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, "HIDORG", "HIDORG", 8, 0, "HIDORG", 1)
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("HIDNEW", ApFieldMustExist.Show, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, "HIDNEW", "HIDNEW", 8, 0, "HIDNEW", 1)
+            apField = apFields.Create("HIDNEW", ApFieldMustExist.apFieldCreateIfMissing, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, "HIDNEW", "HIDNEW", 8, 0, "HIDNEW", 1)
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("STATUS", ApFieldMustExist.Show, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, "STATUS", "STATUS", 4, 0, "STATUS", 1)
+            apField = apFields.Create("STATUS", ApFieldMustExist.apFieldCreateIfMissing, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, "STATUS", "STATUS", 4, 0, "STATUS", 1)
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("DATETIME", ApFieldMustExist.Show, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, "DATETIME", "DATETIME", 24, 0, "DATETIME", 1)
+            apField = apFields.Create("DATETIME", ApFieldMustExist.apFieldCreateIfMissing, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, "DATETIME", "DATETIME", 24, 0, "DATETIME", 1)
             apFields.Add(apField, apField.TagName)
 
             dControl = New dCollection

@@ -131,7 +131,7 @@ Public Class frmStartNewProject
 
                             'Collect all existing names
                             Dim apFieldProject As ApField
-                            apFieldProject = cApFieldsProject.Create(sNameValue, ApFieldMustExist.AP_Optional, esriFieldType.esriFieldTypeString, sNameValue, Nothing, 0, 0, Nothing, 1)
+                            apFieldProject = cApFieldsProject.Create(sNameValue, ApFieldMustExist.apFieldNoCheck, esriFieldType.esriFieldTypeString, sNameValue, Nothing, 0, 0, Nothing, 1)
                             If lFieldNumDesc >= 0 Then
                                 apFieldProject.Desc = "" & pFeature.Value(lFieldNumDesc)
                             End If
