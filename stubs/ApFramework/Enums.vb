@@ -1,10 +1,9 @@
 ' Stand-in for the enumerations of the outside framework ApFramework9 (plus the small outside holders MyGlobals and VBRUN) that the code uses.
 '
-' The code spells one member of an enumeration in many ways from file to file. Every spelling
-' below is an alias (= canonical member) of the value that its use calls for; the evidence is
-' noted where the name alone does not tell it (file:line; HG/ is the code folder HECGeoHMS9 under
-' 001_ESRIPRIREFEN/src). VB is
-' case-insensitive, so spellings that differ only in case are one member.
+' One member per value: the code names each value of an enumeration by its one member (in
+' ApKeyConstants, 0 is both a collection key and the success code). The evidence is noted where
+' the name alone does not tell it (file:line; HG/ is the code folder HECGeoHMS9 under
+' 001_ESRIPRIREFEN/src).
 
 Namespace ApFramework9
 
@@ -82,17 +81,6 @@ Namespace ApFramework9
         apHasFalse = 0              ' HG/GPCentroidElevation.vb:203,289,301
         apHasTrue = 1               ' HG/ApConfigGP.Schema.vb:593,599
         apHasNA = 2
-
-        Yes = apHasTrue             ' HG/GPRiverSlope.vb:186,272
-        ' The spellings below all fill the hasZ/hasM slots of the same request templates; where the
-        ' code writes a number there it is 0 (HG/GPGridCellProcessing.vb:308-472), and
-        ' HG/TerrainPreprocessing.vb:211 (aphNA) is the same request as HG/SubbasinDivideTool.vb:362
-        ' (apHasNone). So the "NA" spellings are 0 too.
-        apHasNo = apHasFalse        ' also ApHasNo: HG/GPAddLatLong.vb:190,263, HG/GPSubbasinParametersFromFeatures.vb:297-392
-        apHasNone = apHasFalse      ' HG/SubbasinDivideTool.vb:362-372
-        eApHasNada = apHasFalse     ' HG/HMSLegend.vb:148,153, HG/HMSLegendRegular.vb:164,169
-        Value_NA = apHasFalse       ' HG/GPGenerateCNGrid.vb:195-335
-        aphNA = apHasFalse          ' HG/TerrainPreprocessing.vb:211
     End Enum
 
     ''' <summary>

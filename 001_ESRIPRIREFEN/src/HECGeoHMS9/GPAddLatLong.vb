@@ -187,7 +187,7 @@ Namespace HECGeoHMS9
                 Dim fields As ApFields
                 apApLayerOut = apLayerOuts.Create("Point", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, _
                                                    ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFT_Simple, False, "", _
-                                                   "", "", "", ApHas.apHasNo, ApHas.apHasNo, "", True)
+                                                   "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 
                 fields = apApLayerOut.Fields
 
@@ -260,7 +260,7 @@ Namespace HECGeoHMS9
                 ' both definitions must agree.
                 apApLayerIn = inputApLayers.Create("Point", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, _
   ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFT_Simple, False, "", _
-  "", "", "", ApHas.apHasNo, ApHas.apHasNo, "", True)
+  "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 
                 fields = apApLayerIn.Fields
 

@@ -192,7 +192,7 @@ Public Class GPGenerateCNGrid
             Dim layers As ApLayers = New ApLayersClass
             Dim soilsClipApLayer As ApLayer = layers.Create("SoilLUPoly", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
                                              Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
-                False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", 1)
+                False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", 1)
 
             Dim field As ApField
             Dim fields As ApFields = soilsClipApLayer.Fields
@@ -263,7 +263,7 @@ Public Class GPGenerateCNGrid
             'first get paramters into hashtable and then update the old paramter and add new parameters
             Dim layer As ApLayer = layers.Create("HydroDEM", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
                 Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
-                False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", True)
+                False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 
             layers.Add(layer, layer.TagName)
             Dim gpPara As IGPParameter
@@ -277,7 +277,7 @@ Public Class GPGenerateCNGrid
 
             layer = layers.Create("SoilLUPoly", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
                                                          Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
-                False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", 1)
+                False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", 1)
 
             Dim field As ApField
             Dim fields As ApFields = layer.Fields
@@ -307,7 +307,7 @@ Public Class GPGenerateCNGrid
 
             layer = layers.Create("CNLookUp", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
                                             Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
-                False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", True)
+                False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 
 
             fields = layer.Fields
@@ -332,7 +332,7 @@ Public Class GPGenerateCNGrid
 
             layer = layers.Create("CNGrid", False, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, _
             Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
-                False, "", "", "", "", ApHas.Value_NA, ApHas.Value_NA, "", True)
+                False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 
             layers.Add(layer, layer.TagName)
             gpPara = paramvalues.Element(m_cnGridIndex)

@@ -183,7 +183,7 @@ Public Class GPRiverSlope
             Dim riverFields As ApFields
             Dim riverField As ApField
 
-            riverLayer = riverLayers.Create("River", , , , , , , , , , , , ApHas.Yes)
+            riverLayer = riverLayers.Create("River", , , , , , , , , , , , ApHas.apHasTrue)
             riverFields = riverLayer.Fields
 
             riverField = riverFields.Create("SLP", ApFieldMustExist.apFieldCreateIfMissing, esriFieldType.esriFieldTypeString, , , , , , 1)
@@ -269,7 +269,7 @@ Public Class GPRiverSlope
 
             ' The River layer is declared with the three fields that RiverSlopeWk looks up by tag
             ' name.
-            inApLayerRiver = inApLayers.Create("River", , , , , , , , , , , , ApHas.Yes)
+            inApLayerRiver = inApLayers.Create("River", , , , , , , , , , , , ApHas.apHasTrue)
 
             Dim riverFields As ApFields
             Dim riverField As ApField

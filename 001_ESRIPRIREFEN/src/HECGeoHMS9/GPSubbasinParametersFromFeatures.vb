@@ -293,7 +293,7 @@ Public Class GPSubbasinParametersFromFeatures
             Dim apLayersSubbasin As New ApFramework9.ApLayers
             ' This layer definition carries every parameter field as ExistOrCreate, so the
             ' subbasin input and the output show those fields.
-            Dim pApLayer As ApLayer = apLayersSubbasin.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.ApHasNo, ApHas.ApHasNo, "", True)
+            Dim pApLayer As ApLayer = apLayersSubbasin.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
             Dim apFieldsSubbasin As ApFields = pApLayer.Fields
             Dim apFieldItem As ApField
 
@@ -368,7 +368,7 @@ Public Class GPSubbasinParametersFromFeatures
             pGPValue = m_gpUtilities.UnpackGPValue(pGPParameter)
 
             '' create output subbasin parameters fields
-            inputApLayer = inputApLayers.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.ApHasNo, ApHas.ApHasNo, "", True)
+            inputApLayer = inputApLayers.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
             layerApFields = inputApLayer.Fields
             ' HYDROID must already exist, while the parameter fields may be created. The tag names
             ' "Subbasin" and "ParamLayer" used here are the keys looked up again in
@@ -388,7 +388,7 @@ Public Class GPSubbasinParametersFromFeatures
             pGPValue = m_gpUtilities.UnpackGPValue(pGPParameter)
 
             '   The parameter layer
-            inputApLayer = inputApLayers.Create("ParamLayer", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.ApHasNo, ApHas.ApHasNo, "", True)
+            inputApLayer = inputApLayers.Create("ParamLayer", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
             layerApFields = inputApLayer.Fields
             inputApLayers.Add(inputApLayer, inputApLayer.TagName)
             ahLayerGPValues.Add(inputApLayer.TagName, pGPValue)

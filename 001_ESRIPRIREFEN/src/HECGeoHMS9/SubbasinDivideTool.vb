@@ -359,17 +359,17 @@ Partial Public Class SubbasinDivideTool
 
 			' All six layers must already exist. The grids are not used by this tool directly, but
 			' the whole set is passed to doRiverSplit through the table.
-			pApLayer = m_apLayers.Create("FlowDirGrid", True, ApLayerType.apRasterLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNone, ApHas.apHasNone, "", True)
+			pApLayer = m_apLayers.Create("FlowDirGrid", True, ApLayerType.apRasterLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 			m_apLayers.Add(pApLayer, pApLayer.TagName)
-			pApLayer = m_apLayers.Create("FlowAccGrid", True, ApLayerType.apRasterLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNone, ApHas.apHasNone, "", True)
+			pApLayer = m_apLayers.Create("FlowAccGrid", True, ApLayerType.apRasterLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 			m_apLayers.Add(pApLayer, pApLayer.TagName)
-			pApLayer = m_apLayers.Create("StreamLink", True, ApLayerType.apRasterLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNone, ApHas.apHasNone, "", True)
+			pApLayer = m_apLayers.Create("StreamLink", True, ApLayerType.apRasterLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 			m_apLayers.Add(pApLayer, pApLayer.TagName)
-			pApLayer = m_apLayers.Create("ProjectPoint", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNone, ApHas.apHasNone, "", True)
+			pApLayer = m_apLayers.Create("ProjectPoint", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 			m_apLayers.Add(pApLayer, pApLayer.TagName)
-			pApLayer = m_apLayers.Create("River", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNone, ApHas.apHasNone, "", True)
+			pApLayer = m_apLayers.Create("River", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 			m_apLayers.Add(pApLayer, pApLayer.TagName)
-			pApLayer = m_apLayers.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNone, ApHas.apHasNone, "", True)
+			pApLayer = m_apLayers.Create("Subbasin", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 			m_apLayers.Add(pApLayer, pApLayer.TagName)
 
 			pApFields = New ApFields

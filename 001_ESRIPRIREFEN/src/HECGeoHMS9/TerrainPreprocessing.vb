@@ -210,7 +210,7 @@ Public Class TerrainPreprocessing
             theInputLayers = New ApFramework9.ApLayers
             ' The tag "DEM" is the key that TerrainPreprocessingWk uses to get this layer back
             ' with GetApLayerByTagName.
-            theDemLayer = theInputLayers.Create("DEM", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apLayerMustExist, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.aphNA, ApFramework9.ApHas.aphNA, "", True)
+            theDemLayer = theInputLayers.Create("DEM", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apLayerMustExist, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasFalse, ApFramework9.ApHas.apHasFalse, "", True)
             theInputLayers.Add(theDemLayer, theDemLayer.TagName)
 
             theDC = New ApFramework9.dCollection
