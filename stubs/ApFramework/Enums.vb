@@ -1,4 +1,4 @@
-' Stand-in for the enumerations of the outside framework ApFramework9 (plus the small outside holders MyGlobals and VBRUN) that the code uses.
+' Stand-in for the enumerations of the outside framework ApFramework9 (plus the runtime enum VBRUN) that the code uses.
 '
 ' One member per value: the code names each value of an enumeration by its one member (in
 ' ApKeyConstants, 0 is both a collection key and the success code). The evidence is noted where
@@ -127,42 +127,9 @@ Namespace ApFramework9
         UE_INPUTCANCEL = 20000
     End Enum
 
-    Public Enum uerror
-        UE_SUCCESS = ue.UE_SUCCESS
-        UE_INPUTCANCEL = ue.UE_INPUTCANCEL
-    End Enum
-
-    ''' <summary>The resource keys and result codes the code names without their enum.</summary>
-    Public Module ApResourceKeys
-        Public Const UE_SUCCESS As Integer = ue.UE_SUCCESS
-        Public Const UE_INPUTCANCEL As Integer = ue.UE_INPUTCANCEL
-        Public Const Key_PrepareParamFormTitle As Integer = ApKeyConstants.apkCaption
-        Public Const Key_PrepareParamHelpTopic As Integer = ApKeyConstants.apkHelpFile
-        Public Const Key_HelpFile As Integer = ApKeyConstants.apkHelpTopic
-        Public Const Key_HelpTopic As Integer = ApKeyConstants.apkHelpTopic
-        Public Const Key_CheckProgDebug As Integer = ApKeyConstants.apkProgDebug
-        Public Const Key_PrepareParamCurMapName As Integer = ApKeyConstants.apkMapName
-        Public Const Key_PrepareParamConfigNodeName As Integer = ApKeyConstants.apkConfigNodeName
-    End Module
-
     ''' <summary>The framework's fixed message texts.</summary>
     Public NotInheritable Class ApMessages
         Public Const MSG_SAVE_DOCUMENT As String = "Please save the map document first."
-    End Class
-
-End Namespace
-
-' HG/GridCellFile.vb:55 names MyGlobals without importing ApFramework9, so it lives in the
-' global namespace.
-Namespace Global
-
-    Public Class MyGlobals
-        Private Sub New()
-        End Sub
-
-        Public Enum apKeyConstants
-            HelpTopicKey = ApFramework9.ApKeyConstants.apkHelpTopic  ' the help-topic parameter name slot (102)
-        End Enum
     End Class
 
 End Namespace

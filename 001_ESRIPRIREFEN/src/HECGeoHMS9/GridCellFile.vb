@@ -53,7 +53,7 @@ Public Class GridCellFile
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
         If ApConfig.apProgMgr IsNot Nothing Then
-            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "GridCellParameter", MyGlobals.apKeyConstants.HelpTopicKey, "")
+            m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "GridCellParameter", ApFramework9.ApKeyConstants.apkHelpTopic, "")
         End If
         ' Falls back to the caption when no help topic is configured.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

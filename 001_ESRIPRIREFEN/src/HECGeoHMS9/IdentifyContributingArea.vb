@@ -94,7 +94,7 @@ Public NotInheritable Class IdentifyContributingArea
             m_cursor = Cursors.Cross
 
             If Not apProgMgr Is Nothing Then
-                m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, Name, apProgMgr.GetResString(Key_HelpTopic))
+                m_helpTopic = apProgMgr.GetFunctionParam(configNodeName, Name, apProgMgr.GetResString(ApKeyConstants.apkHelpTopic))
             End If
             ' If the configuration gives no help topic, the caption is used instead.
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -194,14 +194,14 @@ Public NotInheritable Class IdentifyContributingArea
                 ' matched by TagName, for the current map key sKey.
                 HMSFunctions.try2CopyApLayersNode("HydroConfig", configNodeName, layers, sKey, sKey, "TagName", False)
                 Dim dc As New dCollection, vReturn As dCollection
-                dc.Add(m_caption, .GetResString(Key_PrepareParamFormTitle))
+                dc.Add(m_caption, .GetResString(ApKeyConstants.apkCaption))
                 ' Spaces in the topic become underscores in the anchor. For example, "Start New
                 ' Project" becomes "#Start_New_Project".
-                dc.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), .GetResString(Key_PrepareParamHelpTopic))
-                dc.Add("", .GetResString(Key_HelpFile))
-                dc.Add(.iProgDebug, .GetResString(Key_CheckProgDebug))
-                dc.Add(m_map.Name, .GetResString(Key_PrepareParamCurMapName))
-                dc.Add(configNodeName, .GetResString(Key_PrepareParamConfigNodeName))
+                dc.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName & "::/HEC-GeoHMS4.2.htm#" & Replace(Trim(m_helpTopic), " ", "_"), .GetResString(ApKeyConstants.apkHelpFile))
+                dc.Add("", .GetResString(ApKeyConstants.apkHelpTopic))
+                dc.Add(.iProgDebug, .GetResString(ApKeyConstants.apkProgDebug))
+                dc.Add(m_map.Name, .GetResString(ApKeyConstants.apkMapName))
+                dc.Add(configNodeName, .GetResString(ApKeyConstants.apkConfigNodeName))
 
                 ' Element 0 of the result holds the ApLayers and element 1 holds an ApError.
                 vReturn = .GetApLayersByCollection(layers, dc)

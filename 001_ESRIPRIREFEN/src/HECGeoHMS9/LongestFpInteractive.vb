@@ -106,11 +106,11 @@ Public Class LongestFpInteractive
         Dim lErr As Long
         Try
             lErr = InteractiveFlowpathWk(m_apLayers, m_title)
-            If lErr <> UE_INPUTCANCEL AndAlso lErr <> UE_SUCCESS Then
+            If lErr <> ue.UE_INPUTCANCEL AndAlso lErr <> ue.UE_SUCCESS Then
                 MsgBox("Error occurred while longest flow path computation!", MsgBoxStyle.Information, m_title)
             End If
         Catch ex As Exception
-            If StrComp(ex.Message, CStr(UE_INPUTCANCEL), 1) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_title)
+            If StrComp(ex.Message, CStr(ue.UE_INPUTCANCEL), 1) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_title)
         End Try
     End Sub
     Public Overrides Sub OnMouseDown(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
@@ -203,7 +203,7 @@ Public Class LongestFpInteractive
             m_title = "Interactive Longest Flow Path Computation"
             'args to prepare in advance for external use from this module
             docTitle = ApConfig.apProgMgr.GetElementName(ApConfig.apProgMgr.pMxDoc.FocusMap)
-            successCode = CStr(uerror.UE_SUCCESS)
+            successCode = CStr(ue.UE_SUCCESS)
             args = New [Object]() {m_title, ApConfigBasic.getAppPath() + ApConfig.helpFileName + _
                         "::/HEC-GeoHMS4.2.htm#" + Replace(Trim(m_helpTopic), " ", "_"), _
                         "", successCode, _
@@ -415,7 +415,7 @@ Public Class LongestFpInteractive
             If MsgBox("Do you want to create a longest flow path as shown?", MsgBoxStyle.YesNo, title) = MsgBoxResult.No Then
                 ' The cancel code is thrown as the message text so the outer handlers treat it as
                 ' a silent cancel.
-                msg = CStr(UE_INPUTCANCEL)
+                msg = CStr(ue.UE_INPUTCANCEL)
                 apEx = New ApplicationException(msg)
                 Throw apEx
             End If
@@ -524,7 +524,7 @@ Public Class LongestFpInteractive
             ApConfig.Editor.StopEditing(True)
 
 
-            InteractiveFlowpathWk = UE_SUCCESS
+            InteractiveFlowpathWk = ue.UE_SUCCESS
             ' This records the subbasin layer alias with the flow path layer.
             lfpApLayer.SetTagValue("Subbasin", subbasinApLayer.Alias)
 
