@@ -139,12 +139,12 @@ Public Class ApConfigG
 
     Public Shared Function saveToSoap(ByVal sPath As String, ByVal o As Object) As Boolean
         Dim flStream As System.IO.FileStream = Nothing
-        Dim loses As StreamingContext
+        Dim streamContext As StreamingContext
         Dim soapF As System.Runtime.Serialization.Formatters.Soap.SoapFormatter
         Try
             flStream = New System.IO.FileStream(sPath, IO.FileMode.Create)
-            loses = New StreamingContext(StreamingContextStates.File)
-            soapF = New System.Runtime.Serialization.Formatters.Soap.SoapFormatter(Nothing, loses)
+            streamContext = New StreamingContext(StreamingContextStates.File)
+            soapF = New System.Runtime.Serialization.Formatters.Soap.SoapFormatter(Nothing, streamContext)
             soapF.Serialize(flStream, o)
             flStream.Close()
             flStream = Nothing
@@ -159,13 +159,13 @@ Public Class ApConfigG
 
     Public Shared Function loadFromSoap(ByVal sPath As String) As Object
         'Load the object state
-        Dim loses As StreamingContext
+        Dim streamContext As StreamingContext
         Dim flStream As System.IO.FileStream = Nothing
         Dim soapF As System.Runtime.Serialization.Formatters.Soap.SoapFormatter
         Try
             flStream = New System.IO.FileStream(sPath, IO.FileMode.Open)
-            loses = New StreamingContext(StreamingContextStates.File)
-            soapF = New System.Runtime.Serialization.Formatters.Soap.SoapFormatter(Nothing, loses)
+            streamContext = New StreamingContext(StreamingContextStates.File)
+            soapF = New System.Runtime.Serialization.Formatters.Soap.SoapFormatter(Nothing, streamContext)
 
             loadFromSoap = soapF.Deserialize(flStream)
             flStream.Close()

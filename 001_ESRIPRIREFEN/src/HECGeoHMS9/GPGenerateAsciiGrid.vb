@@ -437,8 +437,8 @@ Namespace HECGeoHMS9
         Dim fldCELLY As Long
         Dim fieldUserValue As Double
 
-        Dim pParamFeatureClass As IFeatureLayer = pParamLayer.pLayer
-        Dim ipFClass As IFeatureClass = pParamFeatureClass.FeatureClass
+        Dim pParamFeatureLayer As IFeatureLayer = pParamLayer.pLayer
+        Dim ipFClass As IFeatureClass = pParamFeatureLayer.FeatureClass
         pParamLayer.Fields.UpdateFieldsIndex(ipFClass)
         fldCELLX = pParamLayer.Fields.GetApFieldByTagName("CELL_X").index
         fldCELLY = pParamLayer.Fields.GetApFieldByTagName("CELL_Y").index

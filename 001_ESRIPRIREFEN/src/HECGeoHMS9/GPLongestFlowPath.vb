@@ -385,14 +385,14 @@ Public Class GPLongestFlowPath
 
             Dim subbasinFCL As ApFramework9.ApLayer
             subbasinFCL = resultLayers.GetApLayerByTagName("Subbasin")
-            Dim drainageFeatureClass As ApFramework9.ApLayer
+            Dim drainageApLayer As ApFramework9.ApLayer
             ' The subbasin layer and its fields are registered a second time under the
             ' DrainageArea tag. ComputeLongestFlowpath can then find the same features under that
             ' name.
-            drainageFeatureClass = inputLayers.Create("DrainageArea", True)
-            drainageFeatureClass.pLayer = subbasinFCL.pLayer
-            drainageFeatureClass.Fields = subbasinFCL.Fields
-            resultLayers.Add(drainageFeatureClass, drainageFeatureClass.TagName)
+            drainageApLayer = inputLayers.Create("DrainageArea", True)
+            drainageApLayer.pLayer = subbasinFCL.pLayer
+            drainageApLayer.Fields = subbasinFCL.Fields
+            resultLayers.Add(drainageApLayer, drainageApLayer.TagName)
 
             ' This step creates or fills the LongestFlowPath features, so it has to finish before
             ' their parameters are computed below.

@@ -446,7 +446,7 @@ Public Class GPSubbasinParametersFromFeatures
         Dim subbasinLayer, paramLayer As IFeatureLayer
         Dim pDisplayTable As IDisplayTable
         Dim fromHydroIDIndex, toHydroIDIndex, fromAreaPCTIndex, toAreaPCTIndex As Integer
-        Dim teb As ITable
+        Dim joinedTable As ITable
         Dim relSubbasinParamFrom, relSubbasinParamTo As IRelationshipClass
         Dim pSetFrom, pSetTo As ISet
         Dim fromLayer As IFeatureLayer
@@ -459,11 +459,11 @@ Public Class GPSubbasinParametersFromFeatures
         Dim success As Boolean
         Dim subbasinAreaIndex, subBasinToAreaIndex As Integer
         Dim pDataset, pTocDS, pJoinedDS As IDataset
-        Dim rowTeb As IRow
-        Dim subbasinArea, TebArea As Double
-        Dim cursorTeb As ICursor
+        Dim joinedRow As IRow
+        Dim paramArea, pieceArea As Double
+        Dim joinedCursor As ICursor
         Dim totalParamFieldNum As Double
-        Dim tebAreaValue As Double
+        Dim subbasinArea As Double
         Dim paramValue As IFeature
 
         Try
@@ -559,10 +559,10 @@ Public Class GPSubbasinParametersFromFeatures
                 pJoinedDS = subbasinFC
                 pTocDS = intersectFC
                 pDisplayTable = fromLayer
-                teb = pDisplayTable.DisplayTable
-                cursorTeb = teb.Search(Nothing, False)
-                rowTeb = cursorTeb.NextRow
-                While Not rowTeb Is Nothing
+                joinedTable = pDisplayTable.DisplayTable
+                joinedCursor = joinedTable.Search(Nothing, False)
+                joinedRow = joinedCursor.NextRow
+                While Not joinedRow Is Nothing
                     ' Cancellation is checked once per overlap piece. The message is reported as
                     ' an error by Execute.
                     If Not trackcancel.Continue Then
@@ -574,26 +574,26 @@ Public Class GPSubbasinParametersFromFeatures
 
                     ' The display table's base is the intersection layer, so the row OID is the
                     ' intersection feature's OID, and that feature is the one edited.
-                    subbasinFeature = intersectFC.GetFeature(rowTeb.OID)
+                    subbasinFeature = intersectFC.GetFeature(joinedRow.OID)
 
                     ' Fields in the joined display table are qualified as "BrowseName.Field". This
                     ' reads the parameter polygon's area from the first join.
-                    subbasinArea = rowTeb.Value(teb.FindField(pDataset.BrowseName & "." & paramLayerFC.AreaField.Name))
-                    TebArea = rowTeb.Value(teb.FindField(pTocDS.BrowseName & "." & intersectFC.AreaField.Name))
-                    subbasinFeature.Value(fromHydroIDIndex) = rowTeb.Value(teb.FindField(pDataset.BrowseName & "." & paramLayerFC.OIDFieldName))
+                    paramArea = joinedRow.Value(joinedTable.FindField(pDataset.BrowseName & "." & paramLayerFC.AreaField.Name))
+                    pieceArea = joinedRow.Value(joinedTable.FindField(pTocDS.BrowseName & "." & intersectFC.AreaField.Name))
+                    subbasinFeature.Value(fromHydroIDIndex) = joinedRow.Value(joinedTable.FindField(pDataset.BrowseName & "." & paramLayerFC.OIDFieldName))
                     ' PCTFROM is the overlap piece's share of its parameter polygon. For example,
                     ' a 2.5 km² piece of a 10 km² polygon gives 25. Both operands are Double, so a
                     ' zero-area polygon yields Infinity or NaN rather than an exception.
-                    subbasinFeature.Value(fromAreaPCTIndex) = TebArea / subbasinArea * 100
+                    subbasinFeature.Value(fromAreaPCTIndex) = pieceArea / paramArea * 100
                     subbasinFeature.Store()
 
-                    tebAreaValue = rowTeb.Value(teb.FindField(pJoinedDS.BrowseName & "." & subbasinFC.AreaField.Name))
-                    subbasinFeature.Value(toHydroIDIndex) = rowTeb.Value(teb.FindField(pJoinedDS.BrowseName & "." & subbasinFC.OIDFieldName))
+                    subbasinArea = joinedRow.Value(joinedTable.FindField(pJoinedDS.BrowseName & "." & subbasinFC.AreaField.Name))
+                    subbasinFeature.Value(toHydroIDIndex) = joinedRow.Value(joinedTable.FindField(pJoinedDS.BrowseName & "." & subbasinFC.OIDFieldName))
 
                     ' PCTTO is the overlap piece's share of its subbasin. For example, a 10 km²
                     ' piece of a 40 km² subbasin gives 25. This is the weight used later for the
                     ' subbasin value.
-                    subbasinFeature.Value(toAreaPCTIndex) = TebArea / tebAreaValue * 100
+                    subbasinFeature.Value(toAreaPCTIndex) = pieceArea / subbasinArea * 100
                     subbasinFeature.Store()
                     iNum = iNum + 1
                     ' Every 1000 rows the edit session is closed and garbage collection is forced,
@@ -610,7 +610,7 @@ Public Class GPSubbasinParametersFromFeatures
                         iNum = 0
                     End If
                     '   Get next area polygon
-                    rowTeb = cursorTeb.NextRow
+                    joinedRow = joinedCursor.NextRow
                 End While
 
                 '   Stop editing session for intersection FC
@@ -725,8 +725,8 @@ Public Class GPSubbasinParametersFromFeatures
             If Not fromLayer Is Nothing Then
                 ReleaseComObject(fromLayer)
             End If
-            If Not cursorTeb Is Nothing Then
-                ReleaseComObject(cursorTeb)
+            If Not joinedCursor Is Nothing Then
+                ReleaseComObject(joinedCursor)
             End If
         End Try
 

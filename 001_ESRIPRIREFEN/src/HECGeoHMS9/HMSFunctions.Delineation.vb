@@ -294,11 +294,11 @@ errHandler:
         pRasterAnalysisEnv = New RasterAnalysis
         pGeoProps = pGeoGrid
 
-        Dim sawgrVal As Object
+        Dim cellSize As Object
         ' Only the X cell size is used. A zero value leaves the cell size setting at its default.
-        sawgrVal = pGeoProps.MeanCellSize.X
-        If sawgrVal <> 0 Then
-            pRasterAnalysisEnv.SetCellSize(esriRasterEnvSettingEnum.esriRasterEnvValue, sawgrVal)
+        cellSize = pGeoProps.MeanCellSize.X
+        If cellSize <> 0 Then
+            pRasterAnalysisEnv.SetCellSize(esriRasterEnvSettingEnum.esriRasterEnvValue, cellSize)
         End If
 
         Dim pWorkspace As IWorkspace
