@@ -68,7 +68,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Enum esriFeatureType
         esriFTSimple = 1
-        esriFT_Simple = esriFTSimple
         esriFTSimpleJunction = 7
         esriFTSimpleEdge = 8
         esriFTAnnotation = 11

@@ -186,7 +186,7 @@ Namespace HECGeoHMS9
                 Dim apApLayerOut As ApLayer
                 Dim fields As ApFields
                 apApLayerOut = apLayerOuts.Create("Point", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, _
-                                                   ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFT_Simple, False, "", _
+                                                   ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", _
                                                    "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 
                 fields = apApLayerOut.Fields
@@ -259,7 +259,7 @@ Namespace HECGeoHMS9
                 ' This is the same template layer and field set that UpdateParameters builds, and
                 ' both definitions must agree.
                 apApLayerIn = inputApLayers.Create("Point", True, ApLayerType.apFeatureLayer, ApLayerCreation.apLayerMustExist, Nothing, _
-  ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFT_Simple, False, "", _
+  ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", _
   "", "", "", ApHas.apHasFalse, ApHas.apHasFalse, "", True)
 
                 fields = apApLayerIn.Fields
