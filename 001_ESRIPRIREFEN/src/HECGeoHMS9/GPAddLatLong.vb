@@ -331,9 +331,7 @@ Namespace HECGeoHMS9
 
         ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
             Get
-                Dim functionName As ESRI.ArcGIS.esriSystem.IName
-                functionName = Me.FullName
-                Return functionName
+                Return Me.FullName
             End Get
         End Property
 

@@ -349,7 +349,7 @@ Public Class GPBasinCentroid
             valueCollection.Add(curApLayer.TagName, gpValue)
 
             ' Extract river parameter
-            If CStr(methodType) = K_FIFTYPERCENT_AREA_METHOD Then
+            If methodType = K_FIFTYPERCENT_AREA_METHOD Then
                 gpParam = paramvalues.Element(m_riverIndex)
                 gpValue = m_gpUtilities.UnpackGPValue(gpParam)
                 curApLayer = newApLayers.Create("River", True)
@@ -373,7 +373,7 @@ Public Class GPBasinCentroid
             End If
 
             ' Extract longest flow path parameter
-            If CStr(methodType) = K_LONGEST_FLOWPATH_METHOD Then
+            If methodType = K_LONGEST_FLOWPATH_METHOD Then
                 gpParam = paramvalues.Element(m_longestFlowPathIndex)
                 gpValue = m_gpUtilities.UnpackGPValue(gpParam)
                 curApLayer = newApLayers.Create("LongestFlowPath", True)

@@ -559,8 +559,7 @@ Public Class GPBasinSlope
     Public ReadOnly Property FullName1() As IName Implements IGPFunction.FullName
         Get
             'Return the full name of this tool.
-            Dim name As IName = FullName
-            Return name
+            Return FullName
         End Get
     End Property
 

@@ -368,8 +368,7 @@ Public Class GPCentroidElevation
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
-            Dim pName As ESRI.ArcGIS.esriSystem.IName = FullName
-            Return pName
+            Return FullName
         End Get
     End Property
 

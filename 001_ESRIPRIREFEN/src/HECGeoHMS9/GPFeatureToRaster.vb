@@ -465,10 +465,10 @@ Public Class GPFeatureToRaster
             Dim pVariantArray As IVariantArray = New VarArray
             ' Arguments are positional for FeatureToRaster_conversion: input features, value
             ' field, output raster path, cell size.
-            pVariantArray.Add(CType(pFeatureClass, ESRI.ArcGIS.Geodatabase.IFeatureClass))
-            pVariantArray.Add(CType(paramFieldName, String))
-            pVariantArray.Add(CType((pApFieldLayer.TargetLocation + "\" + pApFieldLayer.Name), String))
-            pVariantArray.Add(CType(cellsize, String))
+            pVariantArray.Add(pFeatureClass)
+            pVariantArray.Add(paramFieldName)
+            pVariantArray.Add(pApFieldLayer.TargetLocation + "\" + pApFieldLayer.Name)
+            pVariantArray.Add(cellsize)
 
             messages.AddMessage("Creating " + pApFieldLayer.TargetLocation + "\" + pApFieldLayer.Name)
 
@@ -517,8 +517,7 @@ Public Class GPFeatureToRaster
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
-            Dim pName As IName = FullName
-            Return pName
+            Return FullName
         End Get
     End Property
     Public ReadOnly Property HelpContext1() As Integer Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HelpContext

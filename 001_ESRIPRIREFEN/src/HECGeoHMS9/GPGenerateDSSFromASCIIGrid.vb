@@ -395,9 +395,7 @@ Public Class GPGenerateDSSFromASCIIGrid
 
     Public ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName
         Get
-            Dim pName As ESRI.ArcGIS.esriSystem.IName
-            pName = Me.FullName
-            Return pName
+            Return Me.FullName
         End Get
     End Property
 

@@ -361,8 +361,7 @@ Public Class GPRiverLength
               ESRI.ArcGIS.Geoprocessing.IGPFunction2.FullName, ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
 
         Get
-            Dim functionName As IName = FullName
-            Return functionName
+            Return FullName
         End Get
     End Property
 

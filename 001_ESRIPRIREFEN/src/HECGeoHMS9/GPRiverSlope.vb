@@ -499,8 +499,7 @@ Public Class GPRiverSlope
 
     ReadOnly Property FullName1() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
-            Dim functionName As ESRI.ArcGIS.esriSystem.IName = FullName
-            Return functionName
+            Return FullName
         End Get
     End Property
 

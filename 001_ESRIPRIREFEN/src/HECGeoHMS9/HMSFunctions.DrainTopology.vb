@@ -716,8 +716,7 @@ ErrHnd:
     ''' Uses the default coarsening factor of 100.
     ''' </summary>
     Public Shared Function SimplifyGeometry(ByVal inGeom As IGeometry) As IGeometry
-        Dim pGeom As IGeometry = SimplifyGeometry(inGeom, 100)
-        Return pGeom
+        Return SimplifyGeometry(inGeom, 100)
     End Function
 
     ''' <summary>

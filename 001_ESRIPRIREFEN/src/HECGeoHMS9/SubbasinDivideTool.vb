@@ -208,8 +208,8 @@ Partial Public Class SubbasinDivideTool
 				If srchDist < dCurWidth Then srchDist = dCurWidth
 
 				pSpatialFilter = New SpatialFilter
-				sbFClass = CType(CType(apSubbasins, ApLayer).pLayer, IFeatureLayer).FeatureClass
-				fClass = CType(CType(apStreams, ApLayer).pLayer, IFeatureLayer).FeatureClass
+				sbFClass = CType(apSubbasins.pLayer, IFeatureLayer).FeatureClass
+				fClass = CType(apStreams.pLayer, IFeatureLayer).FeatureClass
 
 				' The click point must fall within a subbasin polygon. A point lying exactly on a
 				' shared edge is within neither, so the user gets the "no subbasin" message.
@@ -252,7 +252,7 @@ Partial Public Class SubbasinDivideTool
 					Dim pUPFClass As IFeatureClass
 					Dim UPFeatureLayer As IFeatureLayer
 
-					UPFeatureLayer = CType(CType(apPoints, ApLayer).pLayer, IFeatureLayer)
+					UPFeatureLayer = CType(apPoints.pLayer, IFeatureLayer)
 					pUPFClass = UPFeatureLayer.FeatureClass
 					msg = "Confirm to remove the selected point."
 					nRemoved = m_hmsFunctions.RemoveFeaturesOnShape(m_point, pUPFClass, ApConfig.Editor, srchDist, True, msg, "Remove project point.", esriSpatialRelEnum.esriSpatialRelIntersects, "", "NAME")
