@@ -311,7 +311,7 @@ ErrHnd:
                 sMsg = sMsg & "Layer" & i & "=" & pApLayer.TagName & vbCrLf
                 sMsg = sMsg & pApLayer.toString("  ") & vbCrLf
             Next
-            MsgBox(sMsg, 0, sTitle)
+            MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
         pApLayer_Line = cApLayers.GetApLayerByTagName("Line")
         ' If no layer is tagged "Line", the first layer in the collection is used as the line

@@ -196,7 +196,7 @@ Partial Public Class HMSFunctions
                 ' dExtentDistance is the distance along the chosen path to the place nearest
                 ' pPoint. The sub-curve from 0 to that distance is the part of the path before
                 ' pPoint.
-                pLineMax.QueryPointAndDistance(0, pPoint, False, pptstart, dExtentDistance, dDist, bRight)
+                pLineMax.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPoint, False, pptstart, dExtentDistance, dDist, bRight)
 
                 plinestr = New Polyline
 

@@ -207,7 +207,7 @@ Public NotInheritable Class StartNewProject
                            "Next steps" & vbCrLf & _
                            vbTab & "1. Run 'Add Project Points' to define the outlet/inlet points for the project." & vbCrLf & _
                            vbTab & "2. Run 'Generate Project' to create the dataframe and the data for the project."
-            apProgMgr.ShowMsgBox(forceMessage, m_caption, 0, 1)
+            apProgMgr.ShowMsgBox(forceMessage, m_caption, VBRUN.FormShowConstants.vbModeless, VBRUN.FormShowConstants.vbModal)
 
         Catch ex As Exception
             ' Every error except the "20000" marker is shown to the user.
