@@ -20,7 +20,6 @@ Partial Public Class HMSFunctions
     Public Function RemoveFeaturesOnShape(ByVal pShape As ESRI.ArcGIS.Geometry.IGeometry, ByVal pFC As ESRI.ArcGIS.Geodatabase.IFeatureClass, ByVal pEditor As IEditor, ByVal dSearchDist As Double, ByVal bConfirm As Boolean, ByRef sMsg As String, ByVal sTitle As String, ByVal spRel As esriSpatialRelEnum, ByVal sWhere As String, ByVal IdFieldName As String) As Integer
         Dim response As Integer
         Dim bEditSaved As Boolean = True
-        Dim bEditorWasOn As Boolean
         Dim lId As Long
         Dim nRemoved As Integer
         Dim pFeatureCursor As IFeatureCursor
@@ -59,9 +58,7 @@ Partial Public Class HMSFunctions
                 If Not (pEditor Is Nothing) Then
                     ' A session that is already open is left running at the end; only one started
                     ' here is stopped.
-                    If pEditor.EditState = esriEditState.esriStateEditing Then
-                        bEditorWasOn = True
-                    Else
+                    If pEditor.EditState <> esriEditState.esriStateEditing Then
                         pDataSet = pFC
                         pWS = pDataSet.Workspace
                         pEditor.StartEditing(pWS)
@@ -107,15 +104,9 @@ Partial Public Class HMSFunctions
             End If
             ' Save and stop edits while committing open transactions (if any)
             If Not pEditor Is Nothing AndAlso bOpStarted Then
-                If bEditorWasOn = False Then
-                    If pEditor.EditState = esriEditState.esriStateEditing Then
-                        pEditor.StopOperation("Stop editing operation.")
-                        pEditor.StopEditing(bEditSaved)
-                    End If
-                Else
-                    If pEditor.EditState = esriEditState.esriStateEditing Then
-                        pEditor.StopOperation("Stop editing operation.")
-                    End If
+                If pEditor.EditState = esriEditState.esriStateEditing Then
+                    pEditor.StopOperation("Stop editing operation.")
+                    pEditor.StopEditing(bEditSaved)
                 End If
             End If
         End Try
