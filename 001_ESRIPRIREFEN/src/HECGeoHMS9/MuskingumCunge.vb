@@ -335,6 +335,7 @@ Public Class MuskingumCunge
             Dim pCancelTracker As ESRI.ArcGIS.esriSystem.ITrackCancel = New ESRI.ArcGIS.Display.CancelTrackerClass
 
             countid = 0
+            i = pApLayer.Fields.GetApFieldByTagName("HYDROID").index
 
             Dim shapeCodeMuskX As String, shapeCodeKineX As String
             m_mousecursor.SetCursor(2)
@@ -353,7 +354,7 @@ Public Class MuskingumCunge
                 End If
 
                 'Check whether HydroID is null or not
-                IDValue = pFeature.Value(pApLayer.Fields.GetApFieldByTagName("HYDROID").index)
+                IDValue = pFeature.Value(i)
                 If IsDBNull(IDValue) Then
                     errorMsg = "Null HydroID found for " + pApLayer.Alias + " layer!"
                     Throw New System.ApplicationException(errorMsg)
