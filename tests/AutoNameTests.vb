@@ -35,6 +35,8 @@ Public Class AutoNameTests
         Dim reach = TestHost.AddFeature(rivers, TestHost.Shape(False, 0, 0, 30, 40, 30, 100), "HYDROID", 1)
         Run("Basin Characteristics", "River Length", "in_river_features", "Reaches")
         Assert.Equal(110.0, CDbl(Value(rivers, reach.OID, "RIVLEN")), 6)
+        ' The new field has the configuration's type, not the text the tool asks for.
+        Assert.IsType(Of Double)(Value(rivers, reach.OID, "RIVLEN"))
     End Sub
 
     <Fact>

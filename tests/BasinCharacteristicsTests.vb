@@ -133,6 +133,7 @@ Public Class BasinCharacteristicsTests
         Dim paths = scene.Layer("CentroidalLongestFlowPath")
         ' The centroid (30, 45) falls on the path at (25, 45), one cell above the outlet.
         Assert.Equal({10.0, 10.0}, {1, 2}.Select(Function(id) CDbl(Value(paths, "DRAINID", id, "CENTROIDALFL"))))
+        Assert.IsType(Of Double)(Value(paths, "DRAINID", 1, "CENTROIDALFL"))
     End Sub
 
 End Class

@@ -521,6 +521,8 @@ Namespace ApFramework9
                             f.Name = tf.Name
                         End If
                         If f IsNot Nothing AndAlso f.DomainName = "" Then f.DomainName = tf.DomainName
+                        ' A field the template defines is made with the template's type.
+                        If f IsNot Nothing Then f.FieldType = tf.FieldType
                     Next
                 End If
                 If chosen IsNot Nothing Then
@@ -615,7 +617,10 @@ Namespace ApFramework9
                     Case ApFieldMustExist.apFieldMustExist, ApFieldMustExist.apFieldMustExistUseName
                         missing.Add(f.Name)
                     Case ApFieldMustExist.apFieldCreateIfMissing
-                        table.AddField(New Field() With {.Name = f.Name, .Type = f.FieldType, .Length = If(f.FieldWidth > 0, f.FieldWidth, 50), .AliasName = f.Alias, .Domain = DomainOf(CType(table, IDataset).Workspace, f)})
+                        ' A field the template defines is made with the template's type.
+                        Dim template = If(pXMLMgr.Config Is Nothing, Nothing, FindTagged(pXMLMgr.Config.SelectSingleNode("TemplateView/ApLayers"), request.TagName))
+                        Dim tf = If(template Is Nothing, Nothing, ReadLayer(template, "TagName").Fields.GetApFieldByTagName(f.TagName))
+                        table.AddField(New Field() With {.Name = f.Name, .Type = If(tf Is Nothing, f.FieldType, tf.FieldType), .Length = If(f.FieldWidth > 0, f.FieldWidth, 50), .AliasName = f.Alias, .Domain = DomainOf(CType(table, IDataset).Workspace, f)})
                         f.index = table.FindField(f.Name)
                 End Select
             Next
