@@ -213,11 +213,12 @@ Partial Public Class ApConfigGP
                 Marshal.ReleaseComObject(pWorkspace)
                 pWorkspace = Nothing
             End If
-            If Not pFClass Is Nothing Then
+            ' A class or table handed on in the ApLayer stays in use by the caller.
+            If Not pFClass Is Nothing AndAlso Not aplayer.pLayer Is pFeatLyr Then
                 Marshal.ReleaseComObject(pFClass)
                 pFClass = Nothing
             End If
-            If Not pTable Is Nothing Then
+            If Not pTable Is Nothing AndAlso Not aplayer.pTable Is pTable Then
                 Marshal.ReleaseComObject(pTable)
                 pTable = Nothing
             End If
@@ -291,7 +292,7 @@ Partial Public Class ApConfigGP
                     End If
                     Call UpdateApLayerAndNode(apProgMgr, configNodeName, mapElementName, aplayer, _
                                        sName, sName, sPath, sFDession)
-                    If aplayer.CanCreate = 1 Then Exit Function
+                    If aplayer.CanCreate = 1 Then Return True
 
                     pDataset = pUtil.OpenDatasetFromLocation(aplayer.TargetLocation & "\" & aplayer.Name)
                     If Not pDataset Is Nothing Then
@@ -361,7 +362,7 @@ Partial Public Class ApConfigGP
                     Call UpdateApLayer(apProgMgr, aplayer, sName, sName, sPath, "")
                     Call UpdateApLayerAndNode(apProgMgr, configNodeName, mapElementName, aplayer, sName, _
                             sName, sPath, "")
-                    If aplayer.CanCreate = 1 Then Exit Function
+                    If aplayer.CanCreate = 1 Then Return True
 
                     If pUtil.Exists(gpValue) Then
                         pTable = pUtil.OpenTableFromString(aplayer.TargetLocation & "\" & aplayer.Name)
@@ -423,11 +424,12 @@ Partial Public Class ApConfigGP
             exMessage = ex.ToString
             Return False
         Finally
-            If Not pTable Is Nothing Then
+            ' A class or table handed on in the ApLayer stays in use by the caller.
+            If Not pTable Is Nothing AndAlso Not aplayer.pTable Is pTable Then
                 Marshal.ReleaseComObject(pTable)
                 pTable = Nothing
             End If
-            If Not pFClass Is Nothing Then
+            If Not pFClass Is Nothing AndAlso Not aplayer.pLayer Is featLyr Then
                 Marshal.ReleaseComObject(pFClass)
                 pFClass = Nothing
             End If
