@@ -88,7 +88,7 @@ Partial Public Class HMSFunctions
                 ' no junction point.
                 For j As Integer = 0 To nCount
                     p2Point = pOldLinePointColl.Point(j)
-                    pPolyline.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, p2Point, False, Nothing, dMeaOnLine, dDisAlongCurve, bonRight)
+                    pPolyline.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, p2Point, False, New ESRI.ArcGIS.Geometry.PointClass, dMeaOnLine, dDisAlongCurve, bonRight)
                     ' Vertices strictly before the split distance go to pLineUp. The first vertex
                     ' at or beyond it closes pLineUp with pPoint and opens pLineDown with pPoint,
                     ' so both lines share that junction. Example: vertices at 0, 40 and 100 along
@@ -106,6 +106,7 @@ Partial Public Class HMSFunctions
                         pNewLinePointColl.AddPoint(p2Point)
                     End If
                 Next
+                Return True
             End If
 
         Catch ex As Exception
@@ -181,7 +182,7 @@ Partial Public Class HMSFunctions
 
                 While (Not pFeat Is Nothing)
                     'if upstream neighbor has been set, then continue incremental
-                    iID = pFeat.Value(iTNode)
+                    iID = pFeat.Value(iFNode)
                     bFeature = False
 
                     Dim idic As IDictionaryEnumerator
@@ -189,10 +190,11 @@ Partial Public Class HMSFunctions
 
                     While idic.MoveNext
                         deDictionary = idic.Current
-                        ' A feature gets this pass's rank only if no edge still flagged 0 has a
-                        ' stored TNODE equal to this feature's TNODE. htNA holds TNODE values, so
-                        ' iFromNodeID is a to-node value.
-                        If CInt(deDictionary.Value) = 0 Then 'select edges with 0 rank
+                        ' A feature gets this pass's rank only if no edge still unranked, or ranked
+                        ' in this pass, has a stored TNODE equal to this feature's FNODE, that is,
+                        ' no such edge flows into it. htNA holds TNODE values, so iFromNodeID is a
+                        ' to-node value.
+                        If CInt(deDictionary.Value) = 0 Or CInt(deDictionary.Value) = nRank Then 'select edges with 0 rank or this pass's rank
                             iFromNodeID = htNA.Item(CInt(deDictionary.Key))
                             If iFromNodeID = iID Then
                                 bFeature = True
@@ -204,10 +206,9 @@ Partial Public Class HMSFunctions
                     If bFeature = False Then
                         pFeat.Value(iRank) = nRank
                         pFeat.Store()
-                        ' The edge is flagged at once, so features later in the same cursor no
-                        ' longer see it as unranked and results within a pass depend on cursor
-                        ' order. The value 1 is a done flag, not the rank.
-                        htRiverEdges(pFeat.OID) = 1
+                        ' The edge keeps this pass's rank, so an edge below it waits for the
+                        ' next pass whatever the cursor order.
+                        htRiverEdges(pFeat.OID) = nRank
                         npp = npp + 1
                     End If
 
