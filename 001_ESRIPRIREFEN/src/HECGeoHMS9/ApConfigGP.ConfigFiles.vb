@@ -369,9 +369,9 @@ L0:
 
             If srcDir.Exists AndAlso destDir.Exists Then
                 For Each srcFile As FileInfo In srcDir.GetFiles()
-                    ' Only ".rai" files are copied, matched case-insensitively, so "X.RAI" is
-                    ' included.
-                    If StrComp(srcFile.Extension, ".rai", CompareMethod.Text) = 0 Then
+                    ' Only files with the given extension (such as ".rai") are copied, matched
+                    ' case-insensitively, so "X.RAI" is included.
+                    If StrComp(srcFile.Extension, fileExtension, CompareMethod.Text) = 0 Then
                         Dim destFile As FileInfo = New FileInfo(destDir.FullName & "\" & srcFile.Name)
                         If destFile.Exists Then destFile.Delete()
                         srcFile.CopyTo(destFile.FullName)
