@@ -29,7 +29,7 @@ Partial Public Class HMSFunctions
 #Region "The map layers,"
 
 
-    Public Function DissolveFeaturesGP(ByVal pApp As ESRI.ArcGIS.Framework.IApplication, ByVal sInputName As String, ByVal sdissolveName As String, ByVal pWSTemp As ESRI.ArcGIS.Geodatabase.IWorkspace, ByVal dissolveField As String, ByVal sMsg As String) As IFeatureLayer
+    Public Function DissolveFeaturesGP(ByVal pApp As ESRI.ArcGIS.Framework.IApplication, ByVal sInputName As String, ByVal sdissolveName As String, ByVal pWSTemp As ESRI.ArcGIS.Geodatabase.IWorkspace, ByVal dissolveField As String, ByRef sMsg As String) As IFeatureLayer
         On Error GoTo ErrHnd
         Dim lErrore As Long = 0
         sMsg = ""
