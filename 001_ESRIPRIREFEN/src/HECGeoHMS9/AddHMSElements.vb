@@ -242,8 +242,10 @@ Public Class AddHMSElements
                 pFields.Add(fld)
                 fld = pFields.Create("DESCRIPTION", , esriFieldType.esriFieldTypeString)
                 pFields.Add(fld)
+                fld = pFields.Create("PROJECTID", , esriFieldType.esriFieldTypeInteger)
+                pFields.Add(fld)
                 ' TYPE, HYELEMTYPE, ISDONE and ISINTERACTIVE are written later and so must exist.
-                ' HYDROID, NAME and DESCRIPTION are declared without that flag.
+                ' HYDROID, NAME, DESCRIPTION and PROJECTID are declared without that flag.
                 fld = pFields.Create("TYPE", ApFramework9.ApFieldMustExist.apFieldMustExist, _
                     esriFieldType.esriFieldTypeInteger)
                 pFields.Add(fld)
